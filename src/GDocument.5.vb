@@ -1,0 +1,297 @@
+Option Compare Text
+
+Imports Mellaria.SAF.ServFunctions
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports WinWrap.Basic
+
+Partial Public Class GDocument
+	Implements SAFTypeLibNET.ISAFObject, SAFTypeLibNET.ISAFCallback
+
+	Friend Const SAXKey As String = _
+	"{00000000-0000-0000-0000-000000000000}"
+
+	Public Function Approximate(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
+		Dim laOdchylka As Double, lnCurr, lnRefCurr As Integer, loCurr As SAFTypeLibNET.ISAFObject
+		Dim lnOdchylkaC As Double, lnOdchylkaD As Double, lnOdchylkaR As Double, lcDriverName As String, lnCurrBase As Integer
+		Dim lnDecimals As Double, lnDecimalsBase As Double, lnDecimalsRef As Double
+
+		Dim loObj As ISAFObject, loSum As ISAFObject
+
+		loObj = ServFunctions.ParamsValue(params, "DocObj")
+		Approximate = vbNullString
+
+		With loObj
+			lcDriverName = UCase(.Field("RefType"))
+
+			lnCurrBase = CInt(mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0))
+			lnCurr = CInt(.Field("IDGRCurrency"))
+			' A zero currency means the document is in the base currency.
+			If lnCurr = 0 Then lnCurr = lnCurrBase
+			lnRefCurr = CInt(mSAFConnect.GetOption(0, "GRCurrency", "RefCurrency", 0))
+
+			loCurr = mSAFConnect.Parent.NewObject("GRCurrency")
+			loCurr.Init()
+
+			' If a currency is not found, its MinValue stays 0 and a zero difference is written
+			' for it.
+			If loCurr.Find("ID=" & lnCurr) Then lnDecimals = loCurr.Field("MinValue")
+			If loCurr.Find("ID=" & lnCurrBase) Then lnDecimalsBase = loCurr.Field("MinValue")
+			If loCurr.Find("ID=" & lnRefCurr) Then lnDecimalsRef = loCurr.Field("MinValue")
+
+			loSum = mSAFConnect.Parent.NewObject("ISAFObject")
+
+
+			' These four drivers sum their own rows without tax. Every other driver sums GDTax
+			' amounts including tax.
+			If lcDriverName <> "VDVOUCHER" And lcDriverName <> "BDBOOKINGO" And lcDriverName <> "DDCOSTINVD" And lcDriverName <> "DDMOVEMENT" Then
+
+				loSum.Query = "SELECT (SUM(Amount)+SUM(TaxAmount)) AS TAmount, (SUM(AmountBase)+SUM(TaxAmountBase)) AS TAmountBase, (SUM(AmountRef)+SUM(TaxAmountRef)) AS TAmountRef FROM GDTax WHERE IDGDocument=" & .Field("ID")
+
+			Else
+
+				loSum.Query = "SELECT SUM(Amount) AS TAmount, SUM(AmountBase) AS TAmountBase, SUM(AmountRef) AS TAmountRef" & _
+				  " FROM " & GetRowName(lcDriverName) & _
+				  " WHERE " & GetIDFieldName(lcDriverName) & "=" & .Field("ID")
+
+			End If
+
+			loSum.Init()
+
+			' With no summary row, nothing is updated and the stored differences stay as they
+			' were.
+			If loSum.EOF Then Exit Function
+
+
+			'zaokr.na zadane merne jednotky - CURR
+			If lnDecimals <> 0 And CDec(loSum.Field("tAmount")) <> 0 Then
+				' Scaling by 100 makes Mod work on the smallest unit. For example, a total of
+				' 123.47 with MinValue 0.05 gives 12347 Mod 5 = 2, so the remainder is 0.02; 0.02
+				' < 0.03, so the difference is -0.02.
+				laOdchylka = ((100 * CDec(loSum.Field("tAmount"))) Mod (100 * lnDecimals)) / 100
+
+				If laOdchylka <> 0 Then
+					' Remainders below half the unit are rounded down by a negative difference.
+					' Remainders of half or more are rounded up, so a tie rounds up.
+					If laOdchylka < lnDecimals - laOdchylka Then
+						lnOdchylkaC = -laOdchylka
+					Else
+						lnOdchylkaC = lnDecimals - laOdchylka
+					End If
+
+				End If
+
+			End If
+
+			'pomoc.mena
+			If lnDecimalsBase <> 0 And CDec(loSum.Field("tAmountBase")) <> 0 Then
+				laOdchylka = ((100 * CDec(loSum.Field("tAmountBase"))) Mod (100 * lnDecimalsBase)) / 100
+
+				If laOdchylka <> 0 Then
+					If laOdchylka < lnDecimalsBase - laOdchylka Then
+						lnOdchylkaD = -laOdchylka
+					Else
+						lnOdchylkaD = lnDecimalsBase - laOdchylka
+					End If
+
+				End If
+
+			End If
+
+			If lnDecimalsRef <> 0 And CDec(loSum.Field("tAmountRef")) <> 0 Then
+				laOdchylka = ((100 * CDec(loSum.Field("tAmountRef"))) Mod (100 * lnDecimalsRef)) / 100
+
+				If laOdchylka <> 0 Then
+					If laOdchylka < lnDecimalsRef - laOdchylka Then
+						lnOdchylkaR = -laOdchylka
+					Else
+						lnOdchylkaR = lnDecimalsRef - laOdchylka
+					End If
+
+				End If
+
+			End If
+
+			mSAFConnect.ExecuteSQL("UPDATE GDocument SET ApproxDifference=" & SQLDouble(lnOdchylkaC) & _
+			", ApproxDifferenceBase=" & SQLDouble(lnOdchylkaD) & _
+			", ApproxDifferenceRef=" & SQLDouble(lnOdchylkaR) & _
+			" WHERE ID=" & .Field("ID"))
+
+
+		End With
+
+		loSum = Nothing
+
+	End Function
+
+	Public Function WriteReferenceNo(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
+		Dim lcScript, lcCode, lcDriverName As String
+		Dim loSrc As SAFTypeLibNET.ISAFObject
+		Dim llLocking As Boolean
+		Dim loBasic As BasicNoUIObj
+		Dim loCommonObj As SAFTypeLibNET.ISAFObject
+		Dim loDocObj As SAFTypeLibNET.ISAFObject
+		Dim lnIDBAcc As Integer
+		Dim lnIDCompany As Integer
+		Dim aRes As String
+
+		loBasic = Nothing
+		loCommonObj = Nothing
+
+		aRes = ""
+		loDocObj = ParamsValue(params, "DocObj")
+		loSrc = Nothing
+
+		lcDriverName = loDocObj.Field("RefType")
+		lnIDCompany = loDocObj.Field("IDPartner")
+		lnIDBAcc = loDocObj.Field("IDPartnerBAcc")
+
+		' Purchase drivers take the partner's ReferenceNo and the rest take ReferenceNoS. Option
+		' Compare Text makes these name checks case-insensitive.
+		If lcDriverName = "PDOrder" Or lcDriverName = "PDReceiptD" Or lcDriverName = "PDInvoice" Or lcDriverName = "SDOrder" Or _
+		  lcDriverName = "SDConsignmD" Or lcDriverName = "SDInvoice" Or lcDriverName = "DDOrder" Then
+			If lnIDBAcc <> 0 Then
+				' An explicit partner bank account supplies its own number. Otherwise the default
+				' account wins, then the one shown in reports.
+				loSrc = mSAFConnect.Parent.InitObject("select " & _
+				  If(lcDriverName = "PDOrder" Or lcDriverName = "PDReceiptD" Or lcDriverName = "PDInvoice", "C.ReferenceNo", "C.ReferenceNoS") & " as CRefNo" & vbCrLf & _
+				  vbTab & ", (select top 1 ReferenceNo from GRBankAccount where ID=" & lnIDBAcc & ") as BRefNo" & vbCrLf & _
+				  "from GRCompany C" & vbCrLf & _
+				  "where C.ID=" & lnIDCompany, "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFROWindRS)
+			Else
+				loSrc = mSAFConnect.Parent.InitObject("select " & _
+				  If(lcDriverName = "PDOrder" Or lcDriverName = "PDReceiptD" Or lcDriverName = "PDInvoice", "C.ReferenceNo", "C.ReferenceNoS") & " as CRefNo" & vbCrLf & _
+				  vbTab & ", (select top 1 X.ReferenceNo from GRBankAccount X where C.ID=X.IDGRCompany order by X.IsDefault desc, X.ShowInReport desc) as BRefNo" & vbCrLf & _
+				  "from GRCompany C" & vbCrLf & _
+				  "where C.ID=" & lnIDCompany, "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFROWindRS)
+			End If
+
+			' The partner's number takes precedence over the bank account's. Both are cut to 20
+			' characters with quotes doubled.
+			If loSrc.Field("CRefNo") <> "" Then
+				mSAFConnect.ExecuteSQL("update GDocument set ReferenceNo=N'" & Replace(Left(loSrc.Field("CRefNo"), 20), "'", "''") & "' where ID=" & loDocObj.Field("ID"))
+				GoTo Konec
+			ElseIf loSrc.Field("BRefNo") <> "" Then
+				mSAFConnect.ExecuteSQL("update GDocument set ReferenceNo=N'" & Replace(Left(loSrc.Field("BRefNo"), 20), "'", "''") & "' where ID=" & loDocObj.Field("ID"))
+				GoTo Konec
+			End If
+
+		End If
+
+		lcScript = mSAFConnect.GetOption(0, "ReferenceNo", loDocObj.Field("RefType"), "")
+
+		' With no script configured, the reference number is left unchanged.
+		If lcScript = "" Then GoTo Konec
+
+		' Scripts reading document fields on DBType 2 need fresh data. Attribute 33 is set only
+		' for the requery and then restored.
+		If lcScript Like "*docob!*!*" And mSAFConnect.DBType = 2 Then
+			llLocking = loDocObj.Attributes(33)
+
+			loDocObj.let_Attributes(33, True)
+			loDocObj.Requery(True, True)
+			loDocObj.let_Attributes(33, llLocking)
+		End If
+
+		'sestaveni a zpracovani vyrazu
+		loBasic = New BasicNoUIObj
+		loBasic.Secret = New System.Guid(SAXKey)
+		loBasic.Initialize()
+		loBasic.EventMode = True
+		loBasic.AddExtension("$Feature IgnoreOnErrorIntoWithError On")
+
+		loCommonObj = mSAFConnect.Parent.NewObject("ISAFObject")
+		loCommonObj.Attributes(19) = loDocObj
+		' The script reaches the document's fields through the DocOB prefix.
+		loBasic.AddExtension("-DocOB.", loCommonObj)
+
+		' The configured expression becomes the body of ScriptVal, which is evaluated below.
+		lcCode = "Option Explicit" & vbCrLf
+		lcCode = lcCode & "Public Function ScriptVal" & vbCrLf
+		lcCode = lcCode & vbTab & "ScriptVal=" & lcScript & vbCrLf
+		lcCode = lcCode & "End Function"
+
+		loBasic.Code = lcCode & vbCrLf & "Sub Main" & vbCrLf & "End Sub" & vbCrLf
+
+		If loBasic.SyntaxCheck Then
+			loBasic.Run = True
+			aRes = loBasic.Evaluate("ScriptVal")
+
+			' Quotes and the type-suffix characters are removed before the numeric check.
+			aRes = Replace(aRes, """", "")
+			aRes = Replace(aRes, "#", "")
+			aRes = Replace(aRes, "%", "")
+			aRes = Replace(aRes, "&", "")
+
+		End If
+
+		' A syntax error or a non-numeric result writes nothing.
+		If IsNumeric(aRes) Then
+			' At most 19 characters are kept and a 0 is appended before SetTargetFigure.
+			aRes = Left(aRes, 19)
+			aRes = SetTargetFigure(aRes & "0")
+			' With NoWrite the value is returned in params instead of being stored.
+			If ParamsValue(params, "NoWrite") Then
+				ParamsValue(params, "ReferenceNo") = aRes
+			Else
+				mSAFConnect.ExecuteSQL("UPDATE GDocument SET ReferenceNo=N'" & _
+				aRes & "' WHERE ID=" & loDocObj.Field("ID"))
+
+			End If
+
+		End If
+
+Konec:
+		' Every path, including the early jumps, ends here. Cleanup errors are ignored.
+		On Error Resume Next
+
+		loDocObj = Nothing
+
+		If loSrc IsNot Nothing Then
+			loSrc.Attributes(-93) = True
+			loSrc = Nothing
+		End If
+
+		If loCommonObj IsNot Nothing Then
+			loCommonObj = Nothing
+		End If
+
+		If loBasic IsNot Nothing Then
+			' Shutdown precedes Disconnect.
+			loBasic.Shutdown()
+			loBasic.Disconnect()
+			loBasic = Nothing
+		End If
+
+	End Function
+
+	Public Function SetStateToFinished(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
+		ParamsValue(params, "State") = "F"
+		SetState(params)
+	End Function
+
+	Public Function SetStateToEmpty(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
+		ParamsValue(params, "State") = ""
+		SetState(params)
+	End Function
+
+	Public Function EnterOneDoc(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
+
+		Dim loTempParam As SAFParamsTypeLib.ISAFParams
+		loTempParam = mSAFConnect.Parent.newISAFParams()
+
+		' Only the first ID entry is copied, and errors are written during posting.
+		ParamsValue(loTempParam, "ID", "1") = ParamsValue(params, "ID", "1")
+		ParamsValue(loTempParam, "WriteErrors") = True
+
+		If params.Exists("CallBack") Then ParamsValue(loTempParam, "CallBack") = ParamsValue(params, "CallBack")
+
+		EnterDocuments(loTempParam)
+
+		loTempParam = Nothing
+
+		ParamsValue(params, "ReturnID") = ParamsValue(params, "ID", "1")
+
+	End Function
+
+End Class
