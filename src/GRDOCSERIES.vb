@@ -201,15 +201,15 @@ Err_Renamed:
         Next
         If Not Success Then Exit Function
         ' The audit entry is written only when GetAudit reports level 4 for this type.
-        If mSAFConnect.GetAudit(0, "REGISTER", Me.SAFType, 0, 4) = 4 Then
+        If mSAFConnect.GetAudit(0, "REGISTER", Me.ISAFObject_SAFType, 0, 4) = 4 Then
             sTargetID = CStr(ParamsValue(params, "TargetID"))
             ' Non-numeric text is replaced with "0" before it is joined into the SQL, so only
             ' numeric text reaches the WHERE clause.
             If Not IsNumeric(sTargetID) Then sTargetID = "0"
-            oISAFObject = mSAFConnect.Parent.InitObject("SELECT Code FROM " & Me.SAFType & " WHERE ID=" & sTargetID, "", "", "", SAFRecordSetType.saRTForwardOnly)
+            oISAFObject = mSAFConnect.Parent.InitObject("SELECT Code FROM " & Me.ISAFObject_SAFType & " WHERE ID=" & sTargetID, "", "", "", SAFRecordSetType.saRTForwardOnly)
             ' The log entry needs the target's Code. If no row has that ID, no entry is written.
             If Not oISAFObject.EOF Then
-                mSAFConnect.WriteLog(LogActionEnum.saLogUpdate, Me.SAFType, CInt(ParamsValue(params, "TargetID")), Me.SAFType & " Aggregated/Updated", CStr(oISAFObject.Field("Code")), 0)
+                mSAFConnect.WriteLog(LogActionEnum.saLogUpdate, Me.ISAFObject_SAFType, CInt(ParamsValue(params, "TargetID")), Me.ISAFObject_SAFType & " Aggregated/Updated", CStr(oISAFObject.Field("Code")), 0)
             End If
             oISAFObject = Nothing
         End If

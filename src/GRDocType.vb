@@ -112,13 +112,13 @@ Public Class GRDocType
             End If
         Next objParams
         If vResultAggregated Then   'se e' aggregata la classe ed esiste il log di Register, update della Log
-            If mSAFConnect.GetAudit(0, "REGISTER", SAFType) = SAFAuditEnum.SAFAuditRegister Then
+            If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType) = SAFAuditEnum.SAFAuditRegister Then
                 ' TargetID passes through Val and CLng before entering the SQL, so only a number
                 ' is concatenated. "12abc" becomes 12, and text without leading digits becomes 0.
-                objPlanDetail = mSAFConnect.Parent.InitObject("SELECT Code FROM " & SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
+                objPlanDetail = mSAFConnect.Parent.InitObject("SELECT Code FROM " & ISAFObject_SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
                 ' The log entry needs the target row to exist. It gets the raw TargetID text and
                 ' that row's Code.
-                If Not objPlanDetail.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), SAFType & " Aggregated/Updated", objPlanDetail.Field("Code"), 0)
+                If Not objPlanDetail.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, ISAFObject_SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), ISAFObject_SAFType & " Aggregated/Updated", objPlanDetail.Field("Code"), 0)
                 objPlanDetail = Nothing
             End If
             AggregateRecords = True
@@ -683,7 +683,7 @@ Public Class GRDocType
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
-                mData.let_Attributes(index) = Value
+                mData.let_Attributes(index, Value)
             End If
         End Set
     End Property

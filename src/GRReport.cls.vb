@@ -98,7 +98,7 @@ Public Class GRReport
     mMemoUpdate = enuMemoFields.emNONE
   End Function
   
-  Private Property ISAFObject_Item(pIndex As String) As Object Implements ISAFObject.Item
+  Private Property ISAFObject_Item(pIndex As String) As Object Implements ISAFObject.Field
   Get
     Dim rs As ISAFObject
       Select Case pIndex

@@ -327,7 +327,7 @@ Partial Public Class GRTermPayment
         ' before the write rather than failing in storage.
         Dim lErrorMessage As String = SAFServFunctions.CheckUniqueFields(mData)
         If lErrorMessage <> "" Then
-            ISAFObject_CancelUpdate()
+            CancelUpdate()
             ' The message is stored on the storage object. This object's saValidationMessage
             ' getter returns mErrorDescription, which only IsValid copies over from it.
             mData.Attributes(ISAFObjectAttributeEnum.saIsUpdated) = False

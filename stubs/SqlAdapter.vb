@@ -1,0 +1,86 @@
+' Part of the SAF host stand-in: the one SQL entry point. It turns the T-SQL forms that the business
+' objects write into SQLite, and registers the SQL Server functions they call.
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+
+Public Module SqlAdapter
+    Private Const Opt As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+
+    Public Function ToSqlite(ByVal sql As String) As String
+        Dim s = sql
+        s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", "", Opt)
+        s = Regex.Replace(s, "(^|[\s(,=])N'", "$1'", Opt)
+        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
+        s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
+        s = Regex.Replace(s, "#(\w+)", "temp_$1")
+        ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
+        s = Regex.Replace(s, "^\s*SELECT\s+(.*?)\s+INTO\s+(\S+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opt)
+        ' SELECT TOP n ... -> SELECT ... LIMIT n (one statement)
+        Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
+        If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
+        ' UPDATE a SET ... FROM T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM <joins as comma list> WHERE ...
+        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(4).Value, StringComparison.OrdinalIgnoreCase) Then
+            Dim rest = m.Groups(5).Value
+            Dim where = ""
+            Dim w = Regex.Match(rest, "\sWHERE\s", Opt)
+            If w.Success Then where = rest.Substring(w.Index) : rest = rest.Substring(0, w.Index)
+            Dim joins = Regex.Split(rest, "\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt).Where(Function(j) j.Trim() <> "").ToList()
+            Dim froms As New List(Of String), conds As New List(Of String)
+            For Each j In joins
+                Dim p = Regex.Match(j, "^\s*(.*?)\s+ON\s+(.*)$", Opt)
+                froms.Add(p.Groups(1).Value) : conds.Add("(" & p.Groups(2).Value & ")")
+            Next
+            s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(4).Value & "\.", "", Opt)
+            If froms.Count > 0 Then
+                s &= " FROM " & String.Join(", ", froms)
+                where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+            End If
+            s &= where
+        End If
+        ' DELETE a FROM T a <joins> WHERE ... -> DELETE FROM T WHERE ID IN (SELECT a.ID FROM T a <joins> WHERE ...)
+        m = Regex.Match(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(3).Value, StringComparison.OrdinalIgnoreCase) Then
+            s = "DELETE FROM " & m.Groups(2).Value & " WHERE rowid IN (SELECT " & m.Groups(3).Value & ".rowid FROM " & m.Groups(2).Value & " " & m.Groups(3).Value & m.Groups(4).Value & ")"
+        End If
+        Return s
+    End Function
+
+    Private Function ToDate(ByVal v As Object) As Date?
+        If v Is Nothing OrElse IsDBNull(v) Then Return Nothing
+        If TypeOf v Is String Then Return Date.Parse(CStr(v), CultureInfo.InvariantCulture)
+        Return Date.FromOADate(CDbl(v))
+    End Function
+
+    Private Function DateText(ByVal d As Date) As String
+        Return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>The SQL Server functions that the business objects' SQL calls.</summary>
+    Public Sub Register(ByVal db As SqliteConnection)
+        db.CreateFunction("ISNULL", Function(a As Object, b As Object) If(a Is Nothing OrElse IsDBNull(a), b, a))
+        db.CreateFunction("LEN", Function(a As String) If(a Is Nothing, 0, a.TrimEnd().Length))
+        db.CreateFunction("GETDATE", Function() DateText(Now))
+        db.CreateFunction("NEWID", Function() Guid.NewGuid().ToString().ToUpperInvariant())
+        db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) As Object
+                                         Dim x = ToDate(d)
+                                         If x Is Nothing Then Return DBNull.Value
+                                         Select Case part.ToLowerInvariant()
+                                             Case "day", "dd", "d" : Return DateText(x.Value.AddDays(n))
+                                             Case "month", "mm", "m" : Return DateText(x.Value.AddMonths(CInt(n)))
+                                             Case "year", "yy", "yyyy" : Return DateText(x.Value.AddYears(CInt(n)))
+                                         End Select
+                                         Return DateText(x.Value)
+                                     End Function)
+        db.CreateFunction("DATEDIFF", Function(part As String, a As Object, b As Object) As Object
+                                          Dim x = ToDate(a), y = ToDate(b)
+                                          If x Is Nothing OrElse y Is Nothing Then Return DBNull.Value
+                                          Select Case part.ToLowerInvariant()
+                                              Case "month", "mm", "m" : Return (y.Value.Year - x.Value.Year) * 12 + y.Value.Month - x.Value.Month
+                                              Case "year", "yy", "yyyy" : Return y.Value.Year - x.Value.Year
+                                          End Select
+                                          Return CLng((y.Value.Date - x.Value.Date).TotalDays)
+                                      End Function)
+    End Sub
+End Module
