@@ -9,7 +9,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Partial Public Class GDocument
 	Implements ISAFObject,ISAFCallback
 #Region "Public Methods"
-    Public Function CalculatePrices(ByRef params As ISAFParams) As Object Implements ISAFObject.CalculatePrices
+    Public Function CalculatePrices(ByRef params As ISAFParams) As Object
         ' Any error ends the call silently. Rows already updated keep their new prices, and later
         ' rows are left untouched.
         On Error GoTo errProc
@@ -178,7 +178,7 @@ Partial Public Class GDocument
 errProc:
     End Function
 
-    Public Function CertifyDoc(ByRef params As ISAFParams) As Object Implements ISAFObject.CertifyDoc
+    Public Function CertifyDoc(ByRef params As ISAFParams) As Object
         Dim strTmp As String = ""
         Dim callBack As ISAFCallback = Nothing
         Dim strMessages As String = ""

@@ -19,7 +19,6 @@ Partial Public Class GDocument
     Implements SAFTypeLibNET.ISAFObject
     Implements SAFTypeLibNET.ISAFCallback
 
-    Dim mSAFConnect As SAFTypeLibNET.ISAFConnect
 
     Public Function SetState(ByRef params As ISAFParams) As Object
         Dim docDate As Date

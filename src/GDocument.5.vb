@@ -8,8 +8,6 @@ Imports WinWrap.Basic
 Partial Public Class GDocument
 	Implements SAFTypeLibNET.ISAFObject, SAFTypeLibNET.ISAFCallback
 
-	Friend Const SAXKey As String = _
-	"{00000000-0000-0000-0000-000000000000}"
 
 	Public Function Approximate(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
 		Dim laOdchylka As Double, lnCurr, lnRefCurr As Integer, loCurr As SAFTypeLibNET.ISAFObject
@@ -294,4 +292,18 @@ Konec:
 
 	End Function
 
+	''' <summary>
+	''' Turns a number ending in 0 into a reference number: the 0 is replaced by the 7-3-1 check digit,
+	''' weights 7, 3, 1 repeating from the right over the digits before it, the digit being the distance
+	''' from their weighted sum up to the next multiple of ten.
+	''' </summary>
+	Private Function SetTargetFigure(ByVal number As String) As String
+		Dim digits As String = Left(number, Len(number) - 1)
+		Dim weights() As Integer = {7, 3, 1}
+		Dim sum As Integer = 0
+		For i As Integer = 0 To Len(digits) - 1
+			sum = sum + CInt(Mid(digits, Len(digits) - i, 1)) * weights(i Mod 3)
+		Next
+		Return digits & CStr((10 - sum Mod 10) Mod 10)
+	End Function
 End Class

@@ -14,7 +14,7 @@ Partial Public Class GDocument
     ''' Re-processes every document listed under "ID". An error in one document skips to the next,
     ''' and the progress bar gets 11 ticks in total.
     ''' </summary>
-    Public Function UpdateDoc(ByRef params As ISAFParams) As Object Implements ISAFObject.UpdateDoc
+    Public Function UpdateDoc(ByRef params As ISAFParams) As Object
         Dim I As Integer
         Dim CallBack As ISAFCallback
         Dim DocDate As Date
@@ -196,7 +196,7 @@ ERR_:
     ''' returns Nothing when deletion is allowed, the ID is 0, the document is missing, the type is
     ''' unlisted or an error occurs.
     ''' </summary>
-    Public Function CheckDelete(ByRef params As ISAFParams) As Object Implements ISAFObject.CheckDelete
+    Public Function CheckDelete(ByRef params As ISAFParams) As Object
         Dim OtherModule As String = ""
         Dim ID As Integer
         Dim DocFrom As ISAFObject, RefType As String

@@ -10,7 +10,7 @@ Partial Public Class GDocument
 #Region " ISAFCallback Calls "
 
     '
-    Public Function DocUpdate(ByRef params As ISAFParams) As Object Implements ISAFCallback.DocUpdate
+    Public Function DocUpdate(ByRef params As ISAFParams) As Object
 
         ' Every early exit returns Nothing, with the message set in sivObjHasError. True is
         ' returned only when all checks pass.
@@ -179,7 +179,7 @@ Partial Public Class GDocument
     End Function
 
     '
-    Public Function GetExplanation(ByRef params As ISAFParams) As Object Implements ISAFCallback.GetExplanation
+    Public Function GetExplanation(ByRef params As ISAFParams) As Object
 
         Dim i, c, p, p2 As Integer
         Dim SQLString, Expl As String

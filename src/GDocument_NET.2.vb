@@ -5,7 +5,6 @@ Imports Mellaria.SAF.SAFTypeLibNET
 
 Partial Public Class GDocument
     Implements ISAFObject, ISAFCallback
-    Friend Const SAXKey As String = "{00000000-0000-0000-0000-000000000000}"
 
 
     Public Function MakeBookings(ByRef params As ISAFParams) As Object

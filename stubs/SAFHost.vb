@@ -22,7 +22,7 @@ Public Class SAFServer
     Public Shared Sub Register(ByVal asm As Assembly)
         For Each t In asm.GetTypes()
             Dim p = t.GetCustomAttribute(Of System.Runtime.InteropServices.ProgIdAttribute)()
-            If p IsNot Nothing Then ProgIds(p.Value) = t
+            If p IsNot Nothing AndAlso GetType(ISAFObject).IsAssignableFrom(t) Then ProgIds(p.Value) = t
         Next
     End Sub
 
@@ -85,10 +85,10 @@ Public Class SAFServer
         Return If(v Is Nothing OrElse IsDBNull(v), key, CStr(v))
     End Function
 
-    ''' <summary>Server attributes come from the options table, section "Server", key = the number; unset is True.</summary>
+    ''' <summary>Server attributes come from the options table, section "Server", key = the number; unset is True (modules on).</summary>
     Public ReadOnly Property Attributes(ByVal index As SAFServerAttributeEnum) As Object Implements ISAFServer.Attributes
         Get
-            Return CBool(Connect.GetOption(0, "Server", CInt(index).ToString(CultureInfo.InvariantCulture), True))
+            Return Connect.GetOption(0, "Server", CInt(index).ToString(CultureInfo.InvariantCulture), True)
         End Get
     End Property
 End Class

@@ -91,6 +91,15 @@ Namespace Mellaria.SAF.ServFunctions
             If rs.EOF OrElse IsDBNull(rs.Field("IDEREmployee")) Then Return 0
             Return CInt(rs.Field("IDEREmployee"))
         End Function
+        ''' <summary>The currency's rate on the date: its latest GRCurValue rate up to that day, else its FixedRate; 0 when it has neither.</summary>
+        Public Function CurRate(ByVal connect As ISAFConnect, ByVal currencyID As Integer, ByVal rateDate As Date) As Double
+            Dim c = CType(connect, SAFConnect)
+            Dim v = c.Scalar("SELECT ConversionRate FROM GRCurValue WHERE IDGRCurrency = $c AND ChangeDate <= $d ORDER BY ChangeDate DESC LIMIT 1", currencyID, rateDate)
+            If v Is Nothing OrElse IsDBNull(v) Then v = c.Scalar("SELECT FixedRate FROM GRCurrency WHERE ID = $c", currencyID)
+            If v Is Nothing OrElse IsDBNull(v) Then Return 0
+            Return CDbl(v)
+        End Function
+
         Public Function CheckUniqueFields(ByVal obj As ISAFObject) As String
             Throw New NotImplementedException()
         End Function

@@ -176,6 +176,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         [Key] = 2
         [isfaDefaultFalse] = 12
         [isfaDynamicLink] = 6
+        [SAFFieldIsSQLBuffer] = 23
+        [SAFFieldIsComputed] = 24
     End Enum
     Public Enum SAFFieldAttributeEnum
         [SAFFieldReadOnly] = 3
@@ -496,6 +498,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         [SAFServerIgnoreDBType] = 7
         [InBookingCenter] = 1
         [InBookingCenterBCK] = 3
+        [UserLevelAttrib] = 8
+        [UserGridLevelAttrib] = 9
     End Enum
     Public Enum SAFVarTypeEnum
         [SAFLongType] = 3
