@@ -609,13 +609,13 @@ Public Class GRCurrency
         mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256)
 
         ' A non-empty result means a uniqueness conflict. The edit is cancelled and the
-        ' updating flag cleared, and the message is left as the object's error. The method
-        ' returns False without saving.
+        ' updating flag cleared, and the message becomes the object's error description. The
+        ' method returns False without saving.
         Dim res As String = SAFServFunctions.CheckUniqueFields(mData)
         If res <> "" Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.OBJECTISUPDATING) = False
-            mData.Attributes(ISAFObjectAttributeEnum.OBJECTERRORDESCRIPTION) = res
+            mErrorDescription = res
             Return False
         End If
 

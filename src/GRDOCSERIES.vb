@@ -69,10 +69,9 @@ Partial Public Class GRDocSeries
             ' Cancelling throws away every pending edit on the record, including the DXCode, TS
             ' and SYS_FLAGS values set just above.
             Call ISAFObject_CancelUpdate()
-            ' The error text is stored on mData, which is where IsValid reads it from when mData
-            ' reports that it is invalid.
+            ' The error text becomes this object's error description, which the host reads.
             mData.Attributes(ISAFObjectAttributeEnum.saAttribIsValid) = False
-            mData.Attributes(ISAFObjectAttributeEnum.saAttribErrorDesc) = sRez
+            mErrorDescription = sRez
             Return False
         End If
 
@@ -687,8 +686,7 @@ Err_Renamed:
                     ISAFObject_Attributes = Arr
 
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.saAttribErrorDesc
-                    ' This returns the text set by IsValid in this class. The text Update sets on
-                    ' a failed save is stored on mData.
+                    ' This returns the text set by IsValid or by a failed Update in this class.
                     ISAFObject_Attributes = mErrorDescription
 
                 Case SAFTypeLibNET.ISAFObjectAttributeEnum.saAttribUnknownMember

@@ -482,7 +482,7 @@ Public Class GRDocType
             ' mData.Update.
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttribute_Error) = False
-            mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttribute_ErrorDescription) = vCheckUnique
+            mErrorDescription = vCheckUnique
             Return False
         End If
         ISAFObject_Update = mData.Update

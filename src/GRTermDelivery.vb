@@ -306,9 +306,8 @@ Implements ISAFObject
         If unique <> "" Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_EDIT) = False
-            ' The message is stored on the inner object's ERRDESCR, which is where IsValid reads
-            ' it from.
-            mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_ERRDESCR) = unique
+            ' The message becomes this object's ERRDESCR.
+            mErrorDescription = unique
             ISAFObject_Update = False
             Exit Function
         End If

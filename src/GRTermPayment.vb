@@ -328,10 +328,9 @@ Partial Public Class GRTermPayment
         Dim lErrorMessage As String = SAFServFunctions.CheckUniqueFields(mData)
         If lErrorMessage <> "" Then
             CancelUpdate()
-            ' The message is stored on the storage object. This object's saValidationMessage
-            ' getter returns mErrorDescription, which only IsValid copies over from it.
+            ' The message is what this object's saValidationMessage getter returns.
             mData.Attributes(ISAFObjectAttributeEnum.saIsUpdated) = False
-            mData.Attributes(ISAFObjectAttributeEnum.saValidationMessage) = lErrorMessage
+            mErrorDescription = lErrorMessage
             Return False
         End If
 

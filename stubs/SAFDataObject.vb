@@ -101,7 +101,7 @@ Public Class SAFDataObject
         Get
             If mAttributes.ContainsKey(TableAttr) Then Return CStr(mAttributes(TableAttr))
             If mName <> "" Then Return If(LinkedTable() <> "", "L_" & mName, mName)
-            Dim m = Regex.Match(Query, "^\s*SELECT\s+\*\s+FROM\s+(\w+)\s*$", RegexOptions.IgnoreCase)
+            Dim m = Regex.Match(Query, "^\s*SELECT\s+[\w\s,.*]+?\s+FROM\s+\[?(\w+)\]?(\s+WHERE\s.*)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If m.Success Then Return m.Groups(1).Value
             If mParent IsNot Nothing Then Return mParent.SAFType
             Return ""
@@ -195,11 +195,22 @@ Public Class SAFDataObject
 
     Private Function CurrentValue(ByVal name As String) As Object
         If mEdit IsNot Nothing AndAlso mEdit.ContainsKey(name) Then Return mEdit(name)
-        If mAdding Then Return DBNull.Value
-        If mPos < 0 OrElse mPos >= mRows.Count Then Return DBNull.Value
+        If mAdding OrElse mPos < 0 OrElse mPos >= mRows.Count Then Return EmptyValue(name)
         Dim v As Object = Nothing
         If mRows(mPos).TryGetValue(name, v) Then Return v
         Return DBNull.Value
+    End Function
+
+    ''' <summary>What a declared field holds when no row gives it (a new record, or past the end): the column default, NULL for others.</summary>
+    Private Function EmptyValue(ByVal name As String) As Object
+        Dim f = CType(mFields(name), SAFField)
+        If f Is Nothing OrElse f.IsLink Then Return DBNull.Value
+        Select Case CInt(f.FType)
+            Case 1 : Return False
+            Case 3, 4, 5, 6, 20, 21, 22 : Return 0
+            Case 8 : Return #12/30/1899#
+            Case Else : Return ""
+        End Select
     End Function
 
     Public Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
@@ -326,6 +337,7 @@ Public Class SAFDataObject
     End Sub
 
     Public Function Delete() As Boolean Implements ISAFObject.Delete
+        If mAdding Then Return CancelUpdate()
         If EOF Then Return False
         Dim join = JoinParts()
         If join IsNot Nothing Then
@@ -340,20 +352,10 @@ Public Class SAFDataObject
         Return True
     End Function
 
-    ''' <summary>Refuses a record that leaves a must-enter field (field attribute 1) empty.</summary>
+    ''' <summary>The stored record is valid; the business objects check their own rules (field attribute 1 marks the text fields of every kind, not the must-enter ones).</summary>
     Public ReadOnly Property IsValid As Boolean Implements ISAFObject.IsValid
         Get
             mAttributes(ErrorText) = ""
-            If EOF AndAlso mEdit Is Nothing Then Return True
-            For Each f In mFields.List
-                If f.Attributes(CType(1, ISAFFieldAttributeEnum)) AndAlso Not f.IsLink Then
-                    Dim v = CurrentValue(f.Name)
-                    If IsDBNull(v) OrElse CStr(v) = "" Then
-                        mAttributes(ErrorText) = mConnect.Parent.Translate(f.Name) & mConnect.Parent.Translate("Err_MustHaveAValue")
-                        Return False
-                    End If
-                End If
-            Next
             Return True
         End Get
     End Property
@@ -363,6 +365,8 @@ Public Class SAFDataObject
             UpdateTableStruc()
             Return True
         End If
+        ' A command of another module's object is that module's work: the call is recorded like a stored procedure's.
+        If mName <> "" Then mConnect.Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", mName & "." & name, If(params Is Nothing, "", CType(params, SAFParams).Dump()))
         Return Nothing
     End Function
 
@@ -390,10 +394,10 @@ Public Class SAFDataObject
 
     Private Shared Function ColumnType(ByVal f As SAFField) As String
         Select Case CInt(f.FType)
-            Case 1, 3, 4 : Return "INTEGER"
-            Case 5, 6, 20, 21, 22 : Return "REAL"
-            Case 8 : Return "DATETIME"
-            Case Else : Return "TEXT"
+            Case 1, 3, 4 : Return "INTEGER DEFAULT 0"
+            Case 5, 6, 20, 21, 22 : Return "REAL DEFAULT 0"
+            Case 8 : Return "DATETIME DEFAULT '1899-12-30 00:00:00'"
+            Case Else : Return "TEXT DEFAULT ''"
         End Select
     End Function
 

@@ -212,6 +212,9 @@ Public Class SAFConnect
                     End If
                 Next
                 Return ok
+            Case "PARSESQL"
+                ' The SQL is already the database's dialect (SQL Server); ExecuteSQL adapts it when it runs.
+                Return ParamsValue(params, "SQL")
             Case "EXECUTESP"
                 Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", CStr(ParamsValue(params, "Name")), CType(params, SAFParams).Dump())
                 Return True

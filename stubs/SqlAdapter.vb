@@ -11,31 +11,42 @@ Public Module SqlAdapter
         Dim s = sql
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", "", Opt)
         s = Regex.Replace(s, "(^|[\s(,=])N'", "$1'", Opt)
-        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
+        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'(?:\s*,\s*'\w*')?\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
         s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
+        ' ISNULL is a postfix operator in SQLite, so the function call takes its SQLite name.
+        s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opt)
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
         s = Regex.Replace(s, "^\s*SELECT\s+(.*?)\s+INTO\s+(\S+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opt)
         ' SELECT TOP n ... -> SELECT ... LIMIT n (one statement)
         Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
         If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
         ' UPDATE a SET ... FROM T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM <joins as comma list> WHERE ...
-        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        ' (the FROM and WHERE of the statement itself, not those of a subquery in SET)
+        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+\[?(\w+)\]?\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        While m.Success AndAlso Depth(m.Groups(2).Value) > 0
+            m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.{" & (m.Groups(2).Length + 1) & ",}?)\s+FROM\s+\[?(\w+)\]?\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        End While
         If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(4).Value, StringComparison.OrdinalIgnoreCase) Then
             Dim rest = m.Groups(5).Value
             Dim where = ""
             Dim w = Regex.Match(rest, "\sWHERE\s", Opt)
+            While w.Success AndAlso Depth(rest.Substring(0, w.Index)) > 0
+                w = w.NextMatch()
+            End While
             If w.Success Then where = rest.Substring(w.Index) : rest = rest.Substring(0, w.Index)
-            Dim joins = Regex.Split(rest, "\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt).Where(Function(j) j.Trim() <> "").ToList()
             Dim froms As New List(Of String), conds As New List(Of String)
+            ' FROM T a, U b: the other tables are a plain list.
+            If rest.TrimStart().StartsWith(",") Then froms.Add(rest.TrimStart().Substring(1)) : rest = ""
+            Dim joins = Regex.Split(rest, "\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt).Where(Function(j) j.Trim() <> "").ToList()
             For Each j In joins
                 Dim p = Regex.Match(j, "^\s*(.*?)\s+ON\s+(.*)$", Opt)
                 froms.Add(p.Groups(1).Value) : conds.Add("(" & p.Groups(2).Value & ")")
             Next
-            s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(4).Value & "\.", "", Opt)
+            s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & m.Groups(4).Value & "\.(\w+\s*=)", "$1$2$3", Opt)
             If froms.Count > 0 Then
                 s &= " FROM " & String.Join(", ", froms)
-                where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+                If conds.Count > 0 Then where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
             End If
             s &= where
         End If
@@ -45,6 +56,11 @@ Public Module SqlAdapter
             s = "DELETE FROM " & m.Groups(2).Value & " WHERE rowid IN (SELECT " & m.Groups(3).Value & ".rowid FROM " & m.Groups(2).Value & " " & m.Groups(3).Value & m.Groups(4).Value & ")"
         End If
         Return s
+    End Function
+
+    ''' <summary>How many more parentheses the text opens than it closes.</summary>
+    Private Function Depth(ByVal text As String) As Integer
+        Return text.Count(Function(ch) ch = "("c) - text.Count(Function(ch) ch = ")"c)
     End Function
 
     Private Function ToDate(ByVal v As Object) As Date?
@@ -61,6 +77,9 @@ Public Module SqlAdapter
     Public Sub Register(ByVal db As SqliteConnection)
         db.CreateFunction("ISNULL", Function(a As Object, b As Object) If(a Is Nothing OrElse IsDBNull(a), b, a))
         db.CreateFunction("LEN", Function(a As String) If(a Is Nothing, 0, a.TrimEnd().Length))
+        db.CreateFunction("YEAR", Function(d As Object) If(ToDate(d) Is Nothing, CType(DBNull.Value, Object), ToDate(d).Value.Year))
+        db.CreateFunction("MONTH", Function(d As Object) If(ToDate(d) Is Nothing, CType(DBNull.Value, Object), ToDate(d).Value.Month))
+        db.CreateFunction("DAY", Function(d As Object) If(ToDate(d) Is Nothing, CType(DBNull.Value, Object), ToDate(d).Value.Day))
         db.CreateFunction("GETDATE", Function() DateText(Now))
         db.CreateFunction("NEWID", Function() Guid.NewGuid().ToString().ToUpperInvariant())
         db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) As Object
