@@ -31,8 +31,7 @@ Public Class GRComment : Implements ISAFObject
 
     ''' <summary>
     ''' Before saving, a comment whose type is marked IsFile is deleted instead if it no longer
-    ''' points to a file or a link. Both delete paths exit before the result is assigned, so this
-    ''' function returns False even though the row is gone.
+    ''' points to a file or a link. Both delete paths return the result of the delete.
     ''' </summary>
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         'If File and Filelink is empty then delete row
@@ -48,15 +47,14 @@ Public Class GRComment : Implements ISAFObject
                 ' Filelink falls through and is saved normally.
                 If CInt(mData.Field("IDSAFFile")) = 0 AndAlso CStr(mData.Field("Filelink")) = "" Then
                     'Delete record according to SAF
-                    mData.Delete()
+                    ISAFObject_Update = mData.Delete()
                     Exit Function
                 ElseIf CInt(mData.Field("IDSAFFile")) Then
-                    ' A missing SAFFile row (EOF) keeps the comment. Deletion happens only when
-                    ' the file row exists, its Name is empty and Filelink is empty. EOF is tested
-                    ' first, so Name is never read past the end of the result.
-                    If CStr(mData.Field("Filelink")) = "" AndAlso ldata.EOF = False AndAlso CStr(ldata.Field("Name")) = "" Then
+                    ' A missing SAFFile row (EOF) or one with an empty Name deletes the comment when
+                    ' Filelink is empty. EOF is tested first, so Name is never read past the end.
+                    If CStr(mData.Field("Filelink")) = "" AndAlso (ldata.EOF OrElse CStr(ldata.Field("Name")) = "") Then
                         'Delete record according to SAF
-                        mData.Delete()
+                        ISAFObject_Update = mData.Delete()
                         Exit Function
                     End If
                 End If
