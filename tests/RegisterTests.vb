@@ -247,4 +247,91 @@ Public Class RegisterTests
         h.Server.NewObject("GRDocType").Execute("AfterUpdate", Nothing, 5)
         Assert.Equal("ID|  1 = 1|ID|  1 = 3|", Text(h, "SELECT group_concat(replace(Params, char(10), '|'), '') FROM SAFSPCall WHERE Name = 'BRAccInf.ParseBookingQueries'").Replace(vbCr, ""))
     End Sub
+    Private Shared Function Struc(ByVal h As TestHost, ByVal name As String, ByVal action As String) As Object
+        Return h.Server.NewObject(name).Execute("UpdateTableStruc", h.Params("Action", action))
+    End Function
+
+    <Fact>
+    Public Sub CurrencyViewUpdateOfAnOldDatabaseFillsTheReciprocalRates()
+        Dim h As New TestHost()
+        h.Sql("CREATE TABLE GRCurValue (ID INTEGER PRIMARY KEY, ConversionRate, RConversionRate); INSERT INTO GRCurValue VALUES (1, 4, 0), (2, 0, 7);" &
+              "INSERT INTO GRCurrency (ID, Code, FixedRate) VALUES (1, 'USD', 8);" &
+              "INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 40330)")
+        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal("0.125 0.25 7", Text(h, "SELECT (SELECT RFixedRate FROM GRCurrency) || ' ' || group_concat(RConversionRate, ' ') FROM GRCurValue"))
+        h.Sql("UPDATE SAFOption SET Value = 40600; UPDATE GRCurrency SET FixedRate = 2; UPDATE GRCurValue SET ConversionRate = 5")
+        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal("0.125 0.25 7", Text(h, "SELECT (SELECT RFixedRate FROM GRCurrency) || ' ' || group_concat(RConversionRate, ' ') FROM GRCurValue"))
+        h.Sql("DROP TABLE GRCurrency")
+        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal(14L, Num(h, "SELECT COUNT(*) FROM pragma_table_info('GRCURRENCY')"))
+    End Sub
+
+    ''' <summary>The other modules' tables that the currency repair reads, and one sales order (document 1) of the base currency with a booking that is not certified and one that is.</summary>
+    Private Shared Sub CurrencyRepairData(ByVal h As TestHost, ByVal options As String)
+        Dim amounts = "Amount, AmountBase, AmountRef, TaxAmount, TaxAmountBase, TaxAmountRef, IDGRTax"
+        For Each t In New String() {"SDOrder", "PDOrder", "SDInvoice", "PDInvoice"}
+            h.Sql("CREATE TABLE " & t & "Row (ID INTEGER PRIMARY KEY, IDDoc, ID" & t & ", " & amounts & ")")
+        Next
+        h.Sql("CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc, IDGDocument, " & amounts & ");" &
+              "CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDVDVoucher, IDSourceDoc, IsOutgo, Amount, AmountBase, AmountRef, PAmount, PAmountBase, ApproxDifferenceBase, ApproxDifferenceRef, RateDiffProfit, RateDiffLoss, RateDiffProfitRef, RateDiffLossRef);" &
+              "CREATE TABLE GRCurValue (ID INTEGER PRIMARY KEY, ConversionRate, RConversionRate); CREATE TABLE BDBookingORow (ID INTEGER PRIMARY KEY, IDBDBookingO, Amount, AmountBase); CREATE TABLE BBooking (ID INTEGER PRIMARY KEY, IDDoc, IsCertified, DealDate);" &
+              "INSERT INTO GDOCUMENT (ID, RefType, IDGRCurrency, ExchangeRate, TotalAmount, TaxAmount, ApproxDifferenceBase, BookState) VALUES (1, 'SDOrder', 1, 1.0000025565, 120, 20, 0.5, 'OK');" &
+              "INSERT INTO SDOrderRow (IDDoc, IDSDOrder, IDGRTax, Amount, AmountBase, AmountRef, TaxAmount, TaxAmountBase, TaxAmountRef) VALUES (1, 1, 1, 100, 90, 50, 20, 18, 10);" &
+              "INSERT INTO GDTax (IDGDocument, IDGRTax, Amount, AmountBase, AmountRef, TaxAmount, TaxAmountBase, TaxAmountRef) VALUES (1, 1, 100, 90, 0, 20, 18, 0);" &
+              "INSERT INTO BBooking VALUES (1, 1, 0, '2010-05-01 00:00:00'), (2, 1, 1, '2010-05-01 00:00:00');" &
+              "INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 40330), (0, 'GRCurrency', 'RefCurrency', 2), (0, 'GRCurrency', 'BaseCurrency', 1)" & options)
+    End Sub
+
+    <Fact>
+    Public Sub CurrencyViewUpdateRepairsTheReferenceAmounts()
+        Dim h As New TestHost()
+        CurrencyRepairData(h, "")
+        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal("50.0 10.0 60.0 N", Text(h, "SELECT X.AmountRef || ' ' || X.TaxAmountRef || ' ' || D.TotalAmountRef || ' ' || D.BookState FROM GDTax X, GDOCUMENT D"))
+        Assert.Equal("2", Text(h, "SELECT group_concat(ID) FROM BBooking"))
+        Assert.Equal(0L, Num(h, "SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmp%'"))
+    End Sub
+
+    <Fact>
+    Public Sub CurrencyViewUpdateAfterACurrencyChangeRepairsTheBaseAmounts()
+        Dim h As New TestHost()
+        CurrencyRepairData(h, ", (0, 'GRCurrency', 'CurrencyChanged', 1)")
+        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal("100 20 100.0 20.0 120.5 1.0 N", Text(h, "SELECT R.AmountBase || ' ' || R.TaxAmountBase || ' ' || X.AmountBase || ' ' || X.TaxAmountBase || ' ' || D.TotalAmountBase || ' ' || D.ExchangeRate || ' ' || D.BookState FROM SDOrderRow R, GDTax X, GDOCUMENT D"))
+        Assert.Equal("2", Text(h, "SELECT group_concat(ID) FROM BBooking"))
+    End Sub
+
+    <Fact>
+    Public Sub DocSeriesTableUpdateOfAVeryOldDatabaseCopiesCodeToDocNoBegin()
+        Dim h As New TestHost()
+        h.Sql("INSERT INTO GRDocSeries (ID, Code, DocNoBegin) VALUES (1, 'AB', 'x'); INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 36552)")
+        Struc(h, "GRDocSeries", "Update_Table")
+        Assert.Equal("x", Text(h, "SELECT DocNoBegin FROM GRDocSeries"))
+        h.Sql("UPDATE SAFOption SET Value = 36551")
+        Struc(h, "GRDocSeries", "Update_View")
+        Assert.Equal("x", Text(h, "SELECT DocNoBegin FROM GRDocSeries"))
+        Struc(h, "GRDocSeries", "Update_Table")
+        Assert.Equal("AB", Text(h, "SELECT DocNoBegin FROM GRDocSeries"))
+    End Sub
+
+    <Fact>
+    Public Sub DocTypeTableUpdateCreatesItsTable()
+        Dim h As New TestHost()
+        h.Sql("DROP TABLE GRDocType")
+        Struc(h, "GRDocType", "Update_View")
+        Assert.Equal(16L, Num(h, "SELECT COUNT(*) FROM pragma_table_info('GRDOCTYPE')"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportViewUpdateCreatesTheReportViews()
+        Dim h As New TestHost()
+        h.Sql("INSERT INTO GRReport (ID, Code, SAFIndex) VALUES (1, 'A', 'Puhkusesaldo aastate lõikes'), (2, 'B', 'Other'); INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 39366);" &
+              "DROP VIEW C_LastCARow; CREATE TABLE CADocRow (ID INTEGER PRIMARY KEY, IDCRCapitalAssets, DocDate, DocName, DepreciationRate, IDReceiverWorker, IDReceiverDepartment, IDBRAccount, IDReceiverArticle);" &
+              "INSERT INTO CADocRow (ID, IDCRCapitalAssets, DocDate, DocName) VALUES (1, 7, '2020-01-01', 'CDReceipts'), (2, 7, '2021-01-01', 'CDMovement'), (3, 7, '2022-01-01', 'CDConsumption'), (4, 8, '2020-05-05', 'CDReceipts')")
+        Struc(h, "GRReport", "Update_View")
+        Assert.Equal("2", Text(h, "SELECT group_concat(ID) FROM GRReport"))
+        Assert.Equal(20L, Num(h, "SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name LIKE 'C\_%' ESCAPE '\' AND name <> 'C_GDTax'"))
+        Assert.Equal("2 4", Text(h, "SELECT group_concat(ID, ' ') FROM (SELECT ID FROM C_LastCARow ORDER BY ID)"))
+    End Sub
 End Class
