@@ -12,6 +12,17 @@ Module Program
         End Function
         Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
             Console.WriteLine("[dialog] " & Title)
+            ' A choice list shows its DefaultValue (else its first item); the dialog returns the choice.
+            For Each node As SAFParams In Params
+                If TypeOf node.Value Is Array Then node.Value = If(node.Child("DefaultValue", False)?.Value, CType(node.Value, Array).GetValue(0))
+            Next
+            ' SAF_INPUT="Field=Value;...": what the user enters; each change is notified to the dialog's Callback.
+            For Each entry In If(Environment.GetEnvironmentVariable("SAF_INPUT"), "").Split(";"c).Where(Function(x) x.Contains("="c))
+                Dim kv = entry.Split(New Char() {"="c}, 2)
+                ParamsValue(Params, kv(0)) = Value(kv(1))
+                Dim cb = TryCast(ParamsValue(Params, "Callback"), ISAFCallback)
+                If cb IsNot Nothing Then cb.Notify(callerID, enuSAFNotifies.txnProgress, kv(0), Params)
+            Next
             Console.Write(CType(Params, SAFParams).Dump("  "))
             Return Environment.GetEnvironmentVariable("SAF_ANSWER") <> "Cancel"
         End Function
@@ -90,7 +101,7 @@ Module Program
             Dim values = p(1).Split(","c)
             If values.Length > 1 Then
                 For i As Integer = 0 To values.Length - 1
-                    ParamsValue(params, path.Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
+                    ParamsValue(params, path.Cast(Of Object)().Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next
             ElseIf path.Length = 1 AndAlso path(0) = "ID" Then
                 ParamsValue(params, "ID", "1") = Value(p(1))

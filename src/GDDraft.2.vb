@@ -715,7 +715,7 @@ Partial Public Class GDDraft
 463:					mSAFConnect.WriteLog(LogActionEnum.logAuditAction, DFName, TargetID, DFName & " Created/Updated (from: " & PrevDocName & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate))
 464:				End If
 
-465:				ParamsValue(pParams, "TargetID", CStr(ID)) = TargetID
+465:				ParamsValue(pParams, "TargetID", CStr(ParamsCount(pParams, "TargetID") + 1)) = TargetID
 466:			End With
 
 467:			If DFName = "GDDPurchase" Then

@@ -54,7 +54,7 @@ Partial Public Class GDDraft
         ' Errors from the note cleanup are ignored, so the delete result stands; only note rows
         ' with no IDSAFNote are removed.
         On Error Resume Next
-4:      mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(mData.Field("ID")) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
+4:      mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(vID) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
     End Function
 
     Function ISAFObject_Update() As Boolean Implements ISAFObject.Update

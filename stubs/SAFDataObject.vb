@@ -207,12 +207,15 @@ Public Class SAFDataObject
             Dim dot = pIndex.IndexOf("."c)
             If dot > 0 Then
                 Dim linked = TryCast(Field(pIndex.Substring(0, dot)), ISAFObject)
-                If linked Is Nothing OrElse linked.EOF Then Return DBNull.Value
+                If linked Is Nothing OrElse linked.EOF Then Return Nothing
                 Return linked.Field(pIndex.Substring(dot + 1))
             End If
             Dim f = CType(mFields(pIndex), SAFField)
             If f IsNot Nothing AndAlso f.IsLink Then Return LinkedObject(f)
-            Return CurrentValue(pIndex)
+            ' A NULL (or no current row) reads as Empty, which converts to 0, "", False or no date,
+            ' as the callers' CInt/CStr/CBool/CDate on unset fields take it.
+            Dim v = CurrentValue(pIndex)
+            Return If(IsDBNull(v), Nothing, v)
         End Get
         Set(ByVal value As Object)
             If mEdit Is Nothing Then
@@ -255,6 +258,9 @@ Public Class SAFDataObject
 
     Public Function Update() As Boolean Implements ISAFObject.Update
         If mEdit Is Nothing Then Return True
+        ' The record is validated (by the business object when there is one) before it is written;
+        ' callers read IsValid after Update for the reason of a refusal.
+        If Not If(mParent IsNot Nothing, mParent.IsValid, IsValid) Then Return False
         Dim table = TableName
         Dim join = JoinParts()
         Dim own = ColumnsOf(table)
@@ -372,8 +378,16 @@ Public Class SAFDataObject
         Dim cols = ColumnsOf(table)
         Dim join = JoinParts()
         Dim key = If(join IsNot Nothing, join(1), "ID")
+        ' The fields that the base object (or its table) holds stay in the base table only.
+        Dim baseCols As New List(Of String)
+        If join IsNot Nothing Then
+            baseCols = ColumnsOf(join(0))
+            For Each bf As ISAFField In mConnect.Parent.NewObject(join(0)).Fields
+                baseCols.Add(bf.Name)
+            Next
+        End If
         For Each f In mFields.List.Where(Function(x) Not x.IsLink)
-            If cols.Contains(f.Name, StringComparer.OrdinalIgnoreCase) Then Continue For
+            If cols.Contains(f.Name, StringComparer.OrdinalIgnoreCase) OrElse baseCols.Contains(f.Name, StringComparer.OrdinalIgnoreCase) Then Continue For
             If cols.Count = 0 Then
                 mConnect.Run("CREATE TABLE [" & table & "] ([" & key & "] INTEGER PRIMARY KEY)")
                 cols.Add(key)

@@ -211,6 +211,8 @@ Public Class SAFConnect
                         End If
                     End If
                 Next
+                ' UnLock with no ID but IDSAFUser releases every lock that user holds.
+                If name.ToUpperInvariant() = "UNLOCK" AndAlso ParamsCount(params, "ID") = 0 AndAlso ParamsValue(params, "IDSAFUser") IsNot Nothing Then Run("DELETE FROM SAFLock WHERE UserID = $u", CInt(ParamsValue(params, "IDSAFUser")))
                 Return ok
             Case "EXECUTESP"
                 Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", CStr(ParamsValue(params, "Name")), CType(params, SAFParams).Dump())

@@ -8,10 +8,16 @@ Public Module SqlAdapter
     Private Const Opt As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
 
     Public Function ToSqlite(ByVal sql As String) As String
+        ' A T-SQL batch whose statements are set apart by a blank line: each statement on its own.
+        Dim parts = Regex.Split(sql, "\r?\n[ \t]*\r?\n(?=\s*(?:INSERT|DELETE|UPDATE)\b)", Opt)
+        If parts.Length > 1 Then Return String.Join(";" & vbLf, parts.Select(Function(x) ToSqlite(x)))
         Dim s = sql
+        ' ISNULL is an operator keyword in SQLite: the function is IFNULL.
+        s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opt)
+        s = Regex.Replace(s, "\b(n?varchar)\s*\(\s*max\s*\)", "TEXT", Opt)
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", "", Opt)
         s = Regex.Replace(s, "(^|[\s(,=])N'", "$1'", Opt)
-        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
+        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'\w*'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $3;", Opt)
         s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
@@ -20,7 +26,7 @@ Public Module SqlAdapter
         Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
         If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
         ' UPDATE a SET ... FROM T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM <joins as comma list> WHERE ...
-        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\[?\w+\]?)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
         If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(4).Value, StringComparison.OrdinalIgnoreCase) Then
             Dim rest = m.Groups(5).Value
             Dim where = ""
@@ -30,12 +36,14 @@ Public Module SqlAdapter
             Dim froms As New List(Of String), conds As New List(Of String)
             For Each j In joins
                 Dim p = Regex.Match(j, "^\s*(.*?)\s+ON\s+(.*)$", Opt)
+                ' "FROM T a, T2 b" (no ON): the tables as they are.
+                If Not p.Success Then froms.Add(j.Trim().TrimStart(","c)) : Continue For
                 froms.Add(p.Groups(1).Value) : conds.Add("(" & p.Groups(2).Value & ")")
             Next
             s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(4).Value & "\.", "", Opt)
             If froms.Count > 0 Then
                 s &= " FROM " & String.Join(", ", froms)
-                where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+                If conds.Count > 0 Then where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
             End If
             s &= where
         End If
