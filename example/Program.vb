@@ -82,16 +82,24 @@ Module Program
                     obj.Init()
                 End If
                 If command = "Delete" Then
-                    If Not obj.Delete() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
+                    Try
+                        If Not obj.Delete() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
+                    Catch ex As Exception
+                        Console.WriteLine("refused: " & ex.Message) : Return 1
+                    End Try
                     Console.WriteLine("deleted")
                     Return 0
                 End If
-                For Each p In pairs.Where(Function(x) x(0) <> "ID")
+                For Each p In pairs.Where(Function(x) x(0) <> "ID" AndAlso x.Length = 2)
                     obj.Field(p(0)) = Value(p(1))
                 Next
                 If Not obj.IsValid Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
                 If Not obj.Update() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
                 PrintRow(obj)
+                ' Bare names (LINK.Field) are read through the record's links.
+                For Each p In pairs.Where(Function(x) x.Length = 1)
+                    Console.WriteLine(p(0) & " = " & Convert.ToString(obj.Field(p(0)), CultureInfo.InvariantCulture))
+                Next
                 Return 0
         End Select
         Dim params As ISAFParams = server.newISAFParams()
