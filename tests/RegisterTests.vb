@@ -3,7 +3,7 @@
 Public Class RegisterTests
     Private Shared ReadOnly Registers As String() = {"GRCurrency", "GRDocSeries", "GRDocType", "GRTermDelivery", "GRTermPayment"}
 
-    ''' <summary>A new record of the object with the fields given, saved through IsValid and Update as the host does.</summary>
+    ''' <summary>A new record of the object with the fields given, not yet saved.</summary>
     Private Shared Function AddRecord(ByVal h As TestHost, ByVal name As String, ParamArray pairs() As Object) As ISAFObject
         Dim obj = h.Server.NewObject(name)
         obj.Init()
