@@ -84,6 +84,7 @@ Module Program
                 Return 0
         End Select
         Dim params As ISAFParams = server.newISAFParams()
+        Dim records As New List(Of ISAFObject)
         ParamsValue(params, "CallBack") = New ConsoleCallback()
         For Each p In pairs
             Dim path = p(0).Split("/"c)
@@ -92,6 +93,14 @@ Module Program
                 For i As Integer = 0 To values.Length - 1
                     ParamsValue(params, path.Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next
+            ElseIf p(1).StartsWith("@") Then
+                ' @OBJECT:ID gives the object standing on that record (e.g. DocObj=@GDocument:5).
+                Dim spec = p(1).Substring(1).Split(":"c)
+                Dim rec = server.NewObject(spec(0))
+                rec.Filter = "ID=" & spec(1)
+                rec.Init()
+                ParamsValue(params, path.Cast(Of Object)().ToArray()) = rec
+                records.Add(rec)
             ElseIf path.Length = 1 AndAlso path(0) = "ID" Then
                 ParamsValue(params, "ID", "1") = Value(p(1))
             Else
@@ -101,6 +110,10 @@ Module Program
         Dim result = obj.Execute(command, params)
         Console.WriteLine("result = " & If(result Is Nothing, "(nothing)", Convert.ToString(result, CultureInfo.InvariantCulture)))
         Console.Write(CType(params, SAFParams).Dump("  "))
+        For Each rec In records
+            Console.WriteLine(rec.SAFType & " as the command left it:" & If(CStr(rec.Attributes(CType(37, ISAFObjectAttributeEnum))) <> "", " error: " & CStr(rec.Attributes(CType(37, ISAFObjectAttributeEnum))), ""))
+            PrintRow(rec)
+        Next
         Return 0
     End Function
 End Module

@@ -47,7 +47,7 @@ Partial Public Class GDocument
 8:          If docId <> 0 Then
 9:              rs = mSAFConnect.Parent.InitObject("SELECT DocState, DocName, RefType, DocDate, SourceDocNo FROM GDocument WHERE ID=" & CStr(docId), "", "", "", SAFRecordSetType.srtReadOnly)
 10:             refType = CStr(rs.Field("RefType"))
-11:             auditOn = CBool(mSAFConnect.GetAudit(mSAFConnect.UserID, "Document", docName, 0, 4))
+11:             auditOn = CBool(mSAFConnect.GetAudit(mSAFConnect.UserID, "Document", If(CStr(rs.Field("DocName")) = "", refType, CStr(rs.Field("DocName"))), 0, 4))
 12:             If auditOn Then
 13:                 oldState = CStr(rs.Field("DocState"))
 14:                 docDate = CDate(rs.Field("DocDate"))

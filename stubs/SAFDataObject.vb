@@ -72,6 +72,8 @@ Public Class SAFDataObject
     Implements ISAFObject
 
     Private Const ErrorText As Integer = 37, TableAttr As Integer = 20, JoinAttr As Integer = 21
+    ' Attribute 19: the object whose fields this one shows (the common object a script gets as DocOB).
+    Private Const SourceAttr As Integer = 19
     Private ReadOnly mName As String
     Private mConnect As Global.SAFConnect
     Private mParent As ISAFObject
@@ -133,6 +135,12 @@ Public Class SAFDataObject
         Dim cols As New List(Of String)
         Using cmd = mConnect.Command("SELECT name FROM pragma_table_info($t)", New Object() {table})
             Using r = cmd.ExecuteReader()
+                ' A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields.
+                If mFields.List.Count = 0 Then
+                    For i As Integer = 0 To r.FieldCount - 1
+                        If mFields(r.GetName(i)) Is Nothing Then mFields.Add(New SAFField With {.Name = r.GetName(i), .FType = ColumnFType(r.GetDataTypeName(i))})
+                    Next
+                End If
                 While r.Read()
                     cols.Add(r.GetString(0))
                 End While
@@ -154,6 +162,12 @@ Public Class SAFDataObject
         mRows = New List(Of Dictionary(Of String, Object))
         Using cmd = mConnect.Command(EffectiveQuery(), New Object() {})
             Using r = cmd.ExecuteReader()
+                ' A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields.
+                If mFields.List.Count = 0 Then
+                    For i As Integer = 0 To r.FieldCount - 1
+                        If mFields(r.GetName(i)) Is Nothing Then mFields.Add(New SAFField With {.Name = r.GetName(i), .FType = ColumnFType(r.GetDataTypeName(i))})
+                    Next
+                End If
                 While r.Read()
                     Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                     For i As Integer = 0 To r.FieldCount - 1
@@ -204,6 +218,7 @@ Public Class SAFDataObject
 
     Public Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
+            If mAttributes.ContainsKey(SourceAttr) AndAlso TypeOf mAttributes(SourceAttr) Is ISAFObject Then Return CType(mAttributes(SourceAttr), ISAFObject).Field(pIndex)
             Dim dot = pIndex.IndexOf("."c)
             If dot > 0 Then
                 Dim linked = TryCast(Field(pIndex.Substring(0, dot)), ISAFObject)
@@ -387,6 +402,15 @@ Public Class SAFDataObject
             mConnect.Run("CREATE VIEW [" & mParent.SAFType & "] AS " & SqlAdapter.ToSqlite(CStr(mAttributes(JoinAttr))))
         End If
     End Sub
+
+    ''' <summary>The field type of a column from its declared type: integer 4, number 5, date 8, text 10.</summary>
+    Private Shared Function ColumnFType(ByVal declared As String) As SAFDataType
+        Dim t = declared.ToUpperInvariant()
+        If t.Contains("INT") Then Return CType(4, SAFDataType)
+        If t.Contains("REAL") OrElse t.Contains("FLOA") OrElse t.Contains("DOUB") OrElse t.Contains("NUM") OrElse t.Contains("DEC") OrElse t.Contains("MONEY") Then Return CType(5, SAFDataType)
+        If t.Contains("DATE") OrElse t.Contains("TIME") Then Return CType(8, SAFDataType)
+        Return CType(10, SAFDataType)
+    End Function
 
     Private Shared Function ColumnType(ByVal f As SAFField) As String
         Select Case CInt(f.FType)

@@ -68,7 +68,8 @@ Public Class SAFServer
     End Function
 
     Public Function InitObject(ByVal source As String, Optional ByVal arg2 As String = "", Optional ByVal filter As String = "", Optional ByVal arg4 As String = "", Optional ByVal recordSetType As SAFRecordSetType = 0) As ISAFObject Implements ISAFServer.InitObject
-        Dim obj As New SAFDataObject(If(source.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase), "", source.Trim()))
+        ' A name gives the object of that name (this project's class, or the plain data object), a SELECT a recordset.
+        Dim obj As ISAFObject = If(source.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase), New SAFDataObject(""), NewObject(source.Trim()))
         obj.SAFConnect = Connect
         If obj.Query = "" Then obj.Query = source
         obj.Filter = filter
@@ -108,7 +109,7 @@ Public Class SAFConnect
         SqlAdapter.Register(Db)
         Run("CREATE TABLE IF NOT EXISTS SAFOption (UserID INTEGER, Section TEXT, Key TEXT, Value, PRIMARY KEY (UserID, Section, Key));" &
             "CREATE TABLE IF NOT EXISTS SAFTranslation (Key TEXT PRIMARY KEY, Text TEXT);" &
-            "CREATE TABLE IF NOT EXISTS SAFLog (ID INTEGER PRIMARY KEY, Action INTEGER, ObjectType TEXT, RecordID INTEGER, Description TEXT, Name TEXT, DocDate INTEGER, UserID INTEGER, TS TEXT);" &
+            "CREATE TABLE IF NOT EXISTS SAFLog (ID INTEGER PRIMARY KEY, Action INTEGER, ObjectType TEXT, RecordID INTEGER, Description TEXT, Name TEXT, DocDate INTEGER, UserID INTEGER, TS TEXT, SAFType TEXT, RecID INTEGER, IDSAFUser INTEGER);" &
             "CREATE TABLE IF NOT EXISTS SAFLock (SAFType TEXT, RecordID INTEGER, UserID INTEGER, PRIMARY KEY (SAFType, RecordID));" &
             "CREATE TABLE IF NOT EXISTS SAFSPCall (ID INTEGER PRIMARY KEY, Name TEXT, Params TEXT);" &
             "CREATE TABLE IF NOT EXISTS SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER)")
@@ -242,7 +243,7 @@ Public Class SAFConnect
     End Function
 
     Public Sub WriteLog(ByVal action As LogActionEnum, ByVal objectType As String, ByVal recordID As Integer, ByVal description As String, ByVal name As String, Optional ByVal docDate As Integer = 0) Implements ISAFConnect.WriteLog
-        Run("INSERT INTO SAFLog (Action, ObjectType, RecordID, Description, Name, DocDate, UserID, TS) VALUES ($a, $o, $r, $d, $n, $dd, $u, $ts)",
+        Run("INSERT INTO SAFLog (Action, ObjectType, RecordID, Description, Name, DocDate, UserID, TS, SAFType, RecID, IDSAFUser) VALUES ($a, $o, $r, $d, $n, $dd, $u, $ts, $o, $r, $u)",
             CInt(action), objectType, recordID, description, name, docDate, mUserID, Now)
     End Sub
 

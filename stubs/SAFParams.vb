@@ -43,7 +43,7 @@ Public Class SAFParams
         Dim sb As New System.Text.StringBuilder
         For Each k In mKeys
             Dim v = mNodes(k).Value
-            sb.AppendLine(indent & k & If(v Is Nothing, "", " = " & If(TypeOf v Is ISAFObject, "(object)", CStr(If(IsDBNull(v), "NULL", v)))))
+            sb.AppendLine(indent & k & If(v Is Nothing, "", " = " & If(Not TypeOf v Is IConvertible, "(object)", CStr(If(IsDBNull(v), "NULL", v)))))
             sb.Append(mNodes(k).Dump(indent & "  "))
         Next
         Return sb.ToString()

@@ -11,7 +11,7 @@ Public Module SqlAdapter
         Dim s = sql
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", "", Opt)
         s = Regex.Replace(s, "(^|[\s(,=])N'", "$1'", Opt)
-        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
+        s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(?:,\s*'\w*'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $2;", Opt)
         s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
@@ -19,25 +19,28 @@ Public Module SqlAdapter
         ' SELECT TOP n ... -> SELECT ... LIMIT n (one statement)
         Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
         If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
-        ' UPDATE a SET ... FROM T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM <joins as comma list> WHERE ...
-        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
-        If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(4).Value, StringComparison.OrdinalIgnoreCase) Then
-            Dim rest = m.Groups(5).Value
+        ' UPDATE a SET ... FROM T1 x, T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM T1 x, <joins as comma list> WHERE ... (ON conditions join the WHERE)
+        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*)$", Opt)
+        If m.Success Then
+            Dim rest = m.Groups(3).Value
             Dim where = ""
             Dim w = Regex.Match(rest, "\sWHERE\s", Opt)
             If w.Success Then where = rest.Substring(w.Index) : rest = rest.Substring(0, w.Index)
-            Dim joins = Regex.Split(rest, "\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt).Where(Function(j) j.Trim() <> "").ToList()
+            Dim target = ""
             Dim froms As New List(Of String), conds As New List(Of String)
-            For Each j In joins
-                Dim p = Regex.Match(j, "^\s*(.*?)\s+ON\s+(.*)$", Opt)
-                froms.Add(p.Groups(1).Value) : conds.Add("(" & p.Groups(2).Value & ")")
+            For Each j In Regex.Split(rest, "\s*,\s*|\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt)
+                Dim p = Regex.Match(j, "^\s*(\w+)(?:\s+(?:AS\s+)?(?!ON\b)(\w+))?(?:\s+ON\s+(.*))?\s*$", Opt)
+                If Not p.Success Then target = "" : Exit For
+                Dim name = If(p.Groups(2).Success, p.Groups(2).Value, p.Groups(1).Value)
+                If String.Equals(name, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase) Then target = p.Groups(1).Value & " AS " & name Else froms.Add(p.Groups(1).Value & " " & name)
+                If p.Groups(3).Success Then conds.Add("(" & p.Groups(3).Value & ")")
             Next
-            s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(4).Value & "\.", "", Opt)
-            If froms.Count > 0 Then
-                s &= " FROM " & String.Join(", ", froms)
-                where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+            If target <> "" Then
+                s = "UPDATE " & target & " SET " & Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(1).Value & "\.", "", Opt)
+                If froms.Count > 0 Then s &= " FROM " & String.Join(", ", froms)
+                If conds.Count > 0 Then where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+                s &= where
             End If
-            s &= where
         End If
         ' DELETE a FROM T a <joins> WHERE ... -> DELETE FROM T WHERE ID IN (SELECT a.ID FROM T a <joins> WHERE ...)
         m = Regex.Match(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
