@@ -150,7 +150,7 @@ Err:
         Dim rs As SAFTypeLibNET.ISAFObject
         Dim tDateCol As String
         ' A zero BeginDate means no start was given, so nothing is renumbered.
-        If CDate(SAFServFunctions.ParamsValue(params, "BeginDate")) = #12/30/1899# Then GoTo err
+        If CDate(SAFServFunctions.ParamsValue(params, "BeginDate")) <= #12/30/1899# Then GoTo err
         rs = mSAFConnect.Parent.InitObject("SELECT ID, BeginPeriod, EndPeriod, BeginNum, EndNum FROM GRDocSeries", "", "", "", 1)
 
         With rs
@@ -175,7 +175,7 @@ Err:
                 End If
                 ' Without an EndDate, the comparison is a strict DealDate > BeginDate, so
                 ' documents dated exactly BeginDate are skipped. BETWEEN includes both ends.
-                If CDate(SAFServFunctions.ParamsValue(params, "EndDate")) = #12/30/1899# Then
+                If CDate(SAFServFunctions.ParamsValue(params, "EndDate")) <= #12/30/1899# Then
                     tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND DealDate>" & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False), "", "", "", 4)
                 Else
                     tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND (DealDate BETWEEN " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False) & " AND " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "EndDate"), False, False) & ")", "", "", "", 4)
@@ -189,7 +189,7 @@ Err:
                     tmpRS.NextRec()
                 Loop
                 ' Bookings take over the new DocNo, using the same date filter as the documents.
-                If CDate(SAFServFunctions.ParamsValue(params, "EndDate")) = #12/30/1899# Then
+                If CDate(SAFServFunctions.ParamsValue(params, "EndDate")) <= #12/30/1899# Then
                     mSAFConnect.ExecuteSQL("UPDATE B SET DocNo=D.DocNo FROM BBooking B, GDocument D WHERE D.ID=B.IDDoc AND D.IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND D.DealDate>" & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False), 4)
                 Else
                     mSAFConnect.ExecuteSQL("UPDATE B SET DocNo=D.DocNo FROM BBooking B, GDocument D WHERE D.ID=B.IDDoc AND D.IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND (D.DealDate BETWEEN " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False) & " AND " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "EndDate"), False, False) & ")", 4)

@@ -135,12 +135,6 @@ Public Class SAFDataObject
         Dim cols As New List(Of String)
         Using cmd = mConnect.Command("SELECT name FROM pragma_table_info($t)", New Object() {table})
             Using r = cmd.ExecuteReader()
-                ' A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields.
-                If mFields.List.Count = 0 Then
-                    For i As Integer = 0 To r.FieldCount - 1
-                        If mFields(r.GetName(i)) Is Nothing Then mFields.Add(New SAFField With {.Name = r.GetName(i), .FType = ColumnFType(r.GetDataTypeName(i))})
-                    Next
-                End If
                 While r.Read()
                     cols.Add(r.GetString(0))
                 End While
@@ -165,7 +159,8 @@ Public Class SAFDataObject
                 ' A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields.
                 If mFields.List.Count = 0 Then
                     For i As Integer = 0 To r.FieldCount - 1
-                        If mFields(r.GetName(i)) Is Nothing Then mFields.Add(New SAFField With {.Name = r.GetName(i), .FType = ColumnFType(r.GetDataTypeName(i))})
+                        Dim n = r.GetName(i).Split(":"c)(0)
+                        If mFields(n) Is Nothing Then mFields.Add(New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))})
                     Next
                 End If
                 While r.Read()

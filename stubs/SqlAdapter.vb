@@ -16,6 +16,17 @@ Public Module SqlAdapter
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
         s = Regex.Replace(s, "^\s*SELECT\s+(.*?)\s+INTO\s+(\S+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opt)
+        ' (SELECT TOP n ...) -> (SELECT ... LIMIT n) in a subquery
+        Dim t = Regex.Match(s, "\(\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
+        While t.Success
+            Dim depth = 0, e = t.Index
+            Do
+                depth += If(s(e) = "("c, 1, If(s(e) = ")"c, -1, 0))
+                e += 1
+            Loop Until depth = 0 OrElse e >= s.Length
+            s = s.Substring(0, t.Index) & "(SELECT " & t.Groups(1).Value & s.Substring(t.Index + t.Length, e - 1 - t.Index - t.Length) & " LIMIT " & t.Groups(2).Value & s.Substring(e - 1)
+            t = Regex.Match(s, "\(\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
+        End While
         ' SELECT TOP n ... -> SELECT ... LIMIT n (one statement)
         Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
         If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
