@@ -63,6 +63,8 @@ Module Program
         Dim pairs = args.Skip(3).Select(Function(a) a.Split(New Char() {"="c}, 2)).ToList()
         Select Case command
             Case "AddNew", "Update", "Delete"
+                ' Parent=NAME: the object made inside that one (as the host sets Parent), e.g. a document of SDInvoice.
+                If pairs.Any(Function(p) p(0) = "Parent") Then obj.Parent = server.NewObject(pairs.First(Function(p) p(0) = "Parent")(1))
                 If command = "AddNew" Then
                     obj.Init()
                     obj.AddNew()
@@ -71,11 +73,16 @@ Module Program
                     obj.Init()
                 End If
                 If command = "Delete" Then
-                    If Not obj.Delete() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
+                    Try
+                        If Not obj.Delete() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
+                    Catch ex As Exception
+                        ' An object refuses a delete by raising an error; the host shows its text.
+                        Console.WriteLine("refused: " & ex.Message) : Return 1
+                    End Try
                     Console.WriteLine("deleted")
                     Return 0
                 End If
-                For Each p In pairs.Where(Function(x) x(0) <> "ID")
+                For Each p In pairs.Where(Function(x) x(0) <> "ID" AndAlso x(0) <> "Parent")
                     obj.Field(p(0)) = Value(p(1))
                 Next
                 If Not obj.IsValid Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
@@ -91,7 +98,7 @@ Module Program
             Dim values = p(1).Split(","c)
             If values.Length > 1 Then
                 For i As Integer = 0 To values.Length - 1
-                    ParamsValue(params, path.Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
+                    ParamsValue(params, path.Cast(Of Object)().Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next
             ElseIf p(1).StartsWith("@") Then
                 ' @OBJECT:ID gives the object standing on that record (e.g. DocObj=@GDocument:5).

@@ -48,7 +48,7 @@ Namespace WinWrap.Basic
 
         ''' <summary>"-Name." makes target reachable in the script as Name; other extensions ("$Feature ...") switch features of the original engine that compiled VB does not have.</summary>
         Public Sub AddExtension(ByVal extension As String, Optional ByVal target As Object = Nothing)
-            If extension.StartsWith("-") Then mObjects(extension.Trim("-"c, "."c, " "c)) = target
+            If extension.StartsWith("-") Then Shutdown() : mObjects(extension.Trim("-"c, "."c, " "c)) = target
         End Sub
 
         ''' <summary>Compiles Code; True when it has no errors.</summary>
@@ -162,9 +162,9 @@ Namespace WinWrap.Basic
 
     ''' <summary>An object as the script sees it: late-bound members by name, and Name!Field / Name(i) through the
     ''' default member of the object's class or interfaces; objects it hands back are seen the same way.</summary>
-    Public Class ScriptObject
+    Friend Class ScriptObject
         Inherits DynamicObject
-        Public ReadOnly Target As Object
+        Friend ReadOnly Target As Object
 
         Public Sub New(ByVal target As Object)
             Me.Target = target

@@ -337,6 +337,10 @@ Public Class GDocumentTests
         Dim g = h.Server.NewObject("GDocument")
         Assert.Equal("Paid: Inv S1 of 140325 12.50, Inv S2 of 020425 3.00", Str(g.Execute("GetExplanation", h.Params("OptionName", "SDInvoice.VDVoucher", "DocObj", docs, "IsNotCommentDate", True))))
         Assert.Equal("", Str(g.Execute("GetExplanation", h.Params("OptionName", "PDInvoice.VDVoucher", "DocObj", docs))))
+        h.Sql("CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Name TEXT); INSERT INTO GRCompany VALUES (1, 'Acme'); UPDATE GDocument SET IDPartner=1 WHERE ID=6;" &
+              "INSERT INTO SAFOption VALUES (0, 'GDocument.VDVoucher', 'Explanation', 'PARTNER.Name + DocNo')")
+        docs = h.Server.InitObject("SELECT ID FROM GDocument WHERE ID=6")
+        Assert.Equal("Acme0", Str(g.Execute("GetExplanation", h.Params("OptionName", "GDocument.VDVoucher", "DocObj", docs))))
     End Sub
 
     <Fact>
