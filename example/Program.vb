@@ -74,6 +74,8 @@ Module Program
         Dim pairs = args.Skip(3).Select(Function(a) a.Split(New Char() {"="c}, 2)).ToList()
         Select Case command
             Case "AddNew", "Update", "Delete"
+                ' Parent=NAME: the object made inside that one (as the host sets Parent), e.g. a document of SDInvoice.
+                If pairs.Any(Function(p) p(0) = "Parent") Then obj.Parent = server.NewObject(pairs.First(Function(p) p(0) = "Parent")(1))
                 If command = "AddNew" Then
                     obj.Init()
                     obj.AddNew()
@@ -85,12 +87,13 @@ Module Program
                     Try
                         If Not obj.Delete() Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
                     Catch ex As Exception
+                        ' An object refuses a delete by raising an error; the host shows its text.
                         Console.WriteLine("refused: " & ex.Message) : Return 1
                     End Try
                     Console.WriteLine("deleted")
                     Return 0
                 End If
-                For Each p In pairs.Where(Function(x) x(0) <> "ID" AndAlso x.Length = 2)
+                For Each p In pairs.Where(Function(x) x(0) <> "ID" AndAlso x(0) <> "Parent" AndAlso x.Length = 2)
                     obj.Field(p(0)) = Value(p(1))
                 Next
                 If Not obj.IsValid Then Console.WriteLine("refused: " & CStr(obj.Attributes(CType(37, ISAFObjectAttributeEnum)))) : Return 1
@@ -103,6 +106,7 @@ Module Program
                 Return 0
         End Select
         Dim params As ISAFParams = server.newISAFParams()
+        Dim records As New List(Of ISAFObject)
         ParamsValue(params, "CallBack") = New ConsoleCallback()
         For Each p In pairs
             Dim path = p(0).Split("/"c)
@@ -111,6 +115,14 @@ Module Program
                 For i As Integer = 0 To values.Length - 1
                     ParamsValue(params, path.Cast(Of Object)().Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next
+            ElseIf p(1).StartsWith("@") Then
+                ' @OBJECT:ID gives the object standing on that record (e.g. DocObj=@GDocument:5).
+                Dim spec = p(1).Substring(1).Split(":"c)
+                Dim rec = server.NewObject(spec(0))
+                rec.Filter = "ID=" & spec(1)
+                rec.Init()
+                ParamsValue(params, path.Cast(Of Object)().ToArray()) = rec
+                records.Add(rec)
             ElseIf path.Length = 1 AndAlso path(0) = "ID" Then
                 ParamsValue(params, "ID", "1") = Value(p(1))
             Else
@@ -120,6 +132,10 @@ Module Program
         Dim result = obj.Execute(command, params)
         Console.WriteLine("result = " & If(result Is Nothing, "(nothing)", Convert.ToString(result, CultureInfo.InvariantCulture)))
         Console.Write(CType(params, SAFParams).Dump("  "))
+        For Each rec In records
+            Console.WriteLine(rec.SAFType & " as the command left it:" & If(CStr(rec.Attributes(CType(37, ISAFObjectAttributeEnum))) <> "", " error: " & CStr(rec.Attributes(CType(37, ISAFObjectAttributeEnum))), ""))
+            PrintRow(rec)
+        Next
         Return 0
     End Function
 End Module

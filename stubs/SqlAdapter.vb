@@ -22,37 +22,49 @@ Public Module SqlAdapter
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
         s = Regex.Replace(s, "^\s*SELECT\s+(.*?)\s+INTO\s+(\S+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opt)
+        ' (SELECT TOP n ...) -> (SELECT ... LIMIT n) in a subquery
+        Dim t = Regex.Match(s, "\(\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
+        While t.Success
+            Dim depth = 0, e = t.Index
+            Do
+                depth += If(s(e) = "("c, 1, If(s(e) = ")"c, -1, 0))
+                e += 1
+            Loop Until depth = 0 OrElse e >= s.Length
+            s = s.Substring(0, t.Index) & "(SELECT " & t.Groups(1).Value & s.Substring(t.Index + t.Length, e - 1 - t.Index - t.Length) & " LIMIT " & t.Groups(2).Value & s.Substring(e - 1)
+            t = Regex.Match(s, "\(\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
+        End While
         ' SELECT TOP n ... -> SELECT ... LIMIT n (one statement)
         Dim m = Regex.Match(s, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Opt)
         If m.Success Then s = "SELECT " & m.Groups(1).Value & s.Substring(m.Length) & " LIMIT " & m.Groups(2).Value
-        ' UPDATE a SET ... FROM T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM <joins as comma list> WHERE ...
-        ' (the FROM and WHERE of the statement itself, not those of a subquery in SET)
-        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\[?\w+\]?)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+        ' UPDATE a SET ... FROM T1 x, T a <joins> WHERE ... -> UPDATE T AS a SET ... FROM T1 x, <joins as comma list> WHERE ...
+        ' (ON conditions join the WHERE; the FROM and WHERE of the statement itself, not those of a subquery in SET)
+        m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*)$", Opt)
         While m.Success AndAlso Depth(m.Groups(2).Value) > 0
-            m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.{" & (m.Groups(2).Length + 1) & ",}?)\s+FROM\s+(\[?\w+\]?)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)
+            m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.{" & (m.Groups(2).Length + 1) & ",}?)\s+FROM\s+(.*)$", Opt)
         End While
-        If m.Success AndAlso String.Equals(m.Groups(1).Value, m.Groups(4).Value, StringComparison.OrdinalIgnoreCase) Then
-            Dim rest = m.Groups(5).Value
+        If m.Success Then
+            Dim rest = m.Groups(3).Value
             Dim where = ""
             Dim w = Regex.Match(rest, "\sWHERE\s", Opt)
             While w.Success AndAlso Depth(rest.Substring(0, w.Index)) > 0
                 w = w.NextMatch()
             End While
             If w.Success Then where = rest.Substring(w.Index) : rest = rest.Substring(0, w.Index)
-            Dim joins = Regex.Split(rest, "\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt).Where(Function(j) j.Trim() <> "").ToList()
+            Dim target = ""
             Dim froms As New List(Of String), conds As New List(Of String)
-            For Each j In joins
-                Dim p = Regex.Match(j, "^\s*(.*?)\s+ON\s+(.*)$", Opt)
-                ' "FROM T a, T2 b" (no ON): the tables as they are.
-                If Not p.Success Then froms.Add(j.Trim().TrimStart(","c)) : Continue For
-                froms.Add(p.Groups(1).Value) : conds.Add("(" & p.Groups(2).Value & ")")
+            For Each j In Regex.Split(rest, "\s*,\s*|\s(?:INNER\s+|LEFT\s+(?:OUTER\s+)?)?JOIN\s", Opt)
+                Dim p = Regex.Match(j, "^\s*(\[?\w+\]?)(?:\s+(?:AS\s+)?(?!ON\b)(\w+))?(?:\s+ON\s+(.*))?\s*$", Opt)
+                If Not p.Success Then target = "" : Exit For
+                Dim name = If(p.Groups(2).Success, p.Groups(2).Value, p.Groups(1).Value.Trim("["c, "]"c))
+                If String.Equals(name, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase) Then target = p.Groups(1).Value & " AS " & name Else froms.Add(p.Groups(1).Value & " " & name)
+                If p.Groups(3).Success Then conds.Add("(" & p.Groups(3).Value & ")")
             Next
-            s = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(4).Value & " SET " & Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & m.Groups(4).Value & "\.(\w+\s*=)", "$1$2$3", Opt)
-            If froms.Count > 0 Then
-                s &= " FROM " & String.Join(", ", froms)
+            If target <> "" Then
+                s = "UPDATE " & target & " SET " & Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & m.Groups(1).Value & "\.(\w+\s*=)", "$1$2$3", Opt)
+                If froms.Count > 0 Then s &= " FROM " & String.Join(", ", froms)
                 If conds.Count > 0 Then where = If(where = "", " WHERE ", where & " AND ") & String.Join(" AND ", conds)
+                s &= where
             End If
-            s &= where
         End If
         ' DELETE a FROM T a <joins> WHERE ... -> DELETE FROM T WHERE ID IN (SELECT a.ID FROM T a <joins> WHERE ...)
         m = Regex.Match(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?(\w+)\b(.*)$", Opt)

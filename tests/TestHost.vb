@@ -1,4 +1,5 @@
 ' Test helpers: a fresh in-memory database with the objects' tables, and a scripted host screen.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Public Class TestHost
     Public ReadOnly Server As SAFServer
 
