@@ -24,7 +24,19 @@ Module Program
                 If cb IsNot Nothing Then cb.Notify(callerID, enuSAFNotifies.txnProgress, kv(0), Params)
             Next
             Console.Write(CType(Params, SAFParams).Dump("  "))
-            Return Environment.GetEnvironmentVariable("SAF_ANSWER") <> "Cancel"
+            If Environment.GetEnvironmentVariable("SAF_ANSWER") = "Cancel" Then Return False
+            ' OK: each field keeps its default; SAF_DIALOG ("Name=Value;...") fills in fields as the
+            ' user would, and the dialog's callback is told of each change.
+            For Each name In CType(Params, SAFParams).Keys
+                If CType(Params, SAFParams).Child(name, False).Exists("DefaultValue") Then ParamsValue(Params, name) = ParamsValue(Params, name, "DefaultValue")
+            Next
+            For Each pair In If(Environment.GetEnvironmentVariable("SAF_DIALOG"), "").Split(";"c).Where(Function(x) x.Contains("="c))
+                Dim nv = pair.Split(New Char() {"="c}, 2)
+                ParamsValue(Params, nv(0)) = Value(nv(1))
+                If TypeOf ParamsValue(Params, "Callback") Is ISAFCallback Then CType(ParamsValue(Params, "Callback"), ISAFCallback).Notify(callerID, 0, nv(0), Params)
+                Console.WriteLine("[dialog] " & nv(0) & " = " & nv(1))
+            Next
+            Return True
         End Function
         Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
             Console.WriteLine("[message] " & Prompt)

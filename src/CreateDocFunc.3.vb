@@ -307,7 +307,7 @@ Partial Public Class CreateDocFunc
 217:            ISAFCallback.Notify(1001, 3, "", Nothing)
 218:        End If
 
-        AuditString = ""
+        AuditString = "" : J = 1
         'Create prev doc - next doc relations
 219:        Do Until Row.EOF
 220:            If CDate(Row.Field("DocDate")) < #1/1/1900# Then
@@ -475,7 +475,7 @@ Partial Public Class CreateDocFunc
 346:                    mSAFConnect.WriteLog(8192, PeriodDocType, CInt(.Field("ID")), PeriodDocType & " Created/Updated (from " & SourceDocName & AuditString & ")", CStr(.Field("SourceDocNo")), CInt(CDate(.Field("DocDate")).ToOADate()))
 347:                End If
 
-348:                SAFServFunctions.ParamsValue(pParams, "TargetID", J) = .Field("ID")
+348:                SAFServFunctions.ParamsValue(pParams, "TargetID", J) = .Field("ID") : J = J + 1
 349:            End With
 ErrHandler_2:
 350:            Master = Nothing

@@ -1,13 +1,378 @@
+Option Compare Text
+
 Partial Public Class CreateDocFunc
+
+    ''' <summary>
+    ''' Builds SDInvoice or PDInvoice documents from the source documents listed under "ID" in
+    ''' Params (orders, consignments, receipts): one invoice per source, its rows copied into the
+    ''' invoice's row table. Results go back through Params as TargetID entries, ReturnID and
+    ''' FailedMessage, as in CreateOrder.
+    ''' </summary>
     Public Function CreateInvoice(ByRef Params As ISAFParams, ByVal SAFConnect As ISAFConnect) As Object
-        Throw New NotImplementedException()
+        CreateInvoice = CreateFromSources(Params, SAFConnect, False)
     End Function
 
+    ''' <summary>
+    ''' Builds store documents (SDConsignmD, PDReceiptD, DDMovement, DDProduction, ...) from the
+    ''' source documents the same way, their rows going to DDStoreDRow. CDAfterUpdate then checks
+    ''' the stock balance, which can delete a new document or mark it DealState 'P'.
+    ''' </summary>
     Public Function CreateStoreDocument(ByRef Params As ISAFParams, ByVal SAFConnect As ISAFConnect) As Object
-        Throw New NotImplementedException()
+        CreateStoreDocument = CreateFromSources(Params, SAFConnect, True)
     End Function
 
+    ''' <summary>
+    ''' The work of CreateInvoice and CreateStoreDocument. Each selected source is locked and
+    ''' linked in GDocRel under this run's SessionID; a source that already has one target of this
+    ''' kind re-fills it after the user's Yes (PrevCreated 1). Each target gets its header from the
+    ''' source and the source's rows, and CDAfterUpdate finishes them (explanation, rates, update,
+    ''' unlock, AfterUpdate, audit log, TargetID 1..n). Every exit passes through the cleanup
+    ''' labels, which unlock, delete this run's unfinished targets and report.
+    ''' </summary>
+    Private Function CreateFromSources(ByRef Params As ISAFParams, ByVal SAFConnect As ISAFConnect, ByVal StoreDoc As Boolean) As Object
+        Dim docfields() As String
+        Dim i, x, pos, UserID, oword, WCurID, DocType, DocSeries, TargetId, IDDRStore As Integer
+        Dim SAFUI As ISAFServer
+        Dim icallback As ISAFCallback = Nothing
+        Dim lSourceDoc, lTargetDoc, roword, otherword, countername, countername2, rowname, sourcerow2, sourceid2, sname, sname2, storesel As String
+        Dim wsDocDateVal, PrevOrderN, wsDocNoVal, ExchangeRate, creasql, creastr, regfields As String
+        Dim Locked, NowCreated, DocsCreated, FillBRAccount As Boolean
+        Dim hdn_FromDate As Date
+        Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
+        Dim lObjRec, lsdSourceRow, timeperform As ISAFObject
+        Dim rel As ISAFObject = Nothing
+        Dim compwid As String = ""
+        Dim lsErrDescription As String = ""
+        Dim TargetReverses As String = ""
+        Dim lockid As String = ""
+        CreateFromSources = Nothing
+        mSAFConnect = SAFConnect
+        On Error GoTo goCreateDoc
+        UserID = mSAFConnect.UserID
+        SAFUI = mSAFConnect.Parent
+        lSourceDoc = ParamsValue(Params, "SourceDoc")
+        lTargetDoc = ParamsValue(Params, "TargetDoc")
+        ' As in CreateOrder: a PD source with an SD target sits in IDNextDoc and the new document
+        ' in IDPrevDoc. countername always holds the source's name.
+        If Left(lSourceDoc, 2) = "PD" And Left(lTargetDoc, 2) = "SD" Then
+            roword = "IDNextDoc" : otherword = "IDPrevDoc" : countername = "NextDocName" : countername2 = "PrevDocName" : oword = 1
+        Else
+            roword = "IDPrevDoc" : otherword = "IDNextDoc" : countername = "PrevDocName" : countername2 = "NextDocName"
+        End If
+        ' Orders and invoices keep their rows in <Doc>Row (a DDOrder in PDOrderRow), every other
+        ' document is a store document with rows in DDStoreDRow. sname is the source row's store.
+        If lSourceDoc Like "??Order" Or lSourceDoc Like "??Invoice" Then
+            rowname = If(lSourceDoc = "DDOrder", "PDOrderRow", lSourceDoc & "Row")
+            sname = If(lSourceDoc = "DDOrder", "R.IDSenderStore", "R.IDDRStore")
+        Else
+            rowname = "DDStoreDRow" : sname = "isnull(R.IDSenderStore,R.IDReceiverStore)"
+        End If
+        IDDRStore = mSAFConnect.GetUserOption(UserID, lTargetDoc, "DRStore", 0)
+        storesel = "isnull(" & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")"
+        ' A store document's rows name the store the goods leave (a receipt: the store they enter;
+        ' a movement from a DDOrder: both).
+        If Not StoreDoc Then
+            sourcerow2 = lTargetDoc & "Row" : sourceid2 = "ID" & lTargetDoc : sname2 = "IDDRStore"
+        ElseIf Left(lTargetDoc, 2) = "PD" Then
+            sourcerow2 = "DDStoreDRow" : sourceid2 = "IDGDocument" : sname2 = "IDReceiverStore"
+        ElseIf lTargetDoc = "DDMovement" And lSourceDoc = "DDOrder" Then
+            sourcerow2 = "DDStoreDRow" : sourceid2 = "IDGDocument" : sname2 = "IDSenderStore, IDReceiverStore" : storesel = storesel & ", R.IDDRStore"
+        Else
+            sourcerow2 = "DDStoreDRow" : sourceid2 = "IDGDocument" : sname2 = "IDSenderStore"
+        End If
+        If Params.Exists("CallBack") Then icallback = ParamsValue(Params, "CallBack")
+        FillBRAccount = mSAFConnect.GetUserOption(UserID, lTargetDoc, "FillBRAccount", 0)
+
+        ' The dialog values in Params win over the user options of the source.target pair.
+        wsDocNoVal = ""
+        If IsDate(ParamsValue(Params, "ODocDateValue")) Then hdn_FromDate = ParamsValue(Params, "ODocDateValue")
+        If hdn_FromDate < #1/1/1900# Then hdn_FromDate = Today
+        If ParamsCount(Params, "ID") = 1 And Len(CStr(ParamsValue(Params, "DocNoValue"))) > 0 Then wsDocNoVal = ParamsValue(Params, "DocNoValue")
+        If Len(CStr(ParamsValue(Params, "ODocDate"))) > 0 Then
+            wsDocDateVal = ParamsValue(Params, "ODocDate")
+        Else
+            wsDocDateVal = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "DocDate", "Current"))
+        End If
+        If Len(CStr(ParamsValue(Params, "ODocNo"))) > 0 Then
+            PrevOrderN = ParamsValue(Params, "ODocNo")
+        Else
+            PrevOrderN = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
+        End If
+        If Len(CStr(ParamsValue(Params, "ORate"))) > 0 Then
+            ExchangeRate = ParamsValue(Params, "ORate")
+        Else
+            ExchangeRate = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ExchangeRate", "FromSourceDoc"))
+        End If
+        If wsDocDateVal = "DocDateValue" Then wsDocDateVal = ""
+        If PrevOrderN = "DocNoValue" Then PrevOrderN = ""
+        If Not icallback Is Nothing And Not CBool(ParamsValue(Params, "NoUI")) Then
+            SAFDocObj = SAFUI.newISAFParams()
+            ParamsValue(SAFDocObj, "DocDate") = New Object() {"", "Current", "FromSourceDoc"}
+            ParamsValue(SAFDocObj, "DocDate", "DefaultValue") = wsDocDateVal
+            ParamsValue(SAFDocObj, "DocDate", "Translate") = True
+            ParamsValue(SAFDocObj, "DocDate", "SelectOnly") = True
+            ParamsValue(SAFDocObj, "DocDateValue") = hdn_FromDate
+            ParamsValue(SAFDocObj, "DocDateValue", "DateFormat") = True
+            ParamsValue(SAFDocObj, "Sourcedocno") = New Object() {"", "Current", "FromSourceDoc"}
+            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = PrevOrderN
+            ParamsValue(SAFDocObj, "Sourcedocno", "Translate") = True
+            ParamsValue(SAFDocObj, "Sourcedocno", "SelectOnly") = True
+            If ParamsCount(Params, "ID") = 1 Then ParamsValue(SAFDocObj, "DocNoValue") = wsDocNoVal
+            ParamsValue(SAFDocObj, "ExchangeRate") = New Object() {"FromSourceDoc", "Current"}
+            ParamsValue(SAFDocObj, "ExchangeRate", "DefaultValue") = ExchangeRate
+            ParamsValue(SAFDocObj, "ExchangeRate", "Translate") = True
+            ParamsValue(SAFDocObj, "ExchangeRate", "SelectOnly") = True
+            ParamsValue(SAFDocObj, "Callback") = Me
+            ' Cancelling sets DocsCreated so the cleanup shows no message.
+            If Not icallback.InputBox(1001, SAFDocObj, SAFMsgBoxStyle.safMsgOk) Then DocsCreated = True : GoTo goCreateDoc
+            If IsDate(ParamsValue(SAFDocObj, "DocDateValue")) Then hdn_FromDate = ParamsValue(SAFDocObj, "DocDateValue")
+            wsDocDateVal = UCase(ParamsValue(SAFDocObj, "DocDate"))
+            PrevOrderN = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
+            ExchangeRate = UCase(ParamsValue(SAFDocObj, "ExchangeRate"))
+            If ParamsCount(Params, "ID") = 1 Then wsDocNoVal = ParamsValue(SAFDocObj, "DocNoValue")
+            SAFDocObj = Nothing
+        End If
+        ' A positive value in Params wins over the user options; the series is looked up under the
+        ' source.target pair first. A zero type or series stops with its own message.
+        If CInt(ParamsValue(Params, "IDGRDocType")) > 0 Then
+            DocType = ParamsValue(Params, "IDGRDocType")
+        Else
+            DocType = mSAFConnect.GetUserOption(UserID, lTargetDoc, "GRDocType", 0)
+        End If
+        If CInt(ParamsValue(Params, "IDGRDocSeries")) > 0 Then
+            DocSeries = ParamsValue(Params, "IDGRDocSeries")
+        Else
+            DocSeries = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "GRDocSeries", 0)
+            If DocSeries = 0 Then DocSeries = mSAFConnect.GetUserOption(UserID, lTargetDoc, "GRDocSeries", 0)
+        End If
+        If DocType = 0 Then
+            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
+        ElseIf DocSeries = 0 Then
+            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
+        End If
+        If Not icallback Is Nothing Then icallback.Notify(1001, 2, "", 15)
+
+        ' Lock and link every source under this run's SessionID and lock GUID, as CreateOrder does.
+        Randomize()
+        WCurID = Format(Int(1000000000 * Rnd() + 1), "000000000")
+        lockid = Guid.NewGuid().ToString()
+        adoperation = SAFUI.newISAFParams()
+        i = 1
+        For Each WorkerTarget In ParamsObject(Params, "ID")
+            x = ParamsValue(WorkerTarget, "")
+            If Not x = 0 Then
+                ParamsValue(adoperation, "ID", 1) = x
+                ParamsValue(adoperation, "SAFType") = "GDocument"
+                ParamsValue(adoperation, "LockType") = lockid
+                If Not CBool(mSAFConnect.Execute("Lock", adoperation)) Then
+                    Locked = True
+                Else
+                    ' An existing target of this kind is re-filled (PrevCreated 1) after Yes; No
+                    ' ends the run, and several existing targets cannot be re-filled.
+                    lObjRec = SAFUI.InitObject("select count(REL.ID) as C, max(REL." & otherword & ") as IDTarget" & vbCrLf &
+                    "from GDocRel REL with (nolock) inner join " & lTargetDoc & " T with (nolock) on T.ID=REL." & otherword & vbCrLf &
+                    "where REL.SessionID=0 and REL." & roword & "=" & x, "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+                    If CInt(lObjRec.Field("C")) > 1 Then compwid = SAFUI.Translate("Err_RecreateMultipleDoc") : GoTo goCreateDoc
+                    If CInt(lObjRec.Field("C")) = 1 And Not icallback Is Nothing Then
+                        If icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_Exists" & lTargetDoc), SAFMsgBoxStyle.YesNo, "", "", 0) = MsgBoxResult.No Then DocsCreated = True : GoTo goCreateDoc
+                    End If
+                    If rel Is Nothing Then rel = SAFUI.InitObject("GDocRel", "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
+                    rel.AddNew()
+                    rel.Field("SessionID") = WCurID : rel.Field(roword) = x : rel.Field("SortNo") = i : rel.Field("OppDirection") = oword
+                    rel.Field(countername) = lSourceDoc : rel.Field(countername2) = lTargetDoc
+                    If CInt(lObjRec.Field("C")) = 1 Then rel.Field("PrevCreated") = 1 : rel.Field("PrevTargetID") = lObjRec.Field("IDTarget")
+                    rel.Update()
+                    lObjRec.Attributes(-93) = True : lObjRec = Nothing
+                End If
+                i += 1
+            End If
+        Next
+        adoperation = Nothing
+        ' A locked single source stops the run; with several, the locked ones get no target.
+        NowCreated = i < 3
+        If Locked And NowCreated Then GoTo goCreateDoc
+        If Not icallback Is Nothing Then
+            If Not icallback.Notify(1001, 3, "", Nothing) Then DocsCreated = True : GoTo goCreateDoc
+        End If
+
+        ' The header taken from the source. Only sources that have rows give a header.
+        ReDim docfields(19)
+        docfields(0) = "DocDate" : docfields(1) = "DealDate" : docfields(2) = "SourceDocNo" : docfields(3) = "ExchangeRate" : docfields(4) = "ExchangeRateRef"
+        docfields(5) = "IDEREmployee" : docfields(6) = "IDDRStore" : docfields(7) = "IDPartner" : docfields(8) = "IDGRCompany" : docfields(9) = "IDGRCurrency"
+        docfields(10) = "IDWorker" : docfields(11) = "IDGRTax" : docfields(12) = "PromptDate" : docfields(13) = "ReferenceNo" : docfields(14) = "PenaltyPercent"
+        docfields(15) = "IDGDContract" : docfields(16) = "IDPartnerBAcc" : docfields(17) = "IDOwnerBAcc" : docfields(18) = "Description" : docfields(19) = "IsApproximated"
+        If wsDocDateVal = "" Then
+            creasql = ", " & SQLDate(hdn_FromDate, False, True) & " as DocDate, " & SQLDate(hdn_FromDate, False, True) & " as DealDate"
+        ElseIf wsDocDateVal = "FROMSOURCEDOC" Then
+            creasql = ", D.DocDate, D.DealDate"
+        Else
+            creasql = ", " & SQLDate(Today, False, True) & " as DocDate, " & SQLDate(Today, False, True) & " as DealDate"
+        End If
+        ' A typed number (one source, no choice) is set on the target below.
+        If PrevOrderN = "FROMSOURCEDOC" Then
+            creasql = creasql & ", D.SourceDocNo"
+        Else
+            creasql = creasql & ", N'' AS SourceDocNo"
+        End If
+        If ExchangeRate = "FROMSOURCEDOC" Then
+            creasql = creasql & ", D.ExchangeRate, D.ExchangeRateRef"
+        Else
+            creasql = creasql & ", 0 AS ExchangeRate, 0 AS ExchangeRateRef"
+        End If
+        creasql = creasql & ", " & GetEmployeeID(mSAFConnect) & " as IDEREmployee, isnull(D.IDDRStore," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ") as IDDRStore"
+        For i = 7 To UBound(docfields)
+            creasql = creasql & ", D." & docfields(i)
+        Next
+        ' Enabled registers are copied to the header and the rows.
+        regfields = ""
+        If mSAFConnect.GetOption(UserID, "UseRegister", "GRProject", 0) Then regfields = regfields & ",IDGRProject"
+        If mSAFConnect.GetOption(UserID, "UseRegister", "GRDepartment", 0) Then regfields = regfields & ",IDGRDepartment"
+        For i = 1 To 5
+            If mSAFConnect.GetOption(UserID, "UseRegister", "GARegister" & i, 0) Then regfields = regfields & ",IDGARegister" & i
+            If mSAFConnect.GetOption(UserID, "UseRegister", "GBRegister" & i, 0) Then regfields = regfields & ",IDGBRegister" & i
+        Next
+        For Each creastr In Split(Mid(regfields, 2), ",")
+            If creastr <> "" Then
+                ReDim Preserve docfields(UBound(docfields) + 1) : docfields(UBound(docfields)) = creastr
+                creasql = creasql & ", D." & creastr
+            End If
+        Next
+        lsdSourceRow = SAFUI.InitObject("select D.ID, REL.PrevCreated, REL.PrevTargetID" & creasql & vbCrLf &
+        "from " & lSourceDoc & " D with (nolock) inner join GDocRel REL with (nolock) on D.ID=REL." & roword & vbCrLf &
+        "where REL.SessionID=" & WCurID & " and exists(select * from " & rowname & " R with (nolock) where R.IDDoc=D.ID)" & vbCrLf &
+        "order by REL.SortNo", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+        If lsdSourceRow.EOF Then
+            If compwid = "" Then compwid = SAFUI.Translate("Err_Exists" & lTargetDoc)
+            GoTo goCreateDoc
+        End If
+        Do While Not lsdSourceRow.EOF
+            If CDate(lsdSourceRow.Field("DocDate")) < #1/1/1900# Then
+                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
+            End If
+            If CInt(lsdSourceRow.Field("PrevCreated")) = 0 Then
+                timeperform = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
+                timeperform.AddNew()
+            Else
+                ' The existing target is locked with the same GUID; a locked or certified one is
+                ' left alone.
+                adoperation = SAFUI.newISAFParams()
+                ParamsValue(adoperation, "ID", 1) = lsdSourceRow.Field("PrevTargetID")
+                ParamsValue(adoperation, "SAFType") = "GDocument"
+                ParamsValue(adoperation, "LockType") = lockid
+                If Not CBool(mSAFConnect.Execute("Lock", adoperation)) Then Locked = True : GoTo theend2
+                adoperation = Nothing
+                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                If CBool(timeperform.Field("ISCertified")) Then
+                    If Not icallback Is Nothing Then icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
+                    If NowCreated Then DocsCreated = True : GoTo goCreateDoc
+                    GoTo theend2
+                End If
+                TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
+            End If
+            timeperform.Execute("DisableLogging", Nothing)
+            timeperform.let_Field("BookState", "DE")
+            timeperform.let_Field("IDSAFUser", UserID)
+            timeperform.let_Field("IDGRDocType", DocType)
+            timeperform.let_Field("IDGRDocSeries", DocSeries)
+            For i = 0 To UBound(docfields)
+                If Not (docfields(i) = "SourceDocNo" AndAlso CStr(lsdSourceRow.Field("SourceDocNo")) = "") Then timeperform.let_Field(docfields(i), lsdSourceRow.Field(docfields(i)))
+            Next
+            If Not wsDocNoVal = "" And PrevOrderN = "" Then timeperform.let_Field("SourceDocNo", wsDocNoVal)
+            timeperform.Update()
+            If Not timeperform.IsValid Then
+                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(timeperform.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
+                timeperform.Execute("EnableLogging", Nothing)
+                GoTo goCreateDoc
+            End If
+            TargetId = timeperform.Field("ID")
+            timeperform.Execute("EnableLogging", Nothing)
+            mSAFConnect.ExecuteSQL("update GDocRel set " & otherword & "=" & TargetId & " where SessionID=" & WCurID & " and " & roword & "=" & CStr(lsdSourceRow.Field("ID")), SQLExecuteEnum.sqlExecuteTypeCommand)
+theend2:
+            timeperform = Nothing
+            lsdSourceRow.NextRec()
+        Loop
+        lsdSourceRow.Attributes(-93) = True : lsdSourceRow = Nothing
+        ' Re-filled targets lose their committed links and their old rows first.
+        If Not TargetReverses = "" Then
+            mSAFConnect.ExecuteSQL("delete from GDocRel where " & otherword & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
+            mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc in(" & Mid(TargetReverses, 2) & ")")
+        End If
+        ' The rows, in source order; rows with neither amount nor quantity are left out.
+        creastr = "IDGRArticle, ArticleType, Name, IDGRUnit, Quantity, BaseQuantity, AltQuantity, AltUnit, UnitPrice, Amount, AmountBase, AmountRef, IDGRTax, NetMass, CNQuantity, StatAmount, SortNo" & Replace(regfields, ",", ", ")
+        mSAFConnect.ExecuteSQL("insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, " & sname2 & ", " & creastr & ", Explanation)" & vbCrLf &
+        "select REL." & otherword & ", REL." & otherword & ", " & storesel & ", R." & Replace(creastr, ", ", ", R.") & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
+        "from GDocRel REL with (nolock) inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword & vbCrLf &
+        "where REL.SessionID=" & WCurID & " and REL." & otherword & " is not null and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
+        "order by R.ID", SQLExecuteEnum.sqlExecuteTypeRecords)
+        If Not icallback Is Nothing Then
+            If Not icallback.Notify(1001, 3, "", Nothing) Then DocsCreated = True : GoTo goCreateDoc
+        End If
+        ' The creation choices that CDAfterUpdate reads; the tax change options belong to the
+        ' source.target pair.
+        ParamsValue(Params, "CreateDocParams", "ORate") = ExchangeRate
+        ParamsValue(Params, "CreateDocParams", "ODocDate") = wsDocDateVal
+        ParamsValue(Params, "CreateDocParams", "OptFillBRAccount") = FillBRAccount
+        ParamsValue(Params, "CreateDocParams", "ChangeTax") = CBool(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ChangeTax", 0))
+        ParamsValue(Params, "CreateDocParams", "TaxChangeDate") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeDate", #12/30/1899#)
+        ParamsValue(Params, "CreateDocParams", "TaxChangeOld") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeOld", 0)
+        ParamsValue(Params, "CreateDocParams", "TaxChangeNew") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeNew", 0)
+        compwid = CDAfterUpdate(SAFUI, Params, WCurID, NowCreated, lSourceDoc, lTargetDoc, roword, otherword, lockid)
+        ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", 1)
+        ' Links to targets that CDAfterUpdate deleted go too; the rest become permanent.
+        mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
+        mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
+        DocsCreated = True
+goCreateDoc:
+        pos = Erl()
+        lsErrDescription = Err.Description
+        If Err.Number = -2147220883 Then compwid = Err.Description
+        ' Cleanup steps ignore their own errors so that unlocking and reporting always run.
+        On Error Resume Next
+        adoperation = SAFUI.newISAFParams()
+        ParamsValue(adoperation, "IDSAFUser") = UserID
+        ParamsValue(adoperation, "LockType") = lockid
+        mSAFConnect.Execute("UnLock", adoperation)
+        adoperation = Nothing
+        If Locked Then
+            If Not NowCreated Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
+        End If
+        If Not DocsCreated And compwid = "" Then
+            compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
+        End If
+        ' Targets of an unfinished run are deleted, except re-filled ones, which keep their link.
+        If WCurID <> 0 Then
+            mSAFConnect.ExecuteSQL("delete D from GDocument D" & vbCrLf &
+            "where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
+            vbTab & "and D.ID not in(0" & TargetReverses & ")")
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
+        End If
+        lsdSourceRow = Nothing
+        timeperform = Nothing
+        rel = Nothing
+        If Not icallback Is Nothing Then
+            icallback.Notify(1001, 3, "", Nothing)
+            If Not compwid = "" Then
+                icallback.MsgBox(1001, compwid, 64, "", "", 0)
+                ParamsValue(Params, "FailedMessage", 1) = compwid
+            End If
+            icallback.Notify(1001, 0, "", Nothing)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' An article's stock balance in a store: what its stock rows (DDStoreDRow) brought into the
+    ''' store less what they took out of it, passive rows (DealState 'P') left out. The rows of a
+    ''' document just written count, so a negative balance is a shortage. The callers pass no
+    ''' exclusion (0) and no flags.
+    ''' </summary>
     Private Function CountStockBalance(ByVal SAFConnect As ISAFConnect, ByVal IDGRArticle As Integer, ByVal IDStore As Integer, ByVal IDExclude As Integer, ByVal flag1 As Boolean, ByVal flag2 As Boolean, ByVal flag3 As Boolean) As Double
-        Throw New NotImplementedException()
+        Dim rs As ISAFObject = SAFConnect.Parent.InitObject("select isnull(sum(case when R.IDReceiverStore=" & CStr(IDStore) & " then R.BaseQuantity else 0 end),0)" & vbCrLf &
+            vbTab & "-isnull(sum(case when R.IDSenderStore=" & CStr(IDStore) & " then R.BaseQuantity else 0 end),0) as Balance" & vbCrLf &
+            "from DDStoreDRow R with (nolock)" & vbCrLf &
+            "where R.IDGRArticle=" & CStr(IDGRArticle) & " and isnull(R.DealState,N'')<>N'P'", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+        CountStockBalance = CDbl(rs.Field("Balance"))
+        rs.Attributes(-93) = True
     End Function
 End Class

@@ -160,7 +160,7 @@ Public Class SAFDataObject
                 If mFields.List.Count = 0 Then
                     For i As Integer = 0 To r.FieldCount - 1
                         Dim n = r.GetName(i).Split(":"c)(0)
-                        If mFields(n) Is Nothing Then mFields.Add(New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))})
+                        If mFields(n) Is Nothing AndAlso r.GetDataTypeName(i) <> "" AndAlso r.GetDataTypeName(i) <> "BLOB" Then mFields.Add(New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))})
                     Next
                 End If
                 While r.Read()
@@ -168,7 +168,7 @@ Public Class SAFDataObject
                     For i As Integer = 0 To r.FieldCount - 1
                         Dim n = r.GetName(i)
                         If n.Contains(":"c) Then n = n.Substring(0, n.IndexOf(":"c))
-                        If Not row.ContainsKey(n) Then row(n) = FromDb(n, r.GetValue(i))
+                        If Not row.ContainsKey(n) Then row(n) = If(r.IsDBNull(i), EmptyValue(n, r.GetDataTypeName(i)), FromDb(n, r.GetValue(i)))
                     Next
                     mRows.Add(row)
                 End While
@@ -190,6 +190,19 @@ Public Class SAFDataObject
             If CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue Then Return CInt(v)
         End If
         Return v
+    End Function
+
+    ''' <summary>A NULL read from the database comes back as the empty value of the field's type (0, "", the zero date, False) as the SAF data object gives it; an untyped NULL (a NULL literal or expression) counts as an integer, as in SQL Server.</summary>
+    Private Function EmptyValue(ByVal name As String, ByVal dbType As String) As Object
+        Dim f = CType(mFields(name), SAFField)
+        If f IsNot Nothing AndAlso CInt(f.FType) = 1 Then Return False
+        Select Case If(f IsNot Nothing, ColumnType(f).Split(" "c)(0), dbType.ToUpperInvariant())
+            Case "INTEGER", "INT" : Return 0
+            Case "REAL", "FLOAT" : Return 0.0
+            Case "DATETIME" : Return #12/30/1899#
+            Case "TEXT" : Return ""
+        End Select
+        Return 0
     End Function
 
     Public Function Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
@@ -415,6 +428,8 @@ Public Class SAFDataObject
     End Function
 
     Private Shared Function ColumnType(ByVal f As SAFField) As String
+        ' A link to another record (IDxxx) stays NULL until it is set.
+        If f.Name.Length > 2 AndAlso f.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase) Then Return "INTEGER"
         Select Case CInt(f.FType)
             Case 1, 3, 4 : Return "INTEGER DEFAULT 0"
             Case 5, 6, 20, 21, 22 : Return "REAL DEFAULT 0"

@@ -110,7 +110,7 @@ Public Class SAFConnect
         Run("CREATE TABLE IF NOT EXISTS SAFOption (UserID INTEGER, Section TEXT, Key TEXT, Value, PRIMARY KEY (UserID, Section, Key));" &
             "CREATE TABLE IF NOT EXISTS SAFTranslation (Key TEXT PRIMARY KEY, Text TEXT);" &
             "CREATE TABLE IF NOT EXISTS SAFLog (ID INTEGER PRIMARY KEY, Action INTEGER, ObjectType TEXT, RecordID INTEGER, Description TEXT, Name TEXT, DocDate INTEGER, UserID INTEGER, TS TEXT, SAFType TEXT, RecID INTEGER, IDSAFUser INTEGER);" &
-            "CREATE TABLE IF NOT EXISTS SAFLock (SAFType TEXT, RecordID INTEGER, UserID INTEGER, PRIMARY KEY (SAFType, RecordID));" &
+            "CREATE TABLE IF NOT EXISTS SAFLock (SAFType TEXT, RecordID INTEGER, UserID INTEGER, LockType TEXT, PRIMARY KEY (SAFType, RecordID));" &
             "CREATE TABLE IF NOT EXISTS SAFSPCall (ID INTEGER PRIMARY KEY, Name TEXT, Params TEXT);" &
             "CREATE TABLE IF NOT EXISTS SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER)")
     End Sub
@@ -198,7 +198,10 @@ Public Class SAFConnect
                 Return True
             Case "LOCK", "UNLOCK"
                 Dim safType = CStr(If(ParamsValue(params, "SAFType"), ""))
+                Dim lockType = CStr(If(ParamsValue(params, "LockType"), ""))
                 Dim ok = True
+                ' UnLock without IDs releases every lock the user took under that LockType.
+                If name.ToUpperInvariant() = "UNLOCK" AndAlso ParamsCount(params, "ID") = 0 Then Run("DELETE FROM SAFLock WHERE UserID = $u AND LockType = $l", mUserID, lockType)
                 For Each idNode As SAFParams In ParamsObject(params, "ID")
                     Dim id = CInt(idNode.Value)
                     If name.ToUpperInvariant() = "UNLOCK" Then
@@ -206,7 +209,7 @@ Public Class SAFConnect
                     Else
                         Dim holder = Scalar("SELECT UserID FROM SAFLock WHERE SAFType = $t AND RecordID = $id", safType, id)
                         If holder Is Nothing Then
-                            Run("INSERT INTO SAFLock (SAFType, RecordID, UserID) VALUES ($t, $id, $u)", safType, id, mUserID)
+                            Run("INSERT INTO SAFLock (SAFType, RecordID, UserID, LockType) VALUES ($t, $id, $u, $l)", safType, id, mUserID, lockType)
                         ElseIf CInt(holder) <> mUserID Then
                             ok = False
                         End If

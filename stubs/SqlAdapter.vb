@@ -8,16 +8,24 @@ Public Module SqlAdapter
     Private Const Opt As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
 
     Public Function ToSqlite(ByVal sql As String) As String
-        ' A T-SQL batch whose statements are set apart by a blank line: each statement on its own.
-        Dim parts = Regex.Split(sql, "\r?\n[ \t]*\r?\n(?=\s*(?:INSERT|DELETE|UPDATE)\b)", Opt)
+        ' A T-SQL batch may hold several statements without semicolons: each line that starts an
+        ' INSERT, UPDATE or DELETE begins a new one.
+        Dim parts = Regex.Split(sql, "\r?\n(?=[ \t]*(?:INSERT\s+INTO|UPDATE|DELETE)\s)", RegexOptions.IgnoreCase)
         If parts.Length > 1 Then Return String.Join(";" & vbLf, parts.Select(Function(x) ToSqlite(x)))
         Dim s = sql
         ' ISNULL is an operator keyword in SQLite: the function is IFNULL.
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opt)
         s = Regex.Replace(s, "\b(n?varchar)\s*\(\s*max\s*\)", "TEXT", Opt)
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\(\s*NOLOCK\s*\)", "", Opt)
-        s = Regex.Replace(s, "(^|[\s(,=])N'", "$1'", Opt)
+        s = Regex.Replace(s, "(?<![\w'])N'", "'", Opt)
         s = Regex.Replace(s, "\bIF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'\w*'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+(\S+)", "DROP TABLE IF EXISTS $3;", Opt)
+        ' String concatenation with a literal: 'a' + x -> 'a' || x
+        s = Regex.Replace(s, "(\+\s*)?('(?:[^']|'')*')(\s*\+)?", Function(x) If(x.Groups(1).Success, "|| ", "") & x.Groups(2).Value & If(x.Groups(3).Success, " ||", ""))
+        s = Regex.Replace(s, "\b(DATEADD|DATEDIFF)\s*\(\s*(\w+)\s*,", "$1('$2',", Opt)
+        ' cast(x as int|float) -> CASTINT(x) / CASTFLOAT(x), where a date counts days from 1900-01-01
+        For i As Integer = 1 To 3
+            s = Regex.Replace(s, "\bcast\s*\(((?:[^()]|\((?:[^()]|\([^()]*\))*\))*?)\s+as\s+(int|float)\s*\)", "CAST$2($1)", Opt)
+        Next
         s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
@@ -98,6 +106,18 @@ Public Module SqlAdapter
         db.CreateFunction("DAY", Function(d As Object) If(ToDate(d) Is Nothing, CType(DBNull.Value, Object), ToDate(d).Value.Day))
         db.CreateFunction("GETDATE", Function() DateText(Now))
         db.CreateFunction("NEWID", Function() Guid.NewGuid().ToString().ToUpperInvariant())
+        db.CreateFunction("CASTFLOAT", Function(a As Object) As Object
+                                           If a Is Nothing OrElse IsDBNull(a) Then Return DBNull.Value
+                                           Dim d As Double
+                                           If TypeOf a Is String AndAlso Not Double.TryParse(CStr(a), NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return (ToDate(a).Value - #1/1/1900#).TotalDays
+                                           Return Convert.ToDouble(a, CultureInfo.InvariantCulture)
+                                       End Function)
+        db.CreateFunction("CASTINT", Function(a As Object) As Object
+                                         If a Is Nothing OrElse IsDBNull(a) Then Return DBNull.Value
+                                         Dim d As Double
+                                         If TypeOf a Is String AndAlso Not Double.TryParse(CStr(a), NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return CLng(Math.Round((ToDate(a).Value - #1/1/1900#).TotalDays, MidpointRounding.AwayFromZero))
+                                         Return CLng(Math.Truncate(Convert.ToDouble(a, CultureInfo.InvariantCulture)))
+                                     End Function)
         db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) As Object
                                          Dim x = ToDate(d)
                                          If x Is Nothing Then Return DBNull.Value

@@ -80,7 +80,7 @@ Public Class DraftTests
             Case "type" : h.Sql("DELETE FROM SAFOption WHERE Key='GRDocType'")
             Case "series" : h.Sql("DELETE FROM SAFOption WHERE Key='GRDocSeries'")
             Case "exists" : h.Sql("INSERT INTO GDocRel (PrevDocName, NextDocName, IDPrevDoc, IDNextDoc) VALUES ('GDDraft','SDInvoice',11,99)")
-            Case "locked" : h.Sql("INSERT INTO SAFLock VALUES ('GDocument',11,2)")
+            Case "locked" : h.Sql("INSERT INTO SAFLock (SAFType, RecordID, UserID) VALUES ('GDocument',11,2)")
             Case "notaccepted" : h.Sql("UPDATE GDOCUMENT SET DocState='N' WHERE ID=11")
             Case "cancel" : cb.InputOK = False
         End Select
