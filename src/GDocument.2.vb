@@ -62,7 +62,7 @@ Partial Public Class GDocument
         ' An empty DocName falls back to RefType. It names the object opened after the update and
         ' the log entry.
         DocName = If(DocName = "", DocTable, DocName)
-        DocDate = rs.Field("DocDate")
+        DocDate = rs.Field("DocDate") : mDocDate = DocDate
         SourceDocNo = rs.Field("Sourcedocno")
         CurrencyAbbrev = rs.Field("Code")
         IsApproximated = rs.Field("IsApproximated")

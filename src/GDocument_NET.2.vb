@@ -8,6 +8,7 @@ Partial Public Class GDocument
 
 
     Public Function MakeBookings(ByRef params As ISAFParams) As Object
+        MakeBookings = EnterDocuments(params)
     End Function
 
     Public Function AfterUpdate(ByRef params As ISAFParams) As Object

@@ -162,6 +162,12 @@ Public Class SAFDataObject
                         Dim n = r.GetName(i).Split(":"c)(0)
                         If mFields(n) Is Nothing AndAlso r.GetDataTypeName(i) <> "" AndAlso r.GetDataTypeName(i) <> "BLOB" Then mFields.Add(New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))})
                     Next
+                    ' A document of another module also has GDocument's link fields (GRDocSeries, GRCurrency, ...).
+                    If LinkedTable() <> "" Then
+                        For Each f As SAFField In mConnect.Parent.NewObject("GDocument").Fields
+                            If f.IsLink AndAlso mFields(f.Name) Is Nothing Then mFields.Add(f)
+                        Next
+                    End If
                 End If
                 While r.Read()
                     Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -211,6 +217,16 @@ Public Class SAFDataObject
         If id IsNot Nothing Then
             Dim i = mRows.FindIndex(Function(r) r.ContainsKey("ID") AndAlso Equals(r("ID"), id))
             If i >= 0 Then mPos = i
+            ' A record added under a filter that leaves it out ("0=1") stays the current one.
+            If i < 0 Then
+                Dim saved As New SAFDataObject(mName) With {.mConnect = mConnect, .mParent = mParent, .Query = Query, .Filter = "ID=" & SqlLiteral(id)}
+                For Each kv In mAttributes
+                    saved.mAttributes(kv.Key) = kv.Value
+                Next
+                saved.Init()
+                mRows.AddRange(saved.mRows)
+                mPos = mRows.Count - 1
+            End If
         End If
         Return True
     End Function
@@ -297,6 +313,7 @@ Public Class SAFDataObject
         If mAdding Then
             If join IsNot Nothing Then
                 baseValues.Remove(join(2))
+                If LinkedTable() <> "" AndAlso Not baseValues.ContainsKey("RefType") Then baseValues("RefType") = mName
                 Insert(join(0), baseValues)
                 values(join(1)) = CInt(mConnect.Scalar("SELECT last_insert_rowid()"))
                 Insert(table, values)
@@ -382,6 +399,12 @@ Public Class SAFDataObject
         If String.Equals(name, "UpdateTableStruc", StringComparison.OrdinalIgnoreCase) Then
             UpdateTableStruc()
             Return True
+        End If
+        ' A document of another module is a GDocument: GDocument's commands run standing on this record.
+        If LinkedTable() <> "" Then
+            If params Is Nothing Then params = mConnect.Parent.newISAFParams()
+            If ParamsValue(params, "DocObj") Is Nothing Then ParamsValue(params, "DocObj") = Me
+            Return mConnect.Parent.NewObject("GDocument").Execute(name, params, pID)
         End If
         ' A command of another module's object is that module's work: the call is recorded like a stored procedure's.
         If mName <> "" Then mConnect.Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", mName & "." & name, If(params Is Nothing, "", CType(params, SAFParams).Dump()))
