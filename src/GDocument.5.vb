@@ -67,6 +67,8 @@ Partial Public Class GDocument
 				' 123.47 with MinValue 0.05 gives 12347 Mod 5 = 2, so the remainder is 0.02; 0.02
 				' < 0.03, so the difference is -0.02.
 				laOdchylka = ((100 * CDec(loSum.Field("tAmount"))) Mod (100 * lnDecimals)) / 100
+				' A negative total leaves a negative remainder; it counts from the unit below.
+				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimals
 
 				If laOdchylka <> 0 Then
 					' Remainders below half the unit are rounded down by a negative difference.
@@ -84,6 +86,8 @@ Partial Public Class GDocument
 			'pomoc.mena
 			If lnDecimalsBase <> 0 And CDec(loSum.Field("tAmountBase")) <> 0 Then
 				laOdchylka = ((100 * CDec(loSum.Field("tAmountBase"))) Mod (100 * lnDecimalsBase)) / 100
+				' A negative total leaves a negative remainder; it counts from the unit below.
+				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimalsBase
 
 				If laOdchylka <> 0 Then
 					If laOdchylka < lnDecimalsBase - laOdchylka Then
@@ -98,6 +102,8 @@ Partial Public Class GDocument
 
 			If lnDecimalsRef <> 0 And CDec(loSum.Field("tAmountRef")) <> 0 Then
 				laOdchylka = ((100 * CDec(loSum.Field("tAmountRef"))) Mod (100 * lnDecimalsRef)) / 100
+				' A negative total leaves a negative remainder; it counts from the unit below.
+				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimalsRef
 
 				If laOdchylka <> 0 Then
 					If laOdchylka < lnDecimalsRef - laOdchylka Then

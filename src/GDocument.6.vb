@@ -167,6 +167,8 @@ Partial Public Class GDocument
                 DocInfo = Nothing
             End If
 NEXT_:
+            ' Ends the handling of a failed document, so that a failure in a later one jumps here too.
+            On Error GoTo -1
             DocParams = Nothing
             If I Mod Step1 = 0 Then
                 If Not CallBack Is Nothing Then

@@ -400,6 +400,15 @@ Public Class SAFDataObject
             UpdateTableStruc()
             Return True
         End If
+        ' The host's filter parser: this object's fields in SelectQuery get the alias A (A10 after "<<<10>>>"); From names the object.
+        If String.Equals(name, "ParseFields", StringComparison.OrdinalIgnoreCase) Then
+            Dim q = CStr(ParamsValue(params, "SelectQuery"))
+            Dim m = Regex.Match(q, "^<<<(\d+)>>>")
+            Dim tableAlias = "A" & m.Groups(1).Value
+            ParamsValue(params, "From") = If(mName <> "", mName, mParent.SAFType) & " " & tableAlias
+            ParamsValue(params, "Where") = ""
+            Return Regex.Replace(q.Substring(m.Length), "'[^']*'|\b\w+\b", Function(w) If(mFields(w.Value) IsNot Nothing, tableAlias & "." & w.Value, w.Value))
+        End If
         ' A document of another module is a GDocument: GDocument's commands run standing on this record.
         If LinkedTable() <> "" Then
             If params Is Nothing Then params = mConnect.Parent.newISAFParams()

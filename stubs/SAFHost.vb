@@ -112,6 +112,7 @@ Public Class SAFConnect
             "CREATE TABLE IF NOT EXISTS SAFLog (ID INTEGER PRIMARY KEY, Action INTEGER, ObjectType TEXT, RecordID INTEGER, Description TEXT, Name TEXT, DocDate INTEGER, UserID INTEGER, TS TEXT, SAFType TEXT, RecID INTEGER, IDSAFUser INTEGER);" &
             "CREATE TABLE IF NOT EXISTS SAFLock (SAFType TEXT, RecordID INTEGER, UserID INTEGER, LockType TEXT, PRIMARY KEY (SAFType, RecordID));" &
             "CREATE TABLE IF NOT EXISTS SAFSPCall (ID INTEGER PRIMARY KEY, Name TEXT, Params TEXT);" &
+            "CREATE TABLE IF NOT EXISTS SAFProcedure (Name TEXT PRIMARY KEY, Body TEXT);" &
             "CREATE TABLE IF NOT EXISTS SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER)")
     End Sub
 
@@ -223,6 +224,20 @@ Public Class SAFConnect
                 Return ParamsValue(params, "SQL")
             Case "EXECUTESP"
                 Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", CStr(ParamsValue(params, "Name")), CType(params, SAFParams).Dump())
+                ' A procedure written for the database (SAFProcedure: a SELECT taking the parameters as $1, $2, ...) runs; its result fills the output parameters.
+                Dim body = Scalar("SELECT Body FROM SAFProcedure WHERE Name = $n", CStr(ParamsValue(params, "Name")))
+                If body Is Nothing OrElse IsDBNull(body) Then Return True
+                Dim spParams = ParamsObject(params, "SPParams")
+                Using cmd = Db.CreateCommand()
+                    cmd.CommandText = SqlAdapter.ToSqlite(CStr(body))
+                    For Each key In CType(spParams, SAFParams).Keys
+                        If cmd.CommandText.Contains("$" & key) Then cmd.Parameters.AddWithValue("$" & key, ToDb(ParamsValue(spParams, key, "Value")))
+                    Next
+                    Dim result = cmd.ExecuteScalar()
+                    For Each key In CType(spParams, SAFParams).Keys
+                        If CInt(ParamsValue(spParams, key, "Direction")) = SAFDirectionEnum.SAFDirectionOutPut Then ParamsValue(spParams, key, "Value") = result
+                    Next
+                End Using
                 Return True
         End Select
         Return Nothing

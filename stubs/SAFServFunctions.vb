@@ -50,8 +50,10 @@ Namespace Mellaria.SAF.ServFunctions
             ParamsValue(params, "SPParams", index) = value
         End Sub
 
+        ''' <summary>A number as an SQL float literal: it keeps a decimal point, so that the database does not divide it as an integer.</summary>
         Public Function SQLDouble(ByVal value As Double) As String
-            Return value.ToString("R", CultureInfo.InvariantCulture)
+            Dim text = value.ToString("R", CultureInfo.InvariantCulture)
+            Return If(text.Contains("."c) OrElse text.Contains("E"c), text, text & ".0")
         End Function
 
         ''' <summary>A date literal in the form the stand-in database stores dates.</summary>

@@ -27,6 +27,8 @@ Public Module SqlAdapter
             s = Regex.Replace(s, "\bcast\s*\(((?:[^()]|\((?:[^()]|\([^()]*\))*\))*?)\s+as\s+(int|float)\s*\)", "CAST$2($1)", Opt)
         Next
         s = Regex.Replace(s, "\bint\s+identity(\s*\(\s*\d+\s*,\s*\d+\s*\))?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opt)
+        ' An index of a work table: SQLite index names are shared by all tables, and the options go.
+        s = Regex.Replace(s, "^\s*CREATE\s+(?:UNIQUE\s+)?(?:(?:NON)?CLUSTERED\s+)?INDEX\s+(\w+)\s+ON\s+(\w+)\s*(\([^)]*\)).*$", "CREATE INDEX $1_$2 ON $2 $3", Opt)
         s = Regex.Replace(s, "#(\w+)", "temp_$1")
         ' SELECT cols INTO t FROM ... -> CREATE TABLE t AS SELECT cols FROM ...
         s = Regex.Replace(s, "^\s*SELECT\s+(.*?)\s+INTO\s+(\S+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opt)

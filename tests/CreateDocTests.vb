@@ -204,13 +204,15 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         ' The typed number clears the number choice through the dialog's Notify.
         Dim cb As New DialogCallback
         cb.Values("DocNoValue") = "INV-77"
+        h.Sql("UPDATE GRCompany SET ReferenceNoS='ACME-REF' WHERE ID=10")
         Dim p = Create(h, "SDOrder", "SDInvoice", cb, 1)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal(1, CInt(ParamsValue(p, "ReturnID")))
         Assert.Equal("3|4|10|10|1|INV-77", Rows(h, "SELECT IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner || '|' || IDGRCompany || '|' || IDGRCurrency || '|' || SourceDocNo AS x FROM SDInvoice WHERE ID=" & target))
         Assert.Equal("100:5.0:50.0:2:5 101:8.0:16.0:2:9", Rows(h, "SELECT IDGRArticle || ':' || Quantity || ':' || Amount || ':' || IDDRStore || ':' || SortNo AS x FROM SDInvoiceRow WHERE IDSDInvoice=" & target & " ORDER BY SortNo"))
         Assert.Equal("1>" & target, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
-        Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM GDOCUMENT WHERE BookState='' AND ID=" & target))
+        ' The invoice's AfterUpdate ran on GDocument: it took the partner's reference number.
+        Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM GDOCUMENT WHERE BookState='' AND ReferenceNo='ACME-REF' AND ID=" & target))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock"))
     End Sub
 
