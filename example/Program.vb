@@ -16,13 +16,6 @@ Module Program
             For Each node As SAFParams In Params
                 If TypeOf node.Value Is Array Then node.Value = If(node.Child("DefaultValue", False)?.Value, CType(node.Value, Array).GetValue(0))
             Next
-            ' SAF_INPUT="Field=Value;...": what the user enters; each change is notified to the dialog's Callback.
-            For Each entry In If(Environment.GetEnvironmentVariable("SAF_INPUT"), "").Split(";"c).Where(Function(x) x.Contains("="c))
-                Dim kv = entry.Split(New Char() {"="c}, 2)
-                ParamsValue(Params, kv(0)) = Value(kv(1))
-                Dim cb = TryCast(ParamsValue(Params, "Callback"), ISAFCallback)
-                If cb IsNot Nothing Then cb.Notify(callerID, enuSAFNotifies.txnProgress, kv(0), Params)
-            Next
             Console.Write(CType(Params, SAFParams).Dump("  "))
             If Environment.GetEnvironmentVariable("SAF_ANSWER") = "Cancel" Then Return False
             ' OK: each field keeps its default; SAF_DIALOG ("Name=Value;...") fills in fields as the
