@@ -215,8 +215,12 @@ Public Class RegisterTests
         TwoSeries(h)
         h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear")
         Assert.Equal("10,25,3,1,2,3 5,6,7,5,6,7", Text(h, Counters))
+        ' The documents of the new year are renumbered through GDocument's ChangeDocNumbers.
+        h.Sql("CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME); CREATE TABLE BBooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, DocNo INTEGER);" &
+              "INSERT INTO GDOCUMENT (IDGRDocSeries, DealDate, DocNo) VALUES (1, '2025-06-01 00:00:00', 40), (1, '2026-01-05 00:00:00', 77)")
         h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear", h.Params("BeginDate", #1/1/2025#, "EndDate", #12/31/2025#))
-        Assert.Equal("25,3,0,2,3,0 5,6,7,5,6,7", Text(h, Counters))
+        Assert.Equal("25,3,1,2,3,0 5,6,7,5,6,7", Text(h, Counters))
+        Assert.Equal("40 1", Text(h, "SELECT group_concat(DocNo, ' ') FROM GDOCUMENT"))
     End Sub
 
     <Fact>
