@@ -121,11 +121,13 @@ Module Program
                     ParamsValue(params, path.Cast(Of Object)().Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next
             ElseIf p(1).StartsWith("@") Then
-                ' @OBJECT:ID gives the object standing on that record (e.g. DocObj=@GDocument:5).
-                Dim spec = p(1).Substring(1).Split(":"c)
+                ' @OBJECT:ID gives the object standing on that record (e.g. DocObj=@GDocument:5);
+                ' @OBJECT:ID:FILTER stands on it among the rows FILTER gives, as in a grid.
+                Dim spec = p(1).Substring(1).Split(New Char() {":"c}, 3)
                 Dim rec = server.NewObject(spec(0))
-                rec.Filter = "ID=" & spec(1)
+                rec.Filter = If(spec.Length > 2, spec(2), "ID=" & spec(1))
                 rec.Init()
+                If spec.Length > 2 Then rec.Find("ID=" & spec(1))
                 ParamsValue(params, path.Cast(Of Object)().ToArray()) = rec
                 records.Add(rec)
             ElseIf path.Length = 1 AndAlso path(0) = "ID" Then
