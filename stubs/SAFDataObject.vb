@@ -219,12 +219,7 @@ Public Class SAFDataObject
             If i >= 0 Then mPos = i
             ' A record added under a filter that leaves it out ("0=1") stays the current one.
             If i < 0 Then
-                Dim saved As New SAFDataObject(mName) With {.mConnect = mConnect, .mParent = mParent, .Query = Query, .Filter = "ID=" & SqlLiteral(id)}
-                For Each kv In mAttributes
-                    saved.mAttributes(kv.Key) = kv.Value
-                Next
-                saved.Init()
-                mRows.AddRange(saved.mRows)
+                mRows.AddRange(ReadRecords("ID=" & SqlLiteral(id)))
                 mPos = mRows.Count - 1
             End If
         End If
@@ -333,24 +328,26 @@ Public Class SAFDataObject
         mAdding = False
         ' Read the saved record back and stand on it.
         Dim keyName = If(join IsNot Nothing, join(1), "ID")
-        Dim saved As New SAFDataObject(mName)
-        saved.mConnect = mConnect
-        saved.mParent = mParent
-        saved.Query = Query
-        For Each kv In mAttributes
-            saved.mAttributes(kv.Key) = kv.Value
-        Next
-        saved.Filter = keyName & "=" & SqlLiteral(id)
-        saved.Init()
-        If saved.mRows.Count > 0 Then
+        Dim saved = ReadRecords(keyName & "=" & SqlLiteral(id))
+        If saved.Count > 0 Then
             If wasAdding Then
-                mRows.Add(saved.mRows(0))
+                mRows.Add(saved(0))
                 mPos = mRows.Count - 1
             Else
-                mRows(mPos) = saved.mRows(0)
+                mRows(mPos) = saved(0)
             End If
         End If
         Return True
+    End Function
+
+    ''' <summary>The records of this object's query that the filter gives, whatever this object's own filter.</summary>
+    Private Function ReadRecords(ByVal recordFilter As String) As List(Of Dictionary(Of String, Object))
+        Dim saved As New SAFDataObject(mName) With {.mConnect = mConnect, .mParent = mParent, .Query = Query, .Filter = recordFilter}
+        For Each kv In mAttributes
+            saved.mAttributes(kv.Key) = kv.Value
+        Next
+        saved.Init()
+        Return saved.mRows
     End Function
 
     Private Sub Insert(ByVal table As String, ByVal values As Dictionary(Of String, Object))
