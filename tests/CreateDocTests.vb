@@ -77,10 +77,6 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
         Return p
     End Function
 
-    Private Shared Function Rows(ByVal h As TestHost, ByVal sql As String) As String
-        Return CStr(h.Scalar("SELECT IFNULL(group_concat(x, ' '), '') FROM (" & sql & ")"))
-    End Function
-
     <Fact>
     Public Sub CreateOrderBuildsTransferOrderFromSalesOrder()
         Dim h = NewHost()
@@ -88,9 +84,9 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
         Dim p = Create(h, "SDOrder", "DDOrder", Nothing, 1)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal(1, CInt(ParamsValue(p, "ReturnID")))
-        Assert.Equal("2026-03-02 00:00:00|3|4|10|2|2026-03-10 00:00:00", Rows(h, "SELECT DocDate || '|' || IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner || '|' || IDSenderStore || '|' || DeliveryDate AS x FROM DDOrder WHERE ID=" & target))
-        Assert.Equal("100:5.0:1:2:1 101:8.0:1:2:2", Rows(h, "SELECT IDGRArticle || ':' || Quantity || ':' || IDDRStore || ':' || IDSenderStore || ':' || SortNo AS x FROM PDOrderRow WHERE IDPDOrder=" & target & " ORDER BY SortNo"))
-        Assert.Equal("1>" & target, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel WHERE SessionID=0"))
+        Assert.Equal("2026-03-02 00:00:00|3|4|10|2|2026-03-10 00:00:00", h.Rows("SELECT DocDate || '|' || IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner || '|' || IDSenderStore || '|' || DeliveryDate AS x FROM DDOrder WHERE ID=" & target))
+        Assert.Equal("100:5.0:1:2:1 101:8.0:1:2:2", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || IDDRStore || ':' || IDSenderStore || ':' || SortNo AS x FROM PDOrderRow WHERE IDPDOrder=" & target & " ORDER BY SortNo"))
+        Assert.Equal("1>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel WHERE SessionID=0"))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock"))
     End Sub
 
@@ -101,9 +97,9 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
               "INSERT INTO SDOrderRow (ID, IDSDOrder, IDDoc, IDSDSupplyRow, Quantity, BaseQuantity, AltQuantity) VALUES (50, 99, 99, 7, 6, 6, 0)")
         Dim p = Create(h, "SDSupply", "SDOrder", Nothing, 3)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
-        Assert.Equal("4.0:40.0:7", Rows(h, "SELECT Quantity || ':' || Amount || ':' || IDSDSupplyRow AS x FROM SDOrderRow WHERE IDDoc=" & target))
+        Assert.Equal("4.0:40.0:7", h.Rows("SELECT Quantity || ':' || Amount || ':' || IDSDSupplyRow AS x FROM SDOrderRow WHERE IDDoc=" & target))
         Assert.Equal(3L, h.Scalar("SELECT IDSDSupply FROM L_SDOrder WHERE IDRef=" & target))
-        Assert.Equal("3>" & target, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+        Assert.Equal("3>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
     End Sub
 
     <Fact>
@@ -116,8 +112,8 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
         h.Sql("INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'SDOrder_CreatePDOrder', 0)")
         p = Create(h, "SDOrder", "PDOrder", Nothing, 1)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
-        Assert.Equal("11|Supplier Ltd", Rows(h, "SELECT IDPartner || '|' || PartnerName AS x FROM PDOrder WHERE ID=" & target))
-        Assert.Equal("100:5.0:11 101:8.0:11", Rows(h, "SELECT IDGRArticle || ':' || Quantity || ':' || IDGRCompany AS x FROM PDOrderRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
+        Assert.Equal("11|Supplier Ltd", h.Rows("SELECT IDPartner || '|' || PartnerName AS x FROM PDOrder WHERE ID=" & target))
+        Assert.Equal("100:5.0:11 101:8.0:11", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || IDGRCompany AS x FROM PDOrderRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
         Assert.Equal(11L, h.Scalar("SELECT PrevTargetID FROM GDocRel WHERE IDNextDoc=" & target))
     End Sub
 
@@ -162,10 +158,10 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Dim p = Create(h, "SDInvoice", "BDBookingO", cb, 5, 6)
         Dim first = CInt(ParamsValue(p, "TargetID", "1")), second = CInt(ParamsValue(p, "TargetID", "2"))
         Assert.Equal(5, CInt(ParamsValue(p, "ReturnID")))
-        Assert.Equal("5 6", Rows(h, "SELECT IDSourceDoc AS x FROM L_BDBookingO WHERE IDRef IN (" & first & "," & second & ") ORDER BY IDRef"))
-        Assert.Equal("120.0:7:1:2 30.0:8:1:2", Rows(h, "SELECT Amount || ':' || IDD_GRProject || ':' || IDD_Account || ':' || IDC_Account AS x FROM BDBookingORow WHERE IDBDBookingO=" & first & " ORDER BY IDD_GRProject"))
-        Assert.Equal("70.0", Rows(h, "SELECT Amount AS x FROM BDBookingORow WHERE IDBDBookingO=" & second))
-        Assert.Equal("2026-04-01 00:00:00|3|4", Rows(h, "SELECT DocDate || '|' || IDGRDocType || '|' || IDGRDocSeries AS x FROM BDBookingO WHERE ID=" & first))
+        Assert.Equal("5 6", h.Rows("SELECT IDSourceDoc AS x FROM L_BDBookingO WHERE IDRef IN (" & first & "," & second & ") ORDER BY IDRef"))
+        Assert.Equal("120.0:7:1:2 30.0:8:1:2", h.Rows("SELECT Amount || ':' || IDD_GRProject || ':' || IDD_Account || ':' || IDC_Account AS x FROM BDBookingORow WHERE IDBDBookingO=" & first & " ORDER BY IDD_GRProject"))
+        Assert.Equal("70.0", h.Rows("SELECT Amount AS x FROM BDBookingORow WHERE IDBDBookingO=" & second))
+        Assert.Equal("2026-04-01 00:00:00|3|4", h.Rows("SELECT DocDate || '|' || IDGRDocType || '|' || IDGRDocSeries AS x FROM BDBookingO WHERE ID=" & first))
     End Sub
 
     <Fact>
@@ -184,7 +180,7 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Assert.Equal(target, CInt(ParamsValue(p, "TargetID", "1")))
         Assert.Equal(250.0, h.Scalar("SELECT SUM(Amount) FROM BDBookingORow WHERE IDBDBookingO=" & target))
         Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM L_BDBookingO"))
-        Assert.Equal("5>" & target & ":1", Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel"))
+        Assert.Equal("5>" & target & ":1", h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel"))
     End Sub
 
     <Fact>
@@ -208,9 +204,9 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Dim p = Create(h, "SDOrder", "SDInvoice", cb, 1)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal(1, CInt(ParamsValue(p, "ReturnID")))
-        Assert.Equal("3|4|10|10|1|INV-77", Rows(h, "SELECT IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner || '|' || IDGRCompany || '|' || IDGRCurrency || '|' || SourceDocNo AS x FROM SDInvoice WHERE ID=" & target))
-        Assert.Equal("100:5.0:50.0:2:5 101:8.0:16.0:2:9", Rows(h, "SELECT IDGRArticle || ':' || Quantity || ':' || Amount || ':' || IDDRStore || ':' || SortNo AS x FROM SDInvoiceRow WHERE IDSDInvoice=" & target & " ORDER BY SortNo"))
-        Assert.Equal("1>" & target, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+        Assert.Equal("3|4|10|10|1|INV-77", h.Rows("SELECT IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner || '|' || IDGRCompany || '|' || IDGRCurrency || '|' || SourceDocNo AS x FROM SDInvoice WHERE ID=" & target))
+        Assert.Equal("100:5.0:50.0:2:5 101:8.0:16.0:2:9", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || Amount || ':' || IDDRStore || ':' || SortNo AS x FROM SDInvoiceRow WHERE IDSDInvoice=" & target & " ORDER BY SortNo"))
+        Assert.Equal("1>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
         ' The invoice's AfterUpdate ran on GDocument: it took the partner's reference number.
         Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM GDOCUMENT WHERE BookState='' AND ReferenceNo='ACME-REF' AND ID=" & target))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock"))
@@ -226,8 +222,8 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Assert.Equal("Mes_EndCreatingDoc" & vbCrLf & "Err_DocumentLocked", CStr(ParamsValue(p, "FailedMessage", "1")))
         Assert.Equal(2, ParamsCount(p, "TargetID"))
         Dim first = CInt(ParamsValue(p, "TargetID", "1")), second = CInt(ParamsValue(p, "TargetID", "2"))
-        Assert.Equal("1>" & first & " 7>" & second, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel ORDER BY IDPrevDoc"))
-        Assert.Equal("101:2.0", Rows(h, "SELECT IDGRArticle || ':' || Quantity AS x FROM SDInvoiceRow WHERE IDDoc=" & second))
+        Assert.Equal("1>" & first & " 7>" & second, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel ORDER BY IDPrevDoc"))
+        Assert.Equal("101:2.0", h.Rows("SELECT IDGRArticle || ':' || Quantity AS x FROM SDInvoiceRow WHERE IDDoc=" & second))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock WHERE UserID=1"))
     End Sub
 
@@ -246,11 +242,11 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.False(p.Exists("FailedMessage"))
         Assert.Equal("", CStr(ParamsValue(p, "BalanceErrors")))
-        Assert.Equal("3|4|10", Rows(h, "SELECT IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner AS x FROM SDConsignmD WHERE ID=" & target))
+        Assert.Equal("3|4|10", h.Rows("SELECT IDGRDocType || '|' || IDGRDocSeries || '|' || IDPartner AS x FROM SDConsignmD WHERE ID=" & target))
         ' Rows are renumbered from 1 and take the header's date.
-        Assert.Equal("100:5.0:2:1 101:8.0:2:2", Rows(h, "SELECT IDGRArticle || ':' || Quantity || ':' || IDSenderStore || ':' || SortNo AS x FROM DDStoreDRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
+        Assert.Equal("100:5.0:2:1 101:8.0:2:2", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || IDSenderStore || ':' || SortNo AS x FROM DDStoreDRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
         Assert.Equal(2L, h.Scalar("SELECT COUNT(*) FROM DDStoreDRow R JOIN GDOCUMENT D ON D.ID=R.IDDoc WHERE R.DocDate=D.DocDate AND D.ID=" & target))
-        Assert.Equal("1>" & target, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+        Assert.Equal("1>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
     End Sub
 
     <Fact>
@@ -279,8 +275,8 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Assert.EndsWith("Mes_MarkAsReserved", CStr(ParamsValue(p, "FailedMessage", "1")))
         Assert.Equal(30, CInt(ParamsValue(p, "TargetID", "1")))
         Assert.Equal("P", CStr(h.Scalar("SELECT DealState FROM GDOCUMENT WHERE ID=30")))
-        Assert.Equal("8.0|P", Rows(h, "SELECT Quantity || '|' || DealState AS x FROM DDStoreDRow WHERE IDDoc=30"))
-        Assert.Equal("5>30:1 30>31:1", Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel ORDER BY IDPrevDoc"))
+        Assert.Equal("8.0|P", h.Rows("SELECT Quantity || '|' || DealState AS x FROM DDStoreDRow WHERE IDDoc=30"))
+        Assert.Equal("5>30:1 30>31:1", h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel ORDER BY IDPrevDoc"))
     End Sub
 
     <Fact>
@@ -305,16 +301,10 @@ End Class
 
 ''' <summary>The host's creation dialog in a test: OK keeps each field's default, Values fill fields as the user would (the dialog's callback is told of each), questions get Answer.</summary>
 Public Class DialogCallback
-    Implements ISAFCallback
-    Public Answer As SAFMsgBoxResult = SAFMsgBoxResult.Yes
-    Public InputOK As Boolean = True
+    Inherits ScriptedCallback
     Public ReadOnly Values As New Dictionary(Of String, Object)
-    Public ReadOnly Messages As New List(Of String)
 
-    Public Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object Implements ISAFCallback.CallBack
-        Return True
-    End Function
-    Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+    Public Overrides Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean
         If Not InputOK Then Return False
         For Each name In CType(Params, SAFParams).Keys
             If CType(Params, SAFParams).Child(name, False).Exists("DefaultValue") Then ParamsValue(Params, name) = ParamsValue(Params, name, "DefaultValue")
@@ -323,13 +313,6 @@ Public Class DialogCallback
             ParamsValue(Params, kv.Key) = kv.Value
             CType(ParamsValue(Params, "Callback"), ISAFCallback).Notify(callerID, 0, kv.Key, Params)
         Next
-        Return True
-    End Function
-    Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
-        Messages.Add(Prompt)
-        Return Answer
-    End Function
-    Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
         Return True
     End Function
 End Class

@@ -29,10 +29,6 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
         Return p
     End Function
 
-    Private Shared Function Rows(ByVal h As TestHost, ByVal sql As String) As String
-        Return CStr(h.Scalar("SELECT IFNULL(group_concat(x, ' '), '') FROM (" & sql & ")"))
-    End Function
-
     <Theory>
     <InlineData("2026-05-04", "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
     <InlineData("2026-05-05", "2|0.5|40.0:8.0:20.0 60.0:12.0:60.0")>
@@ -42,8 +38,8 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
         Dim cb As New DialogCallback
         cb.Values("GRCurrency") = "USD"
         Dim p = Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb)
-        Assert.Equal(expected, Rows(h, "SELECT IDGRCurrency || '|' || ExchangeRate AS x FROM GDOCUMENT WHERE ID=5") & "|" &
-                     Rows(h, "SELECT Amount || ':' || TaxAmount || ':' || UnitPrice AS x FROM SDInvoiceRow ORDER BY ID"))
+        Assert.Equal(expected, h.Rows("SELECT IDGRCurrency || '|' || ExchangeRate AS x FROM GDOCUMENT WHERE ID=5") & "|" &
+                     h.Rows("SELECT Amount || ':' || TaxAmount || ':' || UnitPrice AS x FROM SDInvoiceRow ORDER BY ID"))
         Assert.Equal(5, CInt(ParamsValue(p, "TargetID", "1")))
         Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM SAFLog WHERE Description='Document currency changed: EUR -> USD'"))
         Assert.Empty(cb.Messages)
@@ -56,8 +52,8 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
         Dim h = NewHost()
         Dim cb As New DialogCallback With {.InputOK = False}
         Run(h, "ChangeCurrency", "ID/1", 5, "IsCreated", True, "BaseToRef", baseToRef, "CallBack", cb)
-        Assert.Equal(expected, Rows(h, "SELECT IDGRCurrency AS x FROM GDOCUMENT WHERE ID=5") & "|" &
-                     Rows(h, "SELECT Amount || ':' || TaxAmount || ':' || Price AS x FROM SDInvoiceRow WHERE ID=1"))
+        Assert.Equal(expected, h.Rows("SELECT IDGRCurrency AS x FROM GDOCUMENT WHERE ID=5") & "|" &
+                     h.Rows("SELECT Amount || ':' || TaxAmount || ':' || Price AS x FROM SDInvoiceRow WHERE ID=1"))
         Assert.Empty(cb.Messages)
     End Sub
 
@@ -72,7 +68,7 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
         cb.Values("GRCurrency") = "USD"
         Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb, "NoUI", setup = "NoUI")
         Assert.Equal({message}, cb.Messages)
-        Assert.Equal("1|20.0", Rows(h, "SELECT D.IDGRCurrency || '|' || R.Amount AS x FROM GDOCUMENT D, SDInvoiceRow R WHERE R.ID=1"))
+        Assert.Equal("1|20.0", h.Rows("SELECT D.IDGRCurrency || '|' || R.Amount AS x FROM GDOCUMENT D, SDInvoiceRow R WHERE R.ID=1"))
     End Sub
 
     <Fact>
@@ -92,7 +88,7 @@ UPDATE GRCompany SET IDGRCompanyPriceCat=4; UPDATE L_SDInvoice SET IDGRPriceList
         Run(h, "CalculatePrices", "ID/1", 5, "DocName", "SDInvoice", "DocRowName", "SDInvoiceRow")
         ' Row 1: 12 from list 7, in USD 12 / 0.8 = 15, cut 10 % for the partner's category: 13.5 x 2.
         ' Row 2: list 7 has no price on the date, list 8 after it gives 40: 50 x 1.
-        Assert.Equal("12.0:27.0 40.0:50.0", Rows(h, "SELECT UnitPrice || ':' || Amount AS x FROM SDInvoiceRow ORDER BY ID"))
+        Assert.Equal("12.0:27.0 40.0:50.0", h.Rows("SELECT UnitPrice || ':' || Amount AS x FROM SDInvoiceRow ORDER BY ID"))
     End Sub
 
     <Theory>
@@ -102,11 +98,8 @@ UPDATE GRCompany SET IDGRCompanyPriceCat=4; UPDATE L_SDInvoice SET IDGRPriceList
     Public Sub ApproximateRoundsTheTotalsToEachCurrencysSmallestUnit(ByVal amount As Double, ByVal tax As Double, ByVal difference As Double)
         Dim h = NewHost()
         h.Sql("INSERT INTO GDTAX (IDGDocument, Amount, TaxAmount, AmountBase, TaxAmountBase, AmountRef, TaxAmountRef) VALUES (5, " & SQLDouble(amount) & ", " & SQLDouble(tax) & ", " & SQLDouble(amount) & ", " & SQLDouble(tax) & ", 2500.4, 0)")
-        Dim doc = h.Server.NewObject("GDocument")
-        doc.Filter = "ID=5"
-        doc.Init()
-        Run(h, "Approximate", "DocObj", doc)
-        Assert.Equal(difference & "|" & difference & "|-0.4", Rows(h, "SELECT round(ApproxDifference, 2) || '|' || round(ApproxDifferenceBase, 2) || '|' || round(ApproxDifferenceRef, 2) AS x FROM GDOCUMENT WHERE ID=5"))
+        Run(h, "Approximate", "DocObj", h.Server.InitObject("GDocument", , "ID=5"))
+        Assert.Equal(difference & "|" & difference & "|-0.4", h.Rows("SELECT round(ApproxDifference, 2) || '|' || round(ApproxDifferenceBase, 2) || '|' || round(ApproxDifferenceRef, 2) AS x FROM GDOCUMENT WHERE ID=5"))
     End Sub
 
     <Fact>
@@ -115,13 +108,13 @@ UPDATE GRCompany SET IDGRCompanyPriceCat=4; UPDATE L_SDInvoice SET IDGRPriceList
         h.Sql("DELETE FROM SDInvoiceRow; INSERT INTO GDTAX (IDGDocument, Amount) VALUES (5, 60); INSERT INTO BBooking (IDDoc) VALUES (5)")
         Dim doc = h.Server.InitObject("SDInvoice", , "ID=5")
         doc.Execute("AfterUpdate", h.Params("ID/1", 5))
-        Assert.Equal("0.0|0|0", Rows(h, "SELECT TotalAmount || '|' || (SELECT COUNT(*) FROM GDTAX) || '|' || (SELECT COUNT(*) FROM BBooking) AS x FROM GDOCUMENT"))
+        Assert.Equal("0.0|0|0", h.Rows("SELECT TotalAmount || '|' || (SELECT COUNT(*) FROM GDTAX) || '|' || (SELECT COUNT(*) FROM BBooking) AS x FROM GDOCUMENT"))
 
         h.Sql("UPDATE GDOCUMENT SET TotalAmount=60; INSERT INTO GDTAX (IDGDocument, Amount) VALUES (5, 60);
 INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INSERT INTO SAFProcedure VALUES ('GDocument_AfterUpdate', 'SELECT $1')")
         Dim p = h.Params("ID/1", 5)
         doc.Execute("AfterUpdate", p)
-        Assert.Equal("60.0|1", Rows(h, "SELECT TotalAmount || '|' || (SELECT COUNT(*) FROM GDTAX) AS x FROM GDOCUMENT"))
+        Assert.Equal("60.0|1", h.Rows("SELECT TotalAmount || '|' || (SELECT COUNT(*) FROM GDTAX) AS x FROM GDOCUMENT"))
         Assert.Equal(5, CInt(ParamsValue(p, "ReturnID")))
     End Sub
 
@@ -130,8 +123,8 @@ INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INS
         Dim h = NewHost()
         h.Sql("UPDATE GDOCUMENT SET ReferenceNo=''; INSERT INTO SAFOption VALUES (1, 'GDocument', 'EnterDocument', 1)")
         h.Server.InitObject("SDInvoice", , "ID=5").Execute("AfterUpdate", h.Params("ID/1", 5))
-        Assert.Equal("P-10", Rows(h, "SELECT ReferenceNo AS x FROM GDOCUMENT"))
-        Assert.Contains("A.ID=5", Rows(h, "SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'"))
+        Assert.Equal("P-10", h.Rows("SELECT ReferenceNo AS x FROM GDOCUMENT"))
+        Assert.Contains("A.ID=5", h.Rows("SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'"))
     End Sub
 
     <Theory>
@@ -146,7 +139,7 @@ INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INS
         Dim cb As New DialogCallback
         Dim p = Run(h, command, "ID/1", 5, "ID/2", 6, "CallBack", cb)
         Assert.StartsWith(message, cb.Messages.Single())
-        Assert.Equal(query <> "", Rows(h, "SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'").Contains(query & ")"))
+        Assert.Equal(query <> "", h.Rows("SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'").Contains(query & ")"))
         Assert.Equal(message.StartsWith("Err_"), p.Exists("BookingError"))
     End Sub
 
@@ -155,7 +148,7 @@ INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INS
         Dim h = NewHost()
         Run(h, "EnterOneDoc", "ID/1", 5, "ID/2", 6)
         Run(h, "EnterDocuments", "Filter", "RefType = 'SDInvoice'")
-        Dim calls = Rows(h, "SELECT replace(Params, char(10), '|') AS x FROM SAFSPCall ORDER BY ID").Replace(vbCr, "")
+        Dim calls = h.Rows("SELECT replace(Params, char(10), '|') AS x FROM SAFSPCall ORDER BY ID").Replace(vbCr, "")
         Assert.Contains("SPParams|  1 = 5|", calls)
         Assert.Contains("WHERE A.ID=5)", calls)
         Assert.Contains("WHERE 1=1 AND A.REFTYPE = 'SDINVOICE')", calls)
@@ -172,9 +165,9 @@ INSERT INTO GDOCUMENT (ID, RefType, DocName, IsCertified) VALUES (6, 'SDInvoice'
 INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
         Dim p = Run(h, "UpdateDoc", "ID/1", 7, "ID/2", 8, "ID/3", 5, "ID/4", 6)
         ' Row 3 belongs to no document and row 4 hangs on row 2, whose CompletionType is empty.
-        Assert.Equal("1:24.0 2:1.0", Rows(h, "SELECT ID || ':' || BaseQuantity AS x FROM SDInvoiceRow ORDER BY ID"))
+        Assert.Equal("1:24.0 2:1.0", h.Rows("SELECT ID || ':' || BaseQuantity AS x FROM SDInvoiceRow ORDER BY ID"))
         Assert.Equal(0L, h.Scalar("SELECT SessionID FROM GDocRel"))
-        Assert.Equal("SDInvoice 5 Document updated", Rows(h, "SELECT SAFType || ' ' || RecID || ' ' || Description AS x FROM SAFLog"))
+        Assert.Equal("SDInvoice 5 Document updated", h.Rows("SELECT SAFType || ' ' || RecID || ' ' || Description AS x FROM SAFLog"))
         Assert.Equal(7, CInt(ParamsValue(p, "ReturnID")))
     End Sub
 
@@ -188,7 +181,7 @@ INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
         Dim cb As New DialogCallback With {.Answer = answer}
         Dim p = Run(h, "CheckUnBookedDoc", "BeginPeriod", #5/1/2026#, "EndPeriod", #5/31/2026#, "CallBack", cb)
         Assert.Equal(1, CInt(ParamsValue(p, "UnBookedCount")))
-        Assert.Equal(booked, Rows(h, "SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'").Contains("DEALDATE>="))
+        Assert.Equal(booked, h.Rows("SELECT Params AS x FROM SAFSPCall WHERE Name='GDocument_EnterDocuments'").Contains("DEALDATE>="))
         Assert.Equal(cancelled, p.Exists("CancelReport"))
     End Sub
 
@@ -197,9 +190,9 @@ INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
         Dim h = NewHost()
         Run(h, "CreateCreditDocument", "ID/1", 5)
         Dim credit = CInt(h.Scalar("SELECT MAX(ID) FROM GDOCUMENT"))
-        Assert.Equal("-60.0|" & Today.ToString("yyyy-MM-dd") & "|P-10", Rows(h, "SELECT TotalAmount || '|' || substr(DocDate, 1, 10) || '|' || ReferenceNo AS x FROM SDInvoice WHERE ID=" & credit))
-        Assert.Equal("-2.0:-20.0 -1.0:-30.0", Rows(h, "SELECT Quantity || ':' || Amount AS x FROM SDInvoiceRow WHERE IDSDInvoice=" & credit & " ORDER BY ID"))
-        Assert.Equal("5>" & credit, Rows(h, "SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+        Assert.Equal("-60.0|" & Today.ToString("yyyy-MM-dd") & "|P-10", h.Rows("SELECT TotalAmount || '|' || substr(DocDate, 1, 10) || '|' || ReferenceNo AS x FROM SDInvoice WHERE ID=" & credit))
+        Assert.Equal("-2.0:-20.0 -1.0:-30.0", h.Rows("SELECT Quantity || ':' || Amount AS x FROM SDInvoiceRow WHERE IDSDInvoice=" & credit & " ORDER BY ID"))
+        Assert.Equal("5>" & credit, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
     End Sub
 
     <Fact>
@@ -209,7 +202,7 @@ INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
         Dim p = Run(h, "CloneDocument", "ID/1", 5)
         Dim copy = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal(copy, CInt(ParamsValue(p, "ReturnID")))
-        Assert.Equal("60.0|SDInvoice|P-10", Rows(h, "SELECT TotalAmount || '|' || RefType || '|' || ReferenceNo AS x FROM SDInvoice WHERE ID=" & copy))
-        Assert.Equal("2.0:20.0: 1.0:30.0: 1.0:5.0:1", Rows(h, "SELECT R.Quantity || ':' || R.Amount || ':' || IFNULL(F.ID - (SELECT MIN(ID) FROM SDInvoiceRow WHERE IDDoc=" & copy & ") , '') AS x FROM SDInvoiceRow R LEFT JOIN SDInvoiceRow F ON F.ID=R.IDFirst WHERE R.IDDoc=" & copy & " ORDER BY R.ID"))
+        Assert.Equal("60.0|SDInvoice|P-10", h.Rows("SELECT TotalAmount || '|' || RefType || '|' || ReferenceNo AS x FROM SDInvoice WHERE ID=" & copy))
+        Assert.Equal("2.0:20.0: 1.0:30.0: 1.0:5.0:1", h.Rows("SELECT R.Quantity || ':' || R.Amount || ':' || IFNULL(F.ID - (SELECT MIN(ID) FROM SDInvoiceRow WHERE IDDoc=" & copy & ") , '') AS x FROM SDInvoiceRow R LEFT JOIN SDInvoiceRow F ON F.ID=R.IDFirst WHERE R.IDDoc=" & copy & " ORDER BY R.ID"))
     End Sub
 End Class

@@ -17,6 +17,11 @@ Public Class TestHost
         Return Server.Connect.Scalar(sql)
     End Function
 
+    ''' <summary>The column x of the query's rows, joined by spaces.</summary>
+    Public Function Rows(ByVal sql As String) As String
+        Return CStr(Scalar("SELECT IFNULL(group_concat(x, ' '), '') FROM (" & sql & ")"))
+    End Function
+
     Public Function Params(ParamArray pairs() As Object) As ISAFParams
         Dim p = Server.newISAFParams()
         For i As Integer = 0 To pairs.Length - 2 Step 2
@@ -37,7 +42,7 @@ Public Class ScriptedCallback
         Messages.Add(sCommand & " " & sMessage)
         Return True
     End Function
-    Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+    Public Overridable Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
         Return InputOK
     End Function
     Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
