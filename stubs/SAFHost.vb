@@ -201,8 +201,8 @@ Public Class SAFConnect
                 Dim safType = CStr(If(ParamsValue(params, "SAFType"), ""))
                 Dim lockType = CStr(If(ParamsValue(params, "LockType"), ""))
                 Dim ok = True
-                ' UnLock without IDs releases every lock the user took under that LockType.
-                If name.ToUpperInvariant() = "UNLOCK" AndAlso ParamsCount(params, "ID") = 0 Then Run("DELETE FROM SAFLock WHERE UserID = $u AND LockType = $l", mUserID, lockType)
+                ' UnLock without IDs releases every lock that the user (IDSAFUser, else this connection's) took under that LockType.
+                If name.ToUpperInvariant() = "UNLOCK" AndAlso ParamsCount(params, "ID") = 0 Then Run("DELETE FROM SAFLock WHERE UserID = $u AND LockType = $l", CInt(If(ParamsValue(params, "IDSAFUser"), mUserID)), lockType)
                 For Each idNode As SAFParams In ParamsObject(params, "ID")
                     Dim id = CInt(idNode.Value)
                     If name.ToUpperInvariant() = "UNLOCK" Then
@@ -216,8 +216,6 @@ Public Class SAFConnect
                         End If
                     End If
                 Next
-                ' UnLock with no ID but IDSAFUser releases every lock that user holds.
-                If name.ToUpperInvariant() = "UNLOCK" AndAlso ParamsCount(params, "ID") = 0 AndAlso ParamsValue(params, "IDSAFUser") IsNot Nothing Then Run("DELETE FROM SAFLock WHERE UserID = $u", CInt(ParamsValue(params, "IDSAFUser")))
                 Return ok
             Case "PARSESQL"
                 ' The SQL is already the database's dialect (SQL Server); ExecuteSQL adapts it when it runs.
