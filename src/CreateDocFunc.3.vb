@@ -343,6 +343,7 @@ Partial Public Class CreateDocFunc
 246:                        ISAFCallback.MsgBox(mSAFConnect.UserID, Server.Translate("Mes_NoRecreate_IsCertified", 2, 1), 48, "", "", 0)
 247:                        ErrorString = ""
 248:                        Err_ = True
+                        GoTo ErrHandler
 249:                    End If
 250:                End If
 
@@ -400,7 +401,7 @@ Partial Public Class CreateDocFunc
 
 297:                If QueryText <> "" Then
 298:                    mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE IDNextDoc IN (" & Mid(QueryText, 2) & ") AND SessionID=0", 1)
-299:                    mSAFConnect.ExecuteSQL("DELETE FROM BDBookingORow WHERE IDBDBookingO IN (" & Mid(QueryText, 2) & ")", 5)
+299:                    mSAFConnect.ExecuteSQL("DELETE FROM BDBookingORow WHERE IDBDBookingO=" & KeyCode, 5)
 300:                End If
 
                 'Insert the booking order rows, summing the rows of the source document

@@ -20,7 +20,7 @@ Partial Public Class GDDraft
 		Dim DocLocked As Boolean = False
 		' A non-empty value marks a known failure. It skips the generic message and the delete of
 		' TargetID, and it is shown in the final MsgBox. On the receipt path it is filled from
-		' stored-procedure parameter 13.
+		' stored-procedure parameter 3.
 		Dim sError As String = ""
 		Dim CallBack As ISAFCallback = Nothing
 		On Error GoTo err_
@@ -86,7 +86,7 @@ Partial Public Class GDDraft
 		' of each created document.
 		Dim Fields As String
 		Dim C As String
-		' Comma-separated IDs returned in stored-procedure parameter 14. Each non-empty entry
+		' Comma-separated IDs returned in stored-procedure parameter 4. Each non-empty entry
 		' becomes TargetID n, numbered from 1 by position.
 		Dim ListID As String
 		Dim IDs As String()
@@ -393,9 +393,9 @@ Partial Public Class GDDraft
 238:				AddSPParams(pDBParams, 3, 203, 2, Nothing, 0)
 239:				AddSPParams(pDBParams, 4, 203, 2, Nothing, 0)
 240:				mSAFConnect.Execute("ExecuteSP", pDBParams)
-241:				sError = ParamsValue(pDBParams, "SPParams", "13", "Value")
-242:				If IsDBNull(ParamsValue(pDBParams, "SPParams", "14", "Value")) = False Then
-243:					ListID = ParamsValue(pDBParams, "SPParams", "14", "Value")
+241:				sError = ParamsValue(pDBParams, "SPParams", "3", "Value")
+242:				If IsDBNull(ParamsValue(pDBParams, "SPParams", "4", "Value")) = False Then
+243:					ListID = ParamsValue(pDBParams, "SPParams", "4", "Value")
 244:				End If
 245:				If ListID <> "" Then
 246:					IDs = ListID.Split(","c)

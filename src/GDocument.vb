@@ -184,7 +184,7 @@ Partial Public Class GDocument
             If mReverseRate And CDbl(destCurrency) <> 0 Then
                 SAFServFunctions.ParamsValue(Params, "ConversionRate", "Value") = Format(SAFServFunctions.Round(1 / CDbl(destCurrency), 7), "0.0#########")
             Else
-                SAFServFunctions.ParamsValue(Params, "ConversionRate", "Value") = Format(destCurrency, "0.0#########")
+                SAFServFunctions.ParamsValue(Params, "ConversionRate", "Value") = Format(CDbl(destCurrency), "0.0#########")
             End If
             ' True is returned only for the GRCurrency notification. Every other message returns
             ' False.

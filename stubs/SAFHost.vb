@@ -222,23 +222,34 @@ Public Class SAFConnect
                 Return ParamsValue(params, "SQL")
             Case "EXECUTESP"
                 Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", CStr(ParamsValue(params, "Name")), CType(params, SAFParams).Dump())
-                ' A procedure written for the database (SAFProcedure: a SELECT taking the parameters as $1, $2, ...) runs; its result fills the output parameters.
-                Dim body = Scalar("SELECT Body FROM SAFProcedure WHERE Name = $n", CStr(ParamsValue(params, "Name")))
-                If body Is Nothing OrElse IsDBNull(body) Then Return True
-                Dim spParams = ParamsObject(params, "SPParams")
-                Using cmd = Db.CreateCommand()
-                    cmd.CommandText = SqlAdapter.ToSqlite(CStr(body))
-                    For Each key In CType(spParams, SAFParams).Keys
-                        If cmd.CommandText.Contains("$" & key) Then cmd.Parameters.AddWithValue("$" & key, ToDb(ParamsValue(spParams, key, "Value")))
-                    Next
-                    Dim result = cmd.ExecuteScalar()
-                    For Each key In CType(spParams, SAFParams).Keys
-                        If CInt(ParamsValue(spParams, key, "Direction")) = SAFDirectionEnum.SAFDirectionOutPut Then ParamsValue(spParams, key, "Value") = result
-                    Next
-                End Using
+                ' A procedure written for the database runs; the output parameters take its result row's columns in order.
+                Dim spParams = CType(ParamsObject(params, "SPParams"), SAFParams)
+                Dim row = RunProcedure(CStr(ParamsValue(params, "Name")), spParams.Keys.ToDictionary(Function(k) k, Function(k) ParamsValue(spParams, k, "Value")))
+                If row Is Nothing Then Return True
+                Dim column = 0
+                For Each key In spParams.Keys
+                    If CInt(ParamsValue(spParams, key, "Direction")) = SAFDirectionEnum.SAFDirectionOutPut AndAlso column < row.Length Then ParamsValue(spParams, key, "Value") = row(column) : column += 1
+                Next
                 Return True
         End Select
         Return Nothing
+    End Function
+
+    ''' <summary>Runs the procedure written under that name (SAFProcedure: one SELECT taking the arguments as $1, $2, ...); the first row of its result (Nothing values when it has none), or Nothing when no procedure is written.</summary>
+    Public Function RunProcedure(ByVal name As String, ByVal args As Dictionary(Of String, Object)) As Object()
+        Dim body = Scalar("SELECT Body FROM SAFProcedure WHERE Name = $n", name)
+        If body Is Nothing OrElse IsDBNull(body) Then Return Nothing
+        Using cmd = Db.CreateCommand()
+            cmd.CommandText = SqlAdapter.ToSqlite(CStr(body))
+            For Each kv In args
+                If cmd.CommandText.Contains("$" & kv.Key) Then cmd.Parameters.AddWithValue("$" & kv.Key, ToDb(kv.Value))
+            Next
+            Using r = cmd.ExecuteReader()
+                Dim row(r.FieldCount - 1) As Object
+                If r.Read() Then r.GetValues(row)
+                Return row
+            End Using
+        End Using
     End Function
 
     Public Function GetOption(ByVal userID As Integer, ByVal section As String, ByVal key As String, Optional ByVal defaultValue As Object = Nothing, Optional ByVal flag As Boolean = False) As Object Implements ISAFConnect.GetOption

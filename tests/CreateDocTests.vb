@@ -168,19 +168,26 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
     Public Sub CreateBookingOrderRefillsAnExistingOrderOnlyAfterYes()
         Dim h = BookingHost()
         Dim cb As New DialogCallback
-        cb.Values("C_Account") = "4000"
-        Dim target = CInt(ParamsValue(Create(h, "SDInvoice", "BDBookingO", cb, 5), "TargetID", "1"))
+        cb.Values("D_Account") = "1200" : cb.Values("C_Account") = "4000"
+        Dim first = Create(h, "SDInvoice", "BDBookingO", cb, 5, 6)
+        Dim target = CInt(ParamsValue(first, "TargetID", "1")), second = CInt(ParamsValue(first, "TargetID", "2"))
         h.Sql("UPDATE SDInvoiceRow SET Amount=200 WHERE ID=1")
         cb.Answer = SAFMsgBoxResult.No
         Create(h, "SDInvoice", "BDBookingO", cb, 5)
         Assert.Equal("Mes_ExistsBDBookingO", cb.Messages.Last())
-        Assert.Equal(150.0, h.Scalar("SELECT SUM(Amount) FROM BDBookingORow"))
+        Assert.Equal(220.0, h.Scalar("SELECT SUM(Amount) FROM BDBookingORow"))
         cb.Answer = SAFMsgBoxResult.Yes
-        Dim p = Create(h, "SDInvoice", "BDBookingO", cb, 5)
+        Dim p = Create(h, "SDInvoice", "BDBookingO", cb, 5, 6)
         Assert.Equal(target, CInt(ParamsValue(p, "TargetID", "1")))
+        ' Each re-filled order keeps its own newly summed rows.
+        Assert.Equal("250.0 70.0", h.Rows("SELECT SUM(Amount) AS x FROM BDBookingORow WHERE IDBDBookingO IN (" & target & "," & second & ") GROUP BY IDBDBookingO ORDER BY IDBDBookingO"))
+        Assert.Equal(2L, h.Scalar("SELECT COUNT(*) FROM L_BDBookingO"))
+        Assert.Equal("5>" & target & ":1 6>" & second & ":1", h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel ORDER BY IDPrevDoc"))
+        ' A certified order is not re-filled.
+        h.Sql("UPDATE GDOCUMENT SET IsCertified=1 WHERE ID=" & target & "; UPDATE SDInvoiceRow SET Amount=300 WHERE ID=1")
+        Create(h, "SDInvoice", "BDBookingO", cb, 5)
+        Assert.Equal("Mes_NoRecreate_IsCertified", cb.Messages.Last())
         Assert.Equal(250.0, h.Scalar("SELECT SUM(Amount) FROM BDBookingORow WHERE IDBDBookingO=" & target))
-        Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM L_BDBookingO"))
-        Assert.Equal("5>" & target & ":1", h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated AS x FROM GDocRel"))
     End Sub
 
     <Fact>

@@ -108,14 +108,23 @@ Public Class DraftTests
     <Fact>
     Public Sub CreateDocumentFromReceiptsCallsTheProcedure()
         Dim h = Drafts()
-        h.Sql("INSERT INTO SAFOption VALUES (0,'GDDPurchase','GRDocType',5), (0,'GDDPurchase','GRDocSeries',6), (1,'PDReceiptD.GDDPurchase','PromptDate','NET30'); INSERT INTO GRTERMPAYMENT (ID, Code) VALUES (8,'NET30')")
-        Dim p = Create(h, New ScriptedCallback(), "SourceDoc", "PDReceiptD", "TargetDoc", "GDDPurchase", "ID/1", 31, "ID/2", 32, "ODocDateValue", #5/4/2026#, "ODocDate", "DocDateValue", "IDGRTax", 3)
+        h.Sql("INSERT INTO SAFOption VALUES (0,'GDDPurchase','GRDocType',5), (0,'GDDPurchase','GRDocSeries',6), (1,'PDReceiptD.GDDPurchase','PromptDate','NET30'); INSERT INTO GRTERMPAYMENT (ID, Code) VALUES (8,'NET30');" &
+              "INSERT INTO SAFProcedure VALUES ('PDReceiptD_CreateGDDPurchase', 'SELECT 0, '''', ''40,41''')")
+        Dim args = New Object() {"SourceDoc", "PDReceiptD", "TargetDoc", "GDDPurchase", "ID/1", 31, "ID/2", 32, "ODocDateValue", #5/4/2026#, "ODocDate", "DocDateValue", "IDGRTax", 3}
+        Dim cb As New ScriptedCallback()
+        Dim p = Create(h, cb, args)
         Dim call1 = CStr(h.Scalar("SELECT Params FROM SAFSPCall WHERE Name='PDReceiptD_CreateGDDPurchase'"))
         Assert.Contains("IDs:31,32; SourceDocNo:CURRENT; ReferenceNo:FROMSOURCEDOC; ExchangeRate:FROMSOURCEDOC; ODocDate:; DocDate:2026-05-04 00:00:00; TermPayment:8;", call1)
         Assert.Contains("IDGRTax:3", call1)
         Assert.Equal(2L, h.Scalar("SELECT COUNT(*) FROM GDOCUMENT"))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpDraftDoc%'"))
-        Assert.Null(ParamsValue(p, "TargetID", "1"))
+        Assert.Equal("40|41", CStr(ParamsValue(p, "TargetID", "1")) & "|" & CStr(ParamsValue(p, "TargetID", "2")))
+        Assert.Empty(cb.Messages)
+        ' The procedure's error text is shown, and no document is handed back.
+        h.Sql("UPDATE SAFProcedure SET Body='SELECT 0, ''Err_NoReceipt'', NULL'")
+        p = Create(h, cb, args)
+        Assert.Equal({"Err_NoReceipt"}, cb.Messages.ToArray())
+        Assert.False(p.Exists("TargetID"))
     End Sub
 
     <Fact>

@@ -30,11 +30,13 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
     End Function
 
     <Theory>
-    <InlineData("2026-05-04", "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
-    <InlineData("2026-05-05", "2|0.5|40.0:8.0:20.0 60.0:12.0:60.0")>
-    Public Sub ChangeCurrencyRewritesTheDocumentAtTheRateTheDialogShowsForItsDate(ByVal docDate As String, ByVal expected As String)
+    <InlineData("2026-05-04", 1, "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
+    <InlineData("2026-05-05", 1, "2|0.5|40.0:8.0:20.0 60.0:12.0:60.0")>
+    <InlineData("2026-05-04", 3, "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
+    Public Sub ChangeCurrencyRewritesTheDocumentAtTheRateTheDialogShowsForItsDate(ByVal docDate As String, ByVal baseCurrency As Integer, ByVal expected As String)
         Dim h = NewHost()
-        h.Sql("UPDATE GDOCUMENT SET DocDate='" & docDate & " 00:00:00'; INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
+        ' A base currency other than EUR shows the rate as it is, not inverted.
+        h.Sql("UPDATE GDOCUMENT SET DocDate='" & docDate & " 00:00:00'; INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4); UPDATE SAFOption SET Value=" & baseCurrency & " WHERE Key='BaseCurrency'")
         Dim cb As New DialogCallback
         cb.Values("GRCurrency") = "USD"
         Dim p = Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb)
