@@ -116,7 +116,7 @@ Module Program
         For Each p In pairs
             Dim path = p(0).Split("/"c)
             Dim values = p(1).Split(","c)
-            If values.Length > 1 Then
+            If values.Length > 1 AndAlso p(0) = "ID" Then
                 For i As Integer = 0 To values.Length - 1
                     ParamsValue(params, path.Cast(Of Object)().Concat(New Object() {CStr(i + 1)}).ToArray()) = Value(values(i))
                 Next

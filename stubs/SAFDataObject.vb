@@ -156,19 +156,7 @@ Public Class SAFDataObject
         mRows = New List(Of Dictionary(Of String, Object))
         Using cmd = mConnect.Command(EffectiveQuery(), New Object() {})
             Using r = cmd.ExecuteReader()
-                ' A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields.
-                If mFields.List.Count = 0 Then
-                    For i As Integer = 0 To r.FieldCount - 1
-                        Dim n = r.GetName(i).Split(":"c)(0)
-                        If mFields(n) Is Nothing AndAlso r.GetDataTypeName(i) <> "" AndAlso r.GetDataTypeName(i) <> "BLOB" Then mFields.Add(New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))})
-                    Next
-                    ' A document of another module also has GDocument's link fields (GRDocSeries, GRCurrency, ...).
-                    If LinkedTable() <> "" Then
-                        For Each f As SAFField In mConnect.Parent.NewObject("GDocument").Fields
-                            If f.IsLink AndAlso mFields(f.Name) Is Nothing Then mFields.Add(f)
-                        Next
-                    End If
-                End If
+                If mFields.List.Count = 0 Then DeclareColumns(r)
                 While r.Read()
                     Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                     For i As Integer = 0 To r.FieldCount - 1
@@ -185,6 +173,40 @@ Public Class SAFDataObject
         mAdding = False
         Return True
     End Function
+
+    ''' <summary>Another module's object knows its table's columns as fields when it is made (NewObject).</summary>
+    Public Sub DeclareColumns()
+        If mName = "" OrElse mFields.List.Count > 0 Then Return
+        If CLng(mConnect.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE type IN ('table', 'view') AND name = $n COLLATE NOCASE", mName)) = 0 AndAlso LinkedTable() = "" Then Return
+        Using cmd = mConnect.Command(EffectiveQuery() & " LIMIT 0", New Object() {})
+            Using r = cmd.ExecuteReader()
+                DeclareColumns(r)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields: ID the key, the SYS_ columns system, the rest updatable.</summary>
+    Private Sub DeclareColumns(ByVal r As Microsoft.Data.Sqlite.SqliteDataReader)
+        Dim own = If(LinkedTable() <> "", ColumnsOf(LinkedTable()), Nothing)
+        For i As Integer = 0 To r.FieldCount - 1
+            Dim n = r.GetName(i).Split(":"c)(0)
+            If mFields(n) Is Nothing AndAlso r.GetDataTypeName(i) <> "" AndAlso r.GetDataTypeName(i) <> "BLOB" Then
+                Dim f As New SAFField With {.Name = n, .FType = ColumnFType(r.GetDataTypeName(i))}
+                f.Attributes(ISAFFieldAttributeEnum.Key) = String.Equals(n, "ID", StringComparison.OrdinalIgnoreCase)
+                f.Attributes(ISAFFieldAttributeEnum.System) = n.StartsWith("SYS_", StringComparison.OrdinalIgnoreCase)
+                f.Attributes(ISAFFieldAttributeEnum.Updatable) = Not f.Attributes(ISAFFieldAttributeEnum.Key) AndAlso Not f.Attributes(ISAFFieldAttributeEnum.System)
+                ' A document's GDOCUMENT columns are read through the join (the SQL buffer), not from its own table.
+                f.Attributes(ISAFFieldAttributeEnum.SAFFieldIsSQLBuffer) = own IsNot Nothing AndAlso Not own.Contains(n, StringComparer.OrdinalIgnoreCase)
+                mFields.Add(f)
+            End If
+        Next
+        ' A document of another module also has GDocument's link fields (GRDocSeries, GRCurrency, ...).
+        If LinkedTable() <> "" Then
+            For Each f As SAFField In mConnect.Parent.NewObject("GDocument").Fields
+                If f.IsLink AndAlso mFields(f.Name) Is Nothing Then mFields.Add(f)
+            Next
+        End If
+    End Sub
 
     Private Shared ReadOnly DateText As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$")
 
@@ -406,15 +428,18 @@ Public Class SAFDataObject
             ParamsValue(params, "Where") = ""
             Return Regex.Replace(q.Substring(m.Length), "'[^']*'|\b\w+\b", Function(w) If(mFields(w.Value) IsNot Nothing, tableAlias & "." & w.Value, w.Value))
         End If
+        ' A command of another module's object is that module's work: a procedure written for it (SAFProcedure "<Object>.<Command>", the IDs as $1, $2, ...) answers it.
+        Dim ids = CType(ParamsObject(params, "ID"), SAFParams)
+        Dim answer = If(mName = "", Nothing, mConnect.RunProcedure(mName & "." & name, ids.Keys.ToDictionary(Function(k) k, Function(k) ids.Child(k, False).Value)))
         ' A document of another module is a GDocument: GDocument's commands run standing on this record.
-        If LinkedTable() <> "" Then
+        If LinkedTable() <> "" AndAlso answer Is Nothing Then
             If params Is Nothing Then params = mConnect.Parent.newISAFParams()
             If ParamsValue(params, "DocObj") Is Nothing Then ParamsValue(params, "DocObj") = Me
             Return mConnect.Parent.NewObject("GDocument").Execute(name, params, pID)
         End If
-        ' A command of another module's object is that module's work: the call is recorded like a stored procedure's.
+        ' The call is recorded like a stored procedure's.
         If mName <> "" Then mConnect.Run("INSERT INTO SAFSPCall (Name, Params) VALUES ($n, $p)", mName & "." & name, If(params Is Nothing, "", CType(params, SAFParams).Dump()))
-        Return Nothing
+        Return If(answer Is Nothing, Nothing, answer(0))
     End Function
 
     ''' <summary>Creates the table from the declared fields (link fields are not columns) or adds the missing columns; an own table with a join query also gets the view.</summary>
@@ -463,7 +488,7 @@ Public Class SAFDataObject
             Case 1, 3, 4 : Return "INTEGER DEFAULT 0"
             Case 5, 6, 20, 21, 22 : Return "REAL DEFAULT 0"
             Case 8 : Return "DATETIME DEFAULT '1899-12-30 00:00:00'"
-            Case Else : Return "TEXT"
+            Case Else : Return "TEXT DEFAULT ''"
         End Select
     End Function
 

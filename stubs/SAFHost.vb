@@ -64,6 +64,7 @@ Public Class SAFServer
             obj = New SAFDataObject(objectName)
         End If
         obj.SAFConnect = Connect
+        If TypeOf obj Is SAFDataObject Then CType(obj, SAFDataObject).DeclareColumns()
         Return obj
     End Function
 

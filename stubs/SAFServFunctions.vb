@@ -75,11 +75,18 @@ Namespace Mellaria.SAF.ServFunctions
             End Try
         End Function
 
+        ' Store documents keep their rows in DDStoreDRow keyed by IDGDocument, a DDOrder in PDOrderRow keyed by IDPDOrder.
+        Private ReadOnly StoreDocs As String() = {"SDConsignmD", "PDReceiptD", "DDMovement", "DDProduction", "DDCostInvD"}
+
         Public Function GetRowName(ByVal docName As String) As String
+            If StoreDocs.Contains(docName, StringComparer.OrdinalIgnoreCase) Then Return "DDStoreDRow"
+            If String.Equals(docName, "DDOrder", StringComparison.OrdinalIgnoreCase) Then Return "PDOrderRow"
             Return docName & "Row"
         End Function
 
         Public Function GetIDFieldName(ByVal docName As String) As String
+            If StoreDocs.Contains(docName, StringComparer.OrdinalIgnoreCase) Then Return "IDGDocument"
+            If String.Equals(docName, "DDOrder", StringComparison.OrdinalIgnoreCase) Then Return "IDPDOrder"
             Return "ID" & docName
         End Function
 

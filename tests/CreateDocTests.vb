@@ -245,6 +245,7 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
     <Fact>
     Public Sub CreateStoreDocumentBuildsConsignmentWhenStockSuffices()
         Dim h = StoreHost(8)
+        h.Sql("UPDATE GRCompany SET ReferenceNoS='ACME-REF' WHERE ID=10")
         Dim p = Create(h, "SDOrder", "SDConsignmD", Nothing, 1)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.False(p.Exists("FailedMessage"))
@@ -254,6 +255,8 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Assert.Equal("100:5.0:2:1 101:8.0:2:2", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || IDSenderStore || ':' || SortNo AS x FROM DDStoreDRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
         Assert.Equal(2L, h.Scalar("SELECT COUNT(*) FROM DDStoreDRow R JOIN GDOCUMENT D ON D.ID=R.IDDoc WHERE R.DocDate=D.DocDate AND D.ID=" & target))
         Assert.Equal("1>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+        ' GDocument's AfterUpdate found the rows in DDStoreDRow: the partner's reference number, no booking error.
+        Assert.Equal("|ACME-REF", h.Rows("SELECT BookState || '|' || ReferenceNo AS x FROM GDOCUMENT WHERE ID=" & target))
     End Sub
 
     <Fact>

@@ -169,7 +169,7 @@ Public Class DraftTests
         h.Sql("DELETE FROM SAFOption WHERE Key='BaseCurrency'")
         back.Field("Description") = "changed"
         Assert.False(back.Update())
-        Assert.Equal(DBNull.Value, h.Scalar("SELECT Description FROM GDOCUMENT WHERE ID=" & id))
+        Assert.Equal(CObj(""), h.Scalar("SELECT Description FROM GDOCUMENT WHERE ID=" & id))
     End Sub
 
     <Fact>
@@ -180,7 +180,7 @@ Public Class DraftTests
         d.Field("Description") = "changed"
         Assert.False(d.Update())
         Assert.Equal("Err_ChangeCertifiedDoc", CStr(d.Attributes(CType(37, ISAFObjectAttributeEnum))))
-        Assert.Equal(DBNull.Value, h.Scalar("SELECT Description FROM GDOCUMENT WHERE ID=10"))
+        Assert.Equal(CObj(""), h.Scalar("SELECT Description FROM GDOCUMENT WHERE ID=10"))
         d = h.Server.NewObject("GDDraft")
         d.Init()
         d.AddNew()

@@ -30,18 +30,21 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
     End Function
 
     <Theory>
-    <InlineData("2026-05-04", 1, "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
-    <InlineData("2026-05-05", 1, "2|0.5|40.0:8.0:20.0 60.0:12.0:60.0")>
-    <InlineData("2026-05-04", 3, "2|0.8|25.0:5.0:12.5 37.5:7.5:37.5")>
+    <InlineData("2026-05-04", 1, "2|0.8|25.0:5.0:12.5:5.0 37.5:7.5:37.5:5.0")>
+    <InlineData("2026-05-05", 1, "2|0.5|40.0:8.0:20.0:8.0 60.0:12.0:60.0:8.0")>
+    <InlineData("2026-05-04", 3, "2|0.8|25.0:5.0:12.5:5.0 37.5:7.5:37.5:5.0")>
     Public Sub ChangeCurrencyRewritesTheDocumentAtTheRateTheDialogShowsForItsDate(ByVal docDate As String, ByVal baseCurrency As Integer, ByVal expected As String)
         Dim h = NewHost()
         ' A base currency other than EUR shows the rate as it is, not inverted.
-        h.Sql("UPDATE GDOCUMENT SET DocDate='" & docDate & " 00:00:00'; INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4); UPDATE SAFOption SET Value=" & baseCurrency & " WHERE Key='BaseCurrency'")
+        h.Sql("UPDATE GDOCUMENT SET DocDate='" & docDate & " 00:00:00'; INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4); UPDATE SAFOption SET Value=" & baseCurrency & " WHERE Key='BaseCurrency';" &
+              "ALTER TABLE SDInvoiceRow ADD COLUMN Discount REAL; UPDATE SDInvoiceRow SET Discount=4")
         Dim cb As New DialogCallback
         cb.Values("GRCurrency") = "USD"
-        Dim p = Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb)
+        ' The row's user field is converted with the amounts; its key is not.
+        Dim p = Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb, "UserFields", "Discount,ID")
         Assert.Equal(expected, h.Rows("SELECT IDGRCurrency || '|' || ExchangeRate AS x FROM GDOCUMENT WHERE ID=5") & "|" &
-                     h.Rows("SELECT Amount || ':' || TaxAmount || ':' || UnitPrice AS x FROM SDInvoiceRow ORDER BY ID"))
+                     h.Rows("SELECT Amount || ':' || TaxAmount || ':' || UnitPrice || ':' || Discount AS x FROM SDInvoiceRow ORDER BY ID"))
+        Assert.Equal("1 2", h.Rows("SELECT ID AS x FROM SDInvoiceRow ORDER BY ID"))
         Assert.Equal(5, CInt(ParamsValue(p, "TargetID", "1")))
         Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM SAFLog WHERE Description='Document currency changed: EUR -> USD'"))
         Assert.Empty(cb.Messages)
@@ -149,11 +152,12 @@ INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INS
     Public Sub EnterDocumentsTakesOneDocumentOrTheHostsFilter()
         Dim h = NewHost()
         Run(h, "EnterOneDoc", "ID/1", 5, "ID/2", 6)
-        Run(h, "EnterDocuments", "Filter", "RefType = 'SDInvoice'")
+        Run(h, "EnterDocuments", "Filter", "RefType = 'SDInvoice' AND IDGRPriceList = 3")
         Dim calls = h.Rows("SELECT replace(Params, char(10), '|') AS x FROM SAFSPCall ORDER BY ID").Replace(vbCr, "")
         Assert.Contains("SPParams|  1 = 5|", calls)
         Assert.Contains("WHERE A.ID=5)", calls)
-        Assert.Contains("WHERE 1=1 AND A.REFTYPE = 'SDINVOICE')", calls)
+        ' The invoice's own field is read from its L_ table, GDocument's from GDocument.
+        Assert.Contains("L_SDINVOICE L_D WHERE 1=1 AND A.ID=L_D.IDRef AND A.REFTYPE = 'SDINVOICE' AND L_D.IDGRPriceList = 3)", calls)
     End Sub
 
     <Fact>

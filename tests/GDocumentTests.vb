@@ -75,25 +75,12 @@ Public Class GDocumentTests
         Assert.Equal("F", Col(h, "DocState", 8))
     End Sub
 
-    ''' <summary>Stands in for the sales module's invoice in one test: its GetBalance says an invoice with TotalAmount 0 is settled.</summary>
-    <ProgId("SDInvoice_NET.SDInvoice")>
-    Public Class SettledInvoice
-        Inherits SAFDataObject
-        Implements ISAFObject
-        Public Sub New()
-            MyBase.New("SDInvoice")
-        End Sub
-        Public Function Run(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
-            If name <> "GetBalance" Then Return MyBase.Execute(name, params, pID)
-            Return CDbl(SAFConnect.Parent.InitObject("SELECT TotalAmount FROM GDocument WHERE ID=" & CStr(ParamsValue(params, "ID", "1"))).Field("TotalAmount")) = 0
-        End Function
-    End Class
-
     <Fact>
     Public Sub SetStateOfAVoucherFinishesTheSettledSourceInvoices()
         Dim h As New TestHost()
-        SAFServer.Register(GetType(SettledInvoice).Assembly)
-        h.Sql("CREATE TABLE L_VDVoucher (IDRef INTEGER PRIMARY KEY, IsOutgo INTEGER, StateReferenceNo TEXT);" &
+        ' The sales module's GetBalance says an invoice with TotalAmount 0 is settled.
+        h.Sql("INSERT INTO SAFProcedure VALUES ('SDInvoice.GetBalance', 'SELECT TotalAmount = 0 FROM GDocument WHERE ID = $1');" &
+              "CREATE TABLE L_VDVoucher (IDRef INTEGER PRIMARY KEY, IsOutgo INTEGER, StateReferenceNo TEXT);" &
               "CREATE VIEW VDVoucher AS SELECT * FROM L_VDVoucher INNER JOIN GDocument ON L_VDVoucher.IDRef = GDocument.ID;" &
               "CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDVDVoucher INTEGER, IDSourceDoc INTEGER);" &
               "INSERT INTO L_VDVoucher VALUES (10, 0, ''); INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc) VALUES (10, 11), (10, 12), (10, 13), (10, 10)")
@@ -269,16 +256,21 @@ Public Class GDocumentTests
         AddDoc(h, 7, "PDInvoice", "DocNo=2")
         AddDoc(h, 8, "SDInvoice", "DocNo=3, BookState='BE'")
         AddDoc(h, 9, "SDInvoice", "DocNo=4, DealState='P'")
+        ' A document made through AddNew starts with its text fields empty, so it is certified too.
+        Dim d = h.Server.NewObject("GDocument")
+        d.Filter = "0=1" : d.Init() : d.AddNew()
+        d.Field("RefType") = "SDInvoice" : d.Field("DocNo") = 6 : d.Field("DocDate") = #3/14/2025#
+        Assert.True(d.Update())
         Dim cb As New ScriptedCallback With {.Answer = SAFMsgBoxResult.Cancel}
         Dim g = h.Server.NewObject("GDocument")
         g.Execute("CertifyDoc", h.Params("ID/1", 5, "CallBack", cb))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM GDocument WHERE IsCertified=1"))
         cb.Answer = SAFMsgBoxResult.OK
-        Dim p = h.Params("ID/1", 5, "ID/2", 6, "ID/3", 7, "ID/4", 8, "ID/5", 9, "CallBack", cb)
+        Dim p = h.Params("ID/1", 5, "ID/2", 6, "ID/3", 7, "ID/4", 8, "ID/5", 9, "ID/6", d.Field("ID"), "CallBack", cb)
         g.Execute("CertifyDoc", p)
-        Assert.Equal("5", Str(h.Scalar("SELECT group_concat(ID) FROM GDocument WHERE IsCertified=1")))
+        Assert.Equal("5," & CStr(d.Field("ID")), Str(h.Scalar("SELECT group_concat(ID) FROM GDocument WHERE IsCertified=1")))
         Assert.Equal("PDInvoiceErr_CanNotCertify", cb.Messages.Last())
-        Assert.Equal("SDInvoice|5|Document certified|S1|1", Str(h.Scalar("SELECT group_concat(SAFType || '|' || RecID || '|' || Description || '|' || Name || '|' || IDSAFUser) FROM SAFLog")))
+        Assert.Equal("SDInvoice|5|Document certified|S1|1", Str(h.Scalar("SELECT group_concat(SAFType || '|' || RecID || '|' || Description || '|' || Name || '|' || IDSAFUser) FROM SAFLog WHERE RecID=5")))
         Assert.Equal(5, ParamsValue(p, "ReturnID"))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpDIDs%'"))
     End Sub
