@@ -187,7 +187,8 @@ Public Class SAFDataObject
 
     ''' <summary>A plain object (no declared fields: another module's object, a recordset) has the columns it reads as its fields: ID the key, the SYS_ columns system, the rest updatable.</summary>
     Private Sub DeclareColumns(ByVal r As Microsoft.Data.Sqlite.SqliteDataReader)
-        Dim own = If(LinkedTable() <> "", ColumnsOf(LinkedTable()), Nothing)
+        Dim linked = LinkedTable()
+        Dim own = If(linked <> "", ColumnsOf(linked), Nothing)
         For i As Integer = 0 To r.FieldCount - 1
             Dim n = r.GetName(i).Split(":"c)(0)
             If mFields(n) Is Nothing AndAlso r.GetDataTypeName(i) <> "" AndAlso r.GetDataTypeName(i) <> "BLOB" Then
@@ -201,7 +202,7 @@ Public Class SAFDataObject
             End If
         Next
         ' A document of another module also has GDocument's link fields (GRDocSeries, GRCurrency, ...).
-        If LinkedTable() <> "" Then
+        If linked <> "" Then
             For Each f As SAFField In mConnect.Parent.NewObject("GDocument").Fields
                 If f.IsLink AndAlso mFields(f.Name) Is Nothing Then mFields.Add(f)
             Next

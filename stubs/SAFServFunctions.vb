@@ -84,10 +84,10 @@ Namespace Mellaria.SAF.ServFunctions
             Return docName & "Row"
         End Function
 
+        ''' <summary>The row table's key to its document: IDGDocument in DDStoreDRow, else ID and the row table's document (IDPDOrder for PDOrderRow).</summary>
         Public Function GetIDFieldName(ByVal docName As String) As String
-            If StoreDocs.Contains(docName, StringComparer.OrdinalIgnoreCase) Then Return "IDGDocument"
-            If String.Equals(docName, "DDOrder", StringComparison.OrdinalIgnoreCase) Then Return "IDPDOrder"
-            Return "ID" & docName
+            Dim rowName = GetRowName(docName)
+            Return If(rowName = "DDStoreDRow", "IDGDocument", "ID" & rowName.Substring(0, rowName.Length - 3))
         End Function
 
         Public Function GetSysName(ByVal docName As String) As String
