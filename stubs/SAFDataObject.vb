@@ -117,6 +117,11 @@ Public Class SAFDataObject
         Return ""
     End Function
 
+    ''' <summary>A linked document's record: its L_ table joined to GDOCUMENT.</summary>
+    Private Function LinkedQuery() As String
+        Return "SELECT * FROM L_" & mName & " INNER JOIN GDOCUMENT ON L_" & mName & ".IDREF = GDOCUMENT.ID"
+    End Function
+
     Private Function IsTable(ByVal name As String) As Boolean
         Return CLng(mConnect.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE type = 'table' AND name = $n COLLATE NOCASE", name)) > 0
     End Function
@@ -125,7 +130,7 @@ Public Class SAFDataObject
     Private Function JoinParts() As String()
         Dim q As String = Nothing
         If mAttributes.ContainsKey(JoinAttr) Then q = CStr(mAttributes(JoinAttr))
-        If q Is Nothing AndAlso LinkedTable() <> "" Then q = "SELECT * FROM L_" & mName & " INNER JOIN GDOCUMENT ON L_" & mName & ".IDREF = GDOCUMENT.ID"
+        If q Is Nothing AndAlso LinkedTable() <> "" Then q = LinkedQuery()
         If q Is Nothing Then Return Nothing
         Dim m = Regex.Match(q, "JOIN\s+(\w+)\s+ON\s+\w+\.(\w+)\s*=\s*\w+\.(\w+)", RegexOptions.IgnoreCase)
         Return New String() {m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value}
@@ -145,7 +150,7 @@ Public Class SAFDataObject
 
     Private Function EffectiveQuery() As String
         Dim q = Query
-        If mName <> "" AndAlso LinkedTable() <> "" Then q = "SELECT * FROM L_" & mName & " INNER JOIN GDOCUMENT ON L_" & mName & ".IDREF = GDOCUMENT.ID"
+        If mName <> "" AndAlso LinkedTable() <> "" Then q = LinkedQuery()
         Dim sql = "SELECT * FROM (" & SqlAdapter.ToSqlite(q) & ") AS q"
         If Filter <> "" Then sql &= " WHERE " & SqlAdapter.ToSqlite(Filter)
         If Order <> "" Then sql &= " ORDER BY " & Order
@@ -177,7 +182,7 @@ Public Class SAFDataObject
     ''' <summary>Another module's object knows its table's columns as fields when it is made (NewObject).</summary>
     Public Sub DeclareColumns()
         If mName = "" OrElse mFields.List.Count > 0 Then Return
-        If CLng(mConnect.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE type IN ('table', 'view') AND name = $n COLLATE NOCASE", mName)) = 0 AndAlso LinkedTable() = "" Then Return
+        If ColumnsOf(mName).Count = 0 AndAlso LinkedTable() = "" Then Return
         Using cmd = mConnect.Command(EffectiveQuery() & " LIMIT 0", New Object() {})
             Using r = cmd.ExecuteReader()
                 DeclareColumns(r)
@@ -431,7 +436,7 @@ Public Class SAFDataObject
         End If
         ' A command of another module's object is that module's work: a procedure written for it (SAFProcedure "<Object>.<Command>", the IDs as $1, $2, ...) answers it.
         Dim ids = CType(ParamsObject(params, "ID"), SAFParams)
-        Dim answer = If(mName = "", Nothing, mConnect.RunProcedure(mName & "." & name, ids.Keys.ToDictionary(Function(k) k, Function(k) ids.Child(k, False).Value)))
+        Dim answer = If(mName = "", Nothing, mConnect.RunProcedure(mName & "." & name, ids.Keys.ToDictionary(Function(k) k, Function(k) ParamsValue(ids, k))))
         ' A document of another module is a GDocument: GDocument's commands run standing on this record.
         If LinkedTable() <> "" AndAlso answer Is Nothing Then
             If params Is Nothing Then params = mConnect.Parent.newISAFParams()

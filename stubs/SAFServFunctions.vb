@@ -96,7 +96,7 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>The employee of the connected user (SAFUser.IDEREmployee), 0 when none.</summary>
         Public Function GetEmployeeID(ByVal connect As ISAFConnect) As Integer
-            Dim rs = connect.Parent.InitObject("SAFUser", "", "ID=" & connect.UserID.ToString(CultureInfo.InvariantCulture))
+            Dim rs = CType(connect, SAFConnect).User("")
             If rs.EOF OrElse IsDBNull(rs.Field("IDEREmployee")) Then Return 0
             Return CInt(rs.Field("IDEREmployee"))
         End Function
