@@ -471,13 +471,14 @@ Partial Public Class GDDraft
 303:			AddFieldsList = Split(AddFields, ",")
 304:			For ID = 0 To UBound(AddFieldsList)
 305:				AddName = Trim(AddFieldsList(ID))
-306:				If IsReference(rs.Fields(AddName)) And IsReference(rsDocument.Fields(AddName)) Then
+306:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 307:					Fields = Fields & ", D." & AddName
 308:				Else
 					'User defined row column - Not valid in this case - Posible values aretaken form parent object
 					' D. - parent object
 					' R. - detail object
+					AddFieldsList(ID) = ""
 309:				End If
 310:			Next
 311:			rs = Nothing
@@ -491,7 +492,7 @@ Partial Public Class GDDraft
 318:			AddFieldList = Split(AddFields, ",")
 319:			For ID = 0 To UBound(AddFieldList)
 320:				AddName = Trim(AddFieldList(ID))
-321:				If IsReference(rs.Fields(AddName)) And IsReference(rsDocument.Fields(AddName)) Then
+321:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 322:					AddValues = AddValues & ", R." & AddName
 323:				Else
@@ -531,12 +532,14 @@ Partial Public Class GDDraft
 338:			CallBack.Notify(1001, enuSAFNotifies.txnProgress)
 339:		End If
 
-		' Set once before the loop, not per source row.
 		Lng = ""
 340:		rsDetailF = oPS.InitObject(DFName, , "0=1", , SAFRecordSetType.rstDynamic)
 341:		Do While Not rs.EOF
 
 342:			If CBool(mSAFConnect.GetUserOption(UserID, DFName, "AskDocDisabled", 0, False)) Or CBool(mSAFConnect.GetUserOption(UserID, DFName, "AskDoc", 0, False)) Then
+				' Each source row finds its own accounting year and date range.
+				State = Nothing
+				Lng = ""
 343:				rsDB = mSAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin")
 344:				Do While rsDB.EOF = False
 345:					ADate = DateAdd(DateInterval.Day, 1, rsDB.Field("AccYearBegin"))
@@ -640,7 +643,7 @@ Partial Public Class GDDraft
 
 431:				If Len(Join(AddFieldsList, "")) > 0 Then
 432:					For ID = 0 To UBound(AddFieldsList)
-433:						.Field(Trim(AddFieldsList(ID))) = rs.Field(Trim(AddFieldsList(ID)))
+433:						If AddFieldsList(ID) <> "" Then .Field(Trim(AddFieldsList(ID))) = rs.Field(Trim(AddFieldsList(ID)))
 434:					Next
 435:				End If
 

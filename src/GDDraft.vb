@@ -115,7 +115,7 @@ Partial Public Class GDDraft
                 ElseIf CInt(mData.Field("IDPartner")) = 0 Then
                     mErrorDescription = mSAFConnect.Parent.Translate("Err_PartnerIDNeeded", SAFLanguageEnum.SAFLanguageEnum_Default, SAFLanguageEnum.SAFLanguageEnum_User)
                     ISAFObject_IsValid = False
-                ElseIf (CInt(mData.Field("TaxAmount")) <> 0) And (CInt(mData.Field("IDGRTax")) = 0) Then
+                ElseIf (CDbl(mData.Field("TaxAmount")) <> 0) And (CInt(mData.Field("IDGRTax")) = 0) Then
                     mErrorDescription = mSAFConnect.Parent.Translate("Err_TaxAmountWithoutTaxID", SAFLanguageEnum.SAFLanguageEnum_Default, SAFLanguageEnum.SAFLanguageEnum_User)
                     ISAFObject_IsValid = False
                 End If

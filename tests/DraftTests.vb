@@ -39,6 +39,8 @@ Public Class DraftTests
     <Fact>
     Public Sub CreateDocumentMakesOneTargetPerAcceptedDraft()
         Dim h = Drafts()
+        ' User fields that the draft or the invoice lacks are left out.
+        h.Sql("INSERT INTO SAFOption VALUES (0,'GDDraft.SDInvoice','HeaderU_Fields','ExternalID, Nope'), (0,'GDDraft.SDInvoice','RowU_Fields','Nope')")
         Dim cb As New ScriptedCallback()
         Dim p = Create(h, cb, "ID/1", 10, "ID/2", 11, "ODocDate", "FromSourceDoc", "ODocNo", "FromSourceDoc")
         Dim t1 = CInt(ParamsValue(p, "TargetID", "1")), t2 = CInt(ParamsValue(p, "TargetID", "2"))
@@ -46,7 +48,7 @@ Public Class DraftTests
         Assert.NotEqual(t1, t2)
         Assert.Equal(t2, CInt(ParamsValue(p, "ReturnID")))
         Assert.Equal("D-10|2026-03-01 00:00:00|3|4|77|Alpha", CStr(h.Scalar("SELECT SourceDocNo||'|'||DocDate||'|'||IDGRDocType||'|'||IDGRDocSeries||'|'||IDEREmployee||'|'||PartnerName FROM GDOCUMENT JOIN L_SDInvoice ON IDREF=ID WHERE ID=" & t1)))
-        Assert.Equal("D-11", CStr(h.Scalar("SELECT SourceDocNo FROM GDOCUMENT WHERE ID=" & t2)))
+        Assert.Equal("D-11|E11", CStr(h.Scalar("SELECT SourceDocNo||'|'||ExternalID FROM GDOCUMENT WHERE ID=" & t2)))
         Assert.Equal("bolt,nut", CStr(h.Scalar("SELECT group_concat(Name) FROM (SELECT Name FROM SDInvoiceRow WHERE IDSDInvoice=" & t1 & " AND IDDoc=" & t1 & " ORDER BY SortNo)")))
         Assert.Equal("screw", CStr(h.Scalar("SELECT group_concat(Name) FROM SDInvoiceRow WHERE IDSDInvoice=" & t2)))
         Assert.Equal(2L, h.Scalar("SELECT COUNT(*) FROM GDocRel WHERE PrevDocName='GDDraft' AND NextDocName='SDInvoice' AND ((IDPrevDoc=10 AND IDNextDoc=" & t1 & ") OR (IDPrevDoc=11 AND IDNextDoc=" & t2 & "))"))
@@ -92,6 +94,18 @@ Public Class DraftTests
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock WHERE UserID=1"))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpDraftDoc%'"))
         Assert.Null(ParamsValue(p, "TargetID", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateDocumentRefusesAnAnalogousInvoiceInTheNewestYear()
+        Dim h = Drafts()
+        h.Sql("INSERT INTO SAFOption VALUES (0,'SDInvoice','AskDoc',1); UPDATE GDOCUMENT SET DocDate='2025-06-01 00:00:00' WHERE ID=10;" &
+              "CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME); INSERT INTO BRAccountingYear (AccYearBegin) VALUES ('2025-01-01 00:00:00'), ('2026-01-01 00:00:00');" &
+              "CREATE VIEW SDInvoice AS SELECT D.* FROM L_SDInvoice L JOIN GDOCUMENT D ON L.IDREF = D.ID; INSERT INTO GDOCUMENT (ID, RefType, DocDate, SourceDocNo, IDGRCompany) VALUES (20,'SDInvoice','2026-02-01 00:00:00','D-11',6); INSERT INTO L_SDInvoice (IDREF) VALUES (20)")
+        Dim cb As New ScriptedCallback()
+        Create(h, cb, "ID/1", 10, "ID/2", 11, "ODocDate", "FromSourceDoc", "ODocNo", "FromSourceDoc")
+        Assert.Equal({"AnalogousDocDisabled"}, cb.Messages.ToArray())
+        Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM GDocRel WHERE IDPrevDoc=11"))
     End Sub
 
     <Fact>
@@ -189,7 +203,7 @@ Public Class DraftTests
         Assert.False(d.IsValid)
         Assert.Equal("Err_PartnerIDNeeded", CStr(d.Attributes(CType(37, ISAFObjectAttributeEnum))))
         d.Field("IDPartner") = 5
-        d.Field("TaxAmount") = 20
+        d.Field("TaxAmount") = 0.4
         Assert.False(d.IsValid)
         Assert.Equal("Err_TaxAmountWithoutTaxID", CStr(d.Attributes(CType(37, ISAFObjectAttributeEnum))))
     End Sub
