@@ -398,8 +398,8 @@ Public Class GRCurrency
         End If
 
         ' The standard structure update of the wrapped object always runs, whether or not any
-        ' repair above applied.
-        mData.Execute("UpdateTableStruc", pParams, 0)
+        ' repair above applied, and its result is returned.
+        UpdateTableStruc = mData.Execute("UpdateTableStruc", pParams, 0)
 
     End Function
 

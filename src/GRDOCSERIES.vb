@@ -84,8 +84,8 @@ Partial Public Class GRDocSeries
     ''' documents. The function never assigns a return value, so it returns Nothing on every path.
     ''' </summary>
     Public Function ChangeFiscalYear(ByRef params As ISAFParams) As Object
-        ' Any error jumps to the cleanup label. Whatever updates already ran stay as they are,
-        ' because nothing here undoes them.
+        ' Any error jumps to the cleanup label and is raised again to the caller. Whatever
+        ' updates already ran stay as they are, because nothing here undoes them.
         On Error GoTo Err_Renamed
         Dim oISAFObject As ISAFObject
         Dim oParams As ISAFParams
@@ -146,6 +146,7 @@ SkipToSetProps:
 Err_Renamed:
         oISAFObject = Nothing
         oParams = Nothing
+        If Err.Number Then Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
     ''' <summary>
     ''' The base structure update runs before the error handler is set, so its errors reach the
@@ -155,7 +156,7 @@ Err_Renamed:
         Dim LastStrucChange As Integer
 
         'automatic updating of structural changes for current object
-        Call mData.Execute("UpdateTableStruc", params, 0)
+        UpdateTableStruc = mData.Execute("UpdateTableStruc", params, 0)
 
         On Error GoTo Err_Renamed
 

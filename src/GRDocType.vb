@@ -160,7 +160,7 @@ Public Class GRDocType
 
         End If
 
-        Call mData.Execute("UpdateTableStruc", pParams)
+        UpdateTableStruc = mData.Execute("UpdateTableStruc", pParams)
 
     End Function
 

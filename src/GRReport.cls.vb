@@ -443,7 +443,7 @@ Public Class GRReport
             End If
         End If
         ' This runs for every Action, after any views have been created.
-        mData.Execute("UpdateTableStruc", pParams, 0)
+        lResult = mData.Execute("UpdateTableStruc", pParams, 0)
         Return lResult
     End Function
   ''' <summary>

@@ -215,6 +215,8 @@ Public Class RegisterTests
         TwoSeries(h)
         h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear")
         Assert.Equal("10,25,3,1,2,3 5,6,7,5,6,7", Text(h, Counters))
+        ' An error on the way reaches the caller.
+        Assert.ThrowsAny(Of InvalidCastException)(Function() h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear", h.Params("EndDate", "year end")))
         ' The documents of the new year are renumbered through GDocument's ChangeDocNumbers.
         h.Sql("CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME); CREATE TABLE BBooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, DocNo INTEGER);" &
               "INSERT INTO GDOCUMENT (IDGRDocSeries, DealDate, DocNo) VALUES (1, '2025-06-01 00:00:00', 40), (1, '2026-01-05 00:00:00', 77)")
@@ -261,7 +263,7 @@ Public Class RegisterTests
         h.Sql("CREATE TABLE GRCurValue (ID INTEGER PRIMARY KEY, ConversionRate, RConversionRate); INSERT INTO GRCurValue VALUES (1, 4, 0), (2, 0, 7);" &
               "INSERT INTO GRCurrency (ID, Code, FixedRate) VALUES (1, 'USD', 8);" &
               "INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 40330)")
-        Struc(h, "GRCurrency", "Update_View")
+        Assert.Equal(True, Struc(h, "GRCurrency", "Update_View"))
         Assert.Equal("0.125 0.25 7", Text(h, "SELECT (SELECT RFixedRate FROM GRCurrency) || ' ' || group_concat(RConversionRate, ' ') FROM GRCurValue"))
         h.Sql("UPDATE SAFOption SET Value = 40600; UPDATE GRCurrency SET FixedRate = 2; UPDATE GRCurValue SET ConversionRate = 5")
         Struc(h, "GRCurrency", "Update_View")
@@ -310,7 +312,7 @@ Public Class RegisterTests
     Public Sub DocSeriesTableUpdateOfAVeryOldDatabaseCopiesCodeToDocNoBegin()
         Dim h As New TestHost()
         h.Sql("INSERT INTO GRDocSeries (ID, Code, DocNoBegin) VALUES (1, 'AB', 'x'); INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 36552)")
-        Struc(h, "GRDocSeries", "Update_Table")
+        Assert.Equal(True, Struc(h, "GRDocSeries", "Update_Table"))
         Assert.Equal("x", Text(h, "SELECT DocNoBegin FROM GRDocSeries"))
         h.Sql("UPDATE SAFOption SET Value = 36551")
         Struc(h, "GRDocSeries", "Update_View")
@@ -323,7 +325,7 @@ Public Class RegisterTests
     Public Sub DocTypeTableUpdateCreatesItsTable()
         Dim h As New TestHost()
         h.Sql("DROP TABLE GRDocType")
-        Struc(h, "GRDocType", "Update_View")
+        Assert.Equal(True, Struc(h, "GRDocType", "Update_View"))
         Assert.Equal(16L, Num(h, "SELECT COUNT(*) FROM pragma_table_info('GRDOCTYPE')"))
     End Sub
 
@@ -333,7 +335,7 @@ Public Class RegisterTests
         h.Sql("INSERT INTO GRReport (ID, Code, SAFIndex) VALUES (1, 'A', 'Puhkusesaldo aastate lõikes'), (2, 'B', 'Other'); INSERT INTO SAFOption VALUES (0, 'Database', 'LastStrucChange', 39366);" &
               "DROP VIEW C_LastCARow; CREATE TABLE CADocRow (ID INTEGER PRIMARY KEY, IDCRCapitalAssets, DocDate, DocName, DepreciationRate, IDReceiverWorker, IDReceiverDepartment, IDBRAccount, IDReceiverArticle);" &
               "INSERT INTO CADocRow (ID, IDCRCapitalAssets, DocDate, DocName) VALUES (1, 7, '2020-01-01', 'CDReceipts'), (2, 7, '2021-01-01', 'CDMovement'), (3, 7, '2022-01-01', 'CDConsumption'), (4, 8, '2020-05-05', 'CDReceipts')")
-        Struc(h, "GRReport", "Update_View")
+        Assert.Equal(True, Struc(h, "GRReport", "Update_View"))
         Assert.Equal("2", Text(h, "SELECT group_concat(ID) FROM GRReport"))
         Assert.Equal(20L, Num(h, "SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name LIKE 'C\_%' ESCAPE '\' AND name <> 'C_GDTax'"))
         Assert.Equal("2 4", Text(h, "SELECT group_concat(ID, ' ') FROM (SELECT ID FROM C_LastCARow ORDER BY ID)"))
