@@ -107,7 +107,7 @@ Public Class GRCommentType
             With fld
                 .Name = "ISFILE"
                 .FType = SAFDataType.SAFTYPE_BYTE
-                .Attributes(ISAFFieldAttributeEnum.SAFFIELDATT_UNIQUE) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFFIELDATT_UNIQUE) = False
             End With
             .Add(fld)
 
