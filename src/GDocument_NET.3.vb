@@ -80,7 +80,7 @@ Partial Public Class GDocument
                 ' name; quotes in the name are doubled for SQL.
                 mSAFConnect.ExecuteSQL("INSERT INTO GDocRel (PrevDocName, NextDocName, IDPrevDoc, IDNextDoc) VALUES ('" & Replace(vDocName, "'", "''") & "','" & Replace(vDocName, "'", "''") & "'," & vIDDoc & "," & vNewIDDoc & ")")
 
-                vRows = mSAFConnect.Parent.InitObject(SAFServFunctions.GetRowName(vDocName), , SAFServFunctions.GetIDFieldName(vDocName) & "=" & vIDDoc)
+                vRows = mSAFConnect.Parent.InitObject(SAFServFunctions.GetRowName(vDocName), , SAFServFunctions.GetIDFieldName(vDocName) & "=" & vIDDoc & " AND (IDFirst IS NULL OR IDFirst=0)")
                 vNRows = mSAFConnect.Parent.InitObject(SAFServFunctions.GetRowName(vDocName), , "0=1", , 4)
                 With vNRows
                     Do While Not vRows.EOF
@@ -115,7 +115,7 @@ Partial Public Class GDocument
                                     If vField.FType <> 1000 And vFldName <> "ID" And vFldName <> "SYS_FLAGS" Then
                                         If vFldName = "IDFirst" Then
                                             .Field(vFldName) = vNewIDRows
-                                        ElseIf vFldName = "IDDoc" Then
+                                        ElseIf vFldName = SAFServFunctions.GetIDFieldName(vDocName) Or vFldName = "IDDoc" Then
                                             .Field(vFldName) = vNewIDDoc
                                         ElseIf Left(vFldName, 6) = "Amount" Or vFldName = "Cost" Or vFldName = "Quantity" Or vFldName = "BaseQuantity" Then
                                             .Field(vFldName) = -CDec(vPDoc.Field(vFldName))

@@ -202,6 +202,16 @@ INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
     End Sub
 
     <Fact>
+    Public Sub CreateCreditDocumentCopiesASubRowOnceUnderItsParentsCopy()
+        Dim h = NewHost()
+        h.Sql("INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDFirst, Quantity, Amount) VALUES (3, 5, 5, 2, 1, 5)")
+        Run(h, "CreateCreditDocument", "ID/1", 5)
+        Dim credit = CInt(h.Scalar("SELECT MAX(ID) FROM GDOCUMENT"))
+        ' Rows 4 and 5 copy rows 1 and 2; row 3 hangs on row 2, so its copy hangs on row 5.
+        Assert.Equal(String.Format("{0}:0:-20.0 {0}:0:-30.0 {0}:5:-5.0", credit), h.Rows("SELECT IDSDInvoice || ':' || IFNULL(IDFirst, 0) || ':' || Amount AS x FROM SDInvoiceRow WHERE ID>3 ORDER BY ID"))
+    End Sub
+
+    <Fact>
     Public Sub CloneDocumentCopiesDocumentsWithTheirRowsAndHandsBackTheirIDs()
         Dim h = NewHost()
         h.Sql("INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDFirst, Quantity, Amount) VALUES (3, 5, 5, 2, 1, 5)")
