@@ -170,10 +170,10 @@ Partial Public Class GDocument
                     If Not IDValue = 0 Then
                         IDList = IDList & "," & IDValue
                         I = I + 1
-                        If I > 20 Or N = IDCount Then
-                            mSAFConnect.ExecuteSQL(InsertSQL & " WHERE ID IN(" & Mid(IDList, 2) & ")" & InsertWhere, SQLExecuteEnum.None)
-                            IDList = "" : I = 0
-                        End If
+                    End If
+                    If I > 20 Or (N = IDCount And I > 0) Then
+                        mSAFConnect.ExecuteSQL(InsertSQL & " WHERE ID IN(" & Mid(IDList, 2) & ")" & InsertWhere, SQLExecuteEnum.None)
+                        IDList = "" : I = 0
                     End If
                 Next
                 FromClaus = "GDocument A, " + tmpTable & " T"
@@ -353,8 +353,8 @@ ExitLabel:
                 If Not Trim(ErrI) = "" And Not Trim(ErrMsg) = "" Then
                     CallBack.MsgBox(1000, mSAFConnect.Parent.Translate(ErrMsg, SAFLanguageEnum.SAFItalian, 1) & ErrI, SAFCriticalMessage, "", "", 0)
                 End If
-                sa.ParamsValue(params, "BookingError") = True
             End If
+            sa.ParamsValue(params, "BookingError") = True
         Else
             If CInt(mSAFConnect.GetOption(0, "StoredProcs", "GDocument_EnterDocuments", 1, False)) <> 1 Then
                 Oo = mSAFConnect.Parent.InitObject("SELECT Count(*) AS C FROM BTBooking WHERE SessionID=" & Temp, "", "", "", st.SAFRecordSetType.Forward_only)
