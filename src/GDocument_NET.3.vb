@@ -164,7 +164,7 @@ Exit_Function:
     ''' Counts documents not booked (BookState other than OK or NE), limited by DealDate when the
     ''' period bounds are dates, and leaving out VDVoucher in state P or H. UnBookedCount is set
     ''' only when the count is above zero. With a callback, Yes books them with the same filter, No
-    ''' goes on, and Cancel sets CancelReport; a booking error also sets CancelReport.
+    ''' goes on, and Cancel sets CancelReport; a booking error or any other error also sets CancelReport.
     ''' </summary>
     Public Function CheckUnBookedDoc(ByRef pParams As ISAFParams)
         Dim vActCheck As Boolean
@@ -174,9 +174,8 @@ Exit_Function:
         Dim vCallback As ISAFCallback = Nothing
         Dim vParams As ISAFParams
 
-        ' Any error goes straight to cleanup without a message, so the caller sees no
-        ' UnBookedCount and no CancelReport.
-        On Error GoTo Exit_Function
+        ' Any error sets CancelReport, so the caller does not go on as if all were booked.
+        On Error GoTo Err_Function
 
 1:      If pParams.Exists("CallBack") Then
 2:          vActCheck = True
@@ -213,6 +212,10 @@ Exit_Function:
 Exit_Function:
 33:     vRecSet = Nothing
 34:     vParams = Nothing
+        Exit Function
+Err_Function:
+        ParamsValue(pParams, "CancelReport") = True
+        Resume Exit_Function
     End Function
 
     Public Function CloneDocument(ByRef pParams As ISAFParams)

@@ -232,6 +232,14 @@ INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
     End Sub
 
     <Fact>
+    Public Sub CheckUnBookedDocCancelsTheReportWhenTheCountFails()
+        Dim h As New TestHost()
+        h.Sql("DROP TABLE GDOCUMENT")
+        Dim p = Run(h, "CheckUnBookedDoc", "CallBack", New ScriptedCallback())
+        Assert.True(CBool(ParamsValue(p, "CancelReport")))
+    End Sub
+
+    <Fact>
     Public Sub CreateCreditDocumentMakesANegatedCopyOfTodayLinkedToItsSource()
         Dim h = NewHost()
         Run(h, "CreateCreditDocument", "ID/1", 5)
