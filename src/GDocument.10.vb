@@ -30,8 +30,9 @@ Partial Public Class GDocument
             ' value.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 ' The linked object's type goes into REFTYPE before DOCUMENT itself is stored, so
-                ' the type is recorded even if the object is later read back only by ID.
-                If pIndex = "DOCUMENT" Then mData.Field("REFTYPE") = CType(value, ISAFObject).SAFType
+                ' the type is recorded even if the object is later read back only by ID. Nothing
+                ' clears the link and leaves REFTYPE as it is.
+                If pIndex = "DOCUMENT" AndAlso value IsNot Nothing Then mData.Field("REFTYPE") = CType(value, ISAFObject).SAFType
                 mData.Field(pIndex) = value
             Else
                 ' A dotted name writes into a member object rather than into this record. It is

@@ -202,7 +202,8 @@ Partial Public Class GDocument
         Dim UserFields() As String
         ' UserFields is a comma-separated list of row columns. Only columns that exist on the row
         ' object and are updatable, non-system and non-key get into the SQL. One fragment
-        ' multiplies by AppThr for the base-currency case; the other divides by the new rate.
+        ' multiplies by AppThr for the base-currency case; the other divides by the new rate,
+        ' for an existing document after multiplying by the old one, as the prices are.
         If pParams.Exists("UserFields") Then       'if UserFields are filled, then we can find the documents Columns
             UserFields = Split(ServFunctions.SAFServFunctions.ParamsValue(pParams, "UserFields"), ",")
             rsFields = mSAFConnect.Parent.NewObject(RowName)
@@ -212,7 +213,7 @@ Partial Public Class GDocument
                     If CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.Updatable)) And _
                         Not CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.System)) And Not CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.Key)) Then
                         UFieldUnitPrice = UFieldUnitPrice & ", " & sField & "=round((" & sField & "*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) & "),2)"
-                        UFieldPrice = UFieldPrice & ", " & sField & "=round((" & sField & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),2)"
+                        UFieldPrice = UFieldPrice & ", " & sField & "=round((" & sField & If(bIsNew, "", "*" & ServFunctions.SAFServFunctions.SQLDouble(NewConversion)) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),2)"
                     End If
                 End If
             Next

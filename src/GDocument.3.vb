@@ -77,10 +77,10 @@ Partial Public Class GDocument
                     ' This follows the IDFirst chain until a list gives a nonzero price valid on
                     ' the deal date. It stops when a list is missing or out of date, and then the
                     ' price stays 0.
+                    tempPriceListID = lngPriceListID
+                    tempWPriceCut = bolWPriceCut
+                    tempPriceListCurrency = lngPriceListCurrency
                     Do While curPrice = 0 And lngPriceListID <> 0
-                        tempPriceListID = lngPriceListID
-                        tempWPriceCut = bolWPriceCut
-                        tempPriceListCurrency = lngPriceListCurrency
                         rsOP = Me.mSAFConnect.Parent.InitObject("SELECT ISNULL(REL.Price,0) AS Price, L.IDFirst, L.WithoutPriceCut, L.IDGRCurrency AS PriceListCurrency FROM GRPriceList L LEFT JOIN (SELECT IDGRPriceList, Price FROM GRPriceListRel WHERE IDGRArticle=" _
                             & CStr(lngArticleID) _
                         & " and BeginDate<=" _
@@ -88,7 +88,7 @@ Partial Public Class GDocument
                             & " and (EndDate>=" _
                             & SAFServFunctions.SQLDate(dtmDocDate) _
                             & " or cast(EndDate as int)<2)) REL ON L.ID=REL.IDGRPriceList WHERE L.ID=" _
-                            & CStr(tempPriceListID) _
+                            & CStr(lngPriceListID) _
                         & " and L.BeginDate<=" _
                             & SAFServFunctions.SQLDate(dtmDocDate) _
                             & " and (L.EndDate>=" _
@@ -122,6 +122,8 @@ Partial Public Class GDocument
                     & " AND PQ.Quantity<R.BaseQuantity" _
                     & " ORDER BY PQ.Quantity DESC", "", "", "", SAFRecordSetType.SAFFRStatic)
                 If Not rsOP.EOF Then
+                    curAmount = rsOP("QPrice")
+                    dblPriceCut = rsOP("QPercent")
                     If curAmount <> 0 Then
                         decRwUPrice = rsOP("QPrice")
                     Else
@@ -198,17 +200,18 @@ errProc:
             callBack.Notify(lngUserID, 2, , 5)
         End If
         Randomize()
-        ' The work table gets a random suffix from 1 to 100000. It is a regular table, so exitProc
-        ' must drop it on every path.
-        strTmp = "tmpDIDs_" & CStr(Int((100000 * Rnd()) + 1))
+        ' The work table gets a new GUID as its suffix, so two runs never share it. It is a regular
+        ' table, so exitProc must drop it on every path.
+        strTmp = "tmpDIDs_" & Guid.NewGuid().ToString("N")
         Me.mSAFConnect.ExecuteSQL("CREATE TABLE " & strTmp & "(DocID int, SAFType nvarchar(20))", SQLExecuteEnum.SAFExecSQL)
         If Not callBack Is Nothing Then callBack.Notify(lngUserID, 3)
         For Each temp In SAFServFunctions.ParamsObject(params, "ID")
             lngID = SAFServFunctions.ParamsValue(temp, "")
             If lngID <> 0 Then
                 ' A type is the DocName, or RefType when DocName is empty. IDs of 0 are skipped,
-                ' and IDs with no GDocument row add nothing.
-                Me.mSAFConnect.ExecuteSQL("INSERT INTO " & strTmp & " (DocID, SAFType) SELECT D.ID, (case when D.DocName=N'' then D.RefType else D.DocName end) FROM GDocument D LEFT JOIN BBooking B ON D.ID=B.IDDoc WHERE D.ID=" & CStr(lngID), SQLExecuteEnum.SAFExecSQL)
+                ' IDs with no GDocument row add nothing, and a document with several bookings
+                ' adds one row.
+                Me.mSAFConnect.ExecuteSQL("INSERT INTO " & strTmp & " (DocID, SAFType) SELECT DISTINCT D.ID, (case when D.DocName=N'' then D.RefType else D.DocName end) FROM GDocument D LEFT JOIN BBooking B ON D.ID=B.IDDoc WHERE D.ID=" & CStr(lngID), SQLExecuteEnum.SAFExecSQL)
             End If
         Next
         If Not callBack Is Nothing Then callBack.Notify(lngUserID, 3)
@@ -239,11 +242,12 @@ errProc:
         Loop
         If Not callBack Is Nothing Then callBack.Notify(lngUserID, 3)
 errProc:
+        If Err.Number <> 0 Then mErrorDescription = Err.Description : strMessages = strMessages & If(strMessages = "", "", vbCrLf) & Err.Description
         GoTo exitProc
         Resume
 exitProc:
         ' Cleanup runs with errors ignored, so the table drop and the final notifications still
-        ' happen after a failure.
+        ' happen after a failure, whose text is shown with the refused types.
         On Error Resume Next
         Master = Nothing
         If Trim(strTmp) <> "" Then Me.mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & strTmp & "', N'U') IS NOT NULL DROP TABLE " & strTmp)

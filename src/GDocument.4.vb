@@ -116,6 +116,8 @@ Partial Public Class GDocument
 77:     mse.ParamsValue(params, "ReturnID") = mse.ParamsValue(params, "ID", "1")
 78:     SetState = True
 ErrHandler:
+        ' ErrorDescription gets a failure's text (none after success), and a failure returns Nothing.
+        mErrorDescription = Err.Description
 79:     Exit Function
 80:     Resume
 81: End Function

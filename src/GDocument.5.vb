@@ -141,6 +141,8 @@ Partial Public Class GDocument
 
 		loBasic = Nothing
 		loCommonObj = Nothing
+		' Any failure ends at Konec, so the script engine is always shut down there.
+		On Error GoTo Konec
 
 		aRes = ""
 		loDocObj = ParamsValue(params, "DocObj")

@@ -170,6 +170,9 @@ NEXT_:
             ' Ends the handling of a failed document, so that a failure in a later one jumps here too.
             On Error GoTo -1
             DocParams = Nothing
+            ' Each document is released before the next one is loaded.
+            If Not Doc Is Nothing Then Doc.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
+            Doc = Nothing
             If I Mod Step1 = 0 Then
                 If Not CallBack Is Nothing Then
                     CallBack.Notify(1001, enuSAFNotifies.alProgress, "", Nothing)

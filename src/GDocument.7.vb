@@ -301,8 +301,8 @@ Partial Public Class GDocument
         ExplBegin = mSAFConnect.GetUserOption(mSAFConnect.UserID, AuxString, "ExplanationBegin", "")
         If Trim(ExplAll) <> "" Then
             If AuxString = "PSDInvoice" And ExplBegin <> "" Then
-                ' Mid from position 3 drops the leading ", " of the first segment.
-                GetExplanation = Trim(ExplBegin & Chr(13) & Chr(10) & Mid(ExplAll, 3))
+                ' Mid from position 5 drops the leading ", " and line break of the first segment.
+                GetExplanation = Trim(ExplBegin & Chr(13) & Chr(10) & Mid(ExplAll, 5))
             Else
                 GetExplanation = Trim(ExplBegin & Mid(ExplAll, 3))
             End If

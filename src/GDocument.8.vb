@@ -174,11 +174,12 @@ Err:
                     tDateCol = "DLastNoNow"
                 End If
                 ' Without an EndDate, the comparison is a strict DealDate > BeginDate, so
-                ' documents dated exactly BeginDate are skipped. BETWEEN includes both ends.
+                ' documents dated exactly BeginDate are skipped. BETWEEN includes both ends. The
+                ' documents are numbered in order of deal date, then of their previous number.
                 If CDate(SAFServFunctions.ParamsValue(params, "EndDate")) <= #12/30/1899# Then
-                    tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND DealDate>" & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False), "", "", "", 4)
+                    tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND DealDate>" & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False) & " ORDER BY DealDate, DocNo, ID", "", "", "", 4)
                 Else
-                    tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND (DealDate BETWEEN " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False) & " AND " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "EndDate"), False, False) & ")", "", "", "", 4)
+                    tmpRS = mSAFConnect.Parent.InitObject("SELECT ID FROM GDocument WHERE IDGRDocSeries=" & CStr(rs.Field("ID")) & " AND (DealDate BETWEEN " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "BeginDate"), False, False) & " AND " & SAFServFunctions.SQLDate(SAFServFunctions.ParamsValue(params, "EndDate"), False, False) & ") ORDER BY DealDate, DocNo, ID", "", "", "", 4)
                 End If
                 Do While Not tmpRS.EOF
                     ' The counter must be advanced before it is copied. A zero counter starts at
@@ -199,6 +200,8 @@ Err:
             Loop
         End With
 Err:
+        ' A failure is shown to the user and left in ErrorDescription.
+        If Err.Number <> 0 Then mErrorDescription = Err.Description : If Not CallBack Is Nothing Then CallBack.MsgBox(2000, Err.Description, SAFMsgBoxStyle.OKOnly)
         tmpRS = Nothing
         rs = Nothing
         CallBack = Nothing

@@ -50,6 +50,18 @@ INSERT INTO SDInvoiceRow (ID, IDSDInvoice, IDDoc, IDGRArticle, CompletionType, Q
         Assert.Empty(cb.Messages)
     End Sub
 
+    <Fact>
+    Public Sub ChangeCurrencyScalesTheUserFieldsOfAnExistingDocumentAsItsPrices()
+        Dim h = NewHost()
+        h.Sql("UPDATE GDOCUMENT SET IDGRCurrency=2, ExchangeRate=0.5; ALTER TABLE SDInvoiceRow ADD COLUMN Discount REAL; UPDATE SDInvoiceRow SET Discount=4")
+        Dim cb As New DialogCallback
+        cb.Values("GRCurrency") = "CZK"
+        Run(h, "ChangeCurrency", "ID/1", 5, "CallBack", cb, "UserFields", "Discount")
+        ' Old rate 0.5 over new rate 25: 10 gives 0.2 and 4 gives 0.08.
+        Assert.Equal("3|25.0|0.2:0.08 0.6:0.08", h.Rows("SELECT IDGRCurrency || '|' || ExchangeRate AS x FROM GDOCUMENT WHERE ID=5") & "|" &
+                     h.Rows("SELECT UnitPrice || ':' || Discount AS x FROM SDInvoiceRow ORDER BY ID"))
+    End Sub
+
     <Theory>
     <InlineData(False, "1|500.0:100.0:250.0")>
     <InlineData(True, "3|0.8:0.16:0.4")>
@@ -94,6 +106,12 @@ UPDATE GRCompany SET IDGRCompanyPriceCat=4; UPDATE L_SDInvoice SET IDGRPriceList
         ' Row 1: 12 from list 7, in USD 12 / 0.8 = 15, cut 10 % for the partner's category: 13.5 x 2.
         ' Row 2: list 7 has no price on the date, list 8 after it gives 40: 50 x 1.
         Assert.Equal("12.0:27.0 40.0:50.0", h.Rows("SELECT UnitPrice || ':' || Amount AS x FROM SDInvoiceRow ORDER BY ID"))
+        ' Quantity breaks and the category cut come from the document's own list 7, even for row 2
+        ' whose price came from list 8: row 1 over 1 piece costs 11 (13.75 in USD, cut 10 %: 12.375 x 2),
+        ' row 2 from 0 pieces 50 % more (60, 75 in USD, cut 10 %: 67.5 x 1).
+        h.Sql("UPDATE GRArticle SET IDGRArticlePriceCat=6 WHERE ID=101; INSERT INTO GRPriceLQuantity VALUES (1, 1, 1, 11, 0), (2, 3, 0, 0, 50)")
+        Run(h, "CalculatePrices", "ID/1", 5, "DocName", "SDInvoice", "DocRowName", "SDInvoiceRow")
+        Assert.Equal("12.0:24.75 40.0:67.5", h.Rows("SELECT UnitPrice || ':' || Amount AS x FROM SDInvoiceRow ORDER BY ID"))
     End Sub
 
     <Theory>

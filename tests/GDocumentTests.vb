@@ -51,6 +51,16 @@ Public Class GDocumentTests
     End Sub
 
     <Fact>
+    Public Sub AssigningNothingToDocumentClearsTheLink()
+        Dim h As New TestHost()
+        AddDoc(h, 5, "SDInvoice")
+        Dim d = Rec(h, "GDocument", 5)
+        d.Field("DOCUMENT") = Nothing
+        Assert.True(d.Update())
+        Assert.Equal("SDInvoice", Col(h, "RefType", 5))
+    End Sub
+
+    <Fact>
     Public Sub SetStateWritesTheFirstLetterSkipsDraftsAndLogsAudited()
         Dim h As New TestHost()
         h.Sql("CREATE TABLE SDOrderRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, DocState TEXT); INSERT INTO SDOrderRow (IDDoc, DocState) VALUES (5, ''), (5, '');" &
@@ -73,6 +83,16 @@ Public Class GDocumentTests
         AddDoc(h, 8, "PDOrder")
         h.Server.NewObject("GDocument").Execute("SetStateToFinished", h.Params("ID/1", 8))
         Assert.Equal("F", Col(h, "DocState", 8))
+    End Sub
+
+    <Fact>
+    Public Sub SetStateLeavesAFailureInTheErrorDescription()
+        Dim h As New TestHost()
+        ' The voucher module's tables are missing, so reading the voucher fails.
+        AddDoc(h, 5, "VDVoucher")
+        Dim g = h.Server.NewObject("GDocument")
+        Assert.Null(g.Execute("SetState", h.Params("ID/1", 5, "State", "F")))
+        Assert.Contains("VDVoucher", CStr(g.Attributes(CType(37, ISAFObjectAttributeEnum))))
     End Sub
 
     <Fact>
@@ -181,6 +201,15 @@ Public Class GDocumentTests
     End Sub
 
     <Fact>
+    Public Sub WriteReferenceNoWritesNothingWhenTheScriptFails()
+        Dim h As New TestHost()
+        h.Sql("INSERT INTO SAFOption VALUES (0, 'ReferenceNo', 'BDBookingO', 'CInt(""x"")')")
+        AddDoc(h, 5, "BDBookingO", "ReferenceNo='OLD'")
+        h.Server.NewObject("GDocument").Execute("WriteReferenceNo", h.Params("DocObj", Rec(h, "GDocument", 5)))
+        Assert.Equal("OLD", Col(h, "ReferenceNo", 5))
+    End Sub
+
+    <Fact>
     Public Sub WriteStateReferenceNoBuildsTheNumberFromTheTemplate()
         Dim h As New TestHost()
         h.Sql("CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT);  INSERT INTO GRCompany VALUES (1, 'ACME', 'Acme');" &
@@ -223,6 +252,25 @@ Public Class GDocumentTests
         Assert.Equal("101|58", Str(h.Scalar("SELECT group_concat(DLastNoNow, '|') FROM GRDocSeries")))
         g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-03-14#))
         Assert.Equal("100,102,103,58,2", Str(h.Scalar("SELECT group_concat(DocNo) FROM (SELECT DocNo FROM GDocument ORDER BY ID)")))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeDocNumbersNumbersByDealDateAndTellsAFailure()
+        Dim h As New TestHost()
+        h.Sql("CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME);" &
+              "CREATE TABLE BBooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, DocNo INTEGER)")
+        Series(h, 1, "BeginNum=1")
+        AddDoc(h, 5, "SDInvoice", "IDGRDocSeries=1, DocNo=1, DealDate='2025-06-01 00:00:00'")
+        AddDoc(h, 6, "SDInvoice", "IDGRDocSeries=1, DocNo=2, DealDate='2025-02-01 00:00:00'")
+        Dim cb As New ScriptedCallback()
+        Dim g = h.Server.NewObject("GDocument")
+        g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-01-01#, "EndDate", #2025-12-31#, "CallBack", cb))
+        Assert.Equal("2,1", Str(h.Scalar("SELECT group_concat(DocNo) FROM (SELECT DocNo FROM GDocument ORDER BY ID)")))
+        Assert.Empty(cb.Messages)
+        ' Without the bookings table the renumbering stops after the documents, and the user is told.
+        h.Sql("DROP TABLE BBooking")
+        g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-01-01#, "EndDate", #2025-12-31#, "CallBack", cb))
+        Assert.Contains("BBooking", cb.Messages.Single())
     End Sub
 
     <Fact>
@@ -273,6 +321,24 @@ Public Class GDocumentTests
         Assert.Equal("SDInvoice|5|Document certified|S1|1", Str(h.Scalar("SELECT group_concat(SAFType || '|' || RecID || '|' || Description || '|' || Name || '|' || IDSAFUser) FROM SAFLog WHERE RecID=5")))
         Assert.Equal(5, ParamsValue(p, "ReturnID"))
         Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpDIDs%'"))
+    End Sub
+
+    <Fact>
+    Public Sub CertifyDocLogsADocumentOnceAndTellsAFailure()
+        Dim h As New TestHost()
+        h.Sql("CREATE TABLE BBooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, DocNo INTEGER); INSERT INTO BBooking (IDDoc) VALUES (5), (5);" &
+              "INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDInvoice', 4)")
+        AddDoc(h, 5, "SDInvoice", "DocNo=1")
+        AddDoc(h, 6, "SDInvoice", "DocNo=2")
+        Dim cb As New ScriptedCallback With {.Answer = SAFMsgBoxResult.OK}
+        Dim g = h.Server.NewObject("GDocument")
+        g.Execute("CertifyDoc", h.Params("ID/1", 5, "CallBack", cb))
+        Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM SAFLog WHERE RecID=5"))
+        ' Without the bookings table nothing is certified, and the user is told why.
+        h.Sql("DROP TABLE BBooking")
+        g.Execute("CertifyDoc", h.Params("ID/1", 6, "CallBack", cb))
+        Assert.Equal("0", Col(h, "IsCertified", 6))
+        Assert.Contains("BBooking", cb.Messages.Last())
     End Sub
 
     ''' <summary>A sales invoice as its own module keeps it (L_SDInvoice beside GDocument), standing on record id.</summary>
@@ -333,6 +399,16 @@ Public Class GDocumentTests
               "INSERT INTO SAFOption VALUES (0, 'GDocument.VDVoucher', 'Explanation', 'PARTNER.Name + DocNo')")
         docs = h.Server.InitObject("SELECT ID FROM GDocument WHERE ID=6")
         Assert.Equal("Acme0", Str(g.Execute("GetExplanation", h.Params("OptionName", "GDocument.VDVoucher", "DocObj", docs))))
+    End Sub
+
+    <Fact>
+    Public Sub GetExplanationOfPenaltiesPutsEachOnItsOwnLineAfterTheBeginText()
+        Dim h As New TestHost()
+        h.Sql("CREATE TABLE SDInvoiceRowPenalty (ID INTEGER PRIMARY KEY, IDSDInvoiceRow INTEGER, Code TEXT); INSERT INTO SDInvoiceRowPenalty VALUES (1, 1, 'A'), (2, 2, 'B');" &
+              "INSERT INTO SAFOption VALUES (0, 'PSDInvoice', 'Explanation', ' ''Pen '' + Code'), (0, 'PSDInvoice', 'ExplanationBegin', 'Penalties:')")
+        Dim rows = h.Server.InitObject("SELECT 1 AS ID UNION SELECT 2")
+        Dim g = h.Server.NewObject("GDocument")
+        Assert.Equal("Penalties:" & vbCrLf & "Pen A, " & vbCrLf & "Pen B", Str(g.Execute("GetExplanation", h.Params("OptionName", "PSDInvoice", "DocObj", rows))))
     End Sub
 
     <Fact>
