@@ -248,7 +248,9 @@ Partial Public Class GDocument
 		End If
 
 Konec:
-		' Every path, including the early jumps, ends here. Cleanup errors are ignored.
+		' Every path, including the early jumps and a failure, ends here. Cleanup errors are
+		' ignored, and a failure is raised again afterwards.
+		Dim loErr As Exception = Err.GetException()
 		On Error Resume Next
 
 		loDocObj = Nothing
@@ -268,6 +270,8 @@ Konec:
 			loBasic.Disconnect()
 			loBasic = Nothing
 		End If
+		On Error GoTo 0
+		If loErr IsNot Nothing Then Throw loErr
 
 	End Function
 

@@ -200,10 +200,10 @@ Err:
             Loop
         End With
 Err:
-        ' A failure is shown to the user and left in ErrorDescription.
-        If Err.Number <> 0 Then mErrorDescription = Err.Description : If Not CallBack Is Nothing Then CallBack.MsgBox(2000, Err.Description, SAFMsgBoxStyle.OKOnly)
         tmpRS = Nothing
         rs = Nothing
         CallBack = Nothing
+        ' A failure reaches the caller.
+        If Err.Number <> 0 Then Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 End Class

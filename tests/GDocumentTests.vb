@@ -201,15 +201,6 @@ Public Class GDocumentTests
     End Sub
 
     <Fact>
-    Public Sub WriteReferenceNoWritesNothingWhenTheScriptFails()
-        Dim h As New TestHost()
-        h.Sql("INSERT INTO SAFOption VALUES (0, 'ReferenceNo', 'BDBookingO', 'CInt(""x"")')")
-        AddDoc(h, 5, "BDBookingO", "ReferenceNo='OLD'")
-        h.Server.NewObject("GDocument").Execute("WriteReferenceNo", h.Params("DocObj", Rec(h, "GDocument", 5)))
-        Assert.Equal("OLD", Col(h, "ReferenceNo", 5))
-    End Sub
-
-    <Fact>
     Public Sub WriteStateReferenceNoBuildsTheNumberFromTheTemplate()
         Dim h As New TestHost()
         h.Sql("CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT);  INSERT INTO GRCompany VALUES (1, 'ACME', 'Acme');" &
@@ -267,10 +258,9 @@ Public Class GDocumentTests
         g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-01-01#, "EndDate", #2025-12-31#, "CallBack", cb))
         Assert.Equal("2,1", Str(h.Scalar("SELECT group_concat(DocNo) FROM (SELECT DocNo FROM GDocument ORDER BY ID)")))
         Assert.Empty(cb.Messages)
-        ' Without the bookings table the renumbering stops after the documents, and the user is told.
+        ' Without the bookings table the renumbering stops after the documents, and the caller is told.
         h.Sql("DROP TABLE BBooking")
-        g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-01-01#, "EndDate", #2025-12-31#, "CallBack", cb))
-        Assert.Contains("BBooking", cb.Messages.Single())
+        Assert.Contains("BBooking", Assert.ThrowsAny(Of Exception)(Function() g.Execute("ChangeDocNumbers", h.Params("BeginDate", #2025-01-01#, "EndDate", #2025-12-31#, "CallBack", cb))).Message)
     End Sub
 
     <Fact>

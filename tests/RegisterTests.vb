@@ -223,6 +223,9 @@ Public Class RegisterTests
         h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear", h.Params("BeginDate", #1/1/2025#, "EndDate", #12/31/2025#))
         Assert.Equal("25,3,1,2,3,0 5,6,7,5,6,7", Text(h, Counters))
         Assert.Equal("40 1", Text(h, "SELECT group_concat(DocNo, ' ') FROM GDOCUMENT"))
+        ' A failed renumbering reaches the caller too.
+        h.Sql("DROP TABLE BBooking")
+        Assert.ThrowsAny(Of Exception)(Function() h.Server.NewObject("GRDocSeries").Execute("ChangeFiscalYear", h.Params("BeginDate", #1/1/2026#, "EndDate", #12/31/2026#)))
     End Sub
 
     <Fact>
