@@ -143,7 +143,7 @@ Partial Public Class CreateDocFunc
 
 77:         rSet = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM BRAccount where 1=1 " & FromDate & " ORDER BY Code", "", "", "", 9)
 
-78:         J = 0
+78:         J = 1
 79:         With rSet
 80:             If RecreateDoc Then
                 'Default accounts from the source document

@@ -42,8 +42,8 @@ Partial Public Class CreateDocFunc
         ' Mes receives GetExplanation's text built from this document's source IDs and the
         ' "<SourceDoc>.<TargetDoc>" option name. It is written to Explanation before Update.
         Dim Mes As String = ""
-        ' DocList is never cleared between documents. Each audit log entry therefore lists the
-        ' source documents of every target processed so far in this call, not only its own.
+        ' DocList is cleared for each document, so each audit log entry lists its own source
+        ' documents.
         Dim DocList As String
         ' D2 is a single GDocument object created once and reused for CalculatePrices and
         ' GetExplanation on every document. D1 holds the PrevCreated count and the source document
@@ -70,8 +70,8 @@ Partial Public Class CreateDocFunc
         ' order, and only those with C.Quantity > 0. SeriesReserve adds PQuantity only when
         ' StockReservePreReservation is on.
         Dim BQ As Double, Q As Double, ReservedQ As Double
-        ' Msg collects per-article shortage lines and is appended only when CDAfterUpdate is
-        ' already non-empty. It is cleared after lot filling but not after the balance check. In
+        ' Msg collects per-article shortage lines and is appended when it holds any. It is
+        ' cleared after lot filling but not after the balance check. In
         ' the consignment-side message, Reserve = balance + needed - booked and Missing = booked -
         ' balance. For example, balance -2, booked 1 and needed 5 give Reserve 2, Needed 5 and
         ' Missing 3. The receipt-side message shows Missing as -balance and ignores the booked
@@ -161,14 +161,13 @@ Partial Public Class CreateDocFunc
                         On Error Resume Next
                         '30
                         mSAFConnect.ExecuteSQL("IF OBJECT_ID('tmpSortRows_" + CStr(UserID) + "') IS NOT NULL DROP TABLE tmpSortRows_" + CStr(UserID), SQLExecuteEnum.sqlExecuteNoLog)
-                        ' From here on any runtime error jumps to CS_ERR and ends the function
-                        ' without raising it. The caller gets only the text gathered so far, and
-                        ' the document in progress misses its Update, UnLock, EnableLogging and
-                        ' AfterUpdate steps. The drop just above runs under Resume Next, so a
-                        ' missing or undroppable tmpSortRows_<UserID> table is ignored. Before the
-                        ' first document reaches this line no handler is set, so errors raised
-                        ' while opening the GDocRel list still propagate.
-                        On Error GoTo CS_ERR
+                        ' From here on any runtime error is raised to the caller, whose cleanup
+                        ' unlocks, deletes this run's unfinished targets and reports it. The drop
+                        ' just above runs under Resume Next, so a missing or undroppable
+                        ' tmpSortRows_<UserID> table is ignored. Before the first document reaches
+                        ' this line no handler is set either, so errors raised while opening the
+                        ' GDocRel list propagate too.
+                        On Error GoTo 0
                         '31
                         mSAFConnect.ExecuteSQL("create table tmpSortRows_" + CStr(UserID) + "(SortNo int identity, ID int)", SQLExecuteEnum.sqlExecuteNoLog)
                         '32
@@ -290,7 +289,7 @@ Partial Public Class CreateDocFunc
                             '71
                             DO1 = Nothing
                             '72
-                            If CDAfterUpdate <> "" Then
+                            If Msg <> "" Then
                                 '73
                                 CDAfterUpdate += vbCrLf + Msg
                                 '74
@@ -387,6 +386,8 @@ Partial Public Class CreateDocFunc
                                             If CInt(D1.Field("C")) = 0 Then
                                                 '110
                                                 mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
+                                                D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
+                                                If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                                 '111
                                                 GoTo NextDoc
                                                 '112
@@ -414,7 +415,7 @@ Partial Public Class CreateDocFunc
                                     '123
                                 End While
                                 '124
-                                DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
+                                If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                 '125
                                 DO1 = Nothing
                                 '126
@@ -501,6 +502,8 @@ Partial Public Class CreateDocFunc
                                             If CInt(D1.Field("C")) = 0 Then
                                                 '157
                                                 mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
+                                                D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
+                                                If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                                 '158
                                                 GoTo NextDoc
                                                 '159
@@ -528,7 +531,7 @@ Partial Public Class CreateDocFunc
                                     '170
                                 End While
                                 '171
-                                DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
+                                If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                 '172
                                 DO1 = Nothing
                                 '173
@@ -662,6 +665,7 @@ Partial Public Class CreateDocFunc
                             + "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." + SourceIDField + vbCrLf _
                             + "where REL.SessionID=" + CStr(SessionID) + " and REL." + TargetIDField + "=" + CStr(.Field("ID")) _
                         , "", "", "", SAFRecordSetType.keyset)
+                        DocList = ""
                         '231
                         While Not D1.EOF
                             '232
@@ -710,9 +714,10 @@ NextDoc:
             '250
         End While
         '251
+        DocObj.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
         DocObj = Nothing
-' Normal flow also falls through to this label after the loop, so reaching it does not by itself
-' mean an error. In both cases the function returns the current value of CDAfterUpdate.
+' Normal flow falls through to this label after the loop, and the function returns the current
+' value of CDAfterUpdate.
 CS_ERR:
         '252
     End Function

@@ -165,6 +165,15 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
     End Sub
 
     <Fact>
+    Public Sub CreateBookingOrderOffersTheAccountsAfterABlankChoice()
+        Dim h = BookingHost()
+        Dim cb As New AccountListCallback
+        cb.Values("D_Account") = "1200" : cb.Values("C_Account") = "4000"
+        Create(h, "SDInvoice", "BDBookingO", cb, 5)
+        Assert.Equal(New String() {"", "1200", "4000"}, cb.Accounts)
+    End Sub
+
+    <Fact>
     Public Sub CreateBookingOrderRefillsAnExistingOrderOnlyAfterYes()
         Dim h = BookingHost()
         Dim cb As New DialogCallback
@@ -290,6 +299,73 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
     End Sub
 
     <Fact>
+    Public Sub StockShortageMarksRefilledConsignmentPassiveAmongSeveralSources()
+        Dim h = StoreHost(3)
+        ' As above, with invoice 6 (4 BOLT, in stock) selected too.
+        h.Sql(DocSql(5, "SDInvoice", "2026-04-01", "INV-5") & DocSql(6, "SDInvoice", "2026-04-03", "INV-6") & DocSql(30, "SDConsignmD", "2026-04-02", "CON-30") & DocSql(31, "SDInvoice", "2026-04-05", "INV-31") &
+              RowsSql("SDInvoiceRow", "IDSDInvoice", 5, "IDDRStore", "(1, 101, 8, 16, 1)") & RowsSql("SDInvoiceRow", "IDSDInvoice", 6, "IDDRStore", "(2, 100, 4, 40, 1)") & RowsSql("DDStoreDRow", "IDGDocument", 30, "IDSenderStore", "(10, 101, 2, 4, 1)") &
+              "INSERT INTO GDocRel (SessionID, IDPrevDoc, IDNextDoc, PrevDocName, NextDocName, PrevCreated) VALUES (0, 5, 30, 'SDInvoice', 'SDConsignmD', 0), (0, 30, 31, 'SDConsignmD', 'SDInvoice', 1)")
+        Dim p = Create(h, "SDInvoice", "SDConsignmD", New DialogCallback, 5, 6)
+        Assert.Equal(30, CInt(ParamsValue(p, "TargetID", "1")))
+        Dim second = CInt(ParamsValue(p, "TargetID", "2"))
+        Assert.Equal("P| 6>" & second & ":0", h.Rows("SELECT DealState || '|' || BookState AS x FROM GDOCUMENT WHERE ID=30 UNION ALL SELECT IDPrevDoc || '>' || IDNextDoc || ':' || PrevCreated FROM GDocRel WHERE IDPrevDoc=6"))
+    End Sub
+
+    <Fact>
+    Public Sub StockShortageMarksRefilledReceiptPassiveAmongSeveralSources()
+        Dim h = NewHost()
+        ' Store 2 sent out 10 BOLT; receipt 40 was made from purchase invoice 41 and has invoice 42 made from it; invoice 43 is selected too.
+        h.Sql(DocSql(20, "SDConsignmD", "2026-01-05", "CON-20") & RowsSql("DDStoreDRow", "IDGDocument", 20, "IDSenderStore", "(1, 100, 10, 80, 1)") &
+              DocSql(41, "PDInvoice", "2026-04-01", "PI-41") & DocSql(43, "PDInvoice", "2026-04-03", "PI-43") & DocSql(40, "PDReceiptD", "2026-04-02", "REC-40") & DocSql(42, "PDInvoice", "2026-04-05", "PI-42") &
+              RowsSql("PDInvoiceRow", "IDPDInvoice", 41, "IDDRStore", "(1, 100, 4, 40, 1)") & RowsSql("PDInvoiceRow", "IDPDInvoice", 43, "IDDRStore", "(2, 100, 2, 20, 1)") & RowsSql("DDStoreDRow", "IDGDocument", 40, "IDReceiverStore", "(10, 100, 1, 10, 1)") &
+              "INSERT INTO GDocRel (SessionID, IDPrevDoc, IDNextDoc, PrevDocName, NextDocName, PrevCreated) VALUES (0, 41, 40, 'PDInvoice', 'PDReceiptD', 0), (0, 40, 42, 'PDReceiptD', 'PDInvoice', 1);" &
+              "INSERT INTO SAFOption VALUES (0, 'SDConsignmD', 'CheckStockReserve', 1)")
+        Dim p = Create(h, "PDInvoice", "PDReceiptD", New DialogCallback, 41, 43)
+        Assert.Equal(40, CInt(ParamsValue(p, "TargetID", "1")))
+        ' The new receipt from invoice 43 is short too and goes.
+        Assert.Equal("40:P", h.Rows("SELECT ID || ':' || DealState AS x FROM PDReceiptD"))
+    End Sub
+
+    ''' <summary>Lot filling from order 1 with reserves of 3 BOLT and 8 NUT in store 2 (without tables: the reserve query fails).</summary>
+    Private Shared Function LotHost(ByVal reserves As Boolean) As TestHost
+        Dim h = NewHost()
+        h.Sql("ALTER TABLE DDStoreDRow ADD OrderedQuantity REAL; INSERT INTO SAFOption VALUES (0, 'SDOrder.SDConsignmD', 'FillLotRows', 1);" &
+              If(reserves, "CREATE TABLE DCurDRStockReserve (ID INTEGER PRIMARY KEY, IDDRStockReserve INTEGER, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity REAL, RQuantity REAL, PQuantity REAL);
+CREATE TABLE DRStockReserveRel (ID INTEGER PRIMARY KEY, IDDDStoreDRow INTEGER, IDDRStockReserve INTEGER, Quantity REAL);
+INSERT INTO DCurDRStockReserve VALUES (1, 1, 100, 2, 3, 0, 0), (2, 2, 101, 2, 8, 0, 0);", ""))
+        Return h
+    End Function
+
+    <Fact>
+    Public Sub LotFillingReportsTheMissingReserve()
+        Dim h = LotHost(True)
+        Dim p = Create(h, "SDOrder", "SDConsignmD", New DialogCallback, 1)
+        Dim target = CInt(ParamsValue(p, "TargetID", "1"))
+        Assert.Equal("100:3.0:30.0 101:8.0:16.0", h.Rows("SELECT IDGRArticle || ':' || Quantity || ':' || Amount AS x FROM DDStoreDRow WHERE IDDoc=" & target & " ORDER BY SortNo"))
+        Assert.EndsWith("GRArticle: BOLT; DCurDRStockReserve missing: 2", CStr(ParamsValue(p, "FailedMessage", "1")))
+    End Sub
+
+    <Fact>
+    Public Sub FinishingErrorIsReportedAndLeavesNothingBehind()
+        Dim h = LotHost(False)
+        Dim p = Create(h, "SDOrder", "SDConsignmD", New DialogCallback, 1)
+        Assert.StartsWith("Err_CreateDoc", CStr(ParamsValue(p, "FailedMessage", "1")))
+        Assert.False(p.Exists("TargetID"))
+        Assert.Equal(1L, h.Scalar("SELECT COUNT(*) FROM GDOCUMENT"))
+        Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SAFLock"))
+    End Sub
+
+    <Fact>
+    Public Sub AuditLogOfEachTargetListsItsOwnSource()
+        Dim h = NewHost()
+        h.Sql(DocSql(2, "SDOrder", "2026-03-04", "SO-2") & RowsSql("SDOrderRow", "IDSDOrder", 2, "IDDRStore", "(3, 100, 1, 10, 1)") & "INSERT INTO SAFOption VALUES (0, 'Audit', 'Document/SDConsignmD', 8)")
+        Dim p = Create(h, "SDOrder", "SDConsignmD", Nothing, 1, 2)
+        Dim log = h.Rows("SELECT Description AS x FROM SAFLog WHERE ObjectType='SDConsignmD' AND RecordID=" & CInt(ParamsValue(p, "TargetID", "2")))
+        Assert.Contains("SourceDocNo: SO-2", log)
+        Assert.DoesNotContain("SO-1", log)
+    End Sub
+
+    <Fact>
     Public Sub DialogNotifyClearsTheOtherFieldOfAPair()
         Dim f As ISAFCallback = New Mellaria.SAF.SAFDocument.CreateDocFunc
         Dim p As New SAFParams
@@ -307,6 +383,17 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
         Assert.Equal("", CStr(ParamsValue(p, "Sourcedocno")))
         Assert.False(f.Notify(1001, 0, "Worker", p))
     End Sub
+End Class
+
+''' <summary>The creation dialog that keeps the account choices it offered.</summary>
+Public Class AccountListCallback
+    Inherits DialogCallback
+    Public Accounts As String()
+
+    Public Overrides Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean
+        Accounts = CType(ParamsValue(Params, "D_Account"), String())
+        Return MyBase.InputBox(callerID, Params, Buttons, Title)
+    End Function
 End Class
 
 ''' <summary>The host's creation dialog in a test: OK keeps each field's default, Values fill fields as the user would (the dialog's callback is told of each), questions get Answer.</summary>
