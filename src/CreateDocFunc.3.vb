@@ -345,6 +345,9 @@ Partial Public Class CreateDocFunc
 248:                        Err_ = True
                         GoTo ErrHandler
 249:                    End If
+                ElseIf CBool(Master.Field("ISCertified")) Then
+                    ErrorString = Server.Translate("Mes_NoRecreate_IsCertified", 2, 1)
+                    GoTo ErrHandler_2
 250:                End If
 
 251:                QueryText = QueryText & "," & CStr(Row.Field("PrevTargetID"))

@@ -200,6 +200,19 @@ INSERT INTO SAFOption VALUES (0, 'UseRegister', 'GRProject', 1);")
     End Sub
 
     <Fact>
+    Public Sub CreateBookingOrderAmongSeveralSourcesLeavesACertifiedOrder()
+        Dim h = BookingHost()
+        Dim cb As New DialogCallback
+        cb.Values("D_Account") = "1200" : cb.Values("C_Account") = "4000"
+        Dim first = Create(h, "SDInvoice", "BDBookingO", cb, 5, 6)
+        Dim target = CInt(ParamsValue(first, "TargetID", "1")), second = CInt(ParamsValue(first, "TargetID", "2"))
+        h.Sql("UPDATE GDOCUMENT SET IsCertified=1 WHERE ID=" & target & "; UPDATE SDInvoiceRow SET Amount=Amount+100")
+        Dim p = Create(h, "SDInvoice", "BDBookingO", cb, 5, 6)
+        Assert.Equal("Mes_NoRecreate_IsCertified", CStr(ParamsValue(p, "FailedMessage", "1")))
+        Assert.Equal("150.0 170.0", h.Rows("SELECT SUM(Amount) AS x FROM BDBookingORow WHERE IDBDBookingO IN (" & target & "," & second & ") GROUP BY IDBDBookingO ORDER BY IDBDBookingO"))
+    End Sub
+
+    <Fact>
     Public Sub CreateBookingOrderHandsSeveralPeriodsToTheProcedure()
         Dim h = BookingHost()
         Dim cb As New DialogCallback
