@@ -143,7 +143,7 @@ Partial Public Class CreateDocFunc
 
 77:         rSet = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM BRAccount where 1=1 " & FromDate & " ORDER BY Code", "", "", "", 9)
 
-78:         J = 0
+78:         J = 1
 79:         With rSet
 80:             If RecreateDoc Then
                 'Default accounts from the source document
@@ -345,6 +345,9 @@ Partial Public Class CreateDocFunc
 248:                        Err_ = True
                         GoTo ErrHandler
 249:                    End If
+                ElseIf CBool(Master.Field("ISCertified")) Then
+                    ErrorString = Server.Translate("Mes_NoRecreate_IsCertified", 2, 1)
+                    GoTo ErrHandler_2
 250:                End If
 
 251:                QueryText = QueryText & "," & CStr(Row.Field("PrevTargetID"))
