@@ -859,6 +859,12 @@ Partial Public Class CreateDocFunc
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_GRCompanyMismatch"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
                         End If
                     End If
+                    ' A target used on a balance voucher is not rebuilt either; it stops as a
+                    ' certified one does below.
+                    If Not dtTilk.EOF Then
+                        dtTilk.Attributes(-93) = True : dtTilk = Nothing
+                        If NowCreated Then GoTo goCreateDoc Else GoTo theend2
+                    End If
                     dtTilk.Attributes(-93) = True : dtTilk = Nothing
                 End If
                 If timeperform.Field("ISCertified") Then
@@ -1059,7 +1065,7 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
             End If
 theend2:
-            If Not NowCreated Then
+            If Not NowCreated And Not timeperform Is Nothing Then
                 timeperform.Attributes(-93) = True : timeperform = Nothing
             End If
             lsdSourceRow.NextRec()
@@ -1123,6 +1129,7 @@ theend2:
                 dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword
             Else
                 dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
+                rowjoin = rowjoin & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
             End If
             dateFP = "REL.SessionID=" & WCurID & " and REL." & otherword & " is not null"
             cntdk = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword & ", R.IDFirst"
@@ -1209,9 +1216,9 @@ theend2:
         ' places.
         insfields = insfields & ", NetMass, CNQuantity, StatAmount"
         If ParamsValue(Params, "PartialShipment") Then
-            selfields = selfields & vbCrLf & vbTab & ", round(R.NetMass*R.ShippedQuantity/R.Quantity,5), round(R.CNQuantity*R.ShippedQuantity/R.Quantity,5), round(R.StatAmount*R.ShippedQuantity/R.Quantity,5)"
+            selfields = selfields & vbCrLf & vbTab & ", round(R.NetMass*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5), round(R.CNQuantity*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5), round(R.StatAmount*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5)"
             If rowsum <> "" Then
-                rowsum = rowsum & vbCrLf & ", sum(round(R.NetMass*R.ShippedQuantity/R.Quantity,5)), sum(round(R.CNQuantity*R.ShippedQuantity/R.Quantity,5)), sum(round(R.StatAmount*R.ShippedQuantity/R.Quantity,5))"
+                rowsum = rowsum & vbCrLf & ", sum(round(R.NetMass*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5)), sum(round(R.CNQuantity*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5)), sum(round(R.StatAmount*R.ShippedQuantity/case when R.Quantity=0 then 1 else R.Quantity end,5))"
             End If
         Else
             selfields = selfields & vbCrLf & ", R.NetMass, R.CNQuantity, R.StatAmount"
@@ -1255,10 +1262,10 @@ theend2:
         End If
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
             If mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ElementsOnly", 0) Then
-                ' ElementsOnly copies only rows with an empty CompletionType, always into
-                ' PDOrderRow, using the link's target as both header and IDDoc.
-                creastr = "insert into PDOrderRow (IDPDOrder, IDDoc, IDDRStore, " & sname2 & insfields & ", Explanation)" & vbCrLf &
-                "select REL.IDNextDoc, REL.IDNextDoc, " & IDReceiverStore & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
+                ' ElementsOnly copies only rows with an empty CompletionType into the target's
+                ' row table, using the link's target as both header and IDDoc.
+                creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc" & If(lTargetDoc = "SDOrder", "", ", IDDRStore") & ", " & sname2 & insfields & ", Explanation)" & vbCrLf &
+                "select REL.IDNextDoc, REL.IDNextDoc" & If(lTargetDoc = "SDOrder", "", ", " & IDReceiverStore) & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
                 "from " & dcq & vbCrLf &
                 "where " & dateFP & " and R.CompletionType=N'' and R.ArticleType<>N'S'" & vbCrLf &
                 cntdk & vbCrLf &
@@ -1314,21 +1321,21 @@ theend2:
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
             If NowCreated Then
                 If lTargetDoc = "DDOrder" Then
-                    ' A single DDOrder with any row lacking a sending store is deleted as a whole
-                    ' and reported.
+                    ' One source can give several DDOrders, one per store and day. When any of their
+                    ' rows lacks a sending store, they are all deleted and this is reported.
                     lObjRec = SAFUI.InitObject("select top 1 A.ID from " & sourcerow2 & " A with (nolock)" & vbCrLf &
-                    "where A.IDDoc=" & TargetId & " and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    "where A.IDDoc in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        mSAFConnect.ExecuteSQL("delete from GDocument where ID=" & TargetId)
+                        mSAFConnect.ExecuteSQL("delete from GDocument where ID in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ")")
                         compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                         GoTo rowsdeleted
                     End If
                 End If
-                ' All-zero rows are removed first. Then the header is removed if it has no rows
-                ' left.
-                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & "=" & TargetId & " and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0")
-                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc=" & TargetId & " and " & sourceid2 & " is null and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0", SQLExecuteEnum.sqlExecuteTypeCommand)
-                mSAFConnect.ExecuteSQL("delete A from GDocument A where A.ID=" & TargetId & " and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                ' All-zero rows are removed first. Then each header of this run is removed if it has
+                ' no rows left.
+                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0")
+                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and " & sourceid2 & " is null and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0", SQLExecuteEnum.sqlExecuteTypeCommand)
+                mSAFConnect.ExecuteSQL("delete A from GDocument A where A.ID in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
 rowsdeleted:
                 lObjRec = Nothing
             Else
@@ -1361,6 +1368,9 @@ rowsdeleted:
                     vbTab & vbTab & "exists (select * from  " & sourcerow2 & " Y with (nolock) where A.ID=Y.IDDoc and Y." & sname2 & " is null and Y.CompletionType=N''))", SQLExecuteEnum.sqlExecuteTypeCommand)
                 End If
             End If
+            ' The links of targets removed here go too, so that no TargetID or committed link
+            ' names them.
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & otherword & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then

@@ -91,15 +91,69 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
     End Sub
 
     <Fact>
-    Public Sub CreateOrderFromSupplyTakesOnlyTheOpenQuantity()
+    Public Sub CreateOrderGivesEachStoreItsOwnTransferOrder()
+        Dim h = NewHost()
+        h.Sql("INSERT INTO SAFOption VALUES (0, 'SDOrder.DDOrder', 'ReceiverStore', 'MAIN'), (0, 'SDOrder.DDOrder', 'Completion', 1); UPDATE SDOrderRow SET IDDRStore=3 WHERE ID=2")
+        Create(h, "SDOrder", "DDOrder", Nothing, 1)
+        Assert.Equal("2:100 3:101", h.Rows("SELECT D.IDSenderStore || ':' || R.IDGRArticle AS x FROM PDOrderRow R JOIN DDOrder D ON D.ID=R.IDPDOrder ORDER BY R.IDGRArticle"))
+        ' Order 40's store-2 row is all zero: only the store-3 order is kept, and only it is named.
+        h.Sql(DocSql(40, "SDOrder", "2026-03-04", "SO-40") & RowsSql("SDOrderRow", "IDSDOrder", 40, "IDDRStore", "(3, 100, 0, 0, 1), (4, 101, 4, 8, 2)") & "UPDATE SDOrderRow SET IDDRStore=3 WHERE ID=4")
+        Dim p = Create(h, "SDOrder", "DDOrder", Nothing, 40)
+        Dim target = CInt(ParamsValue(p, "TargetID", "1"))
+        Assert.Equal(1, ParamsCount(p, "TargetID"))
+        Assert.Equal("40>" & target & ":3", h.Rows("SELECT REL.IDPrevDoc || '>' || REL.IDNextDoc || ':' || IFNULL(D.IDSenderStore, '-') AS x FROM GDocRel REL LEFT JOIN DDOrder D ON D.ID=REL.IDNextDoc WHERE REL.IDPrevDoc=40"))
+        Assert.Equal(3L, h.Scalar("SELECT COUNT(*) FROM DDOrder"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOrderShipsPartOfASalesOrder()
+        Dim h = NewHost()
+        h.Sql("INSERT INTO SAFOption VALUES (0, 'SDOrder.DDOrder', 'ReceiverStore', 'MAIN'); UPDATE SDOrderRow SET ShippedQuantity=2, NetMass=10 WHERE ID=1; UPDATE SDOrderRow SET Quantity=0, BaseQuantity=0, ShippedQuantity=0 WHERE ID=2")
+        Dim p = h.Params("SourceDoc", "SDOrder", "TargetDoc", "DDOrder", "ID/1", 1, "NoUI", True, "PartialShipment", True)
+        h.Server.NewObject("GDocument").Execute("CreateDocument", p)
+        ' NetMass follows the shipped share; a row of quantity 0 is divided as 1.
+        Assert.Equal("100:4.0 101:0.0", h.Rows("SELECT IDGRArticle || ':' || IFNULL(NetMass, '-') AS x FROM PDOrderRow WHERE IDPDOrder=" & CInt(ParamsValue(p, "TargetID", "1")) & " ORDER BY IDGRArticle"))
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub CreateOrderFromSupplyTakesOnlyTheOpenQuantity(ByVal elementsOnly As Boolean)
         Dim h = NewHost()
         h.Sql(DocSql(3, "SDSupply", "2026-02-20", "SUP-3") & RowsSql("SDSupplyRow", "IDSDSupply", 3, "IDDRStore", "(7, 100, 10, 100, 1)") &
               "INSERT INTO SDOrderRow (ID, IDSDOrder, IDDoc, IDSDSupplyRow, Quantity, BaseQuantity, AltQuantity) VALUES (50, 99, 99, 7, 6, 6, 0)")
+        If elementsOnly Then h.Sql("INSERT INTO SAFOption VALUES (1, 'SDSupply.SDOrder', 'ElementsOnly', 1)")
         Dim p = Create(h, "SDSupply", "SDOrder", Nothing, 3)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal("4.0:40.0:7", h.Rows("SELECT Quantity || ':' || Amount || ':' || IDSDSupplyRow AS x FROM SDOrderRow WHERE IDDoc=" & target))
         Assert.Equal(3L, h.Scalar("SELECT IDSDSupply FROM L_SDOrder WHERE IDRef=" & target))
         Assert.Equal("3>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOrderRefillsAnOrderOnlyWhenItMay()
+        Dim h = NewHost()
+        ' Order 20 was made from supply 3 for another partner and is on balance voucher 21. The
+        ' database marks a source's link as a re-fill of its order (PrevCreated 1, the order in
+        ' PrevTargetID); a trigger does that here.
+        h.Sql(DocSql(3, "SDSupply", "2026-02-20", "SUP-3") & RowsSql("SDSupplyRow", "IDSDSupply", 3, "IDDRStore", "(7, 100, 10, 100, 1)") &
+              DocSql(8, "SDSupply", "2026-02-21", "SUP-8") & RowsSql("SDSupplyRow", "IDSDSupply", 8, "IDDRStore", "(8, 101, 2, 20, 1)") &
+              DocSql(20, "SDOrder", "2026-02-22", "SO-20") & RowsSql("SDOrderRow", "IDSDOrder", 20, "IDDRStore", "(30, 101, 1, 9, 1)") & "UPDATE GDOCUMENT SET IDPartner=11 WHERE ID=20;
+INSERT INTO GDOCUMENT (ID, DocDate, DocName) VALUES (21, '2026-02-25 00:00:00', 'VDBalanceDoc'); INSERT INTO VDVoucherRow VALUES (1, 21, 20);
+INSERT INTO GDocRel (SessionID, IDPrevDoc, IDNextDoc, PrevDocName, NextDocName) VALUES (0, 3, 20, 'SDSupply', 'SDOrder');
+CREATE TRIGGER Refill AFTER INSERT ON GDocRel WHEN NEW.SessionID<>0 AND NEW.IDPrevDoc=3 BEGIN UPDATE GDocRel SET PrevCreated=1, PrevTargetID=20 WHERE ID=NEW.ID; END;")
+        Dim cb As New DialogCallback
+        Dim p = Create(h, "SDSupply", "SDOrder", cb, 3)
+        Assert.Equal("Mes_NoRecreate_UsedOnVDBalanceDoc", cb.Messages.First())
+        Assert.False(p.Exists("TargetID"))
+        Assert.Equal("30:101:1.0", h.Rows("SELECT ID || ':' || IDGRArticle || ':' || Quantity AS x FROM SDOrderRow WHERE IDDoc=20"))
+        ' Locked by another user, order 20 is skipped; supply 8 still gets its order.
+        h.Sql("DELETE FROM VDVoucherRow; INSERT INTO SAFLock VALUES ('GDocument', 20, 2, 'other')")
+        p = Create(h, "SDSupply", "SDOrder", cb, 3, 8)
+        Assert.Equal("Mes_EndCreatingDoc" & vbCrLf & "Err_DocumentLocked", CStr(ParamsValue(p, "FailedMessage", "1")))
+        Dim target = CInt(ParamsValue(p, "TargetID", "1"))
+        Assert.Equal("101:2.0", h.Rows("SELECT IDGRArticle || ':' || Quantity AS x FROM SDOrderRow WHERE IDDoc=" & target))
+        Assert.Equal("3>20 8>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel ORDER BY IDPrevDoc"))
     End Sub
 
     <Fact>
