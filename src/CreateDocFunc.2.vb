@@ -1252,8 +1252,9 @@ theend2:
         selfields = selfields & ", R.SortNo"
         rowsum = rowsum & ", min(R.SortNo)"
         ' SummarizeRows merges rows that are equal in every copied field and store, adding up
-        ' quantities and keeping the lowest SortNo. Otherwise rows are copied one by one.
-        If SummarizeRows Then
+        ' quantities and keeping the lowest SortNo. Otherwise, and always for a supply, whose
+        ' rows each keep their IDSDSupplyRow, rows are copied one by one.
+        If SummarizeRows And lSourceDoc <> "SDSupply" Then
             cntdk = "GROUP BY " & cntdk & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & "), cast(R.Explanation as nvarchar(4000))"
         Else
             ' Without grouping the summed list is the plain list, and the order by uses R.ID.
@@ -1558,7 +1559,7 @@ goCreateOrder:
             Else
                 mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")")
             End If
-            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null) and SessionID=" & WCurID)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")) and SessionID=" & WCurID)
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         lsdSourceRow = Nothing

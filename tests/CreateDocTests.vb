@@ -116,18 +116,31 @@ INSERT INTO {table} (ID, {key}, IDDoc, {store}, IDGRArticle, ArticleType, Comple
     End Sub
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub CreateOrderFromSupplyTakesOnlyTheOpenQuantity(ByVal elementsOnly As Boolean)
+    <InlineData("")>
+    <InlineData("ElementsOnly")>
+    <InlineData("SummarizeRows")>
+    Public Sub CreateOrderFromSupplyTakesOnlyTheOpenQuantity(ByVal optionOn As String)
         Dim h = NewHost()
         h.Sql(DocSql(3, "SDSupply", "2026-02-20", "SUP-3") & RowsSql("SDSupplyRow", "IDSDSupply", 3, "IDDRStore", "(7, 100, 10, 100, 1)") &
               "INSERT INTO SDOrderRow (ID, IDSDOrder, IDDoc, IDSDSupplyRow, Quantity, BaseQuantity, AltQuantity) VALUES (50, 99, 99, 7, 6, 6, 0)")
-        If elementsOnly Then h.Sql("INSERT INTO SAFOption VALUES (1, 'SDSupply.SDOrder', 'ElementsOnly', 1)")
+        If optionOn <> "" Then h.Sql("INSERT INTO SAFOption VALUES (1, 'SDSupply.SDOrder', '" & optionOn & "', 1)")
         Dim p = Create(h, "SDSupply", "SDOrder", Nothing, 3)
         Dim target = CInt(ParamsValue(p, "TargetID", "1"))
         Assert.Equal("4.0:40.0:7", h.Rows("SELECT Quantity || ':' || Amount || ':' || IDSDSupplyRow AS x FROM SDOrderRow WHERE IDDoc=" & target))
         Assert.Equal(3L, h.Scalar("SELECT IDSDSupply FROM L_SDOrder WHERE IDRef=" & target))
         Assert.Equal("3>" & target, h.Rows("SELECT IDPrevDoc || '>' || IDNextDoc AS x FROM GDocRel"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOrderStoppedByAMissingDateLeavesNoLink()
+        Dim h = NewHost()
+        h.Sql(DocSql(3, "SDSupply", "2026-02-20", "SUP-3") & RowsSql("SDSupplyRow", "IDSDSupply", 3, "IDDRStore", "(7, 100, 10, 100, 1)") &
+              DocSql(8, "SDSupply", "2026-02-21", "SUP-8") & RowsSql("SDSupplyRow", "IDSDSupply", 8, "IDDRStore", "(8, 101, 2, 20, 1)") &
+              "UPDATE GDOCUMENT SET DocDate=NULL WHERE ID=8; INSERT INTO SAFOption VALUES (0, 'SDSupply.SDOrder', 'DocDate', 'FromSourceDoc')")
+        Dim p = Create(h, "SDSupply", "SDOrder", New DialogCallback, 3, 8)
+        Assert.Equal("Err_CreateDoc" & vbCrLf & "Err_DocDateMissing", CStr(ParamsValue(p, "FailedMessage", "1")))
+        Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM SDOrder WHERE ID<>1"))
+        Assert.Equal(0L, h.Scalar("SELECT COUNT(*) FROM GDocRel"))
     End Sub
 
     <Fact>
