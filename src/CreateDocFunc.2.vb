@@ -1321,22 +1321,24 @@ theend2:
         ' Targets that received nothing useful are removed again.
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
             If NowCreated Then
+                ' The targets made in this run.
+                Dim runtargets As String = "(select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
                 If lTargetDoc = "DDOrder" Then
                     ' One source can give several DDOrders, one per store and day. When any of their
                     ' rows lacks a sending store, they are all deleted and this is reported.
                     lObjRec = SAFUI.InitObject("select top 1 A.ID from " & sourcerow2 & " A with (nolock)" & vbCrLf &
-                    "where A.IDDoc in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    "where A.IDDoc in " & runtargets & " and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        mSAFConnect.ExecuteSQL("delete from GDocument where ID in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ")")
+                        mSAFConnect.ExecuteSQL("delete from GDocument where ID in " & runtargets)
                         compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                         GoTo rowsdeleted
                     End If
                 End If
                 ' All-zero rows are removed first. Then each header of this run is removed if it has
                 ' no rows left.
-                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0")
-                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and " & sourceid2 & " is null and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0", SQLExecuteEnum.sqlExecuteTypeCommand)
-                mSAFConnect.ExecuteSQL("delete A from GDocument A where A.ID in (select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ") and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in " & runtargets & " and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0")
+                mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc in " & runtargets & " and " & sourceid2 & " is null and Quantity=0 and BaseQuantity=0 and Amount=0 and AmountBase=0 and AmountRef=0", SQLExecuteEnum.sqlExecuteTypeCommand)
+                mSAFConnect.ExecuteSQL("delete A from GDocument A where A.ID in " & runtargets & " and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
 rowsdeleted:
                 lObjRec = Nothing
             Else

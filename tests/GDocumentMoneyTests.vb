@@ -184,25 +184,16 @@ INSERT INTO SAFOption VALUES (0, 'StoredProcs', 'GDocument_AfterUpdate', 1); INS
 
     ''' <summary>The host's screen that, at the booking's closing message, reads the document IDs in the booking's temporary table.</summary>
     Private Class IDTableCallback
-        Implements ISAFCallback
+        Inherits ScriptedCallback
         Private ReadOnly Host As TestHost
         Public DocIDs As String = ""
 
         Public Sub New(ByVal h As TestHost)
             Host = h
         End Sub
-        Public Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object Implements ISAFCallback.CallBack
-            Return True
-        End Function
-        Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-        Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+        Public Overrides Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult
             DocIDs = Host.Rows("SELECT DocID AS x FROM " & CStr(Host.Scalar("SELECT name FROM sqlite_master WHERE name LIKE 'tmpDIDs%'")))
             Return SAFMsgBoxResult.OK
-        End Function
-        Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
         End Function
     End Class
 
