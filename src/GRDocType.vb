@@ -111,7 +111,7 @@ Public Class GRDocType
                 If Not SAFServFunctions.AggrRec(mData, vIDGRDocType, params) Then vResultAggregated = False
             End If
         Next objParams
-        If vResultAggregated Then   'se e' aggregata la classe ed esiste il log di Register, update della Log
+        If vResultAggregated Then   'all records merged: if the Register audit is on, log the update
             If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType) = SAFAuditEnum.SAFAuditRegister Then
                 ' TargetID passes through Val and CLng before entering the SQL, so only a number
                 ' is concatenated. "12abc" becomes 12, and text without leading digits becomes 0.
@@ -561,7 +561,7 @@ Public Class GRDocType
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".") > 0 Then
-                'LET relativo a subrecordset
+                'LET on a sub-recordset
                 mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttribute_RollBack) = True
                 ' The name splits at the first dot only. "GRREPORT.Code" sets Code on the linked
                 ' GRREPORT object, and "A.B.C" sets "B.C" on field A. The part before the dot must

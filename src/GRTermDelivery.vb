@@ -74,7 +74,7 @@ Implements ISAFObject
         ' The audit step runs only after a fully successful merge, and only when GetAudit returns
         ' 4.
         If allRecsAggregated Then
-            'Audit - pouze pokud je aktivni - ted i pro vnitrofiremni doklad
+            'Audit - only when it is on
             If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType, 0, 4) = 4 Then
                 Dim rs As ISAFObject
 
@@ -162,7 +162,7 @@ Implements ISAFObject
 
             .Add(newfield)
 
-            'Pridani uzivatelskych slozek
+            'User fields
             newfield = .newField
             With newfield
                 .Name = "TRANSPORTER"
@@ -288,9 +288,9 @@ Implements ISAFObject
         If CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
-            'pokud je zaskrtnuta volba UpdateRegisterXML meni se hodnota ciselnikoveho
-            '               fieldu DXCODE (pokud je zadan v DefaultXML)
-            '               za kazdych okolnosti
+            'with the UpdateRegisterXML option ticked, the register field DXCODE
+            '               (if it is given in DefaultXML) changes
+            '               in every case
             mData.Field("DXCode") = mData.Field("Code")
         End If
 
@@ -476,7 +476,7 @@ Implements ISAFObject
 
                     ISAFObject_Attributes = params
                 Case ISAFObjectAttributeEnum.SAF_ATTR_LINKEDTABLES
-                    'tabulky kde je tento obj. v LinkIDXXX
+                    'tables where this object is in LinkIDXXX
                     Dim linkedTables As Object(,)
 
                     ' Upper bounds are inclusive, so this gives 14 rows (0 to 13) of 3 columns.
