@@ -98,19 +98,19 @@ Public Class GRReport
     mMemoUpdate = enuMemoFields.emNONE
   End Function
   
-  Private Property ISAFObject_Item(pIndex As String) As Object Implements ISAFObject.Field
+  Private Property ISAFObject_Field(pIndex As String) As Object Implements ISAFObject.Field
   Get
     Dim rs As ISAFObject
       Select Case pIndex
-      ' Memo columns are read from the database, not from mData. A value set through Item is
+      ' Memo columns are read from the database, not from mData. A value set through Field is
       ' therefore not seen here until Update has written it. Option Compare Text makes these name
       ' matches case-insensitive.
       Case "REPDESCRIPTION", "SCRIPT"
         ' pIndex here is always one of the two memo names matched above.
         rs = mSAFConnect.Parent.InitObject("SELECT " + pIndex + " FROM GRREPORT WHERE ID=" & CStr(mData.Field("ID")), "", "", "", SAFRecordSetType.sotUnknown)
-        ISAFObject_Item = rs.Field(pIndex)
+        ISAFObject_Field = rs.Field(pIndex)
       Case Else
-        ISAFObject_Item = mData.Field(pIndex)
+        ISAFObject_Field = mData.Field(pIndex)
       End Select
       rs = Nothing
   End Get
@@ -468,7 +468,7 @@ Public Class GRReport
   
   ''' <summary>
   ''' Field definitions are rebuilt from scratch, so calling this again replaces any existing set.
-  ''' SCRIPT and REPDESCRIPTION are the columns that Item and Update hold aside.
+  ''' SCRIPT and REPDESCRIPTION are the columns that Field and Update hold aside.
   ''' </summary>
   Private Sub InitFields()
     Dim Fields As ISAFFields
@@ -1015,7 +1015,7 @@ Public Class GRReport
     End Select
   End Get
   Set(pValue As Object)
-    ' Unlike Item, arrays are not excluded here: any non-string reference is assigned as an
+    ' Unlike the Field setter, arrays are not excluded here: any non-string reference is assigned as an
     ' object.
     If (IsReference(pValue) AndAlso Not TypeOf pValue Is String) Then
       mData.Attributes(index) = pValue

@@ -380,9 +380,9 @@ Implements ISAFObject
     ''' Accepts "Field.Subfield" names. Only the first dot splits the name, so "A.B.C" sets "B.C" on
     ''' the object held in field A.
     ''' </summary>
-    Private Property ISAFObject_Index(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
-            ISAFObject_Index = mData.Field(pIndex)
+            ISAFObject_Field = mData.Field(pIndex)
         End Get
         Set(ByVal value As Object)
             ' Non-string object references are assigned as they are, so a value containing a dot
