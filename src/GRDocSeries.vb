@@ -26,15 +26,13 @@ Partial Public Class GRDocSeries
                 mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.saAttribErrorDesc))
                 Return False
             End If
-            Dim objData As SAFTypeLibNET.ISAFObject
-            objData = mData
             ' Having no current record is treated as valid, since there is nothing to check.
-            If objData.EOF Then
+            If mData.EOF Then
                 Return True
             End If
             ' A NULL Code is rejected the same way as an empty string. The message is the
             ' translated field name followed by the translated "must have a value" text.
-            If IsDBNull(objData("Code")) OrElse CStr(objData("Code")) = "" Then
+            If IsDBNull(mData("Code")) OrElse CStr(mData("Code")) = "" Then
                 mErrorDescription = mSAFConnect.Parent.Translate("Code", SAFLanguageEnum.saLangUsr, SAFLanguageEnum.saLangSys) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.saLangUsr, SAFLanguageEnum.saLangSys)
                 Return False
             End If
@@ -86,7 +84,7 @@ Partial Public Class GRDocSeries
     Public Function ChangeFiscalYear(ByRef params As ISAFParams) As Object
         ' Any error jumps to the cleanup label and is raised again to the caller. Whatever
         ' updates already ran stay as they are, because nothing here undoes them.
-        On Error GoTo Err_Renamed
+        On Error GoTo Cleanup
         Dim oISAFObject As ISAFObject
         Dim oParams As ISAFParams
 
@@ -143,7 +141,7 @@ SkipToSetProps:
         If Not CallBack Is Nothing Then CallBack.Notify(2000, enuSAFNotifies.saNotifysetCaption, "", Nothing)
 
 ' Both the normal path and the error path fall through to this label, so the cleanup always runs.
-Err_Renamed:
+Cleanup:
         oISAFObject = Nothing
         oParams = Nothing
         If Err.Number Then Err.Raise(Err.Number, Err.Source, Err.Description)
@@ -158,7 +156,7 @@ Err_Renamed:
         'automatic updating of structural changes for current object
         UpdateTableStruc = mData.Execute("UpdateTableStruc", params, 0)
 
-        On Error GoTo Err_Renamed
+        On Error GoTo ExitFunction
 
 
         If CStr(ParamsValue(params, "Action")) = "Update_Table" Then
@@ -173,7 +171,7 @@ Err_Renamed:
 
         End If
 
-Err_Renamed:
+ExitFunction:
     End Function
 
     ''' <summary>
@@ -184,17 +182,17 @@ Err_Renamed:
     Public Function AggregateRecords(ByRef params As ISAFParams) As Object
         Dim oISAFObject As ISAFObject
         Dim oParams As ISAFParams
-        Dim TargetID As Integer
+        Dim SourceID As Integer
         Dim Success As Boolean
         Dim sTargetID As String
 
         Success = True
         For Each oParams In ParamsObject(params, "ID")
-            TargetID = CInt(ParamsValue(oParams, ""))
+            SourceID = CInt(ParamsValue(oParams, ""))
             ' A zero ID is skipped. A failed merge does not stop the loop, so the remaining IDs
             ' are still attempted.
-            If TargetID Then
-                If Not SAFServFunctions.AggrRec(mData, TargetID, params) Then
+            If SourceID Then
+                If Not SAFServFunctions.AggrRec(mData, SourceID, params) Then
                     Success = False
                 End If
             End If
@@ -530,10 +528,7 @@ Err_Renamed:
     End Property
 
     Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements SAFTypeLibNET.ISAFObject.Requery
-        Dim bolResult As Boolean
-        bolResult = mData.Requery(memberQuery, deep, localQuery)
-
-        ISAFObject_Requery = bolResult
+        ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
     End Function
 
     Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFTypeLibNET.SAFFindDirectionEnum = SAFTypeLibNET.SAFFindDirectionEnum.saFindDefault) As Boolean Implements SAFTypeLibNET.ISAFObject.Find
