@@ -52,19 +52,19 @@ Partial Public Class GRTermPayment
 
         AggregateRecords = Nothing
 
-        Dim reset As Boolean = True
-        Dim targetID As Integer
+        Dim allRecsAggregated As Boolean = True
+        Dim sourceID As Integer
         ' Each child under the ID parameter names one record to merge into this one. A value of 0
         ' is skipped.
         For Each lParams As ISAFParams In ParamsObject(params, New String() {"ID"})
-            targetID = ParamsValue(lParams, New String() {""})
-            If targetID <> 0 Then
+            sourceID = ParamsValue(lParams, New String() {""})
+            If sourceID <> 0 Then
                 ' A single failed merge stops the log entry and makes the function return Nothing
                 ' instead of True.
-                If Not AggrRec(mData, targetID, params) Then reset = False
+                If Not AggrRec(mData, sourceID, params) Then allRecsAggregated = False
             End If
         Next
-        If reset Then
+        If allRecsAggregated Then
             ' The log entry is written only when this audit call returns 4.
             If mSAFConnect.GetAudit(0, "REGISTER", Me.SAFType, 0, 4) = 4 Then
                 ' Val turns the TargetID text into a number before it goes into the SQL. A missing
