@@ -161,14 +161,10 @@ Public Class GRCommentType
         Return mData.Init()
     End Function
     Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim fr As Boolean = mData.AddNew()
-
-        Return fr
+        Return mData.AddNew()
     End Function
     Private Function Update() As Boolean Implements ISAFObject.Update
-        Dim fr As Boolean = mData.Update()
-
-        Return fr
+        Return mData.Update()
     End Function
     Private Function CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
         Return mData.CancelUpdate()

@@ -588,8 +588,7 @@ Public Class GRCurrency
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim nXX As Boolean = mData.AddNew()
-        Return nXX
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update

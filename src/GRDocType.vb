@@ -455,8 +455,7 @@ Public Class GRDocType
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim Result As Boolean = mData.AddNew
-        Return Result
+        Return mData.AddNew
     End Function
 
     ''' <summary>

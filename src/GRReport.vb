@@ -185,7 +185,6 @@ Public Class GRReport
         Dim ncHeader As String = ""
         Dim ndHeader As String
         Dim neHeader As String
-        Dim lResult
         '----- if change then delete saved report info-----
         If CStr(ParamsValue(pParams, "Action")) = "Update_View" Then
             ' This reads 0 when no last structure change is recorded, and in that case the delete
@@ -443,8 +442,7 @@ Public Class GRReport
             End If
         End If
         ' This runs for every Action, after any views have been created.
-        lResult = mData.Execute("UpdateTableStruc", pParams, 0)
-        Return lResult
+        Return mData.Execute("UpdateTableStruc", pParams, 0)
     End Function
   ''' <summary>
   ''' When no params are given, a new set is created and returned through the ByRef argument. A

@@ -271,9 +271,7 @@ Implements ISAFObject
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim result As Boolean = True
-        result = mData.AddNew()
-        ISAFObject_AddNew = result
+        ISAFObject_AddNew = mData.AddNew()
     End Function
 
     ''' <summary>

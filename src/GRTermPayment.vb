@@ -291,12 +291,7 @@ Partial Public Class GRTermPayment
     End Function
 
     Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-
-        Dim res As Boolean
-
-        res = mData.AddNew
-        Return res
-
+        Return mData.AddNew
     End Function
 
     Private Function Update() As Boolean Implements ISAFObject.Update
