@@ -102,7 +102,7 @@ Public Class GRDocType
     ''' </summary>
     Public Function AggregateRecords(ByRef params As ISAFParams)
         Dim vIDGRDocType As Integer
-        Dim objPlanDetail As ISAFObject
+        Dim objTarget As ISAFObject
         Dim vResultAggregated As Boolean = True
         For Each objParams As ISAFParams In SAFServFunctions.ParamsObject(params, "ID")
             vIDGRDocType = SAFServFunctions.ParamsValue(objParams, "")
@@ -115,11 +115,11 @@ Public Class GRDocType
             If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType) = SAFAuditEnum.SAFAuditRegister Then
                 ' TargetID passes through Val and CLng before entering the SQL, so only a number
                 ' is concatenated. "12abc" becomes 12, and text without leading digits becomes 0.
-                objPlanDetail = mSAFConnect.Parent.InitObject("SELECT Code FROM " & ISAFObject_SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
+                objTarget = mSAFConnect.Parent.InitObject("SELECT Code FROM " & ISAFObject_SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
                 ' The log entry needs the target row to exist. It gets the raw TargetID text and
                 ' that row's Code.
-                If Not objPlanDetail.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, ISAFObject_SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), ISAFObject_SAFType & " Aggregated/Updated", objPlanDetail.Field("Code"), 0)
-                objPlanDetail = Nothing
+                If Not objTarget.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, ISAFObject_SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), ISAFObject_SAFType & " Aggregated/Updated", objTarget.Field("Code"), 0)
+                objTarget = Nothing
             End If
             AggregateRecords = True
         Else
@@ -133,7 +133,7 @@ Public Class GRDocType
     ''' type. mData.Execute runs afterwards in every case.
     ''' </summary>
     Public Function UpdateTableStruc(ByRef pParams As ISAFParams)
-        Dim objOrdersDetail, objBrAccRows, objBrAccInf As ISAFObject, objParamsBrAccInf As ISAFParams
+        Dim objDocTypes, objBrAccRows, objBrAccInf As ISAFObject, objParamsBrAccInf As ISAFParams
 
         If ParamsValue(pParams, "Action") = "Update_View" And mSAFConnect.DBType = DBTypeEnum.OraOCI Then
             ' Every CASE reads the row as it was before this statement, so the _LAT fallbacks
@@ -146,15 +146,15 @@ Public Class GRDocType
             objParamsBrAccInf = mSAFConnect.Parent.newISAFParams()
 
             objBrAccInf = mSAFConnect.Parent.NewObject("BRAccInf")
-            objOrdersDetail = mSAFConnect.Parent.InitObject("select ID from GRDocType with (nolock)")
-            Do While Not objOrdersDetail.EOF
-                objBrAccRows = mSAFConnect.Parent.InitObject("select ID from BRAccInf with (nolock) where IDGRDocType=" & objOrdersDetail.Field("ID"))
+            objDocTypes = mSAFConnect.Parent.InitObject("select ID from GRDocType with (nolock)")
+            Do While Not objDocTypes.EOF
+                objBrAccRows = mSAFConnect.Parent.InitObject("select ID from BRAccInf with (nolock) where IDGRDocType=" & objDocTypes.Field("ID"))
                 Do While Not objBrAccRows.EOF
                     ParamsValue(objParamsBrAccInf, "ID", "1") = objBrAccRows.Field("ID")
                     objBrAccInf.Execute("ParseBookingQueries", objParamsBrAccInf)
                     objBrAccRows.NextRec()
                 Loop
-                objOrdersDetail.NextRec()
+                objDocTypes.NextRec()
             Loop
             objParamsBrAccInf = Nothing
 
