@@ -104,9 +104,9 @@ Public Class GRCurrency
         Dim vDate As Date
         Dim tmpList As String = ""
         Dim sqlstr As String = ""
-        Dim tmp As String = ""
+        Dim tmpBookings As String = ""
         Dim tmpStm As String = ""
-        Dim d As String = ""
+        Dim fixedDate As String = ""
 
         vBaseCurrency = mSAFConnect.GetOption(OptionTypeEnum.ALL_GUI, "GRCurrency", "BaseCurrency", 0, False)
         vRefCurrency = mSAFConnect.GetOption(OptionTypeEnum.ALL_GUI, "GRCurrency", "RefCurrency", 0, False)
@@ -159,14 +159,14 @@ Public Class GRCurrency
                 ' End of fix
                 tmpList = "[tmpCurrC]"
                 tmpStm = "[tmpCurrX]"
-                tmp = "[tmpCurrB]"
+                tmpBookings = "[tmpCurrB]"
 
-                sqlstr = "create table " & tmp & " (id int, iddoc int)"
+                sqlstr = "create table " & tmpBookings & " (id int, iddoc int)"
                 mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UPDATE)
 
-                ' d is the fixed booking date from options, formatted as a SQL date literal.
+                ' fixedDate is the fixed booking date from options, formatted as a SQL date literal.
                 ' Bookings on or before it are never collected for deletion.
-                d = SAFServFunctions.SQLDate(Date.FromOADate(mSAFConnect.GetOption(OptionTypeEnum.ALL_GUI, "DateFixed", "Booking", 0, False)), False, False)
+                fixedDate = SAFServFunctions.SQLDate(Date.FromOADate(mSAFConnect.GetOption(OptionTypeEnum.ALL_GUI, "DateFixed", "Booking", 0, False)), False, False)
 
                 ' Fix Database change in GRCurrency table
 
@@ -229,10 +229,10 @@ Public Class GRCurrency
 
                     If SAFServFunctions.RunQuery(mSAFConnect, "SELECT count(*) FROM " & tmpStm) Then
 
-                        sqlstr = "insert into " & tmp & " (id, iddoc)" & _
+                        sqlstr = "insert into " & tmpBookings & " (id, iddoc)" & _
                             " select b.id, b.iddoc from (bbooking b inner join " & _
                             tmpStm & " t on t.id=b.iddoc) inner join gdocument d on d.id=t.id" & _
-                            " where b.iscertified=0 and b.dealdate>" & d & _
+                            " where b.iscertified=0 and b.dealdate>" & fixedDate & _
                             " and d.totalamountref<>t.tref+d.approxdifferenceref"
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UPDATE)
 
@@ -267,10 +267,10 @@ Public Class GRCurrency
                         sqlstr = "update v set approxdifferenceref=v.approxdifferenceref+t.diffref from vdvoucherrow v, " & tmpList & " t where v.id=t.maxid"
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UCPY)
 
-                        sqlstr = "insert into " & tmp & " (id, iddoc)" & _
+                        sqlstr = "insert into " & tmpBookings & " (id, iddoc)" & _
                             " select b.id, b.iddoc from (vdvoucherrow v inner join " & _
                             tmpList & " t on v.id=t.maxid) inner join bbooking b on v.idvdvoucher=b.iddoc" & _
-                            " where b.iscertified=0 and b.dealdate>" & d
+                            " where b.iscertified=0 and b.dealdate>" & fixedDate
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UPDATE)
 
                         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpList & "', N'U') IS NOT NULL drop table " & tmpList, SQLExecuteEnum.SQ_UPDATE)
@@ -330,9 +330,9 @@ Public Class GRCurrency
 
                     If SAFServFunctions.RunQuery(mSAFConnect, "SELECT count(*) FROM " & tmpStm) Then
 
-                        sqlstr = "insert into " & tmp & " (id, iddoc) select b.id, b.iddoc from (bbooking b inner join " & _
+                        sqlstr = "insert into " & tmpBookings & " (id, iddoc) select b.id, b.iddoc from (bbooking b inner join " & _
                             tmpStm & " t on t.id=b.iddoc) inner join gdocument d on d.id=t.id" & _
-                            " where b.iscertified=0 and b.dealdate>" & d & " and d.totalamountbase<>t.tbase+d.approxdifferencebase"
+                            " where b.iscertified=0 and b.dealdate>" & fixedDate & " and d.totalamountbase<>t.tbase+d.approxdifferencebase"
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UPDATE)
 
                         sqlstr = "update d set totalamountbase=t.tbase+d.approxdifferencebase from gdocument d, " & tmpStm & " t where d.id=t.id and d.totalamountbase<>t.tbase+d.approxdifferencebase"
@@ -361,9 +361,9 @@ Public Class GRCurrency
                         sqlstr = "update v set approxdifferencebase=v.approxdifferencebase+t.diffbase from vdvoucherrow v, " & tmpList & " t where v.id=t.maxid"
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UCPY)
 
-                        sqlstr = "insert into " & tmp & " (id, iddoc) select b.id, b.iddoc from (vdvoucherrow v inner join " & _
+                        sqlstr = "insert into " & tmpBookings & " (id, iddoc) select b.id, b.iddoc from (vdvoucherrow v inner join " & _
                             tmpList & " t on v.id=t.maxid) inner join bbooking b on v.idvdvoucher=b.iddoc" & _
-                            " where b.iscertified=0 and b.dealdate>" & d
+                            " where b.iscertified=0 and b.dealdate>" & fixedDate
                         mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UPDATE)
 
                         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpList & "', N'U') IS NOT NULL drop table " & tmpList, SQLExecuteEnum.SQ_UPDATE)
@@ -373,17 +373,17 @@ Public Class GRCurrency
                 End If
 
                 sqlstr = _
-                "delete b from bbooking b where b.id in (select id from " & tmp & ")"
+                "delete b from bbooking b where b.id in (select id from " & tmpBookings & ")"
                 mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UCPY)
 
                 sqlstr = _
                 "update d set bookstate=N'N'" & _
                 " from gdocument d, " & _
-                tmp & " t" & _
+                tmpBookings & " t" & _
                 " where d.id=t.iddoc"
                 mSAFConnect.ExecuteSQL(sqlstr, SQLExecuteEnum.SQ_UCPY)
 
-                mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmp & "', N'U') IS NOT NULL drop table " & tmp, SQLExecuteEnum.SQ_UPDATE)
+                mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpBookings & "', N'U') IS NOT NULL drop table " & tmpBookings, SQLExecuteEnum.SQ_UPDATE)
 
             End If
 
@@ -394,7 +394,7 @@ Public Class GRCurrency
         If tmpList <> "" Then
             mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpList & "', N'U') IS NOT NULL drop table " & tmpList, SQLExecuteEnum.SQ_UPDATE)
             mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpStm & "', N'U') IS NOT NULL drop table " & tmpStm, SQLExecuteEnum.SQ_UPDATE)
-            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmp & "', N'U') IS NOT NULL drop table " & tmp, SQLExecuteEnum.SQ_UPDATE)
+            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpBookings & "', N'U') IS NOT NULL drop table " & tmpBookings, SQLExecuteEnum.SQ_UPDATE)
         End If
 
         ' The standard structure update of the wrapped object always runs, whether or not any
