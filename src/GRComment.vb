@@ -601,8 +601,8 @@ Public Class GRComment : Implements ISAFObject
 
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
-            Dim ltemp As Boolean = mData.IsValid
-            If ltemp = False Then
+            Dim lValid As Boolean = mData.IsValid
+            If lValid = False Then
                 ' The error text is copied so that Attributes(aERRORDESCRIPTION) can return it. It
                 ' is never cleared afterwards, so a later valid check still leaves the old message
                 ' in place.
@@ -614,7 +614,7 @@ Public Class GRComment : Implements ISAFObject
                     Return True
                 End If
             End If
-            Return ltemp
+            Return lValid
 
         End Get
     End Property

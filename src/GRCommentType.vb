@@ -60,9 +60,6 @@ Public Class GRCommentType
         End If
 
         ' No name is handled here, so every call goes on to mData.
-        Select Case name
-
-        End Select
         Return mData.Execute(name, params)
     End Function
 
