@@ -177,7 +177,7 @@ Public Class GRReport
     ''' When Action is "Update_View", this rebuilds the reporting views. In every case it then
     ''' passes pParams on to the default structure update.
     ''' </summary>
-    Public Overloads Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
+    Public Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
         Dim liLastChange As Integer
         Dim lParams As ISAFParams
         Dim lncHeader As String
@@ -948,7 +948,7 @@ Public Class GRReport
     Return mData.Bookmark
   End Get
   Set(value As Object)
-    mData.Bookmark = (value)
+    mData.Bookmark = value
   End Set
   End Property
   
@@ -1028,7 +1028,7 @@ Public Class GRReport
     Return mData.Tag
   End Get
   Set(value As Object)
-    mData.Tag = (value)
+    mData.Tag = value
   End Set
   End Property
   
