@@ -129,8 +129,8 @@ Public Class GRComment : Implements ISAFObject
             With oField
                 .Name = "ID"
                 .FType = SAFDataType.dtLONG
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faREADONLY) = True
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faNOUPDATE) = True
+                .Attributes(ISAFFieldAttributeEnum.faREADONLY) = True
+                .Attributes(ISAFFieldAttributeEnum.faNOUPDATE) = True
                 ' ID is the only field with IndexType 2. The foreign key columns below use 1, and
                 ' these match the entries in aDEFAULTQUERYMEMBERS.
                 .IndexType = 2
@@ -150,7 +150,7 @@ Public Class GRComment : Implements ISAFObject
                 ' Used for ordering in Init and for numbering new rows in AddNew.
                 .Name = "SORTNO"
                 .FType = SAFDataType.dtLONG
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faDISPLAY) = True
+                .Attributes(ISAFFieldAttributeEnum.faDISPLAY) = True
             End With
             .Add(oField)
             'FILELINK
@@ -159,7 +159,7 @@ Public Class GRComment : Implements ISAFObject
                 .Name = "FILELINK"
                 .FType = SAFDataType.dtSTRING
                 .Size = 255
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faDISPLAY) = True
+                .Attributes(ISAFFieldAttributeEnum.faDISPLAY) = True
             End With
             .Add(oField)
             'DESCRIPTION
@@ -167,7 +167,7 @@ Public Class GRComment : Implements ISAFObject
             With oField
                 .Name = "DESCRIPTION"
                 .FType = SAFDataType.dtMEMO
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faDISPLAY) = True
+                .Attributes(ISAFFieldAttributeEnum.faDISPLAY) = True
             End With
             .Add(oField)
             'COMMENTDATE
@@ -175,7 +175,7 @@ Public Class GRComment : Implements ISAFObject
             With oField
                 .Name = "COMMENTDATE"
                 .FType = SAFDataType.dtDATE
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faDISPLAY) = True
+                .Attributes(ISAFFieldAttributeEnum.faDISPLAY) = True
             End With
             .Add(oField)
             'ACTION
@@ -185,8 +185,8 @@ Public Class GRComment : Implements ISAFObject
                 .FType = SAFDataType.dtSTRING
                 .Size = 127
                 ' ACTION is the only field marked mandatory.
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faMANDATORY) = True
-                .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.faDISPLAY) = True
+                .Attributes(ISAFFieldAttributeEnum.faMANDATORY) = True
+                .Attributes(ISAFFieldAttributeEnum.faDISPLAY) = True
             End With
             .Add(oField)
             oField = .newField
