@@ -567,8 +567,8 @@ Public Class GRDocType
                 ' hold an ISAFObject, or the assignment fails with a cast error. Rollback is
                 ' switched on before the child is written.
                 Dim vInd As Integer = InStr(1, pIndex, ".")
-                Dim ol As ISAFObject = mData.Field(Left(pIndex, vInd - 1))
-                ol.Field(Mid(pIndex, vInd + 1)) = Value
+                Dim linked As ISAFObject = mData.Field(Left(pIndex, vInd - 1))
+                linked.Field(Mid(pIndex, vInd + 1)) = Value
             Else
                 'LET
                 mData.Field(pIndex) = Value

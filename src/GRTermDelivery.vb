@@ -394,10 +394,10 @@ Implements ISAFObject
                 Dim position As Integer = VB.InStr(1, pIndex, ".", CompareMethod.Binary)
                 Dim prefix As String = VB.Left(pIndex, position - 1)
                 Dim postfix As String = VB.Mid(pIndex, position + 1)
-                Dim par As ISAFObject
+                Dim linked As ISAFObject
 
-                par = mData.Field(prefix)
-                par.Field(postfix) = value
+                linked = mData.Field(prefix)
+                linked.Field(postfix) = value
             Else
                 mData.Field(pIndex) = value
             End If
