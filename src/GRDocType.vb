@@ -102,7 +102,7 @@ Public Class GRDocType
     ''' </summary>
     Public Function AggregateRecords(ByRef params As ISAFParams)
         Dim vIDGRDocType As Integer
-        Dim objPlanDetail As ISAFObject
+        Dim objTarget As ISAFObject
         Dim vResultAggregated As Boolean = True
         For Each objParams As ISAFParams In SAFServFunctions.ParamsObject(params, "ID")
             vIDGRDocType = SAFServFunctions.ParamsValue(objParams, "")
@@ -111,15 +111,15 @@ Public Class GRDocType
                 If Not SAFServFunctions.AggrRec(mData, vIDGRDocType, params) Then vResultAggregated = False
             End If
         Next objParams
-        If vResultAggregated Then   'se e' aggregata la classe ed esiste il log di Register, update della Log
+        If vResultAggregated Then   'all records merged: if the Register audit is on, log the update
             If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType) = SAFAuditEnum.SAFAuditRegister Then
                 ' TargetID passes through Val and CLng before entering the SQL, so only a number
                 ' is concatenated. "12abc" becomes 12, and text without leading digits becomes 0.
-                objPlanDetail = mSAFConnect.Parent.InitObject("SELECT Code FROM " & ISAFObject_SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
+                objTarget = mSAFConnect.Parent.InitObject("SELECT Code FROM " & ISAFObject_SAFType & " WHERE ID=" & CLng(Val(SAFServFunctions.ParamsValue(params, "TargetID"))))
                 ' The log entry needs the target row to exist. It gets the raw TargetID text and
                 ' that row's Code.
-                If Not objPlanDetail.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, ISAFObject_SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), ISAFObject_SAFType & " Aggregated/Updated", objPlanDetail.Field("Code"), 0)
-                objPlanDetail = Nothing
+                If Not objTarget.EOF Then mSAFConnect.WriteLog(LogActionEnum.LogActionAggregateUpdate, ISAFObject_SAFType, SAFServFunctions.ParamsValue(params, "TargetID"), ISAFObject_SAFType & " Aggregated/Updated", objTarget.Field("Code"), 0)
+                objTarget = Nothing
             End If
             AggregateRecords = True
         Else
@@ -133,7 +133,7 @@ Public Class GRDocType
     ''' type. mData.Execute runs afterwards in every case.
     ''' </summary>
     Public Function UpdateTableStruc(ByRef pParams As ISAFParams)
-        Dim objOrdersDetail, objBrAccRows, objBrAccInf As ISAFObject, objParamsBrAccInf As ISAFParams
+        Dim objDocTypes, objBrAccRows, objBrAccInf As ISAFObject, objParamsBrAccInf As ISAFParams
 
         If ParamsValue(pParams, "Action") = "Update_View" And mSAFConnect.DBType = DBTypeEnum.OraOCI Then
             ' Every CASE reads the row as it was before this statement, so the _LAT fallbacks
@@ -146,15 +146,15 @@ Public Class GRDocType
             objParamsBrAccInf = mSAFConnect.Parent.newISAFParams()
 
             objBrAccInf = mSAFConnect.Parent.NewObject("BRAccInf")
-            objOrdersDetail = mSAFConnect.Parent.InitObject("select ID from GRDocType with (nolock)")
-            Do While Not objOrdersDetail.EOF
-                objBrAccRows = mSAFConnect.Parent.InitObject("select ID from BRAccInf with (nolock) where IDGRDocType=" & objOrdersDetail.Field("ID"))
+            objDocTypes = mSAFConnect.Parent.InitObject("select ID from GRDocType with (nolock)")
+            Do While Not objDocTypes.EOF
+                objBrAccRows = mSAFConnect.Parent.InitObject("select ID from BRAccInf with (nolock) where IDGRDocType=" & objDocTypes.Field("ID"))
                 Do While Not objBrAccRows.EOF
                     ParamsValue(objParamsBrAccInf, "ID", "1") = objBrAccRows.Field("ID")
                     objBrAccInf.Execute("ParseBookingQueries", objParamsBrAccInf)
                     objBrAccRows.NextRec()
                 Loop
-                objOrdersDetail.NextRec()
+                objDocTypes.NextRec()
             Loop
             objParamsBrAccInf = Nothing
 
@@ -455,8 +455,7 @@ Public Class GRDocType
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim Result As Boolean = mData.AddNew
-        Return Result
+        Return mData.AddNew
     End Function
 
     ''' <summary>
@@ -561,15 +560,15 @@ Public Class GRDocType
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".") > 0 Then
-                'LET relativo a subrecordset
+                'LET on a sub-recordset
                 mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttribute_RollBack) = True
                 ' The name splits at the first dot only. "GRREPORT.Code" sets Code on the linked
                 ' GRREPORT object, and "A.B.C" sets "B.C" on field A. The part before the dot must
                 ' hold an ISAFObject, or the assignment fails with a cast error. Rollback is
                 ' switched on before the child is written.
                 Dim vInd As Integer = InStr(1, pIndex, ".")
-                Dim ol As ISAFObject = mData.Field(Left(pIndex, vInd - 1))
-                ol.Field(Mid(pIndex, vInd + 1)) = Value
+                Dim linked As ISAFObject = mData.Field(Left(pIndex, vInd - 1))
+                linked.Field(Mid(pIndex, vInd + 1)) = Value
             Else
                 'LET
                 mData.Field(pIndex) = Value

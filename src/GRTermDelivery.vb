@@ -74,7 +74,7 @@ Implements ISAFObject
         ' The audit step runs only after a fully successful merge, and only when GetAudit returns
         ' 4.
         If allRecsAggregated Then
-            'Audit - pouze pokud je aktivni - ted i pro vnitrofiremni doklad
+            'Audit - only when it is on
             If mSAFConnect.GetAudit(0, "REGISTER", ISAFObject_SAFType, 0, 4) = 4 Then
                 Dim rs As ISAFObject
 
@@ -162,7 +162,7 @@ Implements ISAFObject
 
             .Add(newfield)
 
-            'Pridani uzivatelskych slozek
+            'User fields
             newfield = .newField
             With newfield
                 .Name = "TRANSPORTER"
@@ -271,9 +271,7 @@ Implements ISAFObject
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim result As Boolean = True
-        result = mData.AddNew()
-        ISAFObject_AddNew = result
+        ISAFObject_AddNew = mData.AddNew()
     End Function
 
     ''' <summary>
@@ -288,9 +286,9 @@ Implements ISAFObject
         If CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
-            'pokud je zaskrtnuta volba UpdateRegisterXML meni se hodnota ciselnikoveho
-            '               fieldu DXCODE (pokud je zadan v DefaultXML)
-            '               za kazdych okolnosti
+            'with the UpdateRegisterXML option ticked, the register field DXCODE
+            '               (if it is given in DefaultXML) changes
+            '               in every case
             mData.Field("DXCode") = mData.Field("Code")
         End If
 
@@ -380,9 +378,9 @@ Implements ISAFObject
     ''' Accepts "Field.Subfield" names. Only the first dot splits the name, so "A.B.C" sets "B.C" on
     ''' the object held in field A.
     ''' </summary>
-    Private Property ISAFObject_Index(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
-            ISAFObject_Index = mData.Field(pIndex)
+            ISAFObject_Field = mData.Field(pIndex)
         End Get
         Set(ByVal value As Object)
             ' Non-string object references are assigned as they are, so a value containing a dot
@@ -396,10 +394,10 @@ Implements ISAFObject
                 Dim position As Integer = VB.InStr(1, pIndex, ".", CompareMethod.Binary)
                 Dim prefix As String = VB.Left(pIndex, position - 1)
                 Dim postfix As String = VB.Mid(pIndex, position + 1)
-                Dim par As ISAFObject
+                Dim linked As ISAFObject
 
-                par = mData.Field(prefix)
-                par.Field(postfix) = value
+                linked = mData.Field(prefix)
+                linked.Field(postfix) = value
             Else
                 mData.Field(pIndex) = value
             End If
@@ -476,7 +474,7 @@ Implements ISAFObject
 
                     ISAFObject_Attributes = params
                 Case ISAFObjectAttributeEnum.SAF_ATTR_LINKEDTABLES
-                    'tabulky kde je tento obj. v LinkIDXXX
+                    'tables where this object is in LinkIDXXX
                     Dim linkedTables As Object(,)
 
                     ' Upper bounds are inclusive, so this gives 14 rows (0 to 13) of 3 columns.

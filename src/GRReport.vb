@@ -98,19 +98,19 @@ Public Class GRReport
     mMemoUpdate = enuMemoFields.emNONE
   End Function
   
-  Private Property ISAFObject_Item(pIndex As String) As Object Implements ISAFObject.Field
+  Private Property ISAFObject_Field(pIndex As String) As Object Implements ISAFObject.Field
   Get
     Dim rs As ISAFObject
       Select Case pIndex
-      ' Memo columns are read from the database, not from mData. A value set through Item is
+      ' Memo columns are read from the database, not from mData. A value set through Field is
       ' therefore not seen here until Update has written it. Option Compare Text makes these name
       ' matches case-insensitive.
       Case "REPDESCRIPTION", "SCRIPT"
         ' pIndex here is always one of the two memo names matched above.
         rs = mSAFConnect.Parent.InitObject("SELECT " + pIndex + " FROM GRREPORT WHERE ID=" & CStr(mData.Field("ID")), "", "", "", SAFRecordSetType.sotUnknown)
-        ISAFObject_Item = rs.Field(pIndex)
+        ISAFObject_Field = rs.Field(pIndex)
       Case Else
-        ISAFObject_Item = mData.Field(pIndex)
+        ISAFObject_Field = mData.Field(pIndex)
       End Select
       rs = Nothing
   End Get
@@ -177,7 +177,7 @@ Public Class GRReport
     ''' When Action is "Update_View", this rebuilds the reporting views. In every case it then
     ''' passes pParams on to the default structure update.
     ''' </summary>
-    Public Overloads Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
+    Public Function UpdateTableStruc(ByRef pParams As ISAFParams) As Object
         Dim liLastChange As Integer
         Dim lParams As ISAFParams
         Dim lncHeader As String
@@ -185,7 +185,6 @@ Public Class GRReport
         Dim ncHeader As String = ""
         Dim ndHeader As String
         Dim neHeader As String
-        Dim lResult
         '----- if change then delete saved report info-----
         If CStr(ParamsValue(pParams, "Action")) = "Update_View" Then
             ' This reads 0 when no last structure change is recorded, and in that case the delete
@@ -443,8 +442,7 @@ Public Class GRReport
             End If
         End If
         ' This runs for every Action, after any views have been created.
-        lResult = mData.Execute("UpdateTableStruc", pParams, 0)
-        Return lResult
+        Return mData.Execute("UpdateTableStruc", pParams, 0)
     End Function
   ''' <summary>
   ''' When no params are given, a new set is created and returned through the ByRef argument. A
@@ -468,7 +466,7 @@ Public Class GRReport
   
   ''' <summary>
   ''' Field definitions are rebuilt from scratch, so calling this again replaces any existing set.
-  ''' SCRIPT and REPDESCRIPTION are the columns that Item and Update hold aside.
+  ''' SCRIPT and REPDESCRIPTION are the columns that Field and Update hold aside.
   ''' </summary>
   Private Sub InitFields()
     Dim Fields As ISAFFields
@@ -950,7 +948,7 @@ Public Class GRReport
     Return mData.Bookmark
   End Get
   Set(value As Object)
-    mData.Bookmark = (value)
+    mData.Bookmark = value
   End Set
   End Property
   
@@ -1015,7 +1013,7 @@ Public Class GRReport
     End Select
   End Get
   Set(pValue As Object)
-    ' Unlike Item, arrays are not excluded here: any non-string reference is assigned as an
+    ' Unlike the Field setter, arrays are not excluded here: any non-string reference is assigned as an
     ' object.
     If (IsReference(pValue) AndAlso Not TypeOf pValue Is String) Then
       mData.Attributes(index) = pValue
@@ -1030,7 +1028,7 @@ Public Class GRReport
     Return mData.Tag
   End Get
   Set(value As Object)
-    mData.Tag = (value)
+    mData.Tag = value
   End Set
   End Property
   
