@@ -94,10 +94,6 @@ Public Class SAFDataObject
         If name <> "" Then Query = "SELECT * FROM " & name
     End Sub
 
-    Private Function Db() As Global.SAFConnect
-        Return mConnect
-    End Function
-
     ''' <summary>The table that records are written to.</summary>
     Public ReadOnly Property TableName As String
         Get
