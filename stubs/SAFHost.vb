@@ -32,7 +32,6 @@ Public Class SAFServer
         End Get
     End Property
 
-
     ''' <summary>What the host does on a database update: UpdateTableStruc of every object, tables first, then views; returns the errors.</summary>
     Public Function UpdateAllTables() As List(Of String)
         Dim errors As New List(Of String)
@@ -186,7 +185,7 @@ Public Class SAFConnect
     Public Function ExecuteSQL(ByVal sql As String, Optional ByVal options As SQLExecuteEnum = 0) As Object Implements ISAFConnect.ExecuteSQL
         Try
             Return Run(SqlAdapter.ToSqlite(sql))
-        Catch ex As SqliteException When (CInt(options) And 1) <> 0
+        Catch ex As SqliteException When (options And SQLExecuteEnum.IgnoreErrors) <> 0
             Return 0
         End Try
     End Function
