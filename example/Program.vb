@@ -74,7 +74,7 @@ Module Program
             Console.WriteLine("script run")
             Return 0
         End If
-        Dim obj = server.NewObject(args(0 + 1))
+        Dim obj = server.NewObject(args(1))
         Dim command = args(2)
         Dim pairs = args.Skip(3).Select(Function(a) a.Split(New Char() {"="c}, 2)).ToList()
         Select Case command
