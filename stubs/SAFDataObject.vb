@@ -366,12 +366,12 @@ Public Class SAFDataObject
 
     ''' <summary>The records of this object's query that the filter gives, whatever this object's own filter.</summary>
     Private Function ReadRecords(ByVal recordFilter As String) As List(Of Dictionary(Of String, Object))
-        Dim saved As New SAFDataObject(mName) With {.mConnect = mConnect, .mParent = mParent, .Query = Query, .Filter = recordFilter}
+        Dim copy As New SAFDataObject(mName) With {.mConnect = mConnect, .mParent = mParent, .Query = Query, .Filter = recordFilter}
         For Each kv In mAttributes
-            saved.mAttributes(kv.Key) = kv.Value
+            copy.mAttributes(kv.Key) = kv.Value
         Next
-        saved.Init()
-        Return saved.mRows
+        copy.Init()
+        Return copy.mRows
     End Function
 
     Private Sub Insert(ByVal table As String, ByVal values As Dictionary(Of String, Object))

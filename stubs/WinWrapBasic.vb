@@ -22,7 +22,7 @@ Namespace WinWrap.Basic
         Private mContext As AssemblyLoadContext
         Private mProgram As Assembly
         Private mRun As Boolean
-        Private mCount As Integer
+        Private mEvaluationCount As Integer
 
         Private Shared ReadOnly References As New Lazy(Of List(Of MetadataReference))(
             Function() CStr(AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES")).Split(Path.PathSeparator).
@@ -77,11 +77,11 @@ Namespace WinWrap.Basic
         ''' <summary>Evaluates an expression (e.g. a function name) in the context of the script's module.</summary>
         Public Function Evaluate(ByVal expression As String) As Object
             Load()
-            mCount += 1
+            mEvaluationCount += 1
             Dim source = "Option Strict Off" & vbCrLf & "Imports System" & vbCrLf & "Imports Microsoft.VisualBasic" & vbCrLf &
                 "Public Module WWEvaluation" & vbCrLf & "Public Function Evaluate() As Object" & vbCrLf &
                 "Return (" & expression & ")" & vbCrLf & "End Function" & vbCrLf & "End Module" & vbCrLf
-            Dim image = Compile(source, mProgram.GetName().Name & "_" & mCount, MetadataReference.CreateFromImage(mImage))
+            Dim image = Compile(source, mProgram.GetName().Name & "_" & mEvaluationCount, MetadataReference.CreateFromImage(mImage))
             If image Is Nothing Then Throw New InvalidOperationException(mErrors)
             Dim asm = mContext.LoadFromStream(New MemoryStream(image))
             Dim result = Invoke(asm.GetType("WWEvaluation").GetMethod("Evaluate"))
