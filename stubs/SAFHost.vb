@@ -116,7 +116,7 @@ Public Class SAFConnect
             "CREATE TABLE IF NOT EXISTS SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER)")
     End Sub
 
-    ''' <summary>Runs SQL as written (SQLite), with $p0, $p1 ... bound to the values.</summary>
+    ''' <summary>Runs SQL as written (SQLite), its $name parameters bound to the values in the order they first appear.</summary>
     Public Function Run(ByVal sql As String, ParamArray values() As Object) As Integer
         Using cmd = Command(sql, values)
             Return cmd.ExecuteNonQuery()
