@@ -10,8 +10,6 @@ Imports mse = Mellaria.SAF.ServFunctions.SAFServFunctions
 
 
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports ww10 = Mellaria.SAF.Ww10
-Imports Mellaria.SAF.Ww10
 Imports System.Linq
 Imports Mellaria.SAF.SAFParamsTypeLib
 

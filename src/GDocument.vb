@@ -3,7 +3,6 @@ Option Compare Text
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports ww10_net.Word
 Imports System.Runtime.InteropServices
 
 ''' ----------------------------------------------------------------------------
