@@ -8,7 +8,7 @@ Partial Public Class GDocument
     Implements ISAFObject, ISAFCallback
 
 #Region " ISAFObject_ Interface "
-    Private ReadOnly Property _SAFType As String Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.SAFType
+    Private ReadOnly Property ISAFObject_SAFType As String Implements ISAFObject.SAFType
         Get
             ' This name is what another object stores in its REFTYPE when a GDocument is assigned
             ' to its DOCUMENT field.
@@ -20,7 +20,7 @@ Partial Public Class GDocument
     ''' Reads always come straight from the data layer. Writes depend on the value's kind and on
     ''' whether the name contains a dot.
     ''' </summary>
-    Private Property _Do(ByVal pIndex As String) As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
@@ -52,11 +52,11 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Function _Init() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Init
+    Private Function ISAFObject_Init() As Boolean Implements ISAFObject.Init
         Return mData.Init()
     End Function
 
-    Private Function _AddNew() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.AddNew
+    Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
         Dim res = mData.AddNew
         ' OnAddNew runs even when the data layer's AddNew returns False. The data layer's result
         ' is what the caller sees.
@@ -64,78 +64,78 @@ Partial Public Class GDocument
         Return res
     End Function
 
-    Private Function _Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
+    Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         Dim res = mData.Update
         Return res
     End Function
 
-    Private Function _CancelUpdate() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.CancelUpdate
+    Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
         Return mData.CancelUpdate
     End Function
 
-    Private Function _Delete() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Delete
+    Private Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
         ' OnDelete runs before the row is removed, so the record is still current there. It also
         ' runs when the delete then fails.
         OnDelete()
         Return mData.Delete
     End Function
 
-    Private Function _Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Move
+    Private Function ISAFObject_Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move
         Return mData.Move(off, start)
     End Function
 
-    Private Function _FirstRec() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.FirstRec
+    Private Function ISAFObject_FirstRec() As Boolean Implements ISAFObject.FirstRec
         Return mData.FirstRec
     End Function
 
-    Private Function _LastRec() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.LastRec
+    Private Function ISAFObject_LastRec() As Boolean Implements ISAFObject.LastRec
         Return mData.LastRec
     End Function
 
-    Private Function _PrevRec() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.PrevRec
+    Private Function ISAFObject_PrevRec() As Boolean Implements ISAFObject.PrevRec
         Return mData.PrevRec
     End Function
 
-    Private Function _NextRec() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.NextRec
+    Private Function ISAFObject_NextRec() As Boolean Implements ISAFObject.NextRec
         Return mData.NextRec
     End Function
 
-    Private ReadOnly Property _Count As Integer Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Count
+    Private ReadOnly Property ISAFObject_Count As Integer Implements ISAFObject.Count
         Get
             Return mData.Count
         End Get
     End Property
 
-    Private Function _Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Requery
+    Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
         Return mData.Requery(memberQuery, deep, localQuery)
     End Function
 
-    Private Function _Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.dirFirst) As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.dirFirst) As Boolean Implements ISAFObject.Find
         Return mData.Find(vFind, direction)
     End Function
 
-    Private Function _ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.ChangeStructure
+    Private Function ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure
         Return mData.ChangeStructure(newFields)
     End Function
 
-    Private ReadOnly Property _LinkProperty As ISAFProperty Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.LinkProperty
+    Private ReadOnly Property ISAFObject_LinkProperty As ISAFProperty Implements ISAFObject.LinkProperty
         Get
             Return mData.LinkProperty
         End Get
     End Property
 
-    Private Function _GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.GetRows
+    Private Function ISAFObject_GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object Implements ISAFObject.GetRows
         Return mData.GetRows(rows, start, fields, includeBookmarks)
     End Function
 
 
-    Private ReadOnly Property _Fields As ISAFFields Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Fields
+    Private ReadOnly Property ISAFObject_Fields As ISAFFields Implements ISAFObject.Fields
         Get
             Return mData.Fields
         End Get
     End Property
 
-    Private Property _Order As String Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Order
+    Private Property ISAFObject_Order As String Implements ISAFObject.Order
         Get
             Return mData.Order
         End Get
@@ -144,7 +144,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _Filter As String Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Filter
+    Private Property ISAFObject_Filter As String Implements ISAFObject.Filter
         Get
             Return mData.Filter
         End Get
@@ -153,7 +153,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _Query As String Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Query
+    Private Property ISAFObject_Query As String Implements ISAFObject.Query
         Get
             Return mData.Query
         End Get
@@ -162,19 +162,19 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private ReadOnly Property _bof As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.BOF
+    Private ReadOnly Property ISAFObject_BOF As Boolean Implements ISAFObject.BOF
         Get
             Return mData.BOF
         End Get
     End Property
 
-    Private ReadOnly Property _eof As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.EOF
+    Private ReadOnly Property ISAFObject_EOF As Boolean Implements ISAFObject.EOF
         Get
             Return mData.EOF
         End Get
     End Property
 
-    Private Property _Bookmark As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Bookmark
+    Private Property ISAFObject_Bookmark As Object Implements ISAFObject.Bookmark
         Get
             Return mData.Bookmark
         End Get
@@ -183,7 +183,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _Attributes(ByVal index As SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Select Case index
                 Case ISAFObjectAttributeEnum.oaSortFields
@@ -289,7 +289,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _Tag As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Tag
+    Private Property ISAFObject_Tag As Object Implements ISAFObject.Tag
         Get
             Return mData.Tag
         End Get
@@ -298,7 +298,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _SAFConnect As ISAFConnect Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.SAFConnect
+    Private Property ISAFObject_SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
         Get
             Return mSAFConnect
         End Get
@@ -319,7 +319,7 @@ Partial Public Class GDocument
         End Set
     End Property
 
-    Private Property _Parent() As ISAFObject Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Parent
+    Private Property ISAFObject_Parent() As ISAFObject Implements ISAFObject.Parent
         Get
             Return mParent
         End Get

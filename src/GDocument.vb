@@ -203,7 +203,7 @@ Partial Public Class GDocument
     ''' <summary>
     ''' This object always reports itself as valid.
     ''' </summary>
-    Private ReadOnly Property SAFObj_IsValid As Boolean Implements ISAFObject.IsValid
+    Private ReadOnly Property ISAFObject_IsValid As Boolean Implements ISAFObject.IsValid
         Get
             Return True
         End Get
