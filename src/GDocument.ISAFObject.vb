@@ -39,12 +39,12 @@ Partial Public Class GDocument
                 ' split at the first dot only. Example: "PARTNER.NAME" has its dot at position 8,
                 ' so field "PARTNER" is read and "NAME" is set on it.
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                    mData.let_Attributes(7, True)
-                    Dim len = InStr(1, pIndex, ".", CompareMethod.Binary)
+                    mData.let_Attributes(ISAFObjectAttributeEnum.SAFLINKOBJECTCHANGED, True)
+                    Dim dotPos = InStr(1, pIndex, ".", CompareMethod.Binary)
                     ' The field before the dot must hold an ISAFObject. Otherwise the cast fails
-                    ' or dat is Nothing and the write throws.
-                    Dim dat As ISAFObject = mData.Field(Left(pIndex, len - 1))
-                    dat.Field(Mid(pIndex, len + 1)) = value
+                    ' or member is Nothing and the write throws.
+                    Dim member As ISAFObject = mData.Field(Left(pIndex, dotPos - 1))
+                    member.Field(Mid(pIndex, dotPos + 1)) = value
                 Else
                     mData.let_Field(pIndex, value)
                 End If
