@@ -256,7 +256,7 @@ Konec:
 		loDocObj = Nothing
 
 		If loSrc IsNot Nothing Then
-			loSrc.Attributes(-93) = True
+			loSrc.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
 			loSrc = Nothing
 		End If
 

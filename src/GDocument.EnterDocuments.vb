@@ -107,27 +107,27 @@ Partial Public Class GDocument
                     If CInt(Oo.Field("C")) > 0 Then
                         'si potrebbe migliorare ma per ora e' solo una prova
                         ErrMsg = "Err_HaveCertifiedBookings"
-                        Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                        Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
                         GoTo ErrLabel
                     End If
-                    Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                    Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                     Oo = Nothing
 
                     Oo = mSAFConnect.Parent.InitObject("SELECT A.ID FROM GDocument A WHERE " & Filter, "", "", "", st.SAFRecordSetType.Static_cursor)
                     If Oo.EOF Then
-                        Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                        Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
                         'controllo che il documento giusto sia nello stato giusto e: operazioni gia eseguite
                         Oo = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE ID=" & Val(sa.ParamsValue(params, "ID", "1")) & " AND DealState IN('P','R')", "", "", "", st.SAFRecordSetType.Forward_only)
                         If CInt(Oo.Field("C")) = 1 Then
                             ErrMsg = ""
                         End If
-                        Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                        Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
                         GoTo ErrLabel
                     Else
-                        Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                        Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
                     End If
                     'se non ho prenotazioni allora posso proseguire altrimenti vado al docmento della prenotazione
@@ -383,7 +383,7 @@ ExitLabel:
                 End If
             End If
             If Not Oo Is Nothing Then
-                Oo.Attributes(Not ISAFObjectAttributeEnum.SAFIsVolatile) = True
+                Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                 Oo = Nothing
             End If
         End If
