@@ -177,41 +177,41 @@ Exit_Function:
         ' Any error sets CancelReport, so the caller does not go on as if all were booked.
         On Error GoTo Err_Function
 
-1:      If pParams.Exists("CallBack") Then
-2:          vActCheck = True
-3:          vCallback = ParamsValue(pParams, "CallBack")
-4:      End If
-5:      vFilter = "BookState<>'OK' AND BookState<>'NE'"
-6:      If IsDate(ParamsValue(pParams, "BeginPeriod")) Then
-7:          vFilter = vFilter & " AND DealDate>=" & SQLDate(CDate(ParamsValue(pParams, "BeginPeriod")))
-8:      End If
-9:      If IsDate(ParamsValue(pParams, "EndPeriod")) Then
-10:         vFilter = vFilter & " AND DealDate<=" & SQLDate(CDate(ParamsValue(pParams, "EndPeriod")))
-11:     End If
-12:     vFilter = vFilter & " AND NOT (RefType=N'VDVoucher' AND (DocState=N'P' OR DocState=N'H'))"
-13:     vRecSet = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE " & vFilter, , , , 4)
-14:     If CInt(vRecSet.Field("C")) > 0 Then
-15:         ParamsValue(pParams, "UnBookedCount") = vRecSet.Field("C")
-16:         If vActCheck Then
-17:             vRetVal = vCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_ExistsUnBookedDoc", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN), SAFMsgBoxStyle.SAFMsgBoxYesNoCancel Or SAFMsgBoxStyle.SAFMsgBoxQuestion)
-18:             If vRetVal = MsgBoxResult.Yes Then
-19:                 vParams = mSAFConnect.Parent.newISAFParams()
-20:                 ParamsValue(vParams, "Filter") = vFilter
-21:                 If vCallback.Notify(1001, enuSAFNotifies.SAFNotifyStartProcess, mSAFConnect.Parent.Translate("Mes_EnterDocuments", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN)) = False Then GoTo Exit_Function
-22:                 ParamsValue(vParams, "Callback") = vCallback
-23:                 EnterDocuments(vParams)
-24:                 If ParamsValue(vParams, "BookingError") Then
-25:                     ParamsValue(pParams, "CancelReport") = True
-26:                 End If
-27:             ElseIf vRetVal = MsgBoxResult.No Then
-28:             Else
-29:                 ParamsValue(pParams, "CancelReport") = True
-30:             End If
-31:         End If
-32:     End If
+        If pParams.Exists("CallBack") Then
+            vActCheck = True
+            vCallback = ParamsValue(pParams, "CallBack")
+        End If
+        vFilter = "BookState<>'OK' AND BookState<>'NE'"
+        If IsDate(ParamsValue(pParams, "BeginPeriod")) Then
+            vFilter = vFilter & " AND DealDate>=" & SQLDate(CDate(ParamsValue(pParams, "BeginPeriod")))
+        End If
+        If IsDate(ParamsValue(pParams, "EndPeriod")) Then
+            vFilter = vFilter & " AND DealDate<=" & SQLDate(CDate(ParamsValue(pParams, "EndPeriod")))
+        End If
+        vFilter = vFilter & " AND NOT (RefType=N'VDVoucher' AND (DocState=N'P' OR DocState=N'H'))"
+        vRecSet = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE " & vFilter, , , , 4)
+        If CInt(vRecSet.Field("C")) > 0 Then
+            ParamsValue(pParams, "UnBookedCount") = vRecSet.Field("C")
+            If vActCheck Then
+                vRetVal = vCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_ExistsUnBookedDoc", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN), SAFMsgBoxStyle.SAFMsgBoxYesNoCancel Or SAFMsgBoxStyle.SAFMsgBoxQuestion)
+                If vRetVal = MsgBoxResult.Yes Then
+                    vParams = mSAFConnect.Parent.newISAFParams()
+                    ParamsValue(vParams, "Filter") = vFilter
+                    If vCallback.Notify(1001, enuSAFNotifies.SAFNotifyStartProcess, mSAFConnect.Parent.Translate("Mes_EnterDocuments", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN)) = False Then GoTo Exit_Function
+                    ParamsValue(vParams, "Callback") = vCallback
+                    EnterDocuments(vParams)
+                    If ParamsValue(vParams, "BookingError") Then
+                        ParamsValue(pParams, "CancelReport") = True
+                    End If
+                ElseIf vRetVal = MsgBoxResult.No Then
+                Else
+                    ParamsValue(pParams, "CancelReport") = True
+                End If
+            End If
+        End If
 Exit_Function:
-33:     vRecSet = Nothing
-34:     vParams = Nothing
+        vRecSet = Nothing
+        vParams = Nothing
         Exit Function
 Err_Function:
         ParamsValue(pParams, "CancelReport") = True
