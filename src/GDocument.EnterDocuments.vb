@@ -19,9 +19,9 @@ Partial Public Class GDocument
     Implements st.ISAFObject
     Implements st.ISAFCallback
 
-#Region "BookingCallBack    Interface"
+#Region "Booking"
     Public Function EnterDocuments(ByRef params As sp.ISAFParams) As Object
-        Dim Used As Boolean
+        Dim SingleDoc As Boolean
         Dim Filter As String
         Dim sParse As String
         Dim I As Integer
@@ -38,7 +38,7 @@ Partial Public Class GDocument
         Dim FieldList As String = ""
         Dim FromClaus As String
         Dim WhereClaus As String
-        Dim Abort As Boolean
+        Dim Booked As Boolean
         Dim Oo As st.ISAFObject
         Dim coll As st.ISAFFields
         Dim It As st.ISAFField
@@ -51,10 +51,7 @@ Partial Public Class GDocument
         Dim vo As sp.ISAFParams
         Dim Parse As sp.ISAFParams
         Dim DocTypeGrdTable As Boolean
-#Region "Callback And Notify Dialog"
         Dim ModeDialog As Boolean
-
-#End Region
         CallBack = Nothing
         Fields = New String(-1) {}
         EnterDocuments = Nothing
@@ -98,7 +95,7 @@ Partial Public Class GDocument
                     Filter = sParse & " AND A.IDGRDocType=" & Val(sa.ParamsValue(params, "ID", "1"))
                     FromClaus = "GDocument A"
                 Else
-                    Used = True
+                    SingleDoc = True
                     Filter = sParse & " AND A.ID=" & Val(sa.ParamsValue(params, "ID", "1"))
                     'entro a registrazione di un singolo documento
                     'allora controllo che non abbia prenotazioni effettuate
@@ -297,7 +294,7 @@ Partial Public Class GDocument
             CallBack.Notify(1000, enuSAFNotifies.SAFNotifyWorking, "", Nothing)
         End If
         Tmp = "select A.ID from " + FromClaus + " WHERE " + Filter
-        If Not Used Then
+        If Not SingleDoc Then
             Parse = mSAFConnect.Parent.newISAFParams
             sa.ParamsValue(Parse, "SQL") = Tmp
             Tmp = mSAFConnect.Execute("parseSQL", Parse)
@@ -308,7 +305,7 @@ Partial Public Class GDocument
         sa.ParamsValue(Parse, "Name") = "GDocument_EnterDocuments"
         sa.ParamsValue(Parse, "SPParams", "1", "Type") = SAFLongType
         sa.ParamsValue(Parse, "SPParams", "1", "Direction") = SAFDirectionEnum.SAFDirectionInput
-        If Used = True Then
+        If SingleDoc = True Then
             sa.ParamsValue(Parse, "SPParams", "1", "Value") = sa.ParamsValue(params, "ID", "1")
         Else
             sa.ParamsValue(Parse, "SPParams", "1", "Value") = 0
@@ -337,7 +334,7 @@ Partial Public Class GDocument
                 ErrI = vbCrLf & sa.ParamsValue(Parse, "SPParams", "4", "Value") & ": " & sa.ParamsValue(Parse, "SPParams", "2", "Value")
             End If
         Else
-            Abort = True
+            Booked = True
         End If
 
         Parse = Nothing
@@ -346,7 +343,7 @@ ErrLabel:
         ErrI = vbCrLf & Err.Description
         On Error Resume Next
 ExitLabel:
-        If Not Abort Then
+        If Not Booked Then
             If ModeDialog Then
                 CallBack.Notify(1000, enuSAFNotifies.SAFNotifyWorking, "", Nothing)
                 CallBack.Notify(1000, enuSAFNotifies.SAFNotifyEnd, "", Nothing)
