@@ -14,12 +14,12 @@ Partial Public Class GDocument
     Public Function AfterUpdate(ByRef params As ISAFParams) As Object
         Dim SAFDoc As ISAFObject
         Dim ID As String
-        Dim ObjDefID As String
-        Dim VLink As String
+        Dim RefType As String
+        Dim DocName As String
         Dim tmpSAFObj As ISAFObject
         Dim CountObj As ISAFObject
         Dim tmpParams As ISAFParams
-        Dim HostType As String
+        Dim RowName As String
         Dim IDFieldName As String
         Dim SourceDocNo As String
         Dim UserID As Integer
@@ -39,8 +39,8 @@ Partial Public Class GDocument
 
         With SAFDoc
 
-            ObjDefID = .Field("RefType")
-            VLink = .Field("DocName")
+            RefType = .Field("RefType")
+            DocName = .Field("DocName")
 
             ReDim SAFParams(0)
 
@@ -49,7 +49,7 @@ Partial Public Class GDocument
 
             If mSAFConnect.GetOption(mSAFConnect.UserID, "StoredProcs", "GDocument_AfterUpdate", False, False) Then
 
-                On Error GoTo GDocument_AfterUpdate_Err3
+                On Error GoTo AfterUpdate_SPErr
                 tmpParams = mSAFConnect.Parent.newISAFParams()
 
                 ParamsValue(tmpParams, "Name") = "GDocument_AfterUpdate"
@@ -68,40 +68,40 @@ Partial Public Class GDocument
                 mSAFConnect.Execute("ExecuteSP", tmpParams)
                 If Not IsDBNull(ParamsValue(tmpParams, "SPParams", "4", "Value")) Then
                     If CStr(ParamsValue(tmpParams, "SPParams", "4", "Value")) = ID Then
-                        GoTo GDocument_AfterUpdate_Succ
+                        GoTo AfterUpdate_Done
                     End If
                 End If
-                GoTo GDocument_AfterUpdate_Err7
-GDocument_AfterUpdate_Err3:
+                GoTo AfterUpdate_NoSP
+AfterUpdate_SPErr:
                 Err.Clear()
-                Resume GDocument_AfterUpdate_Err7
+                Resume AfterUpdate_NoSP
             End If
-GDocument_AfterUpdate_Err7:
-            On Error GoTo GDocument_AfterUpdate_Err4
+AfterUpdate_NoSP:
+            On Error GoTo AfterUpdate_Err
 
-            HostType = SAFServFunctions.GetRowName(ObjDefID)
-            IDFieldName = SAFServFunctions.GetIDFieldName(ObjDefID)
-            CountObj = mSAFConnect.Parent.InitObject("select count(*) as C from " & HostType & " where " & IDFieldName & "=" & ID, "", "", "", 1)
+            RowName = SAFServFunctions.GetRowName(RefType)
+            IDFieldName = SAFServFunctions.GetIDFieldName(RefType)
+            CountObj = mSAFConnect.Parent.InitObject("select count(*) as C from " & RowName & " where " & IDFieldName & "=" & ID, "", "", "", 1)
 
             If CInt(CountObj.Field("C")) = 0 Then
                 mSAFConnect.ExecuteSQL("DELETE FROM GDTax WHERE IDGDocument = " & ID, SQLExecuteEnum.SQLDefault)
                 mSAFConnect.ExecuteSQL("DELETE FROM BBooking WHERE IDDoc = " & ID, SQLExecuteEnum.SQLDefault)
 
-                If ObjDefID <> "GUDocument" Then
+                If RefType <> "GUDocument" Then
                     mSAFConnect.ExecuteSQL("UPDATE GDocument" & vbCrLf &
                         "SET TotalAmount=0, TotalAmountBase=0, TotalAmountRef=0, ApproxDifference=0, ApproxDifferenceBase=0, ApproxDifferenceRef=0 " & vbCrLf &
-                         If(VLink = "CDAmortizing", ", BookState='NE'" & vbCrLf, "") &
-                         If(ObjDefID = "VDVoucher", ", BookState='' " & vbCrLf, "") &
+                         If(DocName = "CDAmortizing", ", BookState='NE'" & vbCrLf, "") &
+                         If(RefType = "VDVoucher", ", BookState='' " & vbCrLf, "") &
                         "WHERE ID=" & ID, SQLExecuteEnum.SQLClientUpdate)
                 End If
 
                 CountObj = Nothing
 
-                GoTo GDocument_AfterUpdate_Err4
+                GoTo AfterUpdate_Err
             End If
             CountObj = Nothing
 
-GDocument_AfterUpdate_Succ:
+AfterUpdate_Done:
 
             If SourceDocNo = "" And CStr(.Field("GRDocSeries.Formula")) <> "" Then
                 CType(ParamsValue(params, "DocObj"), ISAFObject).Attributes(49) = True
@@ -126,7 +126,7 @@ GDocument_AfterUpdate_Succ:
 
 
             'Automatic Enter Document
-            If mSAFConnect.GetAccess(UserID, "DOCUMENT", If(VLink = "", ObjDefID, VLink), 0, 1024, "") <> 0 Then
+            If mSAFConnect.GetAccess(UserID, "DOCUMENT", If(DocName = "", RefType, DocName), 0, 1024, "") <> 0 Then
                 If CInt(mSAFConnect.GetUserOption(UserID, "GDocument", "EnterDocument", 0, False)) <> 0 Or (CStr(.Field("DocName")) = "BDBookingRep") Then
                     tmpParams = mSAFConnect.Parent.newISAFParams()
                     ParamsValue(tmpParams, "ID", "1") = CInt(ID)
@@ -157,11 +157,11 @@ GDocument_AfterUpdate_Succ:
 
         End With
         Exit Function
-GDocument_AfterUpdate_Err4:
+AfterUpdate_Err:
         On Error Resume Next
 
         mSAFConnect.Rollback()
-        If VLink <> "CDAmortizing" Then
+        If DocName <> "CDAmortizing" Then
             mSAFConnect.ExecuteSQL("UPDATE GDocument SET BookState = 'DE' WHERE ID = " & ID, SQLExecuteEnum.SQLClientUpdate)
         End If
 
@@ -234,19 +234,19 @@ WriteDocNo_Err:
     Public Function WriteSourceDocNo(ByRef params As ISAFParams)
         Dim f As String
         Dim NewDoc As ISAFObject
-        Dim sourcedocno As String
+        Dim formula As String
         Dim NoRequery As Boolean
         Dim SAFDoc As ISAFObject
         Dim VBCode As WinWrap.Basic.BasicNoUIObj = Nothing
         Dim PostFunc As String = ""
 
         SAFDoc = ParamsValue(params, "DocObj")
-        sourcedocno = Trim(SAFDoc.Field("GRDocSeries.Formula"))
-        If sourcedocno = "" Then
+        formula = Trim(SAFDoc.Field("GRDocSeries.Formula"))
+        If formula = "" Then
             GoTo WriteSourceDocNo_Err
         End If
 
-        If sourcedocno Like "*docob!*!*" And mSAFConnect.DBType = DBTypeEnum.DBSQLServer Then
+        If formula Like "*docob!*!*" And mSAFConnect.DBType = DBTypeEnum.DBSQLServer Then
             NoRequery = SAFDoc.Attributes(33)
             SAFDoc.Attributes(33) = True
             SAFDoc.Requery(True, True, False)
@@ -266,7 +266,7 @@ WriteDocNo_Err:
 
         f = "Option Explicit" & vbCrLf &
                 "Public Function ScriptVal" & vbCrLf &
-                vbTab & "ScriptVal=" & sourcedocno & vbCrLf &
+                vbTab & "ScriptVal=" & formula & vbCrLf &
                 "End Function"
 
         VBCode.Code = f & vbCrLf &
