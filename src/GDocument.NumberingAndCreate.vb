@@ -25,13 +25,13 @@ Partial Public Class GDocument
         Dim rs As SAFTypeLibNET.ISAFObject = mSAFConnect.Parent.InitObject("SELECT TOP 1 IDSourceDoc FROM VDVoucherRow WHERE IDVDVoucher=" & idref & " AND EXISTS(SELECT * FROM L_VDVoucher WHERE IDRef=" & idref & " AND StateReferenceNo=N'')", "", "", "", 4)
 
         Dim gd As SAFTypeLibNET.ISAFObject
-        Dim temp_Vcd As SAFTypeLibNET.ISAFObject
+        Dim fieldObj As SAFTypeLibNET.ISAFObject
         Dim pa As Integer
         Dim d As Integer
         Dim i As Integer
         Dim un As Integer
-        Dim ActDate As String
-        Dim tmpStr As Object
+        Dim fieldName As String
+        Dim value As Object
         un = UBound(res)
         If Not rs.EOF Then
             gd = mSAFConnect.Parent.InitObject("GDocument", "", "ID=" & CStr(rs.Field("IDSourceDoc")), "", 1)
@@ -51,24 +51,24 @@ Partial Public Class GDocument
                                 d = InStr(pa, res(i), ".", CompareMethod.Binary)
                                 pa = d + 1
                             Loop
-                            temp_Vcd = CType(gd.Field(Mid(res(i), 1, d - 1)), SAFTypeLibNET.ISAFObject)
-                            ActDate = UCase(Mid(res(i), pa))
+                            fieldObj = CType(gd.Field(Mid(res(i), 1, d - 1)), SAFTypeLibNET.ISAFObject)
+                            fieldName = UCase(Mid(res(i), pa))
                         Else
-                            temp_Vcd = gd
-                            ActDate = UCase(res(i))
+                            fieldObj = gd
+                            fieldName = UCase(res(i))
                         End If
-                        tmpStr = temp_Vcd.Field(ActDate)
-                        If temp_Vcd.Fields(ActDate).FType = SAFDataType.dtDate Then
+                        value = fieldObj.Field(fieldName)
+                        If fieldObj.Fields(fieldName).FType = SAFDataType.dtDate Then
                             ' With IsNotCommentDate set, a date becomes ddMMyy, so 31 Jan 2024
                             ' gives 310124.
-                            If SAFServFunctions.ParamsValue(params, "IsNotCommentDate") Then newRefNo = newRefNo & Format(Day(CType(tmpStr, Date)), "00") & Format(Month(CType(tmpStr, Date)), "00") & Right(CStr(Year(CType(tmpStr, Date))), 2) Else newRefNo = newRefNo & CStr(tmpStr)
-                        ElseIf ActDate = "REFERENCENO" Or ActDate = "SOURCEDOCNO" Or ActDate = "DOCNO" Then
-                            newRefNo = newRefNo & CStr(tmpStr)
-                        ElseIf temp_Vcd.Fields(ActDate).FType = SAFDataType.dtMoney Or temp_Vcd.Fields(ActDate).FType = SAFDataType.dtAmount Or temp_Vcd.Fields(ActDate).FType = SAFDataType.dtDecimal Or temp_Vcd.Fields(ActDate).FType = SAFDataType.dtExchangeRate Or temp_Vcd.Fields(ActDate).FType = SAFDataType.dtDiscount Or temp_Vcd.Fields(ActDate).FType = SAFDataType.dtPercentage Then
+                            If SAFServFunctions.ParamsValue(params, "IsNotCommentDate") Then newRefNo = newRefNo & Format(Day(CType(value, Date)), "00") & Format(Month(CType(value, Date)), "00") & Right(CStr(Year(CType(value, Date))), 2) Else newRefNo = newRefNo & CStr(value)
+                        ElseIf fieldName = "REFERENCENO" Or fieldName = "SOURCEDOCNO" Or fieldName = "DOCNO" Then
+                            newRefNo = newRefNo & CStr(value)
+                        ElseIf fieldObj.Fields(fieldName).FType = SAFDataType.dtMoney Or fieldObj.Fields(fieldName).FType = SAFDataType.dtAmount Or fieldObj.Fields(fieldName).FType = SAFDataType.dtDecimal Or fieldObj.Fields(fieldName).FType = SAFDataType.dtExchangeRate Or fieldObj.Fields(fieldName).FType = SAFDataType.dtDiscount Or fieldObj.Fields(fieldName).FType = SAFDataType.dtPercentage Then
                             ' Numeric types always get two decimals, so 5 becomes 5.00.
-                            newRefNo = newRefNo & Format(CType(tmpStr, Decimal), "0.00")
+                            newRefNo = newRefNo & Format(CType(value, Decimal), "0.00")
                         Else
-                            newRefNo = newRefNo & CStr(tmpStr)
+                            newRefNo = newRefNo & CStr(value)
                         End If
                     End If
                 End If
@@ -86,7 +86,7 @@ Err:
         On Error Resume Next
         rs = Nothing
         gd = Nothing
-        temp_Vcd = Nothing
+        fieldObj = Nothing
     End Function
 
     ''' <summary>
@@ -148,7 +148,7 @@ Err:
         Dim CallBack As SAFTypeLibNET.ISAFCallback = Nothing
         On Error GoTo err
         Dim rs As SAFTypeLibNET.ISAFObject
-        Dim tDateCol As String
+        Dim counterCol As String
         ' A zero BeginDate means no start was given, so nothing is renumbered.
         If CDate(SAFServFunctions.ParamsValue(params, "BeginDate")) <= #12/30/1899# Then GoTo err
         rs = mSAFConnect.Parent.InitObject("SELECT ID, BeginPeriod, EndPeriod, BeginNum, EndNum FROM GRDocSeries", "", "", "", 1)
@@ -167,11 +167,11 @@ Err:
                 ' The counter column depends on where BeginDate falls relative to the series
                 ' period.
                 If CDate(SAFServFunctions.ParamsValue(params, "BeginDate")) >= d2 Then
-                    tDateCol = "DLastNoNext"
+                    counterCol = "DLastNoNext"
                 ElseIf CDate(SAFServFunctions.ParamsValue(params, "BeginDate")) < d Then
-                    tDateCol = "DLastNoPrev"
+                    counterCol = "DLastNoPrev"
                 Else
-                    tDateCol = "DLastNoNow"
+                    counterCol = "DLastNoNow"
                 End If
                 ' Without an EndDate, the comparison is a strict DealDate > BeginDate, so
                 ' documents dated exactly BeginDate are skipped. BETWEEN includes both ends. The
@@ -185,8 +185,8 @@ Err:
                     ' The counter must be advanced before it is copied. A zero counter starts at
                     ' BeginNum, or at 1 if BeginNum is 0. With BeginNum 100, the documents get
                     ' 100, 101 and so on. A counter already at 57 continues with 58.
-                    mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & tDateCol & "=(case when " & tDateCol & "=0 then (case when BeginNum=0 then 1 else BeginNum end) else " & tDateCol & "+1 end) WHERE ID=" & CStr(.Field("ID")), 0)
-                    mSAFConnect.ExecuteSQL("UPDATE D SET DocNo=S." & tDateCol & " FROM GDocument D, GRDocSeries S WHERE S.ID=D.IDGRDocSeries AND D.ID=" & CStr(tmpRS.Field("ID")), 0)
+                    mSAFConnect.ExecuteSQL("UPDATE GRDocSeries SET " & counterCol & "=(case when " & counterCol & "=0 then (case when BeginNum=0 then 1 else BeginNum end) else " & counterCol & "+1 end) WHERE ID=" & CStr(.Field("ID")), 0)
+                    mSAFConnect.ExecuteSQL("UPDATE D SET DocNo=S." & counterCol & " FROM GDocument D, GRDocSeries S WHERE S.ID=D.IDGRDocSeries AND D.ID=" & CStr(tmpRS.Field("ID")), 0)
                     tmpRS.NextRec()
                 Loop
                 ' Bookings take over the new DocNo, using the same date filter as the documents.
