@@ -17,7 +17,7 @@ Partial Public Class GDocument
         Dim SourceDocNo As String
         Dim IsApproximated As Boolean
         Dim CallBack As ISAFCallback = Nothing
-        Dim iCurrency As String = ""
+        Dim CurCode As String = ""
         Dim UFieldUnitPrice As String
         Dim UFieldPrice As String
         Dim rs As ISAFObject
@@ -27,11 +27,11 @@ Partial Public Class GDocument
         Dim oDocParams As SAFParamsTypeLib.ISAFParams
         Dim bIsNew As Boolean
         Dim bDone As Boolean
-        Dim NewConversion As Double
+        Dim OldRate As Double
         Dim ConversionRate As Decimal
         Dim CurrencyAbbrev2 As String = ""
         Dim CurrencyAbbrev As String = ""
-        Dim AppThr As Decimal
+        Dim RefRate As Decimal
         Dim DocTable As String
         Dim RowName As String
         SourceDocNo = ""
@@ -66,9 +66,8 @@ Partial Public Class GDocument
         SourceDocNo = rs.Field("Sourcedocno")
         CurrencyAbbrev = rs.Field("Code")
         IsApproximated = rs.Field("IsApproximated")
-        ' NewConversion holds the document's current rate. It is used below as the old rate when
-        ' prices are rescaled.
-        NewConversion = rs.Field("ExchangeRate")
+        ' OldRate holds the document's current rate, by which prices are rescaled below.
+        OldRate = rs.Field("ExchangeRate")
         ' Rows of receipts and consignments live in DDStoreDRow; other document types use RefType
         ' plus "Row".
         If DocTable = "PDReceiptD" Or DocTable = "SDConsignmD" Then RowName = "DDStoreDRow" Else RowName = rs.Field("RefType") & "Row"
@@ -90,7 +89,7 @@ Partial Public Class GDocument
         End If
         mBaseCurrency = mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0, False)
         mRefCurrency = mSAFConnect.GetOption(0, "GRCurrency", "RefCurrency", 0, False)
-        ' AppThr is today's reference-currency rate, falling back to FixedRate when today's rate
+        ' RefRate is today's reference-currency rate, falling back to FixedRate when today's rate
         ' is zero. It multiplies amounts when a new document goes to base currency.
         If Not mRefCurrency = 0 Then
             rs = mSAFConnect.Parent.InitObject("SELECT C.ID, C.FixedRate, C.DivThreshold, " _
@@ -98,9 +97,9 @@ Partial Public Class GDocument
                 & "FROM GRCurrency C WHERE C.ID=" & mRefCurrency, "", "", "", SAFRecordSetType.SAFDynamicRecordSet)
             If Not rs.EOF Then
                 If CDec(rs.Field("CRate")) = 0 Then
-                    AppThr = rs.Field("FixedRate")
+                    RefRate = rs.Field("FixedRate")
                 Else
-                    AppThr = rs.Field("CRate")
+                    RefRate = rs.Field("CRate")
                 End If
             End If
             rs = Nothing
@@ -142,7 +141,7 @@ Partial Public Class GDocument
                 While Not .EOF
                     dlgCurList(I) = .Field("Code")
                     mCurIDList(I) = .Field("ID")
-                    If iCurID = CInt(.Field("ID")) Then iCurrency = .Field("Code")
+                    If iCurID = CInt(.Field("ID")) Then CurCode = .Field("Code")
                     I = I + 1
                     .NextRec()
                 End While
@@ -157,8 +156,8 @@ Partial Public Class GDocument
             If (Not CallBack Is Nothing) And Not CBool(ServFunctions.SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
                 With oParams
                     ServFunctions.SAFServFunctions.ParamsValue(oParams, "GRCurrency") = dlgCurList
-                    ServFunctions.SAFServFunctions.ParamsValue(oParams, "GRCurrency", "DefaultValue") = iCurrency
-                    ServFunctions.SAFServFunctions.ParamsValue(oParams, "GRCurrency", "MinValue") = iCurrency
+                    ServFunctions.SAFServFunctions.ParamsValue(oParams, "GRCurrency", "DefaultValue") = CurCode
+                    ServFunctions.SAFServFunctions.ParamsValue(oParams, "GRCurrency", "MinValue") = CurCode
                     If mReverseRate And Not ConversionRate = 0 Then
                         ' The inverse is rounded to 7 decimals, e.g. a stored rate of 0.5 is shown
                         ' as 2.0.
@@ -202,7 +201,7 @@ Partial Public Class GDocument
         Dim UserFields() As String
         ' UserFields is a comma-separated list of row columns. Only columns that exist on the row
         ' object and are updatable, non-system and non-key get into the SQL. One fragment
-        ' multiplies by AppThr for the base-currency case; the other divides by the new rate,
+        ' multiplies by RefRate for the base-currency case; the other divides by the new rate,
         ' for an existing document after multiplying by the old one, as the prices are.
         If pParams.Exists("UserFields") Then       'if UserFields are filled, then we can find the documents Columns
             UserFields = Split(ServFunctions.SAFServFunctions.ParamsValue(pParams, "UserFields"), ",")
@@ -212,8 +211,8 @@ Partial Public Class GDocument
                 If rsFields.Fields.Exists(sField) Then
                     If CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.Updatable)) And _
                         Not CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.System)) And Not CBool(rsFields.Fields(sField).Attributes(ISAFFieldAttributeEnum.Key)) Then
-                        UFieldUnitPrice = UFieldUnitPrice & ", " & sField & "=round((" & sField & "*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) & "),2)"
-                        UFieldPrice = UFieldPrice & ", " & sField & "=round((" & sField & If(bIsNew, "", "*" & ServFunctions.SAFServFunctions.SQLDouble(NewConversion)) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),2)"
+                        UFieldUnitPrice = UFieldUnitPrice & ", " & sField & "=round((" & sField & "*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) & "),2)"
+                        UFieldPrice = UFieldPrice & ", " & sField & "=round((" & sField & If(bIsNew, "", "*" & ServFunctions.SAFServFunctions.SQLDouble(OldRate)) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),2)"
                     End If
                 End If
             Next
@@ -226,8 +225,8 @@ Partial Public Class GDocument
         If DocTable = "VDVoucher" Then
             If bIsNew Then
                 If iCurID = mBaseCurrency Then
-                    mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) _
-                            & "),2), DocAmount=round((DocAmount*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) _
+                    mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) _
+                            & "),2), DocAmount=round((DocAmount*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) _
                             & "),2) WHERE IDVDVoucher=" & DocID, SQLExecuteEnum.sqlExecNormal)
                 Else
                     mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) _
@@ -237,15 +236,15 @@ Partial Public Class GDocument
             End If
         Else
             If bIsNew Then
-                ' For a new document going to base currency, values are multiplied by AppThr, e.g.
-                ' Amount 100 with AppThr 1.95583 gives 195.58. Otherwise they are divided by the
+                ' For a new document going to base currency, values are multiplied by RefRate, e.g.
+                ' Amount 100 with RefRate 1.95583 gives 195.58. Otherwise they are divided by the
                 ' rate, e.g. 100 / 2 = 50.00. Amounts round to 2 decimals, prices to 4.
                 If iCurID = mBaseCurrency Then
-                    mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) _
-                            & "),2), TaxAmount=round((TaxAmount*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) _
+                    mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) _
+                            & "),2), TaxAmount=round((TaxAmount*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) _
                             & "),2)" _
-                            & If(RowName = "BDBookingORow", "", ", UnitPrice=round((UnitPrice*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) & "),4)") _
-                            & If(RowName = "BDBookingORow" Or Left(RowName, 1) = "P", "", ", Price=round((Price*" & ServFunctions.SAFServFunctions.SQLDouble(AppThr) & "),4)") _
+                            & If(RowName = "BDBookingORow", "", ", UnitPrice=round((UnitPrice*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) & "),4)") _
+                            & If(RowName = "BDBookingORow" Or Left(RowName, 1) = "P", "", ", Price=round((Price*" & ServFunctions.SAFServFunctions.SQLDouble(RefRate) & "),4)") _
                             & UFieldUnitPrice & " WHERE IDDoc=" & DocID, SQLExecuteEnum.sqlExecNormal)
                 Else
                     mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((Amount/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) _
@@ -263,8 +262,8 @@ Partial Public Class GDocument
                 mSAFConnect.ExecuteSQL("UPDATE " & RowName & " SET Amount=round((AmountBase/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) _
                             & "),2), TaxAmount=round((TaxAmountBase/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) _
                             & "),2)" _
-                            & If(RowName = "BDBookingORow", "", ", UnitPrice=round((UnitPrice*" & ServFunctions.SAFServFunctions.SQLDouble(NewConversion) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),4)") _
-                            & If(RowName = "BDBookingORow" Or Left(RowName, 1) = "P", "", ", Price=round((Price*" & ServFunctions.SAFServFunctions.SQLDouble(NewConversion) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),4)") _
+                            & If(RowName = "BDBookingORow", "", ", UnitPrice=round((UnitPrice*" & ServFunctions.SAFServFunctions.SQLDouble(OldRate) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),4)") _
+                            & If(RowName = "BDBookingORow" Or Left(RowName, 1) = "P", "", ", Price=round((Price*" & ServFunctions.SAFServFunctions.SQLDouble(OldRate) & "/" & ServFunctions.SAFServFunctions.SQLDouble(ConversionRate) & "),4)") _
                             & UFieldPrice & " WHERE IDDoc=" & DocID, SQLExecuteEnum.sqlExecNormal)
 
             End If
