@@ -10,9 +10,9 @@ Partial Public Class GDocument
 
 
 	Public Function Approximate(ByRef params As SAFParamsTypeLib.ISAFParams) As Object
-		Dim laOdchylka As Double, lnCurr, lnRefCurr As Integer, loCurr As SAFTypeLibNET.ISAFObject
-		Dim lnOdchylkaC As Double, lnOdchylkaD As Double, lnOdchylkaR As Double, lcDriverName As String, lnCurrBase As Integer
-		Dim lnDecimals As Double, lnDecimalsBase As Double, lnDecimalsRef As Double
+		Dim lnRemainder As Double, lnCurr, lnRefCurr As Integer, loCurr As SAFTypeLibNET.ISAFObject
+		Dim lnDiffCurr As Double, lnDiffBase As Double, lnDiffRef As Double, lcDriverName As String, lnCurrBase As Integer
+		Dim lnUnit As Double, lnUnitBase As Double, lnUnitRef As Double
 
 		Dim loObj As ISAFObject, loSum As ISAFObject
 
@@ -33,9 +33,9 @@ Partial Public Class GDocument
 
 			' If a currency is not found, its MinValue stays 0 and a zero difference is written
 			' for it.
-			If loCurr.Find("ID=" & lnCurr) Then lnDecimals = loCurr.Field("MinValue")
-			If loCurr.Find("ID=" & lnCurrBase) Then lnDecimalsBase = loCurr.Field("MinValue")
-			If loCurr.Find("ID=" & lnRefCurr) Then lnDecimalsRef = loCurr.Field("MinValue")
+			If loCurr.Find("ID=" & lnCurr) Then lnUnit = loCurr.Field("MinValue")
+			If loCurr.Find("ID=" & lnCurrBase) Then lnUnitBase = loCurr.Field("MinValue")
+			If loCurr.Find("ID=" & lnRefCurr) Then lnUnitRef = loCurr.Field("MinValue")
 
 			loSum = mSAFConnect.Parent.NewObject("ISAFObject")
 
@@ -61,64 +61,64 @@ Partial Public Class GDocument
 			If loSum.EOF Then Exit Function
 
 
-			'zaokr.na zadane merne jednotky - CURR
-			If lnDecimals <> 0 And CDec(loSum.Field("tAmount")) <> 0 Then
+			' Document currency
+			If lnUnit <> 0 And CDec(loSum.Field("tAmount")) <> 0 Then
 				' Scaling by 100 makes Mod work on the smallest unit. For example, a total of
 				' 123.47 with MinValue 0.05 gives 12347 Mod 5 = 2, so the remainder is 0.02; 0.02
 				' < 0.03, so the difference is -0.02.
-				laOdchylka = ((100 * CDec(loSum.Field("tAmount"))) Mod (100 * lnDecimals)) / 100
+				lnRemainder = ((100 * CDec(loSum.Field("tAmount"))) Mod (100 * lnUnit)) / 100
 				' A negative total leaves a negative remainder; it counts from the unit below.
-				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimals
+				If lnRemainder < 0 Then lnRemainder = lnRemainder + lnUnit
 
-				If laOdchylka <> 0 Then
+				If lnRemainder <> 0 Then
 					' Remainders below half the unit are rounded down by a negative difference.
 					' Remainders of half or more are rounded up, so a tie rounds up.
-					If laOdchylka < lnDecimals - laOdchylka Then
-						lnOdchylkaC = -laOdchylka
+					If lnRemainder < lnUnit - lnRemainder Then
+						lnDiffCurr = -lnRemainder
 					Else
-						lnOdchylkaC = lnDecimals - laOdchylka
+						lnDiffCurr = lnUnit - lnRemainder
 					End If
 
 				End If
 
 			End If
 
-			'pomoc.mena
-			If lnDecimalsBase <> 0 And CDec(loSum.Field("tAmountBase")) <> 0 Then
-				laOdchylka = ((100 * CDec(loSum.Field("tAmountBase"))) Mod (100 * lnDecimalsBase)) / 100
+			' Base currency
+			If lnUnitBase <> 0 And CDec(loSum.Field("tAmountBase")) <> 0 Then
+				lnRemainder = ((100 * CDec(loSum.Field("tAmountBase"))) Mod (100 * lnUnitBase)) / 100
 				' A negative total leaves a negative remainder; it counts from the unit below.
-				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimalsBase
+				If lnRemainder < 0 Then lnRemainder = lnRemainder + lnUnitBase
 
-				If laOdchylka <> 0 Then
-					If laOdchylka < lnDecimalsBase - laOdchylka Then
-						lnOdchylkaD = -laOdchylka
+				If lnRemainder <> 0 Then
+					If lnRemainder < lnUnitBase - lnRemainder Then
+						lnDiffBase = -lnRemainder
 					Else
-						lnOdchylkaD = lnDecimalsBase - laOdchylka
+						lnDiffBase = lnUnitBase - lnRemainder
 					End If
 
 				End If
 
 			End If
 
-			If lnDecimalsRef <> 0 And CDec(loSum.Field("tAmountRef")) <> 0 Then
-				laOdchylka = ((100 * CDec(loSum.Field("tAmountRef"))) Mod (100 * lnDecimalsRef)) / 100
+			If lnUnitRef <> 0 And CDec(loSum.Field("tAmountRef")) <> 0 Then
+				lnRemainder = ((100 * CDec(loSum.Field("tAmountRef"))) Mod (100 * lnUnitRef)) / 100
 				' A negative total leaves a negative remainder; it counts from the unit below.
-				If laOdchylka < 0 Then laOdchylka = laOdchylka + lnDecimalsRef
+				If lnRemainder < 0 Then lnRemainder = lnRemainder + lnUnitRef
 
-				If laOdchylka <> 0 Then
-					If laOdchylka < lnDecimalsRef - laOdchylka Then
-						lnOdchylkaR = -laOdchylka
+				If lnRemainder <> 0 Then
+					If lnRemainder < lnUnitRef - lnRemainder Then
+						lnDiffRef = -lnRemainder
 					Else
-						lnOdchylkaR = lnDecimalsRef - laOdchylka
+						lnDiffRef = lnUnitRef - lnRemainder
 					End If
 
 				End If
 
 			End If
 
-			mSAFConnect.ExecuteSQL("UPDATE GDocument SET ApproxDifference=" & SQLDouble(lnOdchylkaC) & _
-			", ApproxDifferenceBase=" & SQLDouble(lnOdchylkaD) & _
-			", ApproxDifferenceRef=" & SQLDouble(lnOdchylkaR) & _
+			mSAFConnect.ExecuteSQL("UPDATE GDocument SET ApproxDifference=" & SQLDouble(lnDiffCurr) & _
+			", ApproxDifferenceBase=" & SQLDouble(lnDiffBase) & _
+			", ApproxDifferenceRef=" & SQLDouble(lnDiffRef) & _
 			" WHERE ID=" & .Field("ID"))
 
 
@@ -141,8 +141,8 @@ Partial Public Class GDocument
 
 		loBasic = Nothing
 		loCommonObj = Nothing
-		' Any failure ends at Konec, so the script engine is always shut down there.
-		On Error GoTo Konec
+		' Any failure ends at Cleanup, so the script engine is always shut down there.
+		On Error GoTo Cleanup
 
 		aRes = ""
 		loDocObj = ParamsValue(params, "DocObj")
@@ -176,10 +176,10 @@ Partial Public Class GDocument
 			' characters with quotes doubled.
 			If loSrc.Field("CRefNo") <> "" Then
 				mSAFConnect.ExecuteSQL("update GDocument set ReferenceNo=N'" & Replace(Left(loSrc.Field("CRefNo"), 20), "'", "''") & "' where ID=" & loDocObj.Field("ID"))
-				GoTo Konec
+				GoTo Cleanup
 			ElseIf loSrc.Field("BRefNo") <> "" Then
 				mSAFConnect.ExecuteSQL("update GDocument set ReferenceNo=N'" & Replace(Left(loSrc.Field("BRefNo"), 20), "'", "''") & "' where ID=" & loDocObj.Field("ID"))
-				GoTo Konec
+				GoTo Cleanup
 			End If
 
 		End If
@@ -187,7 +187,7 @@ Partial Public Class GDocument
 		lcScript = mSAFConnect.GetOption(0, "ReferenceNo", loDocObj.Field("RefType"), "")
 
 		' With no script configured, the reference number is left unchanged.
-		If lcScript = "" Then GoTo Konec
+		If lcScript = "" Then GoTo Cleanup
 
 		' Scripts reading document fields on DBType 2 need fresh data. Attribute 33 is set only
 		' for the requery and then restored.
@@ -199,7 +199,7 @@ Partial Public Class GDocument
 			loDocObj.let_Attributes(33, llLocking)
 		End If
 
-		'sestaveni a zpracovani vyrazu
+		' Build the expression and evaluate it
 		loBasic = New BasicNoUIObj
 		loBasic.Secret = New System.Guid(SAXKey)
 		loBasic.Initialize()
@@ -247,7 +247,7 @@ Partial Public Class GDocument
 
 		End If
 
-Konec:
+Cleanup:
 		' Every path, including the early jumps and a failure, ends here. Cleanup errors are
 		' ignored, and a failure is raised again afterwards.
 		Dim loErr As Exception = Err.GetException()
