@@ -25,10 +25,10 @@ Partial Public Class GDocument
 
             If vIDDoc Then
                 vSAFObject = mSAFConnect.Parent.InitObject("SELECT RefType, DocName FROM GDocument WHERE ID=" & vIDDoc)
-                ' Each GoTo Exit_Function here lands on the label inside the For loop, so a
+                ' Each GoTo NextID here lands on the label inside the For loop, so a
                 ' missing or unnamed document skips only this ID and the loop goes on with the
                 ' next one.
-                If vSAFObject.EOF Then GoTo Exit_Function
+                If vSAFObject.EOF Then GoTo NextID
                 ' DocName is preferred over RefType as the object name; if both are empty no
                 ' credit document is made for this ID.
                 If CStr(vSAFObject.Field("DocName")) <> "" Then
@@ -36,11 +36,11 @@ Partial Public Class GDocument
                 ElseIf CStr(vSAFObject.Field("RefType")) <> "" Then
                     vDocName = vSAFObject.Field("RefType")
                 Else
-                    GoTo Exit_Function
+                    GoTo NextID
                 End If
 
                 vData = mSAFConnect.Parent.InitObject(vDocName, , "ID=" & vIDDoc)
-                If vData.EOF Then GoTo Exit_Function
+                If vData.EOF Then GoTo NextID
 
                 ' The "0=1" filter opens an empty object used only for appending new records.
                 vNDoc = mSAFConnect.Parent.InitObject(vDocName, , "0=1", , 4)
@@ -140,18 +140,17 @@ Partial Public Class GDocument
                     SAFServFunctions.ParamsValue(vSAFParams, "ID", "1") = vNewIDDoc
                     .Execute("AfterUpdate", vSAFParams)
 
-                    'LOGOVANIE
+                    ' Audit log entry
                     If mSAFConnect.GetAudit(0, "Document", vDocName, 0, 8) = 8 Then
                         ' An entry is written only when the audit setting returns 8; DocDate was
                         ' set to today, so its OA date is a whole day number.
                         mSAFConnect.WriteLog(LogActionEnum.LogActionUpdate, vDocName, .Field("ID"), vDocName & " Created/Updated (from: " & vDocName & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
                     End If
-                    'LOGOVANIE
 
                 End With
             End If
 ' Object references are released here on every pass, whether or not a document was made.
-Exit_Function:
+NextID:
             vNRows = Nothing
             vRows = Nothing
             vNDoc = Nothing
