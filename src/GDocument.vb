@@ -8,8 +8,8 @@ Imports System.Runtime.InteropServices
 ''' ----------------------------------------------------------------------------
 ''' 
 ''' <summary>
-''' Classe implementando i Documenti, cioè contenitori di righe scrittura
-''' rettangolari.
+''' Class implementing the documents, that is, the containers of the rows
+''' written to them.
 ''' 
 ''' </summary>
 ''' ----------------------------------------------------------------------------
@@ -18,55 +18,54 @@ Partial Public Class GDocument
     Implements ISAFObject, ISAFCallback
 
     '-------------------
-    ' Costanti
+    ' Constants
     '-------------------
     Friend Const SAXKey As String = "{9cefbcab-0803-e59e-f496-b19217ef96ae}"
 
     '-------------------
-    ' Variabili di modulo
+    ' Module variables
     '-------------------
-    Private mSAFConnect As ISAFConnect ' riferimento all'ISAFConnect
-    Private mData As ISAFObject ' riferimento al SAFObject che espone l'oggetto corrente
+    Private mSAFConnect As ISAFConnect ' reference to the ISAFConnect
+    Private mData As ISAFObject ' reference to the SAFObject that exposes the current object
     ''' <summary>
     ''' When mParent is Nothing, OnAddNew leaves REFTYPE unchanged.
     ''' </summary>
-    Private mParent As ISAFObject  ' Parent dell'oggetto (NOTHING se non settato)
+    Private mParent As ISAFObject  ' the object's parent (Nothing if not set)
     Private mErrorDescription As String = ""
 
-    ' Array contenenti la lista delle descrizione e degli ID delle valute
-    ' utilizzate nella finestra di dialogo "PREINSDOC" riguardanti le
-    ' valute straniere.
+    ' Parallel arrays of the codes and IDs of the currencies offered in the
+    ' currency dialog that ChangeCurrency opens.
     Private dlgCurList() As String
     Private mCurIDList() As Integer
 
-    'Valore di tipo data utilizzato per le ricerche di conversion rate
+    ' Date for which conversion rates are looked up
     Private mDocDate As Date
 
-    'Soglia di percentuale della differenza tra tassi di cambio sotto alla quale
-    'viene riportato il valore minore
+    ' Percentage threshold of the difference between exchange rates below which
+    ' the lower value is reported
     Private mDivThreshold As Double
 
-    'Valuta di riferimento
+    ' Base currency
     Private mBaseCurrency As Integer
 
-    'Valuta di destinazione della conversione
+    ' Reference currency
     Private mRefCurrency As Integer
 
-    ' Indica se il tasso di conversione va visualizzato alla rovescia
+    ' Whether the conversion rate is shown inverted
     Private mReverseRate As Boolean
 
     ' --------------------------------------------------------------------------
-    ' Eventi connessi all'oggetto. Il nome delle routines e' nella forma:
+    ' Events of the object. Each routine is named:
     '   OnEventname
-    ' La lista degli eventi comprende:
-    '   OnAddNew, OnDelete, OnEdit, OnSave, OnUndo, OnLoad, OnCompute
+    ' The events handled here are:
+    '   OnAddNew, OnDelete
     ' --------------------------------------------------------------------------
 
-    ' Gestisce il cancellamento dell'oggetto
+    ' Handles the deletion of the object
     Private Sub OnDelete()
 
-        ' Verifica preliminari alla cancellazione
-        'Certificazione
+        ' Checks before the deletion
+        ' Certification
         If CBool(mData.Field("ISCertified")) Then
 
             ' Clearing first keeps an earlier error's number or text from mixing into the one
@@ -86,13 +85,13 @@ Partial Public Class GDocument
 
     End Sub
 
-    ' Gestisce la creazione di un nuovo oggetto
+    ' Handles the creation of a new object
     Private Sub OnAddNew()
 
-        ' Gestisce il parent
+        ' Handles the parent
         If Not IsNothing(mParent) Then
 
-            ' Forza il valore di REFTYPE.
+            ' Forces the value of REFTYPE.
             mData.Field("REFTYPE") = mParent.SAFType
 
         End If
@@ -119,13 +118,13 @@ Partial Public Class GDocument
 
     ''' ---------------------------------------------------------------------------
     ''' <summary>
-    ''' Gestione eventi in ingresso da inputdocument.
+    ''' Handles the notifications coming from the input dialog.
     ''' </summary>
     ''' <revisionHistory>
     ''' <revision date="07/05/2019">
-    ''' <strong>CAMBIO CURRENCY ID=codice gruppo di conversione</strong>
-    ''' Passata da codice valuta a codice gruppo di conversione in conseguenza del cambio
-    ''' di struttura anagrafica tabella GRCurrency.
+    ''' <strong>CURRENCY ID CHANGED = conversion group code</strong>
+    ''' Changed from currency code to conversion group code, following the change
+    ''' of the structure of the GRCurrency register table.
     ''' </revision>
     ''' </revisionHistory>
     ''' ---------------------------------------------------------------------------
@@ -158,9 +157,9 @@ Partial Public Class GDocument
             ' Currency stays 0 when no description matched, so no lookup is made and destCurrency
             ' keeps its "0" default.
             If Currency Then
-                ' Apre i.C. (ISAFObject) riferita alla Currency con codice ricavato
-                ' Se trova almeno un record prende il Conversion Rate massimo, ( max(...) è protezione da inserimenti fatti bene!)
-                ' in assoluto, perchè i.C. non ha parent.
+                ' Opens the currency (ISAFObject) with the ID found. If there is a record, the
+                ' highest conversion rate of the date is taken (MAX(...) guards against
+                ' duplicate entries).
                 currObj = mSAFConnect.Parent.InitObject("SELECT C.ID, C.FixedRate, C.DivThreshold, (SELECT MAX(V.ConversionRate) FROM GRCurValue V WHERE V.IDGRCurrency=C.ID AND V.ChangeDate=" & SAFServFunctions.SQLDate(mDocDate, False, False) & ") AS CRate FROM GRCurrency C WHERE C.ID=" & Currency, "", "", "", SAFRecordSetType.SAFRecordSetReadOnly)
                 ' If no GRCurrency row exists for the ID, destCurrency stays "0" and mDivThreshold
                 ' keeps its previous value.
