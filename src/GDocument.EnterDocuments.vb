@@ -65,13 +65,13 @@ Partial Public Class GDocument
             CallBack.Notify(1000, enuSAFNotifies.SAFNotifyBegin, "", 9)
         End If
         If CBool(mSAFConnect.Parent.Attributes(InBookingCenter)) = False And CBool(mSAFConnect.Parent.Attributes(InBookingCenterBCK)) = False Then
-            'Errore 2187 modulo contabile non utilizzato
+            'Error 2187: accounting module not in use
             If Not CallBack Is Nothing Then
                 CallBack.MsgBox(1000, mSAFConnect.Parent.Translate("Mes_AccModuleDisabled", SAFLanguageEnum.SAFItalian, 1), SAFMsgBoxStyle.SAFOkOnly_Information, "", "", 0)
             End If
             Exit Function
         ElseIf CInt(mSAFConnect.Parent.Attributes(UserLevelAttrib)) > CInt(mSAFConnect.Parent.Attributes(UserGridLevelAttrib)) Then
-            'Errore 2179 non puo entrare in registrazione
+            'Error 2179: may not enter the booking
             If Not CallBack Is Nothing Then
                 CallBack.MsgBox(1000, mSAFConnect.Parent.Translate("Mes_EnterDocNotAllowed", SAFLanguageEnum.SAFItalian, 1), SAFMsgBoxStyle.SAFOkOnly_Information, "", "", 0)
             End If
@@ -97,12 +97,12 @@ Partial Public Class GDocument
                 Else
                     SingleDoc = True
                     Filter = sParse & " AND A.ID=" & Val(sa.ParamsValue(params, "ID", "1"))
-                    'entro a registrazione di un singolo documento
-                    'allora controllo che non abbia prenotazioni effettuate
+                    'booking a single document:
+                    'check first that it has no certified bookings
                     Oo = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM BBooking WHERE IDDoc=" & Val(sa.ParamsValue(params, "ID", "1")) & " AND IsCertified<>0", "", "", "", st.SAFRecordSetType.Forward_only)
 
                     If CInt(Oo.Field("C")) > 0 Then
-                        'si potrebbe migliorare ma per ora e' solo una prova
+                        'could be improved, but for now it is only a trial
                         ErrMsg = "Err_HaveCertifiedBookings"
                         Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
@@ -115,7 +115,7 @@ Partial Public Class GDocument
                     If Oo.EOF Then
                         Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
-                        'controllo che il documento giusto sia nello stato giusto e: operazioni gia eseguite
+                        'check that the document is in the right state: operations already done
                         Oo = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE ID=" & Val(sa.ParamsValue(params, "ID", "1")) & " AND DealState IN('P','R')", "", "", "", st.SAFRecordSetType.Forward_only)
                         If CInt(Oo.Field("C")) = 1 Then
                             ErrMsg = ""
@@ -127,9 +127,9 @@ Partial Public Class GDocument
                         Oo.Attributes(ISAFObjectAttributeEnum.safDestroy) = True
                         Oo = Nothing
                     End If
-                    'se non ho prenotazioni allora posso proseguire altrimenti vado al docmento della prenotazione
-                    'se il documnento in prenotazione e' un liquidativo quando annullo mi lascia la 
-                    'prenotazione ma posso annullarla visto che e' stato annullato il liquidativo e l'ho 'sproteggita'
+                    'with no bookings we go on, otherwise on to the booking's document
+                    'if the booked document is a settlement, cancelling it leaves the
+                    'booking, which can be cancelled since the settlement was cancelled and 'unprotected'
 
                     Filter = "A.ID=" & Val(sa.ParamsValue(params, "ID", "1"))
                     FromClaus = "GDocument A"
@@ -160,7 +160,7 @@ Partial Public Class GDocument
                 I = 0
                 N = 0
                 IDCount = sa.ParamsCount(params, "ID")
-                'popolo delle combinazioni riservando ID=0 per documenti generici
+                'fill in the IDs, keeping ID=0 for generic documents
                 For Each vo In sa.ParamsObject(params, "ID")
                     IDValue = CInt(sa.ParamsValue(vo, ""))
                     N = N + 1
@@ -175,11 +175,11 @@ Partial Public Class GDocument
                 Next
                 FromClaus = "GDocument A, " + tmpTable & " T"
             End If
-            'i filtri specifici li metto io, in base a quello che mi serve... li devo validare prima dell'insert nella tabella dei DocIDs
+            'the specific filters are set here, as needed... they must be checked before the insert into the DocIDs table
         Else
-            'il filter lo costruisce il gestionale
+            'the filter is built by the host
             Filter = UCase(Trim(sa.ParamsValue(params, "Filter")))
-            'correzione per errore di critic 5094
+            'fix for critic error 5094
             Filter = Replace(Filter, "REFTYPE = 'VDCASH'", "DOCNAME = 'VDCASH'")
             Filter = Replace(Filter, "REFTYPE = 'VDBANK'", "DOCNAME = 'VDBANK'")
             Filter = Replace(Filter, "REFTYPE = 'VDBALANCEDOC'", "DOCNAME = 'VDBALANCEDOC'")
@@ -193,7 +193,7 @@ Partial Public Class GDocument
             Filter = Replace(Filter, "REFTYPE = 'WDACCOUNT'", "DOCNAME = 'WDACCOUNT'")
             Filter = Replace(Filter, "REFTYPE = 'WDHOLDBACK'", "DOCNAME = 'WDHOLDBACK'")
             Filter = Replace(Filter, "REFTYPE = 'WDPAYOUT'", "DOCNAME = 'WDPAYOUT'")
-            'End correzione per errore di critic 5094
+            'End of fix for critic error 5094
             Filter = Replace(Filter, "REFTYPE = 'BDBookingRep'", "DOCNAME = 'BDBookingRep'")
             I = 0
             I = InStr(1, Filter, "REFTYPE = '")
@@ -226,8 +226,8 @@ Partial Public Class GDocument
                 Oo = Nothing
             End If
             If Len(Filter) = 0 Then
-                'filter vuoto e se il filtro e vuoto, probabilmente sono nell'entrata di tutti i documenti...
-                'faccio la select in GDocument senza andare a controllare gli altri campi che non esistono nella GDocument
+                'empty filter: probably all documents are being entered...
+                'select from GDocument without checking the other fields, which do not exist in GDocument
                 FromClaus = "GDocument A"
                 Filter = sParse & " AND A.BookState<>'OK' AND A.BookState<>'NE'"
             Else
@@ -253,7 +253,7 @@ Partial Public Class GDocument
 
                 If FieldList <> "" Then
                     FromClaus = Replace(FromClaus, Tmp + " A", "GDocument A, " + TmpTableName + " L_D", , , vbTextCompare)
-                    'a questo punto devo fare la join con la tabella L_ (volendo anche gdocument ma non e' necessario)
+                    'now join the L_ table (GDocument too if wanted, but it is not needed)
                     For I = 1 To UBound(Fields)
                         WhereClaus = Replace(WhereClaus, "A." & Fields(I), "L_D." & Fields(I), , , vbTextCompare)
                         Filter = Replace(Filter, "A.ID" & Fields(I), "L_D.ID" & Fields(I), , , vbTextCompare)
@@ -288,7 +288,7 @@ Partial Public Class GDocument
                 End If
             End If
         End If
-        'in filter c'e' la clausola where
+        'filter holds the where clause
 
         If ModeDialog Then
             CallBack.Notify(1000, enuSAFNotifies.SAFNotifyWorking, "", Nothing)
@@ -328,7 +328,7 @@ Partial Public Class GDocument
         If CInt(sa.ParamsValue(Parse, "SPParams", "4", "Value")) > 0 Then
             ErrMsg = mSAFConnect.Parent.Translate("Err_ErrorEnterDocs", SAFLanguageEnum.SAFItalian, 1)
             If CInt(sa.ParamsValue(Parse, "SPParams", "4", "Value")) = 30 Then
-                'ho raggiunto il numero massimo di prenotazioni da eseguire contemporaneamente
+                'the highest number of bookings run at once was reached
                 ErrI = "..."
             Else
                 ErrI = vbCrLf & sa.ParamsValue(Parse, "SPParams", "4", "Value") & ": " & sa.ParamsValue(Parse, "SPParams", "2", "Value")
@@ -367,7 +367,7 @@ ExitLabel:
             If ModeDialog Then
                 CallBack.Notify(1000, enuSAFNotifies.SAFNotifyWorking, "", Nothing)
                 CallBack.Notify(1000, enuSAFNotifies.SAFNotifyEnd, "", Nothing)
-                ' Controllo se ci sono stati errori e ne mostro il messaggio:
+                ' Check whether there were errors and show their message:
                 If CInt(Oo.Field("C")) > 0 Then
                     CallBack.MsgBox(1000, mSAFConnect.Parent.Translate("Err_ErrorEnterDocs", SAFLanguageEnum.SAFItalian, 1), SAFMsgBoxStyle.SAFOkOnly_Critical, "", "", 0)
                     sa.ParamsValue(params, "BookingError") = True

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Ο γενικός σχεδιασμός των παραστατικών έγινε με βάση τα παρακάτω:
-''' Παραστατικό: Είναι ένα αντικείμενο για το οποίο υπεύθυνοι είναι μια ή και περισσότερες ΦΥ.
-''' Το παραστατικό έχει ένα αντικείμενο. Αυτό είναι η εγγραφή του στο 1Ο ημερολόγιο. </summary>
+''' The general design of the documents rests on the following:
+''' Document: an object that one or more parties are responsible for.
+''' A document has one object: its entry in the first journal. </summary>
 Partial Public Class GDocument
     Implements SAFTypeLibNET.ISAFObject, SAFTypeLibNET.ISAFCallback
 

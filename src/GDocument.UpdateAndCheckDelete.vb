@@ -53,7 +53,7 @@ Partial Public Class GDocument
             Step1 = 1
         End If
 
-        ' pasar por todos los Doc origen
+        ' go through all the source documents
         For Each DocRecs In ParamsObject(params, "ID")
             DocID = ParamsValue(DocRecs, "")
             ' From here on a failure in one document jumps to NEXT_, so the remaining IDs are
@@ -64,7 +64,7 @@ Partial Public Class GDocument
 
             ' A zero ID is skipped but still counts toward progress.
             If DocID Then
-                ' definir el Doc
+                ' define the document
                 DocInfo = mSAFConnect.Parent.InitObject(
                         "SELECT RefType, DocName, DocDate, SourceDocNo FROM GDocument " &
                         "WHERE ID=" & DocID & " AND IsCertified=0", "", "", "", SAFRecordSetType.safSnapshot
@@ -92,9 +92,9 @@ Partial Public Class GDocument
                         ' only where it is 0, as Quantity × unit Relation; for example, 5 × 12 =
                         ' 60.
                         If RefType = "WDocument" Then
-                            ' no hay nada que actualizar
+                            ' nothing to update
                         Else
-                            ' actualizar la cantidad base en las lineas a 0
+                            ' update the base quantity of the rows where it is 0
                             mSAFConnect.ExecuteSQL(
                                 "UPDATE R SET BaseQuantity=R.Quantity*U.Relation FROM " &
                                 GetRowName(DocName) & " R, GRUnit U " &
@@ -124,7 +124,7 @@ Partial Public Class GDocument
                                     DocRows = Nothing
                                 End If
                             Else
-                                ' borrar toda la fila del detalle no relacionada
+                                ' delete every unlinked detail row
                                 mSAFConnect.ExecuteSQL(
                                     "DELETE FROM " & GetRowName(DocName) & " WHERE IDDoc=" & DocID & " " & "AND ((" &
                                     GetIDFieldName(DocName) & " IS NULL AND IDFirst IS NULL) OR " & "(EXISTS(SELECT * FROM " & GetRowName(DocName) & " X WHERE X.IDDoc=" & DocID & " " & "AND X.ID=" & GetRowName(DocName) & ".IDFirst AND X.CompletionType=N'')))",
@@ -132,7 +132,7 @@ Partial Public Class GDocument
                                     )
                             End If
                         End If
-                        ' actualizar gestion entre documentos
+                        ' update the links between documents
                         mSAFConnect.ExecuteSQL(
                             "UPDATE GDocRel SET SessionID=0 WHERE SessionID<>0 AND (IDPrevDoc=" & DocID & " OR IDNextDoc=" & DocID & ")",
                             SQLExecuteEnum.sqlExecDefault
