@@ -182,11 +182,11 @@ Partial Public Class GDocument
     Public Function GetExplanation(ByRef params As ISAFParams) As Object
 
         Dim i, c, p, p2 As Integer
-        Dim SQLString, Expl As String
+        Dim FieldName, Expl As String
         Dim objField, objDoc, objAux, objDoc1 As ISAFObject
         Dim ExplAll, ExplBegin, ExplAdd As String
         Dim objParts(20) As String
-        Dim AuxString As String
+        Dim OptionName As String
         Dim ExplValue As Object
 
         GetExplanation = ""
@@ -195,15 +195,15 @@ Partial Public Class GDocument
         If CStr(SAFServFunctions.ParamsValue(params, "OptionName")) = "" Then
             GoTo ErrHandler
         Else
-            AuxString = SAFServFunctions.ParamsValue(params, "OptionName")
+            OptionName = SAFServFunctions.ParamsValue(params, "OptionName")
         End If
 
         ' Row explanations use the PSDInvoice ArticleName template, not their own Explanation
         ' option.
-        If AuxString = "PSDInvoiceRow" Then
+        If OptionName = "PSDInvoiceRow" Then
             Expl = Trim(mSAFConnect.GetUserOption(mSAFConnect.UserID, "PSDInvoice", "ArticleName", ""))
         Else
-            Expl = Trim(mSAFConnect.GetUserOption(mSAFConnect.UserID, AuxString, "Explanation", ""))
+            Expl = Trim(mSAFConnect.GetUserOption(mSAFConnect.UserID, OptionName, "Explanation", ""))
         End If
         If Expl = "" Then
             GetExplanation = ""
@@ -218,18 +218,18 @@ Partial Public Class GDocument
         c = UBound(objParts)
         ' One segment is added per record of DocObj, and the caller's object is left at EOF.
         While Not objDoc.EOF
-            If AuxString = "PSDInvoice" Then
+            If OptionName = "PSDInvoice" Then
                 ' For PSDInvoice the auxiliary object is the penalty rows of the current
                 ' invoice row, not the record itself.
                 objAux = mSAFConnect.Parent.InitObject("SDInvoiceRowPenalty", "", "IDSDInvoiceRow=" & CStr(objDoc.Field("ID")), "", SAFRecordSetType.sivRSTUnidirectional)
-            ElseIf AuxString = "APInvoice" Or AuxString = "PSDInvoiceRow" Then
+            ElseIf OptionName = "APInvoice" Or OptionName = "PSDInvoiceRow" Then
                 objAux = mSAFConnect.Parent.InitObject("SDInvoice", "", "ID=" & CStr(objDoc.Field("ID")), "", SAFRecordSetType.sivRSTUnidirectional)
-            ElseIf Left(AuxString, 8) = "WDPayout" Then
+            ElseIf Left(OptionName, 8) = "WDPayout" Then
                 objAux = mSAFConnect.Parent.InitObject("WDocumentRow", "", "ID=" & CStr(objDoc.Field("ID")), "", SAFRecordSetType.sivRSTUnidirectional)
             Else
                 ' The object name is OptionName up to its first dot. With no dot, Left gets
                 ' length -1 and raises an error, and the handler then returns an empty string.
-                objAux = mSAFConnect.Parent.InitObject(Left(AuxString, InStr(1, AuxString, ".") - 1), "", "ID=" & CStr(objDoc.Field("ID")), "", SAFRecordSetType.sivRSTUnidirectional)
+                objAux = mSAFConnect.Parent.InitObject(Left(OptionName, InStr(1, OptionName, ".") - 1), "", "ID=" & CStr(objDoc.Field("ID")), "", SAFRecordSetType.sivRSTUnidirectional)
             End If
             For i = 0 To c
                 objParts(i) = Trim(objParts(i))
@@ -242,12 +242,12 @@ Partial Public Class GDocument
                     Else
                         p = InStr(1, objParts(i), ".", CompareMethod.Binary)
                         If p > 0 Then
-                            SQLString = Mid(objParts(i), p + 1)
-                            p2 = InStr(1, SQLString, ".", CompareMethod.Binary)
+                            FieldName = Mid(objParts(i), p + 1)
+                            p2 = InStr(1, FieldName, ".", CompareMethod.Binary)
                             If p2 > 0 Then
                                 objDoc1 = objAux.Field(Left(objParts(i), p - 1))
-                                objField = objDoc1.Field(Left(SQLString, p2 - 1))
-                                SQLString = Mid(SQLString, p2 + 1)
+                                objField = objDoc1.Field(Left(FieldName, p2 - 1))
+                                FieldName = Mid(FieldName, p2 + 1)
                             Else
                                 objField = objAux.Field(Left(objParts(i), p - 1))
                             End If
@@ -256,10 +256,10 @@ Partial Public Class GDocument
                             ' Comparisons below ignore case under Option Compare Text, so
                             ' dotted names that are not upper-cased still match REFERENCENO
                             ' and the other names.
-                            SQLString = UCase(objParts(i))
+                            FieldName = UCase(objParts(i))
                         End If
-                        ExplValue = objField.Field(SQLString)
-                        If objField.Fields(SQLString).FType = SAFDataType.sivDTDay Then
+                        ExplValue = objField.Field(FieldName)
+                        If objField.Fields(FieldName).FType = SAFDataType.sivDTDay Then
                             If SAFServFunctions.ParamsValue(params, "IsNotCommentDate") Then
                                 ' The date is written as DDMMYY, so day 5 of month 3 gives
                                 ' "0503" followed by the last two year digits.
@@ -267,9 +267,9 @@ Partial Public Class GDocument
                             Else
                                 ExplAdd = ExplAdd & CStr(ExplValue)
                             End If
-                        ElseIf SQLString = "REFERENCENO" Or SQLString = "SOURCEDOCNO" Or SQLString = "DOCNO" Then
+                        ElseIf FieldName = "REFERENCENO" Or FieldName = "SOURCEDOCNO" Or FieldName = "DOCNO" Then
                             ExplAdd = ExplAdd & CStr(ExplValue)
-                        ElseIf objField.Fields(SQLString).FType = SAFDataType.sivDTDouble Or objField.Fields(SQLString).FType = SAFDataType.sivDTMoney Or objField.Fields(SQLString).FType = SAFDataType.sivDTTimeSpan Or objField.Fields(SQLString).FType = SAFDataType.sivDTCurrencyRate Or objField.Fields(SQLString).FType = SAFDataType.sivDTPercent Or objField.Fields(SQLString).FType = SAFDataType.sivDTInteger Then
+                        ElseIf objField.Fields(FieldName).FType = SAFDataType.sivDTDouble Or objField.Fields(FieldName).FType = SAFDataType.sivDTMoney Or objField.Fields(FieldName).FType = SAFDataType.sivDTTimeSpan Or objField.Fields(FieldName).FType = SAFDataType.sivDTCurrencyRate Or objField.Fields(FieldName).FType = SAFDataType.sivDTPercent Or objField.Fields(FieldName).FType = SAFDataType.sivDTInteger Then
                             ' Integer fields are also written with two decimals, so 12 becomes
                             ' "12.00", using the current culture's separator.
                             ExplAdd = ExplAdd & Format(CDec(ExplValue), "0.00")
@@ -280,10 +280,10 @@ Partial Public Class GDocument
                 End If
             Next i
             If Trim(ExplAdd) <> "" Then
-                If AuxString = "PSDInvoice" Then
+                If OptionName = "PSDInvoice" Then
                     ' Each PSDInvoice segment starts on a new line.
                     ExplAll = ExplAll & ", " & Chr(13) & Chr(10) & ExplAdd
-                ElseIf Left(AuxString, 8) = "WDPayout" Then
+                ElseIf Left(OptionName, 8) = "WDPayout" Then
                     ' The text is skipped if ", " plus it already occurs anywhere in ExplAll,
                     ' case-insensitively under Option Compare Text. So "A" is dropped after
                     ' "AB" was added.
@@ -298,9 +298,9 @@ Partial Public Class GDocument
             objDoc.NextRec()
         End While
 
-        ExplBegin = mSAFConnect.GetUserOption(mSAFConnect.UserID, AuxString, "ExplanationBegin", "")
+        ExplBegin = mSAFConnect.GetUserOption(mSAFConnect.UserID, OptionName, "ExplanationBegin", "")
         If Trim(ExplAll) <> "" Then
-            If AuxString = "PSDInvoice" And ExplBegin <> "" Then
+            If OptionName = "PSDInvoice" And ExplBegin <> "" Then
                 ' Mid from position 5 drops the leading ", " and line break of the first segment.
                 GetExplanation = Trim(ExplBegin & Chr(13) & Chr(10) & Mid(ExplAll, 5))
             Else
