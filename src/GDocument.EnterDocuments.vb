@@ -50,7 +50,7 @@ Partial Public Class GDocument
         Dim IDList As String = ""
         Dim vo As sp.ISAFParams
         Dim Parse As sp.ISAFParams
-        Dim DocTypeGrdTable As Boolean
+        Dim ByDocType As Boolean
         Dim ModeDialog As Boolean
         CallBack = Nothing
         Fields = New String(-1) {}
@@ -80,9 +80,9 @@ Partial Public Class GDocument
 
         ReDim Ids(0)
         If Trim(sa.ParamsValue(params, "IDTable")) = "GRDocType" Then
-            DocTypeGrdTable = True
+            ByDocType = True
         Else
-            DocTypeGrdTable = False
+            ByDocType = False
         End If
 
         DateFixed = DateTime.FromOADate(CDbl(mSAFConnect.GetOption(0, "DateFixed", "Booking", 0, False)))
@@ -91,7 +91,7 @@ Partial Public Class GDocument
         If CInt(mSAFConnect.GetOption(0, "StoredProcs", "GDocument_EnterDocuments", 1, False)) = 1 Then sParse = "1=1"
         If IsNothing(sa.ParamsValue(params, "Filter")) Then
             If sa.ParamsCount(params, "ID") = 1 Then
-                If DocTypeGrdTable Then
+                If ByDocType Then
                     Filter = sParse & " AND A.IDGRDocType=" & Val(sa.ParamsValue(params, "ID", "1"))
                     FromClaus = "GDocument A"
                 Else
@@ -138,7 +138,7 @@ Partial Public Class GDocument
                 Randomize()
                 tmpTable = "tmpDIDs_" & Int(100000 * Rnd() + 1)
                 mSAFConnect.ExecuteSQL("CREATE TABLE " & tmpTable & " (DocID int, DocTypeID int, SAFType nvarchar(20))", SQLExecuteEnum.None)
-                If DocTypeGrdTable Then
+                If ByDocType Then
                     InsertSQL = "INSERT INTO " & tmpTable & " (DocTypeID, SAFType) SELECT A.ID, A.SAFType FROM GRDocType A"
                     InsertWhere = " AND Not EXISTS (SELECT * FROM " & tmpTable & " T WHERE T.DocTypeID=A.ID)"
                     Filter = sParse & " AND A.IDGRDocType=T.DocTypeID"
@@ -231,7 +231,7 @@ Partial Public Class GDocument
                 FromClaus = "GDocument A"
                 Filter = sParse & " AND A.BookState<>'OK' AND A.BookState<>'NE'"
             Else
-                If DocTypeGrdTable Then
+                If ByDocType Then
                     Oo = mSAFConnect.Parent.NewObject("GRDocType")
                     Filter = "<<<10>>>" + Filter
                 Else
@@ -261,7 +261,7 @@ Partial Public Class GDocument
                     Filter = If(Trim(Filter) = "", "A.ID=L_D.IDRef", "A.ID=L_D.IDRef AND " & Filter)
                 End If
 
-                If DocTypeGrdTable Then
+                If ByDocType Then
                     FromClaus = "GDocument A," & FromClaus
                     If Len(Filter) = 0 Then
                         Filter = "A.IDGRDocType=A10.ID"
