@@ -131,7 +131,7 @@ Partial Public Class GDocument
         ' New documents skip the dialog and keep the target currency chosen above.
         If bIsNew = True Then
         Else
-            'AddElement the currency list in an array
+            'put the currency list in an array
             rs = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM GRCurrency ORDER BY Code", "", "", "", SAFRecordSetType.SAFDynamicRecordSet)
             I = 0
             With rs
