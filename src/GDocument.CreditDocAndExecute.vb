@@ -25,10 +25,10 @@ Partial Public Class GDocument
 
             If vIDDoc Then
                 vSAFObject = mSAFConnect.Parent.InitObject("SELECT RefType, DocName FROM GDocument WHERE ID=" & vIDDoc)
-                ' Each GoTo Exit_Function here lands on the label inside the For loop, so a
+                ' Each GoTo NextID here lands on the label inside the For loop, so a
                 ' missing or unnamed document skips only this ID and the loop goes on with the
                 ' next one.
-                If vSAFObject.EOF Then GoTo Exit_Function
+                If vSAFObject.EOF Then GoTo NextID
                 ' DocName is preferred over RefType as the object name; if both are empty no
                 ' credit document is made for this ID.
                 If CStr(vSAFObject.Field("DocName")) <> "" Then
@@ -36,11 +36,11 @@ Partial Public Class GDocument
                 ElseIf CStr(vSAFObject.Field("RefType")) <> "" Then
                     vDocName = vSAFObject.Field("RefType")
                 Else
-                    GoTo Exit_Function
+                    GoTo NextID
                 End If
 
                 vData = mSAFConnect.Parent.InitObject(vDocName, , "ID=" & vIDDoc)
-                If vData.EOF Then GoTo Exit_Function
+                If vData.EOF Then GoTo NextID
 
                 ' The "0=1" filter opens an empty object used only for appending new records.
                 vNDoc = mSAFConnect.Parent.InitObject(vDocName, , "0=1", , 4)
@@ -140,18 +140,17 @@ Partial Public Class GDocument
                     SAFServFunctions.ParamsValue(vSAFParams, "ID", "1") = vNewIDDoc
                     .Execute("AfterUpdate", vSAFParams)
 
-                    'LOGOVANIE
+                    ' Audit log entry
                     If mSAFConnect.GetAudit(0, "Document", vDocName, 0, 8) = 8 Then
                         ' An entry is written only when the audit setting returns 8; DocDate was
                         ' set to today, so its OA date is a whole day number.
                         mSAFConnect.WriteLog(LogActionEnum.LogActionUpdate, vDocName, .Field("ID"), vDocName & " Created/Updated (from: " & vDocName & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
                     End If
-                    'LOGOVANIE
 
                 End With
             End If
 ' Object references are released here on every pass, whether or not a document was made.
-Exit_Function:
+NextID:
             vNRows = Nothing
             vRows = Nothing
             vNDoc = Nothing
@@ -177,41 +176,41 @@ Exit_Function:
         ' Any error sets CancelReport, so the caller does not go on as if all were booked.
         On Error GoTo Err_Function
 
-1:      If pParams.Exists("CallBack") Then
-2:          vActCheck = True
-3:          vCallback = ParamsValue(pParams, "CallBack")
-4:      End If
-5:      vFilter = "BookState<>'OK' AND BookState<>'NE'"
-6:      If IsDate(ParamsValue(pParams, "BeginPeriod")) Then
-7:          vFilter = vFilter & " AND DealDate>=" & SQLDate(CDate(ParamsValue(pParams, "BeginPeriod")))
-8:      End If
-9:      If IsDate(ParamsValue(pParams, "EndPeriod")) Then
-10:         vFilter = vFilter & " AND DealDate<=" & SQLDate(CDate(ParamsValue(pParams, "EndPeriod")))
-11:     End If
-12:     vFilter = vFilter & " AND NOT (RefType=N'VDVoucher' AND (DocState=N'P' OR DocState=N'H'))"
-13:     vRecSet = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE " & vFilter, , , , 4)
-14:     If CInt(vRecSet.Field("C")) > 0 Then
-15:         ParamsValue(pParams, "UnBookedCount") = vRecSet.Field("C")
-16:         If vActCheck Then
-17:             vRetVal = vCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_ExistsUnBookedDoc", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN), SAFMsgBoxStyle.SAFMsgBoxYesNoCancel Or SAFMsgBoxStyle.SAFMsgBoxQuestion)
-18:             If vRetVal = MsgBoxResult.Yes Then
-19:                 vParams = mSAFConnect.Parent.newISAFParams()
-20:                 ParamsValue(vParams, "Filter") = vFilter
-21:                 If vCallback.Notify(1001, enuSAFNotifies.SAFNotifyStartProcess, mSAFConnect.Parent.Translate("Mes_EnterDocuments", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN)) = False Then GoTo Exit_Function
-22:                 ParamsValue(vParams, "Callback") = vCallback
-23:                 EnterDocuments(vParams)
-24:                 If ParamsValue(vParams, "BookingError") Then
-25:                     ParamsValue(pParams, "CancelReport") = True
-26:                 End If
-27:             ElseIf vRetVal = MsgBoxResult.No Then
-28:             Else
-29:                 ParamsValue(pParams, "CancelReport") = True
-30:             End If
-31:         End If
-32:     End If
+        If pParams.Exists("CallBack") Then
+            vActCheck = True
+            vCallback = ParamsValue(pParams, "CallBack")
+        End If
+        vFilter = "BookState<>'OK' AND BookState<>'NE'"
+        If IsDate(ParamsValue(pParams, "BeginPeriod")) Then
+            vFilter = vFilter & " AND DealDate>=" & SQLDate(CDate(ParamsValue(pParams, "BeginPeriod")))
+        End If
+        If IsDate(ParamsValue(pParams, "EndPeriod")) Then
+            vFilter = vFilter & " AND DealDate<=" & SQLDate(CDate(ParamsValue(pParams, "EndPeriod")))
+        End If
+        vFilter = vFilter & " AND NOT (RefType=N'VDVoucher' AND (DocState=N'P' OR DocState=N'H'))"
+        vRecSet = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocument WHERE " & vFilter, , , , 4)
+        If CInt(vRecSet.Field("C")) > 0 Then
+            ParamsValue(pParams, "UnBookedCount") = vRecSet.Field("C")
+            If vActCheck Then
+                vRetVal = vCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_ExistsUnBookedDoc", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN), SAFMsgBoxStyle.SAFMsgBoxYesNoCancel Or SAFMsgBoxStyle.SAFMsgBoxQuestion)
+                If vRetVal = MsgBoxResult.Yes Then
+                    vParams = mSAFConnect.Parent.newISAFParams()
+                    ParamsValue(vParams, "Filter") = vFilter
+                    If vCallback.Notify(1001, enuSAFNotifies.SAFNotifyStartProcess, mSAFConnect.Parent.Translate("Mes_EnterDocuments", SAFLanguageEnum.SAFLanguageSK, SAFLanguageEnum.SAFLanguageEN)) = False Then GoTo Exit_Function
+                    ParamsValue(vParams, "Callback") = vCallback
+                    EnterDocuments(vParams)
+                    If ParamsValue(vParams, "BookingError") Then
+                        ParamsValue(pParams, "CancelReport") = True
+                    End If
+                ElseIf vRetVal = MsgBoxResult.No Then
+                Else
+                    ParamsValue(pParams, "CancelReport") = True
+                End If
+            End If
+        End If
 Exit_Function:
-33:     vRecSet = Nothing
-34:     vParams = Nothing
+        vRecSet = Nothing
+        vParams = Nothing
         Exit Function
 Err_Function:
         ParamsValue(pParams, "CancelReport") = True
