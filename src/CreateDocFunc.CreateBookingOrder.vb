@@ -24,11 +24,11 @@ Partial Public Class CreateDocFunc
         Dim Err_ As Boolean
         Dim CloseConnection As Boolean
         Dim ErrorString As String = ""
-        Dim ErrString As String = ""
+        Dim ErrDescription As String = ""
         Dim ErrLine As Integer
         Dim SourceDocName As String = ""
         Dim PeriodDocType As String = ""
-        Dim QueryText As String
+        Dim RefilledTargets As String
         Dim AuditString As String
         Dim ISAFCallback As ISAFCallback = Nothing
         Dim SAFParams, UserOptions, SPParams As ISAFParams
@@ -37,13 +37,13 @@ Partial Public Class CreateDocFunc
         Dim Row, Master As ISAFObject
         Dim rSet As ISAFObject
         Dim Rowset As ISAFObject
-        Dim D_DocNoValue, D_Account_Value, C_Account_Value, DocNo, FromDate As String
-        Dim DocDateValue, SourceDocType As String
+        Dim LockID, D_Account_Value, C_Account_Value, DocNo, ArchiveFilter As String
+        Dim DocDateValue, SourceDocNoChoice As String
         Dim PeriodCount_Value, PeriodDate_value As Integer
-        Dim RecreateDoc As Boolean = False
+        Dim OneSource As Boolean = False
         Dim RecreateIsLocked As Boolean = False
 
-        QueryText = ""
+        RefilledTargets = ""
         On Error GoTo ErrHandler
 1:          mSAFConnect = SAFConnect
 2:          SourceDocName = SAFServFunctions.ParamsValue(pParams, "SourceDoc")
@@ -59,12 +59,12 @@ Partial Public Class CreateDocFunc
 12:                 ToArchive = 1
 13:             End If
 14:         End If
-        D_DocNoValue = ""
+        LockID = ""
         'Create random number
 15:         Randomize()
 16:         JobNo = Format(Int(1000000000 * Rnd() + 1), "000000000")
         ' Create the lock session id for the booking order creation.
-17:         D_DocNoValue = Guid.NewGuid().ToString()
+17:         LockID = Guid.NewGuid().ToString()
 18:         SAFParams = Server.newISAFParams()
 19:         If Not ISAFCallback Is Nothing Then
 20:             ISAFCallback.Notify(1001, 2, "", 12)
@@ -77,7 +77,7 @@ Partial Public Class CreateDocFunc
                 'Lock document
 27:                 SAFServFunctions.ParamsValue(SAFParams, "ID", "1") = KeyCode
 28:                 SAFServFunctions.ParamsValue(SAFParams, "SAFType") = "GDocument"
-29:                 SAFServFunctions.ParamsValue(SAFParams, "LockType") = D_DocNoValue
+29:                 SAFServFunctions.ParamsValue(SAFParams, "LockType") = LockID
 30:                 If Not CBool(mSAFConnect.Execute("Lock", SAFParams)) Then
                     'Document is locked
 31:                     Locked = True
@@ -112,10 +112,10 @@ Partial Public Class CreateDocFunc
 55:         Next
 56:         SAFParams = Nothing
 57:         If J < 3 Then
-58:             RecreateDoc = True
+58:             OneSource = True
 59:         End If
 
-60:         If Locked And RecreateDoc Then
+60:         If Locked And OneSource Then
 61:             GoTo ErrHandler
 62:         End If
 63:         If Not ISAFCallback Is Nothing Then
@@ -124,28 +124,28 @@ Partial Public Class CreateDocFunc
 66:                 GoTo ErrHandler
 67:             End If
 68:         End If
-        Dim ExchangeRateR, DocSeries, DocType As Integer
+        Dim OwnerCompanyID, DocSeries, DocType As Integer
         DocDateValue = ""
         D_Account_Value = ""
         C_Account_Value = ""
-        SourceDocType = ""
+        SourceDocNoChoice = ""
         DocNo = ""
-        FromDate = ""
+        ArchiveFilter = ""
 69:         If Not CBool(mSAFConnect.GetUserOption(UserID, "GDocument", "ShowArchiveRegisters", 0, False)) Then
-70:             FromDate = " AND RECORD_STATE<>'A'"
+70:             ArchiveFilter = " AND RECORD_STATE<>'A'"
 71:         End If
 
-72:         ExchangeRateR = CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False))
+72:         OwnerCompanyID = CInt(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False))
 73:         UserOptions = Server.newISAFParams()
 74:         If IsDate(SAFServFunctions.ParamsValue(pParams, "ODocDateValue")) Then
 75:             tmpDate = SAFServFunctions.ParamsValue(pParams, "ODocDateValue")
 76:         End If
 
-77:         rSet = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM BRAccount where 1=1 " & FromDate & " ORDER BY Code", "", "", "", 9)
+77:         rSet = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM BRAccount where 1=1 " & ArchiveFilter & " ORDER BY Code", "", "", "", 9)
 
 78:         J = 1
 79:         With rSet
-80:             If RecreateDoc Then
+80:             If OneSource Then
                 'Default accounts from the source document
 81:                 Rowset = mSAFConnect.Parent.InitObject("select D.RefType, A.ID, A.Code" & vbCrLf &
              "from GDocument D with (nolock)" & vbCrLf &
@@ -209,7 +209,7 @@ Partial Public Class CreateDocFunc
 131:                    tmpDate = SAFServFunctions.ParamsValue(UserOptions, "DocDateValue")
 132:                End If
 133:                DocDateValue = UCase(CStr(SAFServFunctions.ParamsValue(UserOptions, "DocDate")))
-134:                SourceDocType = SAFServFunctions.ParamsValue(UserOptions, "Sourcedocno")
+134:                SourceDocNoChoice = SAFServFunctions.ParamsValue(UserOptions, "Sourcedocno")
 135:                If SAFServFunctions.ParamsCount(pParams, "ID") = 1 Then
 136:                    DocNo = Trim(SAFServFunctions.ParamsValue(UserOptions, "DocNoValue"))
 137:                End If
@@ -258,9 +258,9 @@ Partial Public Class CreateDocFunc
 176:        Else
 177:            SelectFieldList = SelectFieldList + ", " + SAFServFunctions.SQLDate(Today, False, True) + " AS DocDate, " + SAFServFunctions.SQLDate(Today, False, True) + " AS DealDate"
 178:        End If
-179:        If DocNo <> "" And SourceDocType = "" Then
+179:        If DocNo <> "" And SourceDocNoChoice = "" Then
 180:            SelectFieldList = SelectFieldList + ", N'" + Replace(DocNo, "'", "''") + "' AS SourceDocNo"
-181:        ElseIf SourceDocType = "FROMSOURCEDOC" Then
+181:        ElseIf SourceDocNoChoice = "FROMSOURCEDOC" Then
 182:            SelectFieldList = SelectFieldList + ", D.SourceDocNo"
 183:        Else
 184:            SelectFieldList = SelectFieldList + ", N'' AS SourceDocNo"
@@ -329,7 +329,7 @@ Partial Public Class CreateDocFunc
 234:                SAFParams = Server.newISAFParams()
 235:                SAFServFunctions.ParamsValue(SAFParams, "ID", "1") = Row.Field("PrevTargetID")
 236:                SAFServFunctions.ParamsValue(SAFParams, "SAFType") = "GDocument"
-237:                SAFServFunctions.ParamsValue(SAFParams, "LockType") = D_DocNoValue
+237:                SAFServFunctions.ParamsValue(SAFParams, "LockType") = LockID
 238:                If Not CBool(mSAFConnect.Execute("Lock", SAFParams)) Then
 239:                    Locked = True
 240:                    GoTo ErrHandler_2
@@ -338,7 +338,7 @@ Partial Public Class CreateDocFunc
 
 243:                Master = Server.InitObject(PeriodDocType, "", "ID = " & CStr(Row.Field("PrevTargetID")), "", 4)
 
-244:                If CBool(Master.Field("ISCertified")) And RecreateDoc Then
+244:                If CBool(Master.Field("ISCertified")) And OneSource Then
 245:                    If Not ISAFCallback Is Nothing Then
 246:                        ISAFCallback.MsgBox(mSAFConnect.UserID, Server.Translate("Mes_NoRecreate_IsCertified", 2, 1), 48, "", "", 0)
 247:                        ErrorString = ""
@@ -350,9 +350,9 @@ Partial Public Class CreateDocFunc
                     GoTo ErrHandler_2
 250:                End If
 
-251:                QueryText = QueryText & "," & CStr(Row.Field("PrevTargetID"))
+251:                RefilledTargets = RefilledTargets & "," & CStr(Row.Field("PrevTargetID"))
 252:            Else
-253:                If RecreateDoc Then
+253:                If OneSource Then
 254:                    ErrorString = Server.Translate("Err_CombinedTarget", 2, 1)
 255:                    GoTo ErrHandler
 256:                Else
@@ -362,8 +362,8 @@ Partial Public Class CreateDocFunc
 
 260:            With Master
 261:                .Execute("DisableLogging", Nothing, 0)
-262:                .Field("IDPartner") = ExchangeRateR
-263:                .Field("IDGRCompany") = ExchangeRateR
+262:                .Field("IDPartner") = OwnerCompanyID
+263:                .Field("IDGRCompany") = OwnerCompanyID
 264:                .Field("IDSourceDoc") = Row.Field("ID")
 265:                .Field("DocDate") = Row.Field("DocDate")
 266:                .Field("DealDate") = Row.Field("DealDate")
@@ -402,8 +402,8 @@ Partial Public Class CreateDocFunc
 
 296:                mSAFConnect.ExecuteSQL("update GDocRel set IDNextDoc=" & KeyCode & " where SessionID=" & JobNo & " and IDPrevDoc=" & CStr(Row.Field("ID")), 5)
 
-297:                If QueryText <> "" Then
-298:                    mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE IDNextDoc IN (" & Mid(QueryText, 2) & ") AND SessionID=0", 1)
+297:                If RefilledTargets <> "" Then
+298:                    mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE IDNextDoc IN (" & Mid(RefilledTargets, 2) & ") AND SessionID=0", 1)
 299:                    mSAFConnect.ExecuteSQL("DELETE FROM BDBookingORow WHERE IDBDBookingO=" & KeyCode, 5)
 300:                End If
 
@@ -422,7 +422,7 @@ Partial Public Class CreateDocFunc
                 'UnLock document
 302:                SAFParams = Server.newISAFParams()
 303:                SAFServFunctions.ParamsValue(SAFParams, "IDSAFUser") = UserID
-304:                SAFServFunctions.ParamsValue(SAFParams, "LockType") = D_DocNoValue
+304:                SAFServFunctions.ParamsValue(SAFParams, "LockType") = LockID
 305:                SAFServFunctions.ParamsValue(SAFParams, "ID", "1") = .Field("ID")
 306:                mSAFConnect.Execute("UnLock", SAFParams)
 307:                SAFParams = Nothing
@@ -503,32 +503,32 @@ ErrHandler_2:
 365:        Err_ = True
 ErrHandler:
 366:        ErrLine = Erl()
-367:        ErrString = Err.Description
+367:        ErrDescription = Err.Description
 368:        If Err.Number = -2147220883 Then
 369:            ErrorString = Err.Description
 370:        End If
         On Error Resume Next
 371:        SAFParams = Server.newISAFParams()
 372:        SAFServFunctions.ParamsValue(SAFParams, "IDSAFUser") = UserID
-373:        SAFServFunctions.ParamsValue(SAFParams, "LockType") = D_DocNoValue
+373:        SAFServFunctions.ParamsValue(SAFParams, "LockType") = LockID
 374:        mSAFConnect.Execute("UnLock", SAFParams)
 375:        SAFParams = Nothing
 376:        If Locked Then
-377:            If Not RecreateDoc Then
+377:            If Not OneSource Then
 378:                ErrorString = Server.Translate("Mes_EndCreatingDoc", 2, 1) & vbCrLf
 379:            End If
 380:            ErrorString += Server.Translate("Err_DocumentLocked", 2, 1)
 381:        End If
 382:        If CloseConnection Then mSAFConnect.Rollback()
 383:        If Not Err_ And ErrorString = "" Then
-384:            ErrorString = Server.Translate("Err_CreateDoc", 2, 1) & " (" & ErrLine & ")" & vbCrLf & ErrString
+384:            ErrorString = Server.Translate("Err_CreateDoc", 2, 1) & " (" & ErrLine & ")" & vbCrLf & ErrDescription
 385:        End If
 
 386:        If JobNo <> 0 Then
-387:            If QueryText <> "" Then
+387:            If RefilledTargets <> "" Then
 388:                mSAFConnect.ExecuteSQL("DELETE D FROM GDocument D" & vbCrLf &
             "WHERE EXISTS(SELECT * FROM GDocRel X with (nolock) WHERE X.IDNextDoc=D.ID AND X.SessionID=" & JobNo & ")" & vbCrLf &
-            vbTab & "AND D.ID NOT IN(" & Mid(QueryText, 2) & ")", 1)
+            vbTab & "AND D.ID NOT IN(" & Mid(RefilledTargets, 2) & ")", 1)
 389:                mSAFConnect.ExecuteSQL("DELETE B FROM BBooking B" & vbCrLf &
             "WHERE EXISTS(SELECT * FROM GDocRel X with (nolock) WHERE X.IDNextDoc=B.IDDoc AND X.SessionID=" & JobNo & ")", 1)
 390:            Else
