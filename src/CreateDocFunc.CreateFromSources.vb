@@ -31,10 +31,10 @@ Partial Public Class CreateDocFunc
     ''' </summary>
     Private Function CreateFromSources(ByRef Params As ISAFParams, ByVal SAFConnect As ISAFConnect, ByVal StoreDoc As Boolean) As Object
         Dim docfields() As String
-        Dim i, x, pos, UserID, oword, WCurID, DocType, DocSeries, TargetId, IDDRStore As Integer
+        Dim i, x, pos, UserID, oppDirection, WCurID, DocType, DocSeries, TargetId, IDDRStore As Integer
         Dim SAFUI As ISAFServer
         Dim icallback As ISAFCallback = Nothing
-        Dim lSourceDoc, lTargetDoc, roword, otherword, countername, countername2, rowname, sourcerow2, sourceid2, sname, sname2, storesel As String
+        Dim lSourceDoc, lTargetDoc, sourceIDField, targetIDField, sourceNameField, targetNameField, rowname, sourcerow2, sourceid2, sname, sname2, storesel As String
         Dim wsDocDateVal, PrevOrderN, wsDocNoVal, ExchangeRate, creasql, creastr, regfields As String
         Dim Locked, NowCreated, DocsCreated, FillBRAccount As Boolean
         Dim hdn_FromDate As Date
@@ -53,11 +53,11 @@ Partial Public Class CreateDocFunc
         lSourceDoc = ParamsValue(Params, "SourceDoc")
         lTargetDoc = ParamsValue(Params, "TargetDoc")
         ' As in CreateOrder: a PD source with an SD target sits in IDNextDoc and the new document
-        ' in IDPrevDoc. countername always holds the source's name.
+        ' in IDPrevDoc. sourceNameField always holds the source's name.
         If Left(lSourceDoc, 2) = "PD" And Left(lTargetDoc, 2) = "SD" Then
-            roword = "IDNextDoc" : otherword = "IDPrevDoc" : countername = "NextDocName" : countername2 = "PrevDocName" : oword = 1
+            sourceIDField = "IDNextDoc" : targetIDField = "IDPrevDoc" : sourceNameField = "NextDocName" : targetNameField = "PrevDocName" : oppDirection = 1
         Else
-            roword = "IDPrevDoc" : otherword = "IDNextDoc" : countername = "PrevDocName" : countername2 = "NextDocName"
+            sourceIDField = "IDPrevDoc" : targetIDField = "IDNextDoc" : sourceNameField = "PrevDocName" : targetNameField = "NextDocName"
         End If
         ' Orders and invoices keep their rows in <Doc>Row (a DDOrder in PDOrderRow), every other
         ' document is a store document with rows in DDStoreDRow. sname is the source row's store.
@@ -169,17 +169,17 @@ Partial Public Class CreateDocFunc
                 Else
                     ' An existing target of this kind is re-filled (PrevCreated 1) after Yes; No
                     ' ends the run, and several existing targets cannot be re-filled.
-                    lObjRec = SAFUI.InitObject("select count(REL.ID) as C, max(REL." & otherword & ") as IDTarget" & vbCrLf &
-                    "from GDocRel REL with (nolock) inner join " & lTargetDoc & " T with (nolock) on T.ID=REL." & otherword & vbCrLf &
-                    "where REL.SessionID=0 and REL." & roword & "=" & x, "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+                    lObjRec = SAFUI.InitObject("select count(REL.ID) as C, max(REL." & targetIDField & ") as IDTarget" & vbCrLf &
+                    "from GDocRel REL with (nolock) inner join " & lTargetDoc & " T with (nolock) on T.ID=REL." & targetIDField & vbCrLf &
+                    "where REL.SessionID=0 and REL." & sourceIDField & "=" & x, "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
                     If CInt(lObjRec.Field("C")) > 1 Then compwid = SAFUI.Translate("Err_RecreateMultipleDoc") : GoTo goCreateDoc
                     If CInt(lObjRec.Field("C")) = 1 And Not icallback Is Nothing Then
                         If icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_Exists" & lTargetDoc), SAFMsgBoxStyle.YesNo, "", "", 0) = MsgBoxResult.No Then DocsCreated = True : GoTo goCreateDoc
                     End If
                     If rel Is Nothing Then rel = SAFUI.InitObject("GDocRel", "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
                     rel.AddNew()
-                    rel.Field("SessionID") = WCurID : rel.Field(roword) = x : rel.Field("SortNo") = i : rel.Field("OppDirection") = oword
-                    rel.Field(countername) = lSourceDoc : rel.Field(countername2) = lTargetDoc
+                    rel.Field("SessionID") = WCurID : rel.Field(sourceIDField) = x : rel.Field("SortNo") = i : rel.Field("OppDirection") = oppDirection
+                    rel.Field(sourceNameField) = lSourceDoc : rel.Field(targetNameField) = lTargetDoc
                     If CInt(lObjRec.Field("C")) = 1 Then rel.Field("PrevCreated") = 1 : rel.Field("PrevTargetID") = lObjRec.Field("IDTarget")
                     rel.Update()
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
@@ -238,7 +238,7 @@ Partial Public Class CreateDocFunc
             End If
         Next
         lsdSourceRow = SAFUI.InitObject("select D.ID, REL.PrevCreated, REL.PrevTargetID" & creasql & vbCrLf &
-        "from " & lSourceDoc & " D with (nolock) inner join GDocRel REL with (nolock) on D.ID=REL." & roword & vbCrLf &
+        "from " & lSourceDoc & " D with (nolock) inner join GDocRel REL with (nolock) on D.ID=REL." & sourceIDField & vbCrLf &
         "where REL.SessionID=" & WCurID & " and exists(select * from " & rowname & " R with (nolock) where R.IDDoc=D.ID)" & vbCrLf &
         "order by REL.SortNo", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
         If lsdSourceRow.EOF Then
@@ -286,7 +286,7 @@ Partial Public Class CreateDocFunc
             End If
             TargetId = timeperform.Field("ID")
             timeperform.Execute("EnableLogging", Nothing)
-            mSAFConnect.ExecuteSQL("update GDocRel set " & otherword & "=" & TargetId & " where SessionID=" & WCurID & " and " & roword & "=" & CStr(lsdSourceRow.Field("ID")), SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("update GDocRel set " & targetIDField & "=" & TargetId & " where SessionID=" & WCurID & " and " & sourceIDField & "=" & CStr(lsdSourceRow.Field("ID")), SQLExecuteEnum.sqlExecuteTypeCommand)
 theend2:
             timeperform = Nothing
             lsdSourceRow.NextRec()
@@ -294,15 +294,15 @@ theend2:
         lsdSourceRow.Attributes(-93) = True : lsdSourceRow = Nothing
         ' Re-filled targets lose their committed links and their old rows first.
         If Not TargetReverses = "" Then
-            mSAFConnect.ExecuteSQL("delete from GDocRel where " & otherword & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
+            mSAFConnect.ExecuteSQL("delete from GDocRel where " & targetIDField & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
             mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where IDDoc in(" & Mid(TargetReverses, 2) & ")")
         End If
         ' The rows, in source order; rows with neither amount nor quantity are left out.
         creastr = "IDGRArticle, ArticleType, Name, IDGRUnit, Quantity, BaseQuantity, AltQuantity, AltUnit, UnitPrice, Amount, AmountBase, AmountRef, IDGRTax, NetMass, CNQuantity, StatAmount, SortNo" & Replace(regfields, ",", ", ")
         mSAFConnect.ExecuteSQL("insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, " & sname2 & ", " & creastr & ", Explanation)" & vbCrLf &
-        "select REL." & otherword & ", REL." & otherword & ", " & storesel & ", R." & Replace(creastr, ", ", ", R.") & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
-        "from GDocRel REL with (nolock) inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword & vbCrLf &
-        "where REL.SessionID=" & WCurID & " and REL." & otherword & " is not null and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
+        "select REL." & targetIDField & ", REL." & targetIDField & ", " & storesel & ", R." & Replace(creastr, ", ", ", R.") & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
+        "from GDocRel REL with (nolock) inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField & vbCrLf &
+        "where REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
         "order by R.ID", SQLExecuteEnum.sqlExecuteTypeRecords)
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then DocsCreated = True : GoTo goCreateDoc
@@ -316,10 +316,10 @@ theend2:
         ParamsValue(Params, "CreateDocParams", "TaxChangeDate") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeDate", #12/30/1899#)
         ParamsValue(Params, "CreateDocParams", "TaxChangeOld") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeOld", 0)
         ParamsValue(Params, "CreateDocParams", "TaxChangeNew") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeNew", 0)
-        compwid = CDAfterUpdate(SAFUI, Params, WCurID, NowCreated, lSourceDoc, lTargetDoc, roword, otherword, lockid)
+        compwid = CDAfterUpdate(SAFUI, Params, WCurID, NowCreated, lSourceDoc, lTargetDoc, sourceIDField, targetIDField, lockid)
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", 1)
         ' Links to targets that CDAfterUpdate deleted go too; the rest become permanent.
-        mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
+        mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
         mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
         DocsCreated = True
 goCreateDoc:
@@ -343,9 +343,9 @@ goCreateDoc:
         ' Targets of an unfinished run are deleted, except re-filled ones, which keep their link.
         If WCurID <> 0 Then
             mSAFConnect.ExecuteSQL("delete D from GDocument D" & vbCrLf &
-            "where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
+            "where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
             vbTab & "and D.ID not in(0" & TargetReverses & ")")
-            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
         End If
         lsdSourceRow = Nothing

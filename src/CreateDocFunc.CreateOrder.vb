@@ -15,10 +15,10 @@ Partial Public Class CreateDocFunc
     ''' </summary>
     Public Function CreateOrder(ByRef Params As ISAFParams, ByRef SAFConnect As ISAFConnect) As Object
         Dim docfields(), rowfields(), rowsstr(), rows_a(), rows_b(), rowsArr(), targetids(), fldlist() As String
-        Dim i, i2, x, pos, UserID, nodoc_maxlen, fieldcount, extrastart, oword As Integer
+        Dim i, i2, x, pos, UserID, nodoc_maxlen, fieldcount, extrastart, oppDirection As Integer
         Dim SAFUI As ISAFServer
         Dim icallback As ISAFCallback
-        Dim lSourceDoc, lTargetDoc, roword, otherword, countername, countername2, rowname, rowfield, sname, sourcerow2, sourceid2, sname2 As String
+        Dim lSourceDoc, lTargetDoc, sourceIDField, targetIDField, sourceNameField, targetNameField, rowname, rowfield, sname, sourcerow2, sourceid2, sname2 As String
         Dim TermPayment, DeliveryTerm, DefWorker, IDGRTax, IDGRCompany, IDDRStore, IDReceiverStore As Integer
         Dim disable, PartnerVal, Locked, NowCreated, DocsCreated, PreviousCreated As Boolean
         Dim hdn_FromDate As Date
@@ -89,13 +89,13 @@ Partial Public Class CreateDocFunc
         lSourceDoc = ParamsValue(Params, "SourceDoc")
         lTargetDoc = ParamsValue(Params, "TargetDoc")
         ' Only a PD source with an SD target links the source through IDNextDoc and the new
-        ' document through IDPrevDoc, with OppDirection 1. Every other pair keeps oword at 0.
-        ' roword always names the GDocRel column holding the source and otherword the column
+        ' document through IDPrevDoc, with OppDirection 1. Every other pair keeps oppDirection at 0.
+        ' sourceIDField always names the GDocRel column holding the source and targetIDField the column
         ' holding the target.
         If Left(lSourceDoc, 2) = "PD" And Left(lTargetDoc, 2) = "SD" Then
-            roword = "IDNextDoc" : otherword = "IDPrevDoc" : countername = "NextDocName" : countername2 = "PrevDocName" : oword = 1
+            sourceIDField = "IDNextDoc" : targetIDField = "IDPrevDoc" : sourceNameField = "NextDocName" : targetNameField = "PrevDocName" : oppDirection = 1
         Else
-            roword = "IDPrevDoc" : otherword = "IDNextDoc" : countername = "PrevDocName" : countername2 = "NextDocName"
+            sourceIDField = "IDPrevDoc" : targetIDField = "IDNextDoc" : sourceNameField = "PrevDocName" : targetNameField = "NextDocName"
         End If
         rowname = lSourceDoc & "Row" : rowfield = "ID" & lSourceDoc
         sname = "IDDRStore"
@@ -442,30 +442,30 @@ Partial Public Class CreateDocFunc
                             ' source's articles, with the supplier in PrevTargetID. Rows that are
                             ' the IDFirst of another row are left out, and each supplier later
                             ' becomes its own target.
-                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, IDPrevDoc, SortNo, OppDirection, PrevTargetID, " & countername & ", " & countername2 & ")" & vbCrLf &
-                            "select distinct " & WCurID & ", D.ID, " & i & ", " & oword & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
+                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, IDPrevDoc, SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
+                            "select distinct " & WCurID & ", D.ID, " & i & ", " & oppDirection & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
                             "from " & lSourceDoc & " D inner join " & rowname & " R with (nolock) on D.ID=R.IDDoc" & vbCrLf &
                             vbTab & "inner join GRArticle A with (nolock) on A.ID=R.IDGRArticle" & vbCrLf &
                             "where D.ID=" & x & vbCrLf &
                             vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=" & x & " and R.ID=X.IDFirst)" & vbCrLf &
                             "order by A.IDGRCompany")
                         Else
-                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, PrevTargetID, " & countername & ", " & countername2 & ")" & vbCrLf &
-                            "values (" & WCurID & ", " & x & ", " & i & ", " & oword & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
+                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
+                            "values (" & WCurID & ", " & x & ", " & i & ", " & oppDirection & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                         End If
                     ElseIf lTargetDoc = "DDOrder" Then
                         ' One link per distinct sending store and delivery day of the rows whose
                         ' ArticleType is not 'S'. PrevTargetID holds the store and PrevCreated
                         ' holds the delivery date as an SQL day number. Rows without a store get
                         ' no link.
-                        creastr = "insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, " & countername & ", " & countername2 & ", PrevTargetID, PrevCreated)" & vbCrLf &
+                        creastr = "insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ", PrevTargetID, PrevCreated)" & vbCrLf &
                         "select " & WCurID & ", D.ID, " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "', R.IDDRStore, cast(R.DeliveryDate as int)" & vbCrLf &
                         "from SDOrder D" & vbCrLf &
                         vbTab & "inner join (select distinct IDDoc, IDDRStore, DeliveryDate from SDOrderRow with (nolock) where ArticleType<>N'S') R on D.ID=R.IDDoc" & vbCrLf &
                         "where R.IDDRStore is not null and D.ID=" & x
                         mSAFConnect.ExecuteSQL(creastr)
                     ElseIf lTargetDoc = "SDOrder" Then
-                        mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, " & countername & ", " & countername2 & ")" & vbCrLf &
+                        mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
                         "values (" & WCurID & ", " & x & ", " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                     End If
                 End If
@@ -503,10 +503,10 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", 0 AS IsApproximated"
         End If
         ' dcq is the FROM clause of the header query: the source's L_ table (a DDOrder source
-        ' reads L_PDOrder) joined to GDocument and to this run's links through roword.
+        ' reads L_PDOrder) joined to GDocument and to this run's links through sourceIDField.
         dcq = "L_" & If(lSourceDoc = "DDOrder", "PDOrder", lSourceDoc) & " LD with (nolock)" & vbCrLf &
         vbTab & "inner join GDocument D with (nolock) on LD.IDRef=D.ID" & vbCrLf &
-        vbTab & "inner join GDocRel REL with (nolock) on LD.IDRef=REL." & roword
+        vbTab & "inner join GDocRel REL with (nolock) on LD.IDRef=REL." & sourceIDField
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Then
             creasql = creasql & ", REL.PrevTargetID AS RowStoreID, REL.PrevCreated AS RowDeliveryDate"
         End If
@@ -1041,27 +1041,27 @@ Partial Public Class CreateDocFunc
                 ' must equal PrevTargetID except for SDOrder targets, and with PartialShipment
                 ' every session link that matches is updated.
                 mSAFConnect.ExecuteSQL("update REL" & vbCrLf &
-                "set " & otherword & "=T.ID" & vbCrLf &
+                "set " & targetIDField & "=T.ID" & vbCrLf &
                 "from GDocRel REL" & vbCrLf &
-                vbTab & "inner join L_" & lSourceDoc & " LD with (nolock) on LD.IDRef=REL." & roword & vbCrLf &
+                vbTab & "inner join L_" & lSourceDoc & " LD with (nolock) on LD.IDRef=REL." & sourceIDField & vbCrLf &
                 vbTab & "inner join GDocument D with (nolock) on LD.IDRef=D.ID" & vbCrLf &
                 vbTab & "inner join L_" & lTargetDoc & " LT with (nolock) on LT.IDRef=" & TargetId & vbCrLf &
                 vbTab & "inner join GDocument T with (nolock) on LT.IDRef=T.ID" & vbCrLf &
                 "where REL.SessionID=" & WCurID & If(lTargetDoc = "SDOrder", "", " and T.IDPartner=REL.PrevTargetID") & vbCrLf &
-                If(ParamsValue(Params, "PartialShipment"), "", " and " & roword & "=" & CStr(lsdSourceRow.Field("ID"))), SQLExecuteEnum.sqlExecuteTypeCommand)
+                If(ParamsValue(Params, "PartialShipment"), "", " and " & sourceIDField & "=" & CStr(lsdSourceRow.Field("ID"))), SQLExecuteEnum.sqlExecuteTypeCommand)
                 ' Earlier file comments of the target are replaced by the file-type comments of
                 ' all linked sources. Grouping keeps a file that appears in several sources only
                 ' once, at its lowest SortNo.
                 creastr = "delete from GRComment where IDGDocument=" & TargetId & " and IDSAFFile is not null" & vbCrLf &
                 vbCrLf &
                 "insert into GRComment (SortNo, [Description], CommentDate, [Action], IDGRCommentType, IDGDocument, IDEREmployee, IDSAFFile)" & vbCrLf &
-                "select min(C.SortNo), cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & otherword & ", C.IDEREmployee, C.IDSAFFile" & vbCrLf &
+                "select min(C.SortNo), cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & targetIDField & ", C.IDEREmployee, C.IDSAFFile" & vbCrLf &
                 "from GDocRel REL with (nolock)" & vbCrLf &
-                vbTab & "inner join GRComment C with (nolock) on C.IDGDocument=REL." & roword & vbCrLf &
+                vbTab & "inner join GRComment C with (nolock) on C.IDGDocument=REL." & sourceIDField & vbCrLf &
                 vbTab & "inner join GRCommentType T with (nolock) on T.ID=C.IDGRCommentType" & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and REL." & otherword & "=" & TargetId & vbCrLf &
+                "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & TargetId & vbCrLf &
                 vbTab & "and T.IsFile=1 and C.IDSAFFile is not null" & vbCrLf &
-                "group by cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & otherword & ", C.IDEREmployee, C.IDSAFFile"
+                "group by cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & targetIDField & ", C.IDEREmployee, C.IDSAFFile"
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
             End If
 theend2:
@@ -1098,7 +1098,7 @@ theend2:
         ' Before re-filling, the committed links (SessionID 0) and all existing rows of those
         ' targets are removed.
         If Not TargetReverses = "" Then
-            mSAFConnect.ExecuteSQL("delete from GDocRel where " & otherword & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
+            mSAFConnect.ExecuteSQL("delete from GDocRel where " & targetIDField & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
             mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in(" & Mid(TargetReverses, 2) & ")")
         End If
         ' Row user fields are used only when they exist in both the source and target row tables.
@@ -1123,16 +1123,16 @@ theend2:
         ' otherwise) and IDDoc for every row. Sub-rows are attached to their copied parent through
         ' IDFirst.
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
-            targetidsel = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword
-            rowjoin = "GDocRel REL inner join " & rowname & " R with (nolock) on R.ID" & lSourceDoc & "=REL." & roword
+            targetidsel = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField
+            rowjoin = "GDocRel REL inner join " & rowname & " R with (nolock) on R.ID" & lSourceDoc & "=REL." & sourceIDField
             If lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField
             Else
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
                 rowjoin = rowjoin & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
             End If
-            dateFP = "REL.SessionID=" & WCurID & " and REL." & otherword & " is not null"
-            cntdk = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword & ", R.IDFirst"
+            dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+            cntdk = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField & ", R.IDFirst"
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' A single source read straight from its rows, without joining the links, using the
             ' one TargetId created above.
@@ -1142,10 +1142,10 @@ theend2:
                 dateFP = "R.IDDoc=" & CStr(ParamsValue(Params, "ID", 1))
                 cntdk = ""
             Else
-                targetidsel = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword
-                dateFP = "REL.SessionID=" & WCurID & " and REL." & otherword & " is not null"
-                cntdk = "REL." & otherword
+                targetidsel = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField
+                dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+                cntdk = "REL." & targetIDField
             End If
         End If
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
@@ -1234,8 +1234,8 @@ theend2:
             ElseIf rowsstr(i) = "IDGRTax" And lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
                 insfields = insfields & ", " & rowsstr(i)
                 ' min() returns one value even when the subquery would find several rows.
-                selfields = selfields & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & otherword & ")"
-                rowsum = rowsum & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & otherword & ")"
+                selfields = selfields & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & targetIDField & ")"
+                rowsum = rowsum & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & targetIDField & ")"
             ElseIf rowsstr(i) = "IDGRCompany" And lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
                 insfields = insfields & ", " & rowsstr(i)
                 selfields = selfields & ", C.ID"
@@ -1300,7 +1300,7 @@ theend2:
                     creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, IDFirst" & If(lTargetDoc = "SDOrder", "", ", IDDRStore") & ", " & sname2 & insfields & ", Explanation)" & vbCrLf &
                     "select " & targetidsel & If(cntdk = "", ", X.ID", ", min(X.ID)") & If(lTargetDoc = "SDOrder", "", ", " & IDReceiverStore) & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
                     "from " & dcq & vbCrLf &
-                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & otherword & "=RR." & sourceid2 & " where DREL.SessionID=" & WCurID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & otherword & vbCrLf &
+                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & targetIDField & "=RR." & sourceid2 & " where DREL.SessionID=" & WCurID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & targetIDField & vbCrLf &
                     "where " & dateFP & " and R.CompletionType=N'' and not(R.Amount=0 and R.BaseQuantity=0)" & If(lTargetDoc = "SDOrder", "", " and R.ArticleType<>N'S'") & vbCrLf &
                     cntdk & vbCrLf &
                     "order by " & If(cntdk = "", "R.ID", "max(R.ID)")
@@ -1310,10 +1310,10 @@ theend2:
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' Rows that are the IDFirst of another row in the same source are not copied.
             creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, " & sname2 & insfields & ", Explanation)" & vbCrLf &
-            "select REL." & otherword & ", REL." & otherword & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
+            "select REL." & targetIDField & ", REL." & targetIDField & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
             "from " & dcq & vbCrLf &
             "where " & dateFP & " and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
-            vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=REL." & roword & " and R.ID=X.IDFirst)" & vbCrLf &
+            vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=REL." & sourceIDField & " and R.ID=X.IDFirst)" & vbCrLf &
             cntdk & vbCrLf &
             "order by " & If(cntdk = "", "R.ID", "max(R.ID)")
             mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
@@ -1322,7 +1322,7 @@ theend2:
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
             If NowCreated Then
                 ' The targets made in this run.
-                Dim runtargets As String = "(select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
+                Dim runtargets As String = "(select " & targetIDField & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
                 If lTargetDoc = "DDOrder" Then
                     ' One source can give several DDOrders, one per store and day. When any of their
                     ' rows lacks a sending store, they are all deleted and this is reported.
@@ -1345,8 +1345,8 @@ rowsdeleted:
                 ' With several sources, a missing store is reported once. Targets with such rows
                 ' are deleted further below.
                 If lTargetDoc = "DDOrder" Then
-                    lObjRec = SAFUI.InitObject("select distinct REL." & otherword & vbCrLf &
-                    "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & otherword & "=Y.IDDoc" & vbCrLf &
+                    lObjRec = SAFUI.InitObject("select distinct REL." & targetIDField & vbCrLf &
+                    "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & targetIDField & "=Y.IDDoc" & vbCrLf &
                     "where REL.SessionID=" & WCurID & " and Y." & sname2 & " is null and Y.CompletionType=N'' and Y.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
@@ -1357,23 +1357,23 @@ rowsdeleted:
                 ' SDSupply.
                 If lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete R from " & sourcerow2 & " R" & vbCrLf &
-                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & WCurID & " and REL." & otherword & "=R." & sourceid2 & ")" & vbCrLf &
+                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=R." & sourceid2 & ")" & vbCrLf &
                     vbTab & "and R.Quantity=0 and R.BaseQuantity=0 and R.Amount=0 and R.AmountBase=0 and R.AmountRef=0")
                 End If
                 If lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & otherword & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
                     vbTab & "and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
                 ElseIf lTargetDoc <> "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & otherword & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
                     vbTab & "and (not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc) or" & vbCrLf &
                     vbTab & vbTab & "exists (select * from  " & sourcerow2 & " Y with (nolock) where A.ID=Y.IDDoc and Y." & sname2 & " is null and Y.CompletionType=N''))", SQLExecuteEnum.sqlExecuteTypeCommand)
                 End If
             End If
             ' The links of targets removed here go too, so that no TargetID or committed link
             ' names them.
-            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & otherword & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & targetIDField & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
@@ -1385,7 +1385,7 @@ rowsdeleted:
         ExplanationStr = "" : tosqlstr = "" : sqllookup = ""
         ' Finishes every distinct target of this session in link order. TargetID entries in Params
         ' are numbered from 1 in this order.
-        targetrec = SAFUI.InitObject("select distinct " & otherword & " as TargetID from GDocRel with (nolock) where SessionID=" & WCurID,
+        targetrec = SAFUI.InitObject("select distinct " & targetIDField & " as TargetID from GDocRel with (nolock) where SessionID=" & WCurID,
       "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
         lObjRec = SAFUI.NewObject("GDocument")
         If Not icallback Is Nothing Then
@@ -1425,7 +1425,7 @@ rowsdeleted:
                     mSAFConnect.ExecuteSQL("update R SET SortNo=T.SortNo from " & sourcerow2 & " R inner join tmpSortRows_" & UserID & " T on R.ID=T.ID")
                     mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpSortRows_" & UserID & "', N'U') IS NOT NULL drop table tmpSortRows_" & UserID, SQLExecuteEnum.sqlExecuteTypeCommand)
                     adoperation = SAFUI.newISAFParams()
-                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & roword & " as ID from GDocRel where " & otherword & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & WCurID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & sourceIDField & " as ID from GDocRel where " & targetIDField & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & WCurID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     ParamsValue(adoperation, "OptionName") = lSourceDoc & "." & lTargetDoc
                     ExplanationStr = lObjRec.Execute("GetExplanation", adoperation)
                     adoperation = Nothing
@@ -1465,8 +1465,8 @@ rowsdeleted:
                     End If
                     tmpdocobj.Execute("AfterUpdate", adoperation)
                     sqllookup = "" : lObjRec2 = SAFUI.InitObject("select distinct D.ID, D.SourceDocNo, D.DocDate" & vbCrLf &
-                    "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." & roword & vbCrLf &
-                    "where REL.SessionID=" & WCurID & " and REL." & otherword & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+                    "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." & sourceIDField & vbCrLf &
+                    "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
                     Do While Not lObjRec2.EOF
                         sqllookup = sqllookup & vbCrLf & "  ID: " & CStr(lObjRec2.Field("ID")) & "  SourceDocNo: " & CStr(lObjRec2.Field("SourceDocNo")) & "  DocDate: " & CStr(lObjRec2.Field("DocDate"))
                         lObjRec2.NextRec()
@@ -1506,9 +1506,9 @@ rowsdeleted:
                 mSAFConnect.ExecuteSQL("update L_" & lTargetDoc & " set IDSDSupply=" & CStr(ParamsValue(Params, "ID", 1)) & " where IDRef=" & TargetId, SQLExecuteEnum.sqlExecuteTypeCommand)
             Else
                 mSAFConnect.ExecuteSQL("update L" & vbCrLf &
-                "set IDSDSupply=REL." & roword & vbCrLf &
-                "from L_" & lTargetDoc & " L inner join GDocRel REL with (nolock) on L.IDRef=REL." & otherword & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and not (REL." & roword & " is null or REL." & roword & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                "set IDSDSupply=REL." & sourceIDField & vbCrLf &
+                "from L_" & lTargetDoc & " L inner join GDocRel REL with (nolock) on L.IDRef=REL." & targetIDField & vbCrLf &
+                "where REL.SessionID=" & WCurID & " and not (REL." & sourceIDField & " is null or REL." & sourceIDField & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
             End If
         End If
         ' The success path also runs the cleanup. Nothing is deleted there because no links with
@@ -1553,15 +1553,15 @@ goCreateOrder:
         If WCurID <> 0 Then
             If Not TargetReverses = "" Then
                 mSAFConnect.ExecuteSQL("delete D from GDocument D" & vbCrLf &
-                "where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
+                "where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
                 vbTab & "and D.ID not in(" & Mid(TargetReverses, 2) & ")")
                 ' Bookings are deleted only here, where re-filled targets exist, and they cover
                 ' every session target, including the re-filled ones.
-                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & otherword & "=B.IDDoc and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=B.IDDoc and X.SessionID=" & WCurID & ")")
             Else
-                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")")
             End If
-            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")) and SessionID=" & WCurID)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")) and SessionID=" & WCurID)
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         lsdSourceRow = Nothing
