@@ -35,8 +35,8 @@ Partial Public Class CreateDocFunc
         Dim SAFUI As ISAFServer
         Dim icallback As ISAFCallback = Nothing
         Dim lSourceDoc, lTargetDoc, sourceIDField, targetIDField, sourceNameField, targetNameField, rowname, sourcerow2, sourceid2, sname, sname2, storesel As String
-        Dim wsDocDateVal, PrevOrderN, wsDocNoVal, ExchangeRate, creasql, creastr, regfields As String
-        Dim Locked, NowCreated, DocsCreated, FillBRAccount As Boolean
+        Dim wsDocDateVal, sourceDocNoChoice, wsDocNoVal, ExchangeRate, creasql, creastr, regfields As String
+        Dim Locked, oneSource, handled, FillBRAccount As Boolean
         Dim hdn_FromDate As Date
         Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
         Dim lObjRec, lsdSourceRow, timeperform As ISAFObject
@@ -94,9 +94,9 @@ Partial Public Class CreateDocFunc
             wsDocDateVal = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "DocDate", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ODocNo"))) > 0 Then
-            PrevOrderN = ParamsValue(Params, "ODocNo")
+            sourceDocNoChoice = ParamsValue(Params, "ODocNo")
         Else
-            PrevOrderN = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
+            sourceDocNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ORate"))) > 0 Then
             ExchangeRate = ParamsValue(Params, "ORate")
@@ -104,7 +104,7 @@ Partial Public Class CreateDocFunc
             ExchangeRate = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ExchangeRate", "FromSourceDoc"))
         End If
         If wsDocDateVal = "DocDateValue" Then wsDocDateVal = ""
-        If PrevOrderN = "DocNoValue" Then PrevOrderN = ""
+        If sourceDocNoChoice = "DocNoValue" Then sourceDocNoChoice = ""
         If Not icallback Is Nothing And Not CBool(ParamsValue(Params, "NoUI")) Then
             SAFDocObj = SAFUI.newISAFParams()
             ParamsValue(SAFDocObj, "DocDate") = New Object() {"", "Current", "FromSourceDoc"}
@@ -114,7 +114,7 @@ Partial Public Class CreateDocFunc
             ParamsValue(SAFDocObj, "DocDateValue") = hdn_FromDate
             ParamsValue(SAFDocObj, "DocDateValue", "DateFormat") = True
             ParamsValue(SAFDocObj, "Sourcedocno") = New Object() {"", "Current", "FromSourceDoc"}
-            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = PrevOrderN
+            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = sourceDocNoChoice
             ParamsValue(SAFDocObj, "Sourcedocno", "Translate") = True
             ParamsValue(SAFDocObj, "Sourcedocno", "SelectOnly") = True
             If ParamsCount(Params, "ID") = 1 Then ParamsValue(SAFDocObj, "DocNoValue") = wsDocNoVal
@@ -123,11 +123,11 @@ Partial Public Class CreateDocFunc
             ParamsValue(SAFDocObj, "ExchangeRate", "Translate") = True
             ParamsValue(SAFDocObj, "ExchangeRate", "SelectOnly") = True
             ParamsValue(SAFDocObj, "Callback") = Me
-            ' Cancelling sets DocsCreated so the cleanup shows no message.
-            If Not icallback.InputBox(1001, SAFDocObj, SAFMsgBoxStyle.safMsgOk) Then DocsCreated = True : GoTo goCreateDoc
+            ' Cancelling sets handled so the cleanup shows no message.
+            If Not icallback.InputBox(1001, SAFDocObj, SAFMsgBoxStyle.safMsgOk) Then handled = True : GoTo goCreateDoc
             If IsDate(ParamsValue(SAFDocObj, "DocDateValue")) Then hdn_FromDate = ParamsValue(SAFDocObj, "DocDateValue")
             wsDocDateVal = UCase(ParamsValue(SAFDocObj, "DocDate"))
-            PrevOrderN = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
+            sourceDocNoChoice = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
             ExchangeRate = UCase(ParamsValue(SAFDocObj, "ExchangeRate"))
             If ParamsCount(Params, "ID") = 1 Then wsDocNoVal = ParamsValue(SAFDocObj, "DocNoValue")
             SAFDocObj = Nothing
@@ -174,7 +174,7 @@ Partial Public Class CreateDocFunc
                     "where REL.SessionID=0 and REL." & sourceIDField & "=" & x, "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
                     If CInt(lObjRec.Field("C")) > 1 Then compwid = SAFUI.Translate("Err_RecreateMultipleDoc") : GoTo goCreateDoc
                     If CInt(lObjRec.Field("C")) = 1 And Not icallback Is Nothing Then
-                        If icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_Exists" & lTargetDoc), SAFMsgBoxStyle.YesNo, "", "", 0) = MsgBoxResult.No Then DocsCreated = True : GoTo goCreateDoc
+                        If icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_Exists" & lTargetDoc), SAFMsgBoxStyle.YesNo, "", "", 0) = MsgBoxResult.No Then handled = True : GoTo goCreateDoc
                     End If
                     If rel Is Nothing Then rel = SAFUI.InitObject("GDocRel", "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
                     rel.AddNew()
@@ -189,10 +189,10 @@ Partial Public Class CreateDocFunc
         Next
         adoperation = Nothing
         ' A locked single source stops the run; with several, the locked ones get no target.
-        NowCreated = i < 3
-        If Locked And NowCreated Then GoTo goCreateDoc
+        oneSource = i < 3
+        If Locked And oneSource Then GoTo goCreateDoc
         If Not icallback Is Nothing Then
-            If Not icallback.Notify(1001, 3, "", Nothing) Then DocsCreated = True : GoTo goCreateDoc
+            If Not icallback.Notify(1001, 3, "", Nothing) Then handled = True : GoTo goCreateDoc
         End If
 
         ' The header taken from the source. Only sources that have rows give a header.
@@ -209,7 +209,7 @@ Partial Public Class CreateDocFunc
             creasql = ", " & SQLDate(Today, False, True) & " as DocDate, " & SQLDate(Today, False, True) & " as DealDate"
         End If
         ' A typed number (one source, no choice) is set on the target below.
-        If PrevOrderN = "FROMSOURCEDOC" Then
+        If sourceDocNoChoice = "FROMSOURCEDOC" Then
             creasql = creasql & ", D.SourceDocNo"
         Else
             creasql = creasql & ", N'' AS SourceDocNo"
@@ -264,7 +264,7 @@ Partial Public Class CreateDocFunc
                 timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
                 If CBool(timeperform.Field("ISCertified")) Then
                     If Not icallback Is Nothing Then icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                    If NowCreated Then DocsCreated = True : GoTo goCreateDoc
+                    If oneSource Then handled = True : GoTo goCreateDoc
                     GoTo theend2
                 End If
                 TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
@@ -277,7 +277,7 @@ Partial Public Class CreateDocFunc
             For i = 0 To UBound(docfields)
                 If Not (docfields(i) = "SourceDocNo" AndAlso CStr(lsdSourceRow.Field("SourceDocNo")) = "") Then timeperform.let_Field(docfields(i), lsdSourceRow.Field(docfields(i)))
             Next
-            If Not wsDocNoVal = "" And PrevOrderN = "" Then timeperform.let_Field("SourceDocNo", wsDocNoVal)
+            If Not wsDocNoVal = "" And sourceDocNoChoice = "" Then timeperform.let_Field("SourceDocNo", wsDocNoVal)
             timeperform.Update()
             If Not timeperform.IsValid Then
                 compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(timeperform.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
@@ -305,7 +305,7 @@ theend2:
         "where REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
         "order by R.ID", SQLExecuteEnum.sqlExecuteTypeRecords)
         If Not icallback Is Nothing Then
-            If Not icallback.Notify(1001, 3, "", Nothing) Then DocsCreated = True : GoTo goCreateDoc
+            If Not icallback.Notify(1001, 3, "", Nothing) Then handled = True : GoTo goCreateDoc
         End If
         ' The creation choices that CDAfterUpdate reads; the tax change options belong to the
         ' source.target pair.
@@ -316,12 +316,12 @@ theend2:
         ParamsValue(Params, "CreateDocParams", "TaxChangeDate") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeDate", #12/30/1899#)
         ParamsValue(Params, "CreateDocParams", "TaxChangeOld") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeOld", 0)
         ParamsValue(Params, "CreateDocParams", "TaxChangeNew") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeNew", 0)
-        compwid = CDAfterUpdate(SAFUI, Params, WCurID, NowCreated, lSourceDoc, lTargetDoc, sourceIDField, targetIDField, lockid)
+        compwid = CDAfterUpdate(SAFUI, Params, WCurID, oneSource, lSourceDoc, lTargetDoc, sourceIDField, targetIDField, lockid)
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", 1)
         ' Links to targets that CDAfterUpdate deleted go too; the rest become permanent.
         mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
         mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
-        DocsCreated = True
+        handled = True
 goCreateDoc:
         pos = Erl()
         lsErrDescription = Err.Description
@@ -334,10 +334,10 @@ goCreateDoc:
         mSAFConnect.Execute("UnLock", adoperation)
         adoperation = Nothing
         If Locked Then
-            If Not NowCreated Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            If Not oneSource Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
             compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
         End If
-        If Not DocsCreated And compwid = "" Then
+        If Not handled And compwid = "" Then
             compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
         End If
         ' Targets of an unfinished run are deleted, except re-filled ones, which keep their link.

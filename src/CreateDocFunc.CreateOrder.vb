@@ -20,14 +20,14 @@ Partial Public Class CreateDocFunc
         Dim icallback As ISAFCallback
         Dim lSourceDoc, lTargetDoc, sourceIDField, targetIDField, sourceNameField, targetNameField, rowname, rowfield, sname, sourcerow2, sourceid2, sname2 As String
         Dim TermPayment, DeliveryTerm, DefWorker, IDGRTax, IDGRCompany, IDDRStore, IDReceiverStore As Integer
-        Dim disable, PartnerVal, Locked, NowCreated, DocsCreated, PreviousCreated As Boolean
+        Dim disable, PartnerVal, Locked, oneSource, handled, PreviousCreated As Boolean
         Dim hdn_FromDate As Date
-        Dim wsDocDateVal, PrevOrderN, OrderSupplier_, wsDocNoVal, wsPromptDateVal, ref_cur, OrderSupplierStr, WorkerStr, UseWorker, ExchangeRate, ref_cur_sourcedoc As String
+        Dim wsDocDateVal, sourceDocNoChoice, referenceNoChoice, wsDocNoVal, wsPromptDateVal, ref_cur, receiverStoreCode, WorkerStr, UseWorker, ExchangeRate, partnerCode As String
         Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, timeperform, tmpSAFRowObj, dtTilk, targetrec As ISAFObject
         Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
         Dim tvalues, costtype As String
-        Dim WCurID, TargetId, DocType, DocSeries, OrderScontract, ReceiverStor As Integer
-        Dim OrderScontract_det As Double
+        Dim WCurID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
+        Dim priceCut As Double
         Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, SourceFields As String
         Dim FillBRAccount, SummarizeRows, Completion, CostByStore As Boolean
         Dim fldslen, irow As Integer, rowsame As Short
@@ -125,14 +125,14 @@ Partial Public Class CreateDocFunc
 
         If Params.Exists("CallBack") Then icallback = ParamsValue(Params, "CallBack")
 
-        wsDocDateVal = "" : PrevOrderN = "" : OrderSupplier_ = "" : wsDocNoVal = "" : wsPromptDateVal = "" : ref_cur = "" : OrderSupplierStr = ""
-        WorkerStr = "" : UseWorker = "" : ExchangeRate = "" : ReDim rows_b(-1) : ReDim rows_a(-1) : ref_cur_sourcedoc = "" : ReDim rowsArr(-1)
+        wsDocDateVal = "" : sourceDocNoChoice = "" : referenceNoChoice = "" : wsDocNoVal = "" : wsPromptDateVal = "" : ref_cur = "" : receiverStoreCode = ""
+        WorkerStr = "" : UseWorker = "" : ExchangeRate = "" : ReDim rows_b(-1) : ReDim rows_a(-1) : partnerCode = "" : ReDim rowsArr(-1)
         Dim DocReadOnly As String = ""
         ' At this point DocReadOnly holds the archive filter for the list queries. From the
         ' IsApproximated step on, the same variable holds an option value instead.
         If Not CBool(mSAFConnect.GetUserOption(UserID, "GDocument", "ShowArchiveRegisters", 0)) Then DocReadOnly = " AND RECORD_STATE<>'A'"
         If lTargetDoc = "PDOrder" Then 'Order Supplier
-            ref_cur_sourcedoc = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "GRCompany", "")
+            partnerCode = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "GRCompany", "")
         End If
         SAFDocObj = SAFUI.newISAFParams()
         ' An invalid date leaves hdn_FromDate at the Date default, which the check below replaces
@@ -140,7 +140,7 @@ Partial Public Class CreateDocFunc
         If IsDate(ParamsValue(Params, "ODocDateValue")) Then hdn_FromDate = ParamsValue(Params, "ODocDateValue")
         ' A typed document number is honoured only when exactly one source document is selected.
         If ParamsCount(Params, "ID") = 1 And Len(CStr(ParamsValue(Params, "DocNoValue"))) > 0 Then wsDocNoVal = ParamsValue(Params, "DocNoValue")
-        If lTargetDoc = "DDOrder" Then OrderSupplierStr = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReceiverStore", ""))
+        If lTargetDoc = "DDOrder" Then receiverStoreCode = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReceiverStore", ""))
 
         If Len(CStr(ParamsValue(Params, "OCountPDate"))) > 0 Then
             wsPromptDateVal = ParamsValue(Params, "OCountPDate")
@@ -153,17 +153,17 @@ Partial Public Class CreateDocFunc
             wsDocDateVal = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "DocDate", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ODocNo"))) > 0 Then
-            PrevOrderN = ParamsValue(Params, "ODocNo")
+            sourceDocNoChoice = ParamsValue(Params, "ODocNo")
         Else
-            PrevOrderN = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
+            sourceDocNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ORefNo"))) > 0 Then
-            OrderSupplier_ = ParamsValue(Params, "ORefNo")
+            referenceNoChoice = ParamsValue(Params, "ORefNo")
         Else
             If Left(lSourceDoc, 2) = "PD" Then
-                OrderSupplier_ = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "FromSourceDoc"))
+                referenceNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "FromSourceDoc"))
             Else
-                OrderSupplier_ = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "Current"))
+                referenceNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "Current"))
             End If
         End If
 
@@ -185,7 +185,7 @@ Partial Public Class CreateDocFunc
         ' The literal names mean "use the typed value". Emptying them makes the later checks take
         ' hdn_FromDate or wsDocNoVal instead.
         If wsDocDateVal = "DocDateValue" Then wsDocDateVal = ""
-        If PrevOrderN = "DocNoValue" Then PrevOrderN = ""
+        If sourceDocNoChoice = "DocNoValue" Then sourceDocNoChoice = ""
         If lTargetDoc = "DDOrder" Then
             ' Fills the receiver-store choice list with store codes. The stored option may hold a
             ' store ID, which is replaced by the matching Code so it can serve as the dialog
@@ -194,14 +194,14 @@ Partial Public Class CreateDocFunc
             If Not lObjRec.EOF Then
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim rows_a(0) : rows_a(0) = lObjRec.Field("Code")
-                    If OrderSupplierStr = CStr(lObjRec.Field("ID")) Then OrderSupplierStr = lObjRec.Field("Code")
+                    If receiverStoreCode = CStr(lObjRec.Field("ID")) Then receiverStoreCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             End If
             Do While Not lObjRec.EOF
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim Preserve rows_a(UBound(rows_a) + 1) : rows_a(UBound(rows_a)) = lObjRec.Field("Code")
-                    If OrderSupplierStr = CStr(lObjRec.Field("ID")) Then OrderSupplierStr = lObjRec.Field("Code")
+                    If receiverStoreCode = CStr(lObjRec.Field("ID")) Then receiverStoreCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             Loop
@@ -229,14 +229,14 @@ Partial Public Class CreateDocFunc
             If Not lObjRec.EOF Then
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim rowsArr(1)
-                    rowsArr(1) = lObjRec.Field("Code") : If ref_cur_sourcedoc = CStr(lObjRec.Field("ID")) Then ref_cur_sourcedoc = lObjRec.Field("Code")
+                    rowsArr(1) = lObjRec.Field("Code") : If partnerCode = CStr(lObjRec.Field("ID")) Then partnerCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             End If
             Do While Not lObjRec.EOF
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim Preserve rowsArr(UBound(rowsArr) + 1) : rowsArr(UBound(rowsArr)) = lObjRec.Field("Code")
-                    If ref_cur_sourcedoc = CStr(lObjRec.Field("ID")) Then ref_cur_sourcedoc = lObjRec.Field("Code")
+                    If partnerCode = CStr(lObjRec.Field("ID")) Then partnerCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             Loop
@@ -256,7 +256,7 @@ Partial Public Class CreateDocFunc
                 ParamsValue(SAFDocObj, "DocDateValue", "DateFormat") = True
                 If wsDocDateVal = "" Then ParamsValue(SAFDocObj, "DocDateValue") = Today : ParamsValue(SAFDocObj, "DocDateValue", "DefaultValue") = Today
             End If
-            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = PrevOrderN
+            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = sourceDocNoChoice
             ParamsValue(SAFDocObj, "Sourcedocno", "Translate") = True
             ParamsValue(SAFDocObj, "Sourcedocno", "SelectOnly") = True
             ' Free document numbers are offered only for a single source or an SDSupply source.
@@ -273,19 +273,19 @@ Partial Public Class CreateDocFunc
                 ParamsValue(SAFDocObj, "UsePartnerValue", "Translate") = True
                 ParamsValue(SAFDocObj, "UsePartnerValue", "SelectOnly") = True
                 ParamsValue(SAFDocObj, "Partner") = rowsArr
-                If ref_cur_sourcedoc = "" Then
+                If partnerCode = "" Then
                     ParamsValue(SAFDocObj, "Partner", "DefaultValue") = rowsArr(0)
                 Else
-                    ParamsValue(SAFDocObj, "Partner", "DefaultValue") = ref_cur_sourcedoc
+                    ParamsValue(SAFDocObj, "Partner", "DefaultValue") = partnerCode
                 End If
                 ParamsValue(SAFDocObj, "Partner", "SelectOnly") = True
             End If
             If lTargetDoc = "DDOrder" Then
                 ParamsValue(SAFDocObj, "ReceiverStore") = rows_a
-                If OrderSupplierStr = "" Then
+                If receiverStoreCode = "" Then
                     ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = rows_a(0)
                 Else
-                    ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = SAFUI.Translate(OrderSupplierStr)
+                    ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = SAFUI.Translate(receiverStoreCode)
                 End If
                 ParamsValue(SAFDocObj, "ReceiverStore", "SelectOnly") = True
             Else
@@ -308,19 +308,19 @@ Partial Public Class CreateDocFunc
                 ParamsValue(SAFDocObj, "ExchangeRate", "SelectOnly") = True
             End If
             ParamsValue(SAFDocObj, "Callback") = Me
-            ' Cancelling sets DocsCreated so the cleanup shows no generic error message.
+            ' Cancelling sets handled so the cleanup shows no generic error message.
             If icallback.InputBox(1001, SAFDocObj, SAFMsgBoxStyle.safMsgOk) Then
                 If Not CBool(ParamsValue(Params, "ODocDate", "HideInDialog")) Then
                     If IsDate(ParamsValue(SAFDocObj, "DocDateValue")) Then hdn_FromDate = ParamsValue(SAFDocObj, "DocDateValue")
                     wsDocDateVal = UCase(ParamsValue(SAFDocObj, "DocDate"))
                 End If
-                PrevOrderN = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
+                sourceDocNoChoice = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
                 If lTargetDoc = "PDOrder" Then   'Доставчик
                     If CStr(ParamsValue(SAFDocObj, "UsePartnerValue")) = "Yes" Then PartnerVal = True Else PartnerVal = False
-                    ref_cur_sourcedoc = ParamsValue(SAFDocObj, "Partner")
+                    partnerCode = ParamsValue(SAFDocObj, "Partner")
                 End If
                 If lTargetDoc = "DDOrder" Then ' Store
-                    OrderSupplierStr = UCase(ParamsValue(SAFDocObj, "ReceiverStore"))
+                    receiverStoreCode = UCase(ParamsValue(SAFDocObj, "ReceiverStore"))
                 Else
                     wsPromptDateVal = UCase(ParamsValue(SAFDocObj, "PromptDate"))
                     ' The dialog returns translated text, so it is converted back to the keywords
@@ -340,7 +340,7 @@ Partial Public Class CreateDocFunc
                     wsDocNoVal = ParamsValue(SAFDocObj, "DocNoValue")
                 End If
             Else
-                DocsCreated = True
+                handled = True
                 GoTo goCreateDoc
             End If
         End If
@@ -363,9 +363,9 @@ Partial Public Class CreateDocFunc
             If x <> 0 Then
                 costtype = "ID:" & x
                 costtype = costtype & "; IgnoreSupplier:" & If(PartnerVal, "1", "0")
-                costtype = costtype & "; SourceDocNo:" & If(Not wsDocNoVal = "" And PrevOrderN = "", wsDocNoVal, PrevOrderN)
-                costtype = costtype & "; PartnerCode:" & ref_cur_sourcedoc
-                costtype = costtype & "; ReferenceNo:" & OrderSupplier_
+                costtype = costtype & "; SourceDocNo:" & If(Not wsDocNoVal = "" And sourceDocNoChoice = "", wsDocNoVal, sourceDocNoChoice)
+                costtype = costtype & "; PartnerCode:" & partnerCode
+                costtype = costtype & "; ReferenceNo:" & referenceNoChoice
                 costtype = costtype & "; ExchangeRate:" & ExchangeRate
                 costtype = costtype & "; ODocDate:" & wsDocDateVal
                 costtype = costtype & "; DocDate:" & If(hdn_FromDate < #1/1/1900#, "1899-12-30T00:00:00", Replace(SQLDate(hdn_FromDate, False, False), "'", ""))
@@ -402,8 +402,8 @@ Partial Public Class CreateDocFunc
         End If
         ' With UsePartnerValue Yes and a partner chosen, IDGRCompany becomes nonzero. This
         ' switches the GDocRel insert below to one link per source for that company.
-        If PartnerVal And Not ref_cur_sourcedoc = "" Then
-            lObjRec = SAFUI.InitObject("select ID from GRCompany with (nolock) where Code=N'" & Replace(ref_cur_sourcedoc, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+        If PartnerVal And Not partnerCode = "" Then
+            lObjRec = SAFUI.InitObject("select ID from GRCompany with (nolock) where Code=N'" & Replace(partnerCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             If Not lObjRec.EOF Then
                 IDGRCompany = lObjRec.Field("ID")
             End If
@@ -473,17 +473,17 @@ Partial Public Class CreateDocFunc
             End If
         Next
         adoperation = Nothing
-        ' NowCreated means exactly one nonzero source ID (i ends at 2), except for SDOrder to
+        ' oneSource means exactly one nonzero source ID (i ends at 2), except for SDOrder to
         ' PDOrder, which always uses the multi-source logic.
-        If i < 3 And Not (lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder") Then NowCreated = True
+        If i < 3 And Not (lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder") Then oneSource = True
 
         ' A locked single source aborts the run. The cleanup then reports Err_DocumentLocked.
-        If Locked And NowCreated Then GoTo goCreateDoc
-        ' A False return from Notify means the user stopped the run. DocsCreated keeps the cleanup
+        If Locked And oneSource Then GoTo goCreateDoc
+        ' A False return from Notify means the user stopped the run. handled keeps the cleanup
         ' silent.
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
         End If
         creasql = "" : dcq = "" : dateFP = "" : cntdk = "" : hdn_ToDate = "" : DocReadOnly = "" : dateLookup = ""
@@ -510,16 +510,16 @@ Partial Public Class CreateDocFunc
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Then
             creasql = creasql & ", REL.PrevTargetID AS RowStoreID, REL.PrevCreated AS RowDeliveryDate"
         End If
-        ' A typed number wins only when PrevOrderN is empty. An empty SourceDocNo is never written
+        ' A typed number wins only when sourceDocNoChoice is empty. An empty SourceDocNo is never written
         ' to the target, so the target's own default remains.
-        If Not wsDocNoVal = "" And PrevOrderN = "" Then
+        If Not wsDocNoVal = "" And sourceDocNoChoice = "" Then
             creasql = creasql & ", N'" & Replace(wsDocNoVal, "'", "''") & "' AS SourceDocNo"
-        ElseIf PrevOrderN = "FROMSOURCEDOC" Then
+        ElseIf sourceDocNoChoice = "FROMSOURCEDOC" Then
             creasql = creasql & ", D.SourceDocNo"
         Else
             creasql = creasql & ", N'' AS SourceDocNo"
         End If
-        If OrderSupplier_ = "FROMSOURCEDOC" Then
+        If referenceNoChoice = "FROMSOURCEDOC" Then
             creasql = creasql & ", D.ReferenceNo AS ReferenceNo"
         Else
             creasql = creasql & ", '' AS ReferenceNo"
@@ -591,10 +591,10 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", " & GetEmployeeID(mSAFConnect) & " as IDWorker"
         End If
         ' The header price list comes from the supplier in PrevTargetID: its own purchase list, or
-        ' else its price category's list. OrderScontract keeps the user's default list for the
+        ' else its price category's list. defaultPriceListID keeps the user's default list for the
         ' fallback in the copy loop.
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
-            OrderScontract = mSAFConnect.GetUserOption(0, lTargetDoc, "GRPriceList", 0)
+            defaultPriceListID = mSAFConnect.GetUserOption(0, lTargetDoc, "GRPriceList", 0)
             creasql = creasql & vbCrLf & vbTab & ", (select isnull(X.IDGRPriceListP,Y.IDGRPriceList) from GRCompany X with (nolock) left join GRCompanyPriceCat Y with (nolock) on X.IDGRCompanyPriceCatP=Y.ID where X.ID=REL.PrevTargetID) as IDGRPriceList" _
                        & vbCrLf & vbTab & ", N'' AS PriceList" _
                        & vbCrLf & vbTab & ", (select X.PriceCutP from GRCompany X with (nolock) where X.ID=REL.PrevTargetID) as PriceCut"
@@ -604,8 +604,8 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", NULL as IDGRPriceList, N'' AS PriceList, 0 as PriceCut"
         End If
         ' A receiver-store code that is not found aborts the run with the generic error.
-        If lTargetDoc = "DDOrder" And Not OrderSupplierStr = "" Then
-            lObjRec = SAFUI.InitObject("select ID from DRStore with (nolock) where Code=N'" & Replace(OrderSupplierStr, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+        If lTargetDoc = "DDOrder" And Not receiverStoreCode = "" Then
+            lObjRec = SAFUI.InitObject("select ID from DRStore with (nolock) where Code=N'" & Replace(receiverStoreCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
             If lObjRec.EOF Then
                 GoTo goCreateDoc
             Else
@@ -647,7 +647,7 @@ Partial Public Class CreateDocFunc
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             If IDGRCompany = 0 Then
                 dcq = dcq & vbCrLf & vbTab & "left join GRCompany C with (nolock) on C.ID=REL.PrevTargetID"
-                If ref_cur_sourcedoc = "" Then
+                If partnerCode = "" Then
                     ' With no partner chosen, any link without a supplier aborts the whole run
                     ' with Err_DocCompanyMissing.
                     lObjRec = SAFUI.InitObject("select count(*) as C from GDocRel with (nolock) where SessionID=" & WCurID & " and (PrevTargetID=0 or PrevTargetID IS NULL)", "", "", "", SAFRecordSetType.safRecordSetTypeFieldList)
@@ -662,7 +662,7 @@ Partial Public Class CreateDocFunc
                 Else
                     ' The isnull fallbacks apply the chosen partner's name, address and tax only
                     ' to links whose supplier is missing.
-                    lObjRec = SAFUI.InitObject("select ID, Name, LocationAddr, IDGRTax from GRCompany with (nolock) WHERE Code=N'" & Replace(ref_cur_sourcedoc, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    lObjRec = SAFUI.InitObject("select ID, Name, LocationAddr, IDGRTax from GRCompany with (nolock) WHERE Code=N'" & Replace(partnerCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         IDGRCompany = lObjRec.Field("ID")
                         creasql = creasql & vbCrLf & vbTab & ", isnull(C.ID," & IDGRCompany & ") as IDPartner, isnull(C.ID," & IDGRCompany & ") as IDGRCompany, isnull(C.Name,N'" & Replace(CStr(lObjRec.Field("Name")), "'", "''") & "') as PartnerName, isnull(C.LocationAddr,N'" & Replace(CStr(lObjRec.Field("LocationAddr")), "'", "''") & "') as PartnerAddr, isnull(C.Name,N'" & Replace(CStr(lObjRec.Field("Name")), "'", "''") & "') as CompanyName, isnull(C.LocationAddr,N'" & Replace(CStr(lObjRec.Field("LocationAddr")), "'", "''") & "') as CompanyAddr" _
@@ -698,14 +698,14 @@ Partial Public Class CreateDocFunc
             creasql = creasql & vbCrLf & vbTab & ", isnull(D.IDDRStore," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ") as IDDRStore, LD.IDGRTermDelivery"
             ' The delivery date is copied only for a single source. Otherwise the zero date is
             ' used.
-            If NowCreated Then
+            If oneSource Then
                 creasql = creasql & ", LD.DeliveryDate"
             Else
                 creasql = creasql & ", " & SQLDate(#12/30/1899#, False, True) & " as DeliveryDate"
             End If
         Else
             creasql = creasql & vbCrLf & vbTab & ", isnull(D.IDDRStore," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ") as IDDRStore, D.IDGRCompany, LD.PartnerName, LD.PartnerAddr, LD.CompanyName, LD.CompanyAddr, LD.IDGRTermDelivery"
-            If NowCreated Then
+            If oneSource Then
                 creasql = creasql & ", LD.DeliveryDate"
             Else
                 creasql = creasql & ", " & SQLDate(#12/30/1899#, False, True) & " as DeliveryDate"
@@ -778,7 +778,7 @@ Partial Public Class CreateDocFunc
             creasql = creasql & vbCrLf & ", D.IDPartnerBAcc, D.IDOwnerBAcc, LD.IDGRCompContPerson, NULL as IDGRTax, D.TaxAmount, D.Description, '' as FileSource, NULL as IDSAFFile, 0 as ApproxDifference, 0 as ApproxDifferenceBase, 0 as ApproxDifferenceRef"
         End If
         ' For a single source only that document's rows are read.
-        If NowCreated Then
+        If oneSource Then
             dateFP = "D.ID=" & CStr(ParamsValue(Params, "ID", 1)) & " and REL.SessionID=" & WCurID & dateFP
         Else
             dateFP = "REL.SessionID=" & WCurID & dateFP
@@ -799,7 +799,7 @@ Partial Public Class CreateDocFunc
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
         End If
@@ -837,10 +837,10 @@ Partial Public Class CreateDocFunc
                 timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
                 ' A certified target cannot be rebuilt from a single source. The message is shown,
                 ' and the run stops below without adding the generic error.
-                If CBool(timeperform.Field("ISCertified")) And NowCreated Then
+                If CBool(timeperform.Field("ISCertified")) And oneSource Then
                     If Not icallback Is Nothing Then
                         icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                        compwid = "" : DocsCreated = True
+                        compwid = "" : handled = True
                     End If
                 End If
                 ' And binds tighter than Or: the check fires when the partner differs, or when the
@@ -851,7 +851,7 @@ Partial Public Class CreateDocFunc
                     If Not dtTilk.EOF Then
                         If Not icallback Is Nothing Then
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_UsedOnVDBalanceDoc"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                            compwid = "" : DocsCreated = True
+                            compwid = "" : handled = True
                         End If
                     End If
                     If Not dtTilk.EOF Or CBool(timeperform.Field("ISCertified")) Then
@@ -863,12 +863,12 @@ Partial Public Class CreateDocFunc
                     ' certified one does below.
                     If Not dtTilk.EOF Then
                         dtTilk.Attributes(-93) = True : dtTilk = Nothing
-                        If NowCreated Then GoTo goCreateDoc Else GoTo theend2
+                        If oneSource Then GoTo goCreateDoc Else GoTo theend2
                     End If
                     dtTilk.Attributes(-93) = True : dtTilk = Nothing
                 End If
                 If timeperform.Field("ISCertified") Then
-                    If NowCreated Then
+                    If oneSource Then
                         GoTo goCreateDoc
                     Else
                         GoTo theend2
@@ -879,7 +879,7 @@ Partial Public Class CreateDocFunc
                 ' and the failure cleanup spares them from deletion.
                 TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
             Else
-                If NowCreated Then
+                If oneSource Then
                     compwid = SAFUI.Translate("Err_CombinedTarget") : GoTo goCreateDoc
                 Else
                     GoTo theend2
@@ -935,23 +935,23 @@ Partial Public Class CreateDocFunc
                 ' The price list falls back in turn to the supplier's settlement company, then to
                 ' the user's default list. Its currency is used, or the base currency when the
                 ' list has none.
-                ReceiverStor = tmpSAFRowObj.Field("IDGRPriceList") : OrderScontract_det = tmpSAFRowObj.Field("PriceCut")
-                If ReceiverStor = 0 Then
+                priceListID = tmpSAFRowObj.Field("IDGRPriceList") : priceCut = tmpSAFRowObj.Field("PriceCut")
+                If priceListID = 0 Then
                     lObjRec = SAFUI.InitObject("select isnull(C2.IDGRPriceListP,CAT.IDGRPriceList) as PriceListID, C2.PriceCutP as PriceCut" _
                         & vbCrLf & "from GRCompany C with (nolock)" _
                         & vbCrLf & vbTab & "inner join GRCompany C2 with (nolock) on C2.ID=C.IDSettlCompany" _
                         & vbCrLf & vbTab & "left join GRCompanyPriceCat CAT with (nolock) on C2.IDGRCompanyPriceCatP=CAT.ID" _
                         & vbCrLf & "where C.ID=" & CStr(tmpSAFRowObj.Field("IDPartner")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        ReceiverStor = lObjRec.Field("PriceListID") : OrderScontract_det = lObjRec.Field("PriceCut")
+                        priceListID = lObjRec.Field("PriceListID") : priceCut = lObjRec.Field("PriceCut")
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
                 End If
-                If ReceiverStor = 0 Then
-                    ReceiverStor = OrderScontract    'PriceList
+                If priceListID = 0 Then
+                    priceListID = defaultPriceListID
                 End If
-                If Not ReceiverStor = 0 Then
-                    lObjRec = SAFUI.InitObject("SELECT Code, IDGRCurrency FROM GRPriceList with (nolock) WHERE ID=" & ReceiverStor, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                If Not priceListID = 0 Then
+                    lObjRec = SAFUI.InitObject("SELECT Code, IDGRCurrency FROM GRPriceList with (nolock) WHERE ID=" & priceListID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         tmpSAFRowObj.let_Field("PriceList", lObjRec.Field("Code"))
                         If CInt(lObjRec.Field("IDGRCurrency")) = 0 Then
@@ -961,8 +961,8 @@ Partial Public Class CreateDocFunc
                         End If
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
-                    tmpSAFRowObj.let_Field("IDGRPriceList", ReceiverStor)
-                    tmpSAFRowObj.let_Field("PriceCut", OrderScontract_det)
+                    tmpSAFRowObj.let_Field("IDGRPriceList", priceListID)
+                    tmpSAFRowObj.let_Field("PriceCut", priceCut)
                 End If
                 ' Supplier defaults: the purchasing agent, or DefWorker, becomes the worker unless
                 ' the worker comes from the source. The delivery term falls back to the user's
@@ -1065,7 +1065,7 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
             End If
 theend2:
-            If Not NowCreated And Not timeperform Is Nothing Then
+            If Not oneSource And Not timeperform Is Nothing Then
                 timeperform.Attributes(-93) = True : timeperform = Nothing
             End If
             lsdSourceRow.NextRec()
@@ -1074,7 +1074,7 @@ theend2:
 
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
             icallback.Notify(1001, 3, "", Nothing)
@@ -1136,7 +1136,7 @@ theend2:
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' A single source read straight from its rows, without joining the links, using the
             ' one TargetId created above.
-            If NowCreated And Not TargetId = 0 Then
+            If oneSource And Not TargetId = 0 Then
                 targetidsel = "case when R.IDFirst is null then " & TargetId & " else NULL end, " & TargetId
                 dcq = rowname & " R with (nolock)"
                 dateFP = "R.IDDoc=" & CStr(ParamsValue(Params, "ID", 1))
@@ -1320,7 +1320,7 @@ theend2:
         End If
         ' Targets that received nothing useful are removed again.
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
-            If NowCreated Then
+            If oneSource Then
                 ' The targets made in this run.
                 Dim runtargets As String = "(select " & targetIDField & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
                 If lTargetDoc = "DDOrder" Then
@@ -1377,7 +1377,7 @@ rowsdeleted:
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True
+                handled = True
                 GoTo goCreateDoc
             End If
         End If
@@ -1390,7 +1390,7 @@ rowsdeleted:
         lObjRec = SAFUI.NewObject("GDocument")
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
         End If
 
@@ -1490,7 +1490,7 @@ rowsdeleted:
         targetrec.Attributes(-93) = True : targetrec = Nothing
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
         End If
@@ -1502,7 +1502,7 @@ rowsdeleted:
         mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0, SYS_FLAGS=0 where SessionID=" & WCurID)
         ' Targets built from a supply get the supply's ID in their L_ row.
         If lSourceDoc = "SDSupply" Then
-            If NowCreated Then
+            If oneSource Then
                 mSAFConnect.ExecuteSQL("update L_" & lTargetDoc & " set IDSDSupply=" & CStr(ParamsValue(Params, "ID", 1)) & " where IDRef=" & TargetId, SQLExecuteEnum.sqlExecuteTypeCommand)
             Else
                 mSAFConnect.ExecuteSQL("update L" & vbCrLf &
@@ -1513,7 +1513,7 @@ rowsdeleted:
         End If
         ' The success path also runs the cleanup. Nothing is deleted there because no links with
         ' this session number remain.
-        DocsCreated = True
+        handled = True
 goCreateDoc:
         GoTo goCreateOrder
         Resume
@@ -1537,13 +1537,13 @@ goCreateOrder:
         ' With several sources the locked message follows an "end creating" note, because the
         ' other sources may still have been processed.
         If Locked Then
-            If Not NowCreated Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            If Not oneSource Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
             compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
         End If
         If PreviousCreated Then mSAFConnect.Rollback()
         ' The generic error appears only when nothing set a message and the run was neither
         ' completed nor cancelled.
-        If Not DocsCreated And compwid = "" Then
+        If Not handled And compwid = "" Then
             compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
         End If
         If Not Trim(NamePrevRowCalc) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & NamePrevRowCalc & "', N'U') IS NOT NULL DROP TABLE " & NamePrevRowCalc, SQLExecuteEnum.sqlExecuteTypeNone)
