@@ -39,9 +39,9 @@ Partial Public Class CreateDocFunc
         Dim Locked, oneSource, handled, FillBRAccount As Boolean
         Dim hdn_FromDate As Date
         Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
-        Dim lObjRec, lsdSourceRow, timeperform As ISAFObject
+        Dim lObjRec, lsdSourceRow, targetObj As ISAFObject
         Dim rel As ISAFObject = Nothing
-        Dim compwid As String = ""
+        Dim message As String = ""
         Dim lsErrDescription As String = ""
         Dim TargetReverses As String = ""
         Dim lockid As String = ""
@@ -146,9 +146,9 @@ Partial Public Class CreateDocFunc
             If DocSeries = 0 Then DocSeries = mSAFConnect.GetUserOption(UserID, lTargetDoc, "GRDocSeries", 0)
         End If
         If DocType = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
         ElseIf DocSeries = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
         End If
         If Not icallback Is Nothing Then icallback.Notify(1001, 2, "", 15)
 
@@ -172,7 +172,7 @@ Partial Public Class CreateDocFunc
                     lObjRec = SAFUI.InitObject("select count(REL.ID) as C, max(REL." & targetIDField & ") as IDTarget" & vbCrLf &
                     "from GDocRel REL with (nolock) inner join " & lTargetDoc & " T with (nolock) on T.ID=REL." & targetIDField & vbCrLf &
                     "where REL.SessionID=0 and REL." & sourceIDField & "=" & x, "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
-                    If CInt(lObjRec.Field("C")) > 1 Then compwid = SAFUI.Translate("Err_RecreateMultipleDoc") : GoTo goCreateDoc
+                    If CInt(lObjRec.Field("C")) > 1 Then message = SAFUI.Translate("Err_RecreateMultipleDoc") : GoTo goCreateDoc
                     If CInt(lObjRec.Field("C")) = 1 And Not icallback Is Nothing Then
                         If icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_Exists" & lTargetDoc), SAFMsgBoxStyle.YesNo, "", "", 0) = MsgBoxResult.No Then handled = True : GoTo goCreateDoc
                     End If
@@ -242,16 +242,16 @@ Partial Public Class CreateDocFunc
         "where REL.SessionID=" & WCurID & " and exists(select * from " & rowname & " R with (nolock) where R.IDDoc=D.ID)" & vbCrLf &
         "order by REL.SortNo", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
         If lsdSourceRow.EOF Then
-            If compwid = "" Then compwid = SAFUI.Translate("Err_Exists" & lTargetDoc)
+            If message = "" Then message = SAFUI.Translate("Err_Exists" & lTargetDoc)
             GoTo goCreateDoc
         End If
         Do While Not lsdSourceRow.EOF
             If CDate(lsdSourceRow.Field("DocDate")) < #1/1/1900# Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
             End If
             If CInt(lsdSourceRow.Field("PrevCreated")) = 0 Then
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
-                timeperform.AddNew()
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
+                targetObj.AddNew()
             Else
                 ' The existing target is locked with the same GUID; a locked or certified one is
                 ' left alone.
@@ -261,34 +261,34 @@ Partial Public Class CreateDocFunc
                 ParamsValue(adoperation, "LockType") = lockid
                 If Not CBool(mSAFConnect.Execute("Lock", adoperation)) Then Locked = True : GoTo theend2
                 adoperation = Nothing
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
-                If CBool(timeperform.Field("ISCertified")) Then
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                If CBool(targetObj.Field("ISCertified")) Then
                     If Not icallback Is Nothing Then icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
                     If oneSource Then handled = True : GoTo goCreateDoc
                     GoTo theend2
                 End If
                 TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
             End If
-            timeperform.Execute("DisableLogging", Nothing)
-            timeperform.let_Field("BookState", "DE")
-            timeperform.let_Field("IDSAFUser", UserID)
-            timeperform.let_Field("IDGRDocType", DocType)
-            timeperform.let_Field("IDGRDocSeries", DocSeries)
+            targetObj.Execute("DisableLogging", Nothing)
+            targetObj.let_Field("BookState", "DE")
+            targetObj.let_Field("IDSAFUser", UserID)
+            targetObj.let_Field("IDGRDocType", DocType)
+            targetObj.let_Field("IDGRDocSeries", DocSeries)
             For i = 0 To UBound(docfields)
-                If Not (docfields(i) = "SourceDocNo" AndAlso CStr(lsdSourceRow.Field("SourceDocNo")) = "") Then timeperform.let_Field(docfields(i), lsdSourceRow.Field(docfields(i)))
+                If Not (docfields(i) = "SourceDocNo" AndAlso CStr(lsdSourceRow.Field("SourceDocNo")) = "") Then targetObj.let_Field(docfields(i), lsdSourceRow.Field(docfields(i)))
             Next
-            If Not wsDocNoVal = "" And sourceDocNoChoice = "" Then timeperform.let_Field("SourceDocNo", wsDocNoVal)
-            timeperform.Update()
-            If Not timeperform.IsValid Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(timeperform.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
-                timeperform.Execute("EnableLogging", Nothing)
+            If Not wsDocNoVal = "" And sourceDocNoChoice = "" Then targetObj.let_Field("SourceDocNo", wsDocNoVal)
+            targetObj.Update()
+            If Not targetObj.IsValid Then
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(targetObj.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
+                targetObj.Execute("EnableLogging", Nothing)
                 GoTo goCreateDoc
             End If
-            TargetId = timeperform.Field("ID")
-            timeperform.Execute("EnableLogging", Nothing)
+            TargetId = targetObj.Field("ID")
+            targetObj.Execute("EnableLogging", Nothing)
             mSAFConnect.ExecuteSQL("update GDocRel set " & targetIDField & "=" & TargetId & " where SessionID=" & WCurID & " and " & sourceIDField & "=" & CStr(lsdSourceRow.Field("ID")), SQLExecuteEnum.sqlExecuteTypeCommand)
 theend2:
-            timeperform = Nothing
+            targetObj = Nothing
             lsdSourceRow.NextRec()
         Loop
         lsdSourceRow.Attributes(-93) = True : lsdSourceRow = Nothing
@@ -316,7 +316,7 @@ theend2:
         ParamsValue(Params, "CreateDocParams", "TaxChangeDate") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeDate", #12/30/1899#)
         ParamsValue(Params, "CreateDocParams", "TaxChangeOld") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeOld", 0)
         ParamsValue(Params, "CreateDocParams", "TaxChangeNew") = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "TaxChangeNew", 0)
-        compwid = CDAfterUpdate(SAFUI, Params, WCurID, oneSource, lSourceDoc, lTargetDoc, sourceIDField, targetIDField, lockid)
+        message = CDAfterUpdate(SAFUI, Params, WCurID, oneSource, lSourceDoc, lTargetDoc, sourceIDField, targetIDField, lockid)
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", 1)
         ' Links to targets that CDAfterUpdate deleted go too; the rest become permanent.
         mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and (IDPrevDoc is null or IDNextDoc is null or not exists(select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & "))", SQLExecuteEnum.sqlExecuteTypeCommand)
@@ -325,7 +325,7 @@ theend2:
 goCreateDoc:
         pos = Erl()
         lsErrDescription = Err.Description
-        If Err.Number = -2147220883 Then compwid = Err.Description
+        If Err.Number = -2147220883 Then message = Err.Description
         ' Cleanup steps ignore their own errors so that unlocking and reporting always run.
         On Error Resume Next
         adoperation = SAFUI.newISAFParams()
@@ -334,11 +334,11 @@ goCreateDoc:
         mSAFConnect.Execute("UnLock", adoperation)
         adoperation = Nothing
         If Locked Then
-            If Not oneSource Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
-            compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
+            If Not oneSource Then message = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            message = message & SAFUI.Translate("Err_DocumentLocked")
         End If
-        If Not handled And compwid = "" Then
-            compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
+        If Not handled And message = "" Then
+            message = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
         End If
         ' Targets of an unfinished run are deleted, except re-filled ones, which keep their link.
         If WCurID <> 0 Then
@@ -349,13 +349,13 @@ goCreateDoc:
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID)
         End If
         lsdSourceRow = Nothing
-        timeperform = Nothing
+        targetObj = Nothing
         rel = Nothing
         If Not icallback Is Nothing Then
             icallback.Notify(1001, 3, "", Nothing)
-            If Not compwid = "" Then
-                icallback.MsgBox(1001, compwid, 64, "", "", 0)
-                ParamsValue(Params, "FailedMessage", 1) = compwid
+            If Not message = "" Then
+                icallback.MsgBox(1001, message, 64, "", "", 0)
+                ParamsValue(Params, "FailedMessage", 1) = message
             End If
             icallback.Notify(1001, 0, "", Nothing)
         End If

@@ -23,7 +23,7 @@ Partial Public Class CreateDocFunc
         Dim disable, PartnerVal, Locked, oneSource, handled, PreviousCreated As Boolean
         Dim hdn_FromDate As Date
         Dim wsDocDateVal, sourceDocNoChoice, referenceNoChoice, wsDocNoVal, wsPromptDateVal, ref_cur, receiverStoreCode, WorkerStr, UseWorker, ExchangeRate, partnerCode As String
-        Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, timeperform, tmpSAFRowObj, dtTilk, targetrec As ISAFObject
+        Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, targetObj, tmpSAFRowObj, voucherRows, targetrec As ISAFObject
         Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
         Dim tvalues, costtype As String
         Dim WCurID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
@@ -33,7 +33,7 @@ Partial Public Class CreateDocFunc
         Dim fldslen, irow As Integer, rowsame As Short
         Dim insfields, targetidsel, selfields, rowsum, rowjoin, pricecalc As String
         Dim ExplanationStr, tosqlstr, sqllookup, oldfld As String
-        Dim compwid As String = ""
+        Dim message As String = ""
         Dim lsErrDescription As String = ""
         Dim TargetReverses As String = ""
         Dim NamePrevRowCalc As String = ""
@@ -384,7 +384,7 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.Execute("ExecuteSP", adoperation)
                 ' Output parameter 2 is the message to show, and parameter 3 is a comma-separated
                 ' list of created target IDs.
-                compwid = ParamsValue(adoperation, "SPParams", 2, "Value")
+                message = ParamsValue(adoperation, "SPParams", 2, "Value")
                 If Not IsDBNull(ParamsValue(adoperation, "SPParams", 3, "Value")) Then tvalues = ParamsValue(adoperation, "SPParams", 3, "Value")
                 If tvalues <> "" Then
                     targetids = tvalues.Split(","c)
@@ -653,7 +653,7 @@ Partial Public Class CreateDocFunc
                     lObjRec = SAFUI.InitObject("select count(*) as C from GDocRel with (nolock) where SessionID=" & WCurID & " and (PrevTargetID=0 or PrevTargetID IS NULL)", "", "", "", SAFRecordSetType.safRecordSetTypeFieldList)
                     If CInt(lObjRec.Field("C")) > 0 Then
                         lObjRec = Nothing
-                        compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocCompanyMissing")
+                        message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocCompanyMissing")
                         GoTo goCreateDoc
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
@@ -765,9 +765,9 @@ Partial Public Class CreateDocFunc
             If DocSeries = 0 Then DocSeries = mSAFConnect.GetUserOption(UserID, lTargetDoc, "GRDocSeries", 0)
         End If
         If DocType = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
         ElseIf DocSeries = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
         End If
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             creasql = creasql & vbCrLf & ", (select top 1 X.ID from GRBankAccount X with (nolock) where C.ID=X.IDGRCompany order by X.IsDefault desc, X.ShowInReport desc) as IDPartnerBAcc, D.IDOwnerBAcc" _
@@ -794,7 +794,7 @@ Partial Public Class CreateDocFunc
         ' No header rows usually means every source is already linked, so the target-specific
         ' "exists" message is shown unless a message is already set.
         If lsdSourceRow.EOF Then
-            If compwid = "" Then compwid = SAFUI.Translate("Err_Exists" & lTargetDoc)
+            If message = "" Then message = SAFUI.Translate("Err_Exists" & lTargetDoc)
             GoTo goCreateDoc
         End If
         If Not icallback Is Nothing Then
@@ -803,26 +803,26 @@ Partial Public Class CreateDocFunc
             End If
             icallback.Notify(1001, 3, "", Nothing)
         End If
-        timeperform = Nothing : oldfld = ""
+        targetObj = Nothing : oldfld = ""
         Do While Not lsdSourceRow.EOF
 
             ' A missing document date stops the whole run, including targets already written in
             ' this run.
             If CDate(lsdSourceRow.Field("DocDate")) < #1/1/1900# Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
             End If
             ' PrevCreated 0 adds a new header, and DDOrder always adds one because PrevCreated
             ' holds a day number there. Value 1 re-fills the existing target in PrevTargetID. Any
             ' other value is an error for a single source and skips the row otherwise.
             If CInt(lsdSourceRow.Field("PrevCreated")) = 0 Or lTargetDoc = "DDOrder" Then
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
-                timeperform.AddNew()
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
+                targetObj.AddNew()
             ElseIf CInt(lsdSourceRow.Field("PrevCreated")) = 1 Then
                 ' Without full access the existing target is left alone, and the message is added
                 ' only once.
                 If disable Then
-                    If InStr(1, compwid, SAFUI.Translate("Err_DisableChange"), vbTextCompare) = 0 Then
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & vbCrLf & SAFUI.Translate("Err_DisableChange")
+                    If InStr(1, message, SAFUI.Translate("Err_DisableChange"), vbTextCompare) = 0 Then
+                        message = SAFUI.Translate("Mes_ShipmentError") & vbCrLf & SAFUI.Translate("Err_DisableChange")
                     End If
                     GoTo theend2
                 End If
@@ -834,40 +834,40 @@ Partial Public Class CreateDocFunc
                 ' skipped and Locked makes the cleanup report it.
                 If Not CBool(mSAFConnect.Execute("Lock", adoperation)) Then Locked = True : GoTo theend2
                 adoperation = Nothing
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
                 ' A certified target cannot be rebuilt from a single source. The message is shown,
                 ' and the run stops below without adding the generic error.
-                If CBool(timeperform.Field("ISCertified")) And oneSource Then
+                If CBool(targetObj.Field("ISCertified")) And oneSource Then
                     If Not icallback Is Nothing Then
                         icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                        compwid = "" : handled = True
+                        message = "" : handled = True
                     End If
                 End If
                 ' And binds tighter than Or: the check fires when the partner differs, or when the
                 ' company differs from both the target's company and its partner.
-                If CInt(lsdSourceRow.Field("IDPartner")) <> CInt(timeperform.Field("IDPartner")) Or CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(timeperform.Field("IDGRCompany")) And CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(timeperform.Field("IDPartner")) Then
-                    dtTilk = SAFUI.InitObject("select TOP 1 A.ID " & vbCrLf & "from VDVoucherRow A with (nolock) inner join GDocument B with (nolock) on A.IDVDVoucher=B.ID" & vbCrLf &
-                    "where B.DocName=N'VDBalanceDoc' and A.IDSourceDoc=" & CStr(timeperform.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
-                    If Not dtTilk.EOF Then
+                If CInt(lsdSourceRow.Field("IDPartner")) <> CInt(targetObj.Field("IDPartner")) Or CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(targetObj.Field("IDGRCompany")) And CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(targetObj.Field("IDPartner")) Then
+                    voucherRows = SAFUI.InitObject("select TOP 1 A.ID " & vbCrLf & "from VDVoucherRow A with (nolock) inner join GDocument B with (nolock) on A.IDVDVoucher=B.ID" & vbCrLf &
+                    "where B.DocName=N'VDBalanceDoc' and A.IDSourceDoc=" & CStr(targetObj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    If Not voucherRows.EOF Then
                         If Not icallback Is Nothing Then
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_UsedOnVDBalanceDoc"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                            compwid = "" : handled = True
+                            message = "" : handled = True
                         End If
                     End If
-                    If Not dtTilk.EOF Or CBool(timeperform.Field("ISCertified")) Then
+                    If Not voucherRows.EOF Or CBool(targetObj.Field("ISCertified")) Then
                         If Not icallback Is Nothing Then
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_GRCompanyMismatch"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
                         End If
                     End If
                     ' A target used on a balance voucher is not rebuilt either; it stops as a
                     ' certified one does below.
-                    If Not dtTilk.EOF Then
-                        dtTilk.Attributes(-93) = True : dtTilk = Nothing
+                    If Not voucherRows.EOF Then
+                        voucherRows.Attributes(-93) = True : voucherRows = Nothing
                         If oneSource Then GoTo goCreateDoc Else GoTo theend2
                     End If
-                    dtTilk.Attributes(-93) = True : dtTilk = Nothing
+                    voucherRows.Attributes(-93) = True : voucherRows = Nothing
                 End If
-                If timeperform.Field("ISCertified") Then
+                If targetObj.Field("ISCertified") Then
                     If oneSource Then
                         GoTo goCreateDoc
                     Else
@@ -880,7 +880,7 @@ Partial Public Class CreateDocFunc
                 TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
             Else
                 If oneSource Then
-                    compwid = SAFUI.Translate("Err_CombinedTarget") : GoTo goCreateDoc
+                    message = SAFUI.Translate("Err_CombinedTarget") : GoTo goCreateDoc
                 Else
                     GoTo theend2
                 End If
@@ -888,7 +888,7 @@ Partial Public Class CreateDocFunc
             ' A header row without a partner is skipped. A header started with AddNew is then
             ' never saved.
             If CInt(lsdSourceRow.Field("IDPartner")) = 0 Then GoTo theend2
-            tmpSAFRowObj = timeperform
+            tmpSAFRowObj = targetObj
             ' Logging stays off and BookState stays DE until the target is finished in the last
             ' loop, which clears BookState and turns logging back on.
             tmpSAFRowObj.Execute("DisableLogging", Nothing)
@@ -1020,7 +1020,7 @@ Partial Public Class CreateDocFunc
             ' A failed validation aborts the run with the object's message. The cleanup deletes
             ' every target created in this session.
             If Not tmpSAFRowObj.IsValid Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(tmpSAFRowObj.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(tmpSAFRowObj.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
                 tmpSAFRowObj.Execute("EnableLogging", Nothing)
                 GoTo goCreateDoc
             End If
@@ -1065,8 +1065,8 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
             End If
 theend2:
-            If Not oneSource And Not timeperform Is Nothing Then
-                timeperform.Attributes(-93) = True : timeperform = Nothing
+            If Not oneSource And Not targetObj Is Nothing Then
+                targetObj.Attributes(-93) = True : targetObj = Nothing
             End If
             lsdSourceRow.NextRec()
         Loop
@@ -1330,7 +1330,7 @@ theend2:
                     "where A.IDDoc in " & runtargets & " and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         mSAFConnect.ExecuteSQL("delete from GDocument where ID in " & runtargets)
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
+                        message = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                         GoTo rowsdeleted
                     End If
                 End If
@@ -1349,7 +1349,7 @@ rowsdeleted:
                     "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & targetIDField & "=Y.IDDoc" & vbCrLf &
                     "where REL.SessionID=" & WCurID & " and Y." & sname2 & " is null and Y.CompletionType=N'' and Y.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
+                        message = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
                 End If
@@ -1398,8 +1398,8 @@ rowsdeleted:
         Do While Not targetrec.EOF
             If CInt(targetrec.Field("TargetID")) <> 0 Then
                 Dim tmpdocobj As ISAFObject
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID=" & CStr(targetrec.Field("TargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
-                tmpdocobj = timeperform
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "ID=" & CStr(targetrec.Field("TargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                tmpdocobj = targetObj
                 If Not tmpdocobj.EOF Then
                     tmpdocobj.Execute("DisableLogging", Nothing)
 
@@ -1481,7 +1481,7 @@ rowsdeleted:
                     adoperation = Nothing
                 End If
                 tmpdocobj = Nothing
-                timeperform.Attributes(-93) = True : timeperform = Nothing
+                targetObj.Attributes(-93) = True : targetObj = Nothing
                 i = i + 1
             End If
             targetrec.NextRec()
@@ -1524,7 +1524,7 @@ goCreateOrder:
         lsErrDescription = Err.Description
         ' For this error number the error description itself is the message shown.
         If Err.Number = -2147220883 Then
-            compwid = Err.Description
+            message = Err.Description
         End If
 
         ' Cleanup steps ignore their own errors so that unlocking and reporting always run.
@@ -1537,14 +1537,14 @@ goCreateOrder:
         ' With several sources the locked message follows an "end creating" note, because the
         ' other sources may still have been processed.
         If Locked Then
-            If Not oneSource Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
-            compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
+            If Not oneSource Then message = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            message = message & SAFUI.Translate("Err_DocumentLocked")
         End If
         If PreviousCreated Then mSAFConnect.Rollback()
         ' The generic error appears only when nothing set a message and the run was neither
         ' completed nor cancelled.
-        If Not handled And compwid = "" Then
-            compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
+        If Not handled And message = "" Then
+            message = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
         End If
         If Not Trim(NamePrevRowCalc) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & NamePrevRowCalc & "', N'U') IS NOT NULL DROP TABLE " & NamePrevRowCalc, SQLExecuteEnum.sqlExecuteTypeNone)
         If Not Trim(prevcalctable) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & prevcalctable & "', N'U') IS NOT NULL DROP TABLE " & prevcalctable, SQLExecuteEnum.sqlExecuteTypeNone)
@@ -1565,7 +1565,7 @@ goCreateOrder:
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         lsdSourceRow = Nothing
-        timeperform = Nothing
+        targetObj = Nothing
         SAFDocObj = Nothing
         lsdSourceRow2 = Nothing
         lsdTargetRow2 = Nothing
@@ -1574,9 +1574,9 @@ goCreateOrder:
 pmcreated:
         If Not icallback Is Nothing Then
             icallback.Notify(1001, 3, "", Nothing)
-            If Not compwid = "" Then
-                icallback.MsgBox(1001, compwid, 64, "", "", 0)
-                ParamsValue(Params, "FailedMessage", 1) = compwid
+            If Not message = "" Then
+                icallback.MsgBox(1001, message, 64, "", "", 0)
+                ParamsValue(Params, "FailedMessage", 1) = message
             End If
             icallback.Notify(1001, 0, "", Nothing)
         End If
