@@ -24,11 +24,11 @@ Partial Public Class CreateDocFunc
         Dim hdn_FromDate As Date
         Dim wsDocDateVal, sourceDocNoChoice, referenceNoChoice, wsDocNoVal, wsPromptDateVal, ref_cur, receiverStoreCode, WorkerStr, UseWorker, ExchangeRate, partnerCode As String
         Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, targetObj, tmpSAFRowObj, voucherRows, targetrec As ISAFObject
-        Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
+        Dim SAFDocObj, adoperation, idParam As ISAFParams
         Dim tvalues, costtype As String
         Dim WCurID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
         Dim priceCut As Double
-        Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, SourceFields As String
+        Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, memoFields As String
         Dim FillBRAccount, SummarizeRows, Completion, CostByStore As Boolean
         Dim fldslen, irow As Integer, rowsame As Short
         Dim insfields, targetidsel, selfields, rowsum, rowjoin, pricecalc As String
@@ -220,7 +220,7 @@ Partial Public Class CreateDocFunc
             Loop
             lObjRec.Attributes(-93) = True : lObjRec = Nothing
         End If
-        If lTargetDoc = "PDOrder" Then   'Доставчик
+        If lTargetDoc = "PDOrder" Then
             lObjRec = SAFUI.InitObject("select ID, Code from GRCompany with (nolock) where 1=1 " & DocReadOnly & " order by Code", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             ' Slot 0 stays blank so the dialog offers "no partner". Codes follow from slot 1, and
             ' a saved partner ID is replaced by its Code for the default.
@@ -267,7 +267,7 @@ Partial Public Class CreateDocFunc
             Else
                 ParamsValue(SAFDocObj, "Sourcedocno") = New Object() {"Current", "FromSourceDoc"}
             End If
-            If lTargetDoc = "PDOrder" Then   'Доставчик
+            If lTargetDoc = "PDOrder" Then
                 ParamsValue(SAFDocObj, "UsePartnerValue") = New Object() {"Yes", "No"}
                 ParamsValue(SAFDocObj, "UsePartnerValue", "DefaultValue") = "Yes"
                 ParamsValue(SAFDocObj, "UsePartnerValue", "Translate") = True
@@ -315,7 +315,7 @@ Partial Public Class CreateDocFunc
                     wsDocDateVal = UCase(ParamsValue(SAFDocObj, "DocDate"))
                 End If
                 sourceDocNoChoice = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
-                If lTargetDoc = "PDOrder" Then   'Доставчик
+                If lTargetDoc = "PDOrder" Then
                     If CStr(ParamsValue(SAFDocObj, "UsePartnerValue")) = "Yes" Then PartnerVal = True Else PartnerVal = False
                     partnerCode = ParamsValue(SAFDocObj, "Partner")
                 End If
@@ -419,14 +419,14 @@ Partial Public Class CreateDocFunc
         WCurID = Format(Int(1000000000 * Rnd() + 1), "000000000")
         ' Every lock taken in this run uses the same GUID, so the single UnLock in the cleanup
         ' releases all of them.
-        Dim LockField As Guid = Guid.NewGuid()
-        lockid = LockField.ToString()
+        Dim lockGuid As Guid = Guid.NewGuid()
+        lockid = lockGuid.ToString()
         adoperation = SAFUI.newISAFParams()
         i = 1
         ' i counts nonzero source IDs whether or not their lock succeeds. It is used as SortNo to
         ' keep the selection order.
-        For Each WorkerTarget In ParamsObject(Params, "ID")
-            x = ParamsValue(WorkerTarget, "")
+        For Each idParam In ParamsObject(Params, "ID")
+            x = ParamsValue(idParam, "")
             If Not x = 0 Then
                 ParamsValue(adoperation, "ID", 1) = x
                 ParamsValue(adoperation, "SAFType") = "GDocument"
@@ -615,16 +615,16 @@ Partial Public Class CreateDocFunc
         End If
         ' Entries 0 to 5 are fixed fields always read from the L_ table. Fields from
         ' HeaderU_Fields are appended after them.
-        SourceFields = "" : i2 = 5
+        memoFields = "" : i2 = 5
         ReDim Preserve rowfields(i2) : rowfields(0) = "IDDRIntrTermDelivery" : rowfields(1) = "IDDRIntrTransport" : rowfields(2) = "IDDRIntrCustomsProc"
         rowfields(3) = "DeliveryLocation" : rowfields(4) = "Country" : rowfields(5) = "InRegionFlow"
         ' Only names that exist on both source and target are used. Virtual fields are read from
         ' GDocument (D.) and all others from the L_ table (LD.).
-        Dim hsh_fldlist As String = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "HeaderU_Fields", "")
-        If hsh_fldlist <> "" Then
+        Dim userFields As String = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "HeaderU_Fields", "")
+        If userFields <> "" Then
             lsdSourceRow2 = SAFUI.InitObject(lSourceDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             lsdTargetRow2 = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
-            fldlist = Split(hsh_fldlist, ",")
+            fldlist = Split(userFields, ",")
             For i = 0 To UBound(fldlist)
                 If IsReference(lsdSourceRow2.Fields(Trim(fldlist(i)))) And IsReference(lsdTargetRow2.Fields(Trim(fldlist(i)))) Then
                     If lsdSourceRow2.Fields(Trim(fldlist(i))).Attributes(ISAFFieldAttributeEnum.safFieldAttributeIsVirtual) Then
@@ -634,7 +634,7 @@ Partial Public Class CreateDocFunc
                     End If
                     ' Memo fields listed here are selected through a cast to nvarchar(4000), so at
                     ' most 4000 characters are copied.
-                    If lsdSourceRow2.Fields(Trim(fldlist(i))).FType = SAFDataType.safMemo Then SourceFields = SourceFields & Trim(fldlist(i)) & ","
+                    If lsdSourceRow2.Fields(Trim(fldlist(i))).FType = SAFDataType.safMemo Then memoFields = memoFields & Trim(fldlist(i)) & ","
                 Else
                 End If
             Next
@@ -718,14 +718,14 @@ Partial Public Class CreateDocFunc
         End If
         ' Optional register and header user fields are copied from the source header.
         For i = extrastart To nodoc_maxlen
-            If InStr(1, SourceFields, docfields(i), vbTextCompare) Then
+            If InStr(1, memoFields, docfields(i), vbTextCompare) Then
                 creasql = creasql & ", cast(D." & docfields(i) & " as nvarchar(4000)) as " & docfields(i)
             Else
                 creasql = creasql & ", D." & docfields(i)
             End If
         Next i
         For i = 0 To i2
-            If InStr(1, SourceFields, rowfields(i), vbTextCompare) Then
+            If InStr(1, memoFields, rowfields(i), vbTextCompare) Then
                 creasql = creasql & ", cast(LD." & rowfields(i) & " as nvarchar(4000)) as " & rowfields(i)
             Else
                 creasql = creasql & ", LD." & rowfields(i)
@@ -1102,11 +1102,11 @@ theend2:
             mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in(" & Mid(TargetReverses, 2) & ")")
         End If
         ' Row user fields are used only when they exist in both the source and target row tables.
-        hsh_fldlist = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "RowU_Fields", "")
-        If hsh_fldlist <> "" Then
+        userFields = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "RowU_Fields", "")
+        If userFields <> "" Then
             lsdSourceRow2 = SAFUI.InitObject(rowname, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             lsdTargetRow2 = SAFUI.InitObject(sourcerow2, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
-            fldlist = Split(hsh_fldlist, ",")
+            fldlist = Split(userFields, ",")
             For i = 0 To UBound(fldlist)
                 If IsReference(lsdSourceRow2.Fields(Trim(fldlist(i)))) And IsReference(lsdTargetRow2.Fields(Trim(fldlist(i)))) Then
                     fldslen = fldslen + 1 : ReDim Preserve rowsstr(fldslen) : rowsstr(fldslen) = Trim(fldlist(i))
