@@ -8,24 +8,24 @@ Option Compare Text
 Module CloneDocFunctions
 
     Public Function CloneDoc(ByRef params As ISAFParams, ByVal connect As ISAFConnect) As Object
-        Dim vSAFObject, vData, vNDoc, vRows, vNRows As ISAFObject
+        Dim vDocInfo, vData, vNDoc, vRows, vNRows As ISAFObject
         Dim vDocName, vIDField As String
         Dim vIDDoc, vNewIDDoc, J As Integer
-        Dim vNewISAFParams, vSAFParams As ISAFParams
+        Dim vIDParam, vUpdateParams As ISAFParams
 
         CloneDoc = False
         J = 1
-        For Each vNewISAFParams In ParamsObject(params, "ID")
-            vIDDoc = ParamsValue(vNewISAFParams, "")
+        For Each vIDParam In ParamsObject(params, "ID")
+            vIDDoc = ParamsValue(vIDParam, "")
             If vIDDoc Then
-                vSAFObject = connect.Parent.InitObject("SELECT RefType, DocName FROM GDocument WHERE ID=" & vIDDoc)
-                If vSAFObject.EOF Then GoTo NextDoc
-                vDocName = If(CStr(vSAFObject.Field("DocName")) <> "", vSAFObject.Field("DocName"), vSAFObject.Field("RefType"))
+                vDocInfo = connect.Parent.InitObject("SELECT RefType, DocName FROM GDocument WHERE ID=" & vIDDoc)
+                If vDocInfo.EOF Then GoTo NextDoc
+                vDocName = If(CStr(vDocInfo.Field("DocName")) <> "", vDocInfo.Field("DocName"), vDocInfo.Field("RefType"))
                 If vDocName = "" Then GoTo NextDoc
                 vData = connect.Parent.InitObject(vDocName, , "ID=" & vIDDoc)
                 If vData.EOF Then GoTo NextDoc
 
-                vNDoc = connect.Parent.InitObject(vDocName, , "0=1", , 4)
+                vNDoc = connect.Parent.InitObject(vDocName, , "0=1", , SAFRecordSetType.safRecordSetTypeTable)
                 vNDoc.Execute("DisableLogging")
                 vNDoc.AddNew()
                 CopyFields(vData, vNDoc, "|ID|IDRef|SYS_FLAGS|DocNo|SourceDocNo|DocGUID|BookState|IsCertified|ReferenceNo|IDSDOrder|IDPDOrder|IDSDInvoice|IDPDInvoice|", "", 0, connect)
@@ -36,16 +36,16 @@ Module CloneDocFunctions
                 ' row's copy.
                 vIDField = GetIDFieldName(vDocName)
                 vRows = connect.Parent.InitObject(GetRowName(vDocName), , vIDField & "=" & vIDDoc & " AND (IDFirst IS NULL OR IDFirst=0)")
-                vNRows = connect.Parent.InitObject(GetRowName(vDocName), , "0=1", , 4)
+                vNRows = connect.Parent.InitObject(GetRowName(vDocName), , "0=1", , SAFRecordSetType.safRecordSetTypeTable)
                 Do While Not vRows.EOF
                     CopyRow(GetRowName(vDocName), vRows, vNRows, vIDField, vNewIDDoc, 0, connect)
                     vRows.NextRec()
                 Loop
 
                 vNDoc.Execute("EnableLogging")
-                vSAFParams = connect.Parent.newISAFParams()
-                ParamsValue(vSAFParams, "ID", "1") = vNewIDDoc
-                vNDoc.Execute("AfterUpdate", vSAFParams)
+                vUpdateParams = connect.Parent.newISAFParams()
+                ParamsValue(vUpdateParams, "ID", "1") = vNewIDDoc
+                vNDoc.Execute("AfterUpdate", vUpdateParams)
                 If connect.GetAudit(0, "Document", vDocName, 0, 8) = 8 Then
                     connect.WriteLog(LogActionEnum.LogActionUpdate, vDocName, vNewIDDoc, vDocName & " Created/Updated (from: " & vDocName & ")", vNDoc.Field("SourceDocNo"), CInt(CDate(vNDoc.Field("DocDate")).ToOADate()))
                 End If
@@ -58,13 +58,13 @@ NextDoc:
             vRows = Nothing
             vNDoc = Nothing
             vData = Nothing
-            vSAFObject = Nothing
+            vDocInfo = Nothing
         Next
     End Function
 
     ''' <summary>Copies a row into vNRows under the new document, then the rows whose IDFirst is that row.</summary>
     Private Sub CopyRow(ByVal vRowName As String, ByVal vRows As ISAFObject, ByVal vNRows As ISAFObject, ByVal vIDField As String, ByVal vNewIDDoc As Integer, ByVal vNewIDFirst As Integer, ByVal connect As ISAFConnect)
-        Dim vPRows As ISAFObject
+        Dim vChildRows As ISAFObject
         Dim vNewIDRow As Integer
 
         vNRows.AddNew()
@@ -72,14 +72,14 @@ NextDoc:
         If vNewIDFirst Then vNRows.Field("IDFirst") = vNewIDFirst
         vNRows.Update()
         vNewIDRow = vNRows.Field("ID")
-        vPRows = connect.Parent.InitObject(vRowName, , "IDFirst=" & CStr(vRows.Field("ID")))
-        Do While Not vPRows.EOF
-            CopyRow(vRowName, vPRows, vNRows, vIDField, vNewIDDoc, vNewIDRow, connect)
-            vPRows.NextRec()
+        vChildRows = connect.Parent.InitObject(vRowName, , "IDFirst=" & CStr(vRows.Field("ID")))
+        Do While Not vChildRows.EOF
+            CopyRow(vRowName, vChildRows, vNRows, vIDField, vNewIDDoc, vNewIDRow, connect)
+            vChildRows.NextRec()
         Loop
     End Sub
 
-    ''' <summary>Copies the fields of the current record, leaving out type 1000 and the names in skip; the header dates become today and the user the current one; the names in repoint get vNewID.</summary>
+    ''' <summary>Copies the fields of the current record, leaving out link fields (type 1000) and the names in skip; the header dates become today and the user the current one; the names in repoint get vNewID.</summary>
     Private Sub CopyFields(ByVal vFrom As ISAFObject, ByVal vTo As ISAFObject, ByVal skip As String, ByVal repoint As String, ByVal vNewID As Integer, ByVal connect As ISAFConnect)
         Dim vField As ISAFField
         Dim vFldName As String
