@@ -15,25 +15,25 @@ Partial Public Class CreateDocFunc
     ''' </summary>
     Public Function CreateOrder(ByRef Params As ISAFParams, ByRef SAFConnect As ISAFConnect) As Object
         Dim docfields(), rowfields(), rowsstr(), rows_a(), rows_b(), rowsArr(), targetids(), fldlist() As String
-        Dim i, i2, x, pos, UserID, nodoc_maxlen, fieldcount, extrastart, oword As Integer
+        Dim i, i2, x, pos, UserID, nodoc_maxlen, fieldcount, extrastart, oppDirection As Integer
         Dim SAFUI As ISAFServer
         Dim icallback As ISAFCallback
-        Dim lSourceDoc, lTargetDoc, roword, otherword, countername, countername2, rowname, rowfield, sname, sourcerow2, sourceid2, sname2 As String
+        Dim lSourceDoc, lTargetDoc, sourceIDField, targetIDField, sourceNameField, targetNameField, rowname, rowfield, sname, sourcerow2, sourceid2, sname2 As String
         Dim TermPayment, DeliveryTerm, DefWorker, IDGRTax, IDGRCompany, IDDRStore, IDReceiverStore As Integer
-        Dim disable, PartnerVal, Locked, NowCreated, DocsCreated, PreviousCreated As Boolean
+        Dim disable, PartnerVal, Locked, oneSource, handled, PreviousCreated As Boolean
         Dim hdn_FromDate As Date
-        Dim wsDocDateVal, PrevOrderN, OrderSupplier_, wsDocNoVal, wsPromptDateVal, ref_cur, OrderSupplierStr, WorkerStr, UseWorker, ExchangeRate, ref_cur_sourcedoc As String
-        Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, timeperform, tmpSAFRowObj, dtTilk, targetrec As ISAFObject
-        Dim SAFDocObj, adoperation, WorkerTarget As ISAFParams
+        Dim wsDocDateVal, sourceDocNoChoice, referenceNoChoice, wsDocNoVal, wsPromptDateVal, ref_cur, receiverStoreCode, WorkerStr, UseWorker, ExchangeRate, partnerCode As String
+        Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, targetObj, tmpSAFRowObj, voucherRows, targetrec As ISAFObject
+        Dim SAFDocObj, adoperation, idParam As ISAFParams
         Dim tvalues, costtype As String
-        Dim WCurID, TargetId, DocType, DocSeries, OrderScontract, ReceiverStor As Integer
-        Dim OrderScontract_det As Double
-        Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, SourceFields As String
+        Dim WCurID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
+        Dim priceCut As Double
+        Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, memoFields As String
         Dim FillBRAccount, SummarizeRows, Completion, CostByStore As Boolean
         Dim fldslen, irow As Integer, rowsame As Short
         Dim insfields, targetidsel, selfields, rowsum, rowjoin, pricecalc As String
         Dim ExplanationStr, tosqlstr, sqllookup, oldfld As String
-        Dim compwid As String = ""
+        Dim message As String = ""
         Dim lsErrDescription As String = ""
         Dim TargetReverses As String = ""
         Dim NamePrevRowCalc As String = ""
@@ -89,13 +89,13 @@ Partial Public Class CreateDocFunc
         lSourceDoc = ParamsValue(Params, "SourceDoc")
         lTargetDoc = ParamsValue(Params, "TargetDoc")
         ' Only a PD source with an SD target links the source through IDNextDoc and the new
-        ' document through IDPrevDoc, with OppDirection 1. Every other pair keeps oword at 0.
-        ' roword always names the GDocRel column holding the source and otherword the column
+        ' document through IDPrevDoc, with OppDirection 1. Every other pair keeps oppDirection at 0.
+        ' sourceIDField always names the GDocRel column holding the source and targetIDField the column
         ' holding the target.
         If Left(lSourceDoc, 2) = "PD" And Left(lTargetDoc, 2) = "SD" Then
-            roword = "IDNextDoc" : otherword = "IDPrevDoc" : countername = "NextDocName" : countername2 = "PrevDocName" : oword = 1
+            sourceIDField = "IDNextDoc" : targetIDField = "IDPrevDoc" : sourceNameField = "NextDocName" : targetNameField = "PrevDocName" : oppDirection = 1
         Else
-            roword = "IDPrevDoc" : otherword = "IDNextDoc" : countername = "PrevDocName" : countername2 = "NextDocName"
+            sourceIDField = "IDPrevDoc" : targetIDField = "IDNextDoc" : sourceNameField = "PrevDocName" : targetNameField = "NextDocName"
         End If
         rowname = lSourceDoc & "Row" : rowfield = "ID" & lSourceDoc
         sname = "IDDRStore"
@@ -125,14 +125,14 @@ Partial Public Class CreateDocFunc
 
         If Params.Exists("CallBack") Then icallback = ParamsValue(Params, "CallBack")
 
-        wsDocDateVal = "" : PrevOrderN = "" : OrderSupplier_ = "" : wsDocNoVal = "" : wsPromptDateVal = "" : ref_cur = "" : OrderSupplierStr = ""
-        WorkerStr = "" : UseWorker = "" : ExchangeRate = "" : ReDim rows_b(-1) : ReDim rows_a(-1) : ref_cur_sourcedoc = "" : ReDim rowsArr(-1)
+        wsDocDateVal = "" : sourceDocNoChoice = "" : referenceNoChoice = "" : wsDocNoVal = "" : wsPromptDateVal = "" : ref_cur = "" : receiverStoreCode = ""
+        WorkerStr = "" : UseWorker = "" : ExchangeRate = "" : ReDim rows_b(-1) : ReDim rows_a(-1) : partnerCode = "" : ReDim rowsArr(-1)
         Dim DocReadOnly As String = ""
         ' At this point DocReadOnly holds the archive filter for the list queries. From the
         ' IsApproximated step on, the same variable holds an option value instead.
         If Not CBool(mSAFConnect.GetUserOption(UserID, "GDocument", "ShowArchiveRegisters", 0)) Then DocReadOnly = " AND RECORD_STATE<>'A'"
         If lTargetDoc = "PDOrder" Then 'Order Supplier
-            ref_cur_sourcedoc = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "GRCompany", "")
+            partnerCode = mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "GRCompany", "")
         End If
         SAFDocObj = SAFUI.newISAFParams()
         ' An invalid date leaves hdn_FromDate at the Date default, which the check below replaces
@@ -140,7 +140,7 @@ Partial Public Class CreateDocFunc
         If IsDate(ParamsValue(Params, "ODocDateValue")) Then hdn_FromDate = ParamsValue(Params, "ODocDateValue")
         ' A typed document number is honoured only when exactly one source document is selected.
         If ParamsCount(Params, "ID") = 1 And Len(CStr(ParamsValue(Params, "DocNoValue"))) > 0 Then wsDocNoVal = ParamsValue(Params, "DocNoValue")
-        If lTargetDoc = "DDOrder" Then OrderSupplierStr = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReceiverStore", ""))
+        If lTargetDoc = "DDOrder" Then receiverStoreCode = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReceiverStore", ""))
 
         If Len(CStr(ParamsValue(Params, "OCountPDate"))) > 0 Then
             wsPromptDateVal = ParamsValue(Params, "OCountPDate")
@@ -153,17 +153,17 @@ Partial Public Class CreateDocFunc
             wsDocDateVal = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "DocDate", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ODocNo"))) > 0 Then
-            PrevOrderN = ParamsValue(Params, "ODocNo")
+            sourceDocNoChoice = ParamsValue(Params, "ODocNo")
         Else
-            PrevOrderN = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
+            sourceDocNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "SourceDocNo", "Current"))
         End If
         If Len(CStr(ParamsValue(Params, "ORefNo"))) > 0 Then
-            OrderSupplier_ = ParamsValue(Params, "ORefNo")
+            referenceNoChoice = ParamsValue(Params, "ORefNo")
         Else
             If Left(lSourceDoc, 2) = "PD" Then
-                OrderSupplier_ = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "FromSourceDoc"))
+                referenceNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "FromSourceDoc"))
             Else
-                OrderSupplier_ = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "Current"))
+                referenceNoChoice = UCase(mSAFConnect.GetUserOption(UserID, lSourceDoc & "." & lTargetDoc, "ReferenceNo", "Current"))
             End If
         End If
 
@@ -185,7 +185,7 @@ Partial Public Class CreateDocFunc
         ' The literal names mean "use the typed value". Emptying them makes the later checks take
         ' hdn_FromDate or wsDocNoVal instead.
         If wsDocDateVal = "DocDateValue" Then wsDocDateVal = ""
-        If PrevOrderN = "DocNoValue" Then PrevOrderN = ""
+        If sourceDocNoChoice = "DocNoValue" Then sourceDocNoChoice = ""
         If lTargetDoc = "DDOrder" Then
             ' Fills the receiver-store choice list with store codes. The stored option may hold a
             ' store ID, which is replaced by the matching Code so it can serve as the dialog
@@ -194,14 +194,14 @@ Partial Public Class CreateDocFunc
             If Not lObjRec.EOF Then
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim rows_a(0) : rows_a(0) = lObjRec.Field("Code")
-                    If OrderSupplierStr = CStr(lObjRec.Field("ID")) Then OrderSupplierStr = lObjRec.Field("Code")
+                    If receiverStoreCode = CStr(lObjRec.Field("ID")) Then receiverStoreCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             End If
             Do While Not lObjRec.EOF
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim Preserve rows_a(UBound(rows_a) + 1) : rows_a(UBound(rows_a)) = lObjRec.Field("Code")
-                    If OrderSupplierStr = CStr(lObjRec.Field("ID")) Then OrderSupplierStr = lObjRec.Field("Code")
+                    If receiverStoreCode = CStr(lObjRec.Field("ID")) Then receiverStoreCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             Loop
@@ -220,7 +220,7 @@ Partial Public Class CreateDocFunc
             Loop
             lObjRec.Attributes(-93) = True : lObjRec = Nothing
         End If
-        If lTargetDoc = "PDOrder" Then   'Доставчик
+        If lTargetDoc = "PDOrder" Then
             lObjRec = SAFUI.InitObject("select ID, Code from GRCompany with (nolock) where 1=1 " & DocReadOnly & " order by Code", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             ' Slot 0 stays blank so the dialog offers "no partner". Codes follow from slot 1, and
             ' a saved partner ID is replaced by its Code for the default.
@@ -229,14 +229,14 @@ Partial Public Class CreateDocFunc
             If Not lObjRec.EOF Then
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim rowsArr(1)
-                    rowsArr(1) = lObjRec.Field("Code") : If ref_cur_sourcedoc = CStr(lObjRec.Field("ID")) Then ref_cur_sourcedoc = lObjRec.Field("Code")
+                    rowsArr(1) = lObjRec.Field("Code") : If partnerCode = CStr(lObjRec.Field("ID")) Then partnerCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             End If
             Do While Not lObjRec.EOF
                 If Not CStr(lObjRec.Field("Code")) = "" Then
                     ReDim Preserve rowsArr(UBound(rowsArr) + 1) : rowsArr(UBound(rowsArr)) = lObjRec.Field("Code")
-                    If ref_cur_sourcedoc = CStr(lObjRec.Field("ID")) Then ref_cur_sourcedoc = lObjRec.Field("Code")
+                    If partnerCode = CStr(lObjRec.Field("ID")) Then partnerCode = lObjRec.Field("Code")
                 End If
                 lObjRec.NextRec()
             Loop
@@ -256,7 +256,7 @@ Partial Public Class CreateDocFunc
                 ParamsValue(SAFDocObj, "DocDateValue", "DateFormat") = True
                 If wsDocDateVal = "" Then ParamsValue(SAFDocObj, "DocDateValue") = Today : ParamsValue(SAFDocObj, "DocDateValue", "DefaultValue") = Today
             End If
-            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = PrevOrderN
+            ParamsValue(SAFDocObj, "Sourcedocno", "DefaultValue") = sourceDocNoChoice
             ParamsValue(SAFDocObj, "Sourcedocno", "Translate") = True
             ParamsValue(SAFDocObj, "Sourcedocno", "SelectOnly") = True
             ' Free document numbers are offered only for a single source or an SDSupply source.
@@ -267,25 +267,25 @@ Partial Public Class CreateDocFunc
             Else
                 ParamsValue(SAFDocObj, "Sourcedocno") = New Object() {"Current", "FromSourceDoc"}
             End If
-            If lTargetDoc = "PDOrder" Then   'Доставчик
+            If lTargetDoc = "PDOrder" Then
                 ParamsValue(SAFDocObj, "UsePartnerValue") = New Object() {"Yes", "No"}
                 ParamsValue(SAFDocObj, "UsePartnerValue", "DefaultValue") = "Yes"
                 ParamsValue(SAFDocObj, "UsePartnerValue", "Translate") = True
                 ParamsValue(SAFDocObj, "UsePartnerValue", "SelectOnly") = True
                 ParamsValue(SAFDocObj, "Partner") = rowsArr
-                If ref_cur_sourcedoc = "" Then
+                If partnerCode = "" Then
                     ParamsValue(SAFDocObj, "Partner", "DefaultValue") = rowsArr(0)
                 Else
-                    ParamsValue(SAFDocObj, "Partner", "DefaultValue") = ref_cur_sourcedoc
+                    ParamsValue(SAFDocObj, "Partner", "DefaultValue") = partnerCode
                 End If
                 ParamsValue(SAFDocObj, "Partner", "SelectOnly") = True
             End If
             If lTargetDoc = "DDOrder" Then
                 ParamsValue(SAFDocObj, "ReceiverStore") = rows_a
-                If OrderSupplierStr = "" Then
+                If receiverStoreCode = "" Then
                     ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = rows_a(0)
                 Else
-                    ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = SAFUI.Translate(OrderSupplierStr)
+                    ParamsValue(SAFDocObj, "ReceiverStore", "DefaultValue") = SAFUI.Translate(receiverStoreCode)
                 End If
                 ParamsValue(SAFDocObj, "ReceiverStore", "SelectOnly") = True
             Else
@@ -308,19 +308,19 @@ Partial Public Class CreateDocFunc
                 ParamsValue(SAFDocObj, "ExchangeRate", "SelectOnly") = True
             End If
             ParamsValue(SAFDocObj, "Callback") = Me
-            ' Cancelling sets DocsCreated so the cleanup shows no generic error message.
+            ' Cancelling sets handled so the cleanup shows no generic error message.
             If icallback.InputBox(1001, SAFDocObj, SAFMsgBoxStyle.safMsgOk) Then
                 If Not CBool(ParamsValue(Params, "ODocDate", "HideInDialog")) Then
                     If IsDate(ParamsValue(SAFDocObj, "DocDateValue")) Then hdn_FromDate = ParamsValue(SAFDocObj, "DocDateValue")
                     wsDocDateVal = UCase(ParamsValue(SAFDocObj, "DocDate"))
                 End If
-                PrevOrderN = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
-                If lTargetDoc = "PDOrder" Then   'Доставчик
+                sourceDocNoChoice = UCase(ParamsValue(SAFDocObj, "Sourcedocno"))
+                If lTargetDoc = "PDOrder" Then
                     If CStr(ParamsValue(SAFDocObj, "UsePartnerValue")) = "Yes" Then PartnerVal = True Else PartnerVal = False
-                    ref_cur_sourcedoc = ParamsValue(SAFDocObj, "Partner")
+                    partnerCode = ParamsValue(SAFDocObj, "Partner")
                 End If
                 If lTargetDoc = "DDOrder" Then ' Store
-                    OrderSupplierStr = UCase(ParamsValue(SAFDocObj, "ReceiverStore"))
+                    receiverStoreCode = UCase(ParamsValue(SAFDocObj, "ReceiverStore"))
                 Else
                     wsPromptDateVal = UCase(ParamsValue(SAFDocObj, "PromptDate"))
                     ' The dialog returns translated text, so it is converted back to the keywords
@@ -340,7 +340,7 @@ Partial Public Class CreateDocFunc
                     wsDocNoVal = ParamsValue(SAFDocObj, "DocNoValue")
                 End If
             Else
-                DocsCreated = True
+                handled = True
                 GoTo goCreateDoc
             End If
         End If
@@ -363,9 +363,9 @@ Partial Public Class CreateDocFunc
             If x <> 0 Then
                 costtype = "ID:" & x
                 costtype = costtype & "; IgnoreSupplier:" & If(PartnerVal, "1", "0")
-                costtype = costtype & "; SourceDocNo:" & If(Not wsDocNoVal = "" And PrevOrderN = "", wsDocNoVal, PrevOrderN)
-                costtype = costtype & "; PartnerCode:" & ref_cur_sourcedoc
-                costtype = costtype & "; ReferenceNo:" & OrderSupplier_
+                costtype = costtype & "; SourceDocNo:" & If(Not wsDocNoVal = "" And sourceDocNoChoice = "", wsDocNoVal, sourceDocNoChoice)
+                costtype = costtype & "; PartnerCode:" & partnerCode
+                costtype = costtype & "; ReferenceNo:" & referenceNoChoice
                 costtype = costtype & "; ExchangeRate:" & ExchangeRate
                 costtype = costtype & "; ODocDate:" & wsDocDateVal
                 costtype = costtype & "; DocDate:" & If(hdn_FromDate < #1/1/1900#, "1899-12-30T00:00:00", Replace(SQLDate(hdn_FromDate, False, False), "'", ""))
@@ -384,7 +384,7 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.Execute("ExecuteSP", adoperation)
                 ' Output parameter 2 is the message to show, and parameter 3 is a comma-separated
                 ' list of created target IDs.
-                compwid = ParamsValue(adoperation, "SPParams", 2, "Value")
+                message = ParamsValue(adoperation, "SPParams", 2, "Value")
                 If Not IsDBNull(ParamsValue(adoperation, "SPParams", 3, "Value")) Then tvalues = ParamsValue(adoperation, "SPParams", 3, "Value")
                 If tvalues <> "" Then
                     targetids = tvalues.Split(","c)
@@ -402,8 +402,8 @@ Partial Public Class CreateDocFunc
         End If
         ' With UsePartnerValue Yes and a partner chosen, IDGRCompany becomes nonzero. This
         ' switches the GDocRel insert below to one link per source for that company.
-        If PartnerVal And Not ref_cur_sourcedoc = "" Then
-            lObjRec = SAFUI.InitObject("select ID from GRCompany with (nolock) where Code=N'" & Replace(ref_cur_sourcedoc, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+        If PartnerVal And Not partnerCode = "" Then
+            lObjRec = SAFUI.InitObject("select ID from GRCompany with (nolock) where Code=N'" & Replace(partnerCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             If Not lObjRec.EOF Then
                 IDGRCompany = lObjRec.Field("ID")
             End If
@@ -419,14 +419,14 @@ Partial Public Class CreateDocFunc
         WCurID = Format(Int(1000000000 * Rnd() + 1), "000000000")
         ' Every lock taken in this run uses the same GUID, so the single UnLock in the cleanup
         ' releases all of them.
-        Dim LockField As Guid = Guid.NewGuid()
-        lockid = LockField.ToString()
+        Dim lockGuid As Guid = Guid.NewGuid()
+        lockid = lockGuid.ToString()
         adoperation = SAFUI.newISAFParams()
         i = 1
         ' i counts nonzero source IDs whether or not their lock succeeds. It is used as SortNo to
         ' keep the selection order.
-        For Each WorkerTarget In ParamsObject(Params, "ID")
-            x = ParamsValue(WorkerTarget, "")
+        For Each idParam In ParamsObject(Params, "ID")
+            x = ParamsValue(idParam, "")
             If Not x = 0 Then
                 ParamsValue(adoperation, "ID", 1) = x
                 ParamsValue(adoperation, "SAFType") = "GDocument"
@@ -442,30 +442,30 @@ Partial Public Class CreateDocFunc
                             ' source's articles, with the supplier in PrevTargetID. Rows that are
                             ' the IDFirst of another row are left out, and each supplier later
                             ' becomes its own target.
-                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, IDPrevDoc, SortNo, OppDirection, PrevTargetID, " & countername & ", " & countername2 & ")" & vbCrLf &
-                            "select distinct " & WCurID & ", D.ID, " & i & ", " & oword & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
+                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, IDPrevDoc, SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
+                            "select distinct " & WCurID & ", D.ID, " & i & ", " & oppDirection & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
                             "from " & lSourceDoc & " D inner join " & rowname & " R with (nolock) on D.ID=R.IDDoc" & vbCrLf &
                             vbTab & "inner join GRArticle A with (nolock) on A.ID=R.IDGRArticle" & vbCrLf &
                             "where D.ID=" & x & vbCrLf &
                             vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=" & x & " and R.ID=X.IDFirst)" & vbCrLf &
                             "order by A.IDGRCompany")
                         Else
-                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, PrevTargetID, " & countername & ", " & countername2 & ")" & vbCrLf &
-                            "values (" & WCurID & ", " & x & ", " & i & ", " & oword & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
+                            mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
+                            "values (" & WCurID & ", " & x & ", " & i & ", " & oppDirection & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                         End If
                     ElseIf lTargetDoc = "DDOrder" Then
                         ' One link per distinct sending store and delivery day of the rows whose
                         ' ArticleType is not 'S'. PrevTargetID holds the store and PrevCreated
                         ' holds the delivery date as an SQL day number. Rows without a store get
                         ' no link.
-                        creastr = "insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, " & countername & ", " & countername2 & ", PrevTargetID, PrevCreated)" & vbCrLf &
+                        creastr = "insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ", PrevTargetID, PrevCreated)" & vbCrLf &
                         "select " & WCurID & ", D.ID, " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "', R.IDDRStore, cast(R.DeliveryDate as int)" & vbCrLf &
                         "from SDOrder D" & vbCrLf &
                         vbTab & "inner join (select distinct IDDoc, IDDRStore, DeliveryDate from SDOrderRow with (nolock) where ArticleType<>N'S') R on D.ID=R.IDDoc" & vbCrLf &
                         "where R.IDDRStore is not null and D.ID=" & x
                         mSAFConnect.ExecuteSQL(creastr)
                     ElseIf lTargetDoc = "SDOrder" Then
-                        mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & roword & ", SortNo, OppDirection, " & countername & ", " & countername2 & ")" & vbCrLf &
+                        mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
                         "values (" & WCurID & ", " & x & ", " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                     End If
                 End If
@@ -473,17 +473,17 @@ Partial Public Class CreateDocFunc
             End If
         Next
         adoperation = Nothing
-        ' NowCreated means exactly one nonzero source ID (i ends at 2), except for SDOrder to
+        ' oneSource means exactly one nonzero source ID (i ends at 2), except for SDOrder to
         ' PDOrder, which always uses the multi-source logic.
-        If i < 3 And Not (lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder") Then NowCreated = True
+        If i < 3 And Not (lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder") Then oneSource = True
 
         ' A locked single source aborts the run. The cleanup then reports Err_DocumentLocked.
-        If Locked And NowCreated Then GoTo goCreateDoc
-        ' A False return from Notify means the user stopped the run. DocsCreated keeps the cleanup
+        If Locked And oneSource Then GoTo goCreateDoc
+        ' A False return from Notify means the user stopped the run. handled keeps the cleanup
         ' silent.
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
         End If
         creasql = "" : dcq = "" : dateFP = "" : cntdk = "" : hdn_ToDate = "" : DocReadOnly = "" : dateLookup = ""
@@ -503,23 +503,23 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", 0 AS IsApproximated"
         End If
         ' dcq is the FROM clause of the header query: the source's L_ table (a DDOrder source
-        ' reads L_PDOrder) joined to GDocument and to this run's links through roword.
+        ' reads L_PDOrder) joined to GDocument and to this run's links through sourceIDField.
         dcq = "L_" & If(lSourceDoc = "DDOrder", "PDOrder", lSourceDoc) & " LD with (nolock)" & vbCrLf &
         vbTab & "inner join GDocument D with (nolock) on LD.IDRef=D.ID" & vbCrLf &
-        vbTab & "inner join GDocRel REL with (nolock) on LD.IDRef=REL." & roword
+        vbTab & "inner join GDocRel REL with (nolock) on LD.IDRef=REL." & sourceIDField
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Then
             creasql = creasql & ", REL.PrevTargetID AS RowStoreID, REL.PrevCreated AS RowDeliveryDate"
         End If
-        ' A typed number wins only when PrevOrderN is empty. An empty SourceDocNo is never written
+        ' A typed number wins only when sourceDocNoChoice is empty. An empty SourceDocNo is never written
         ' to the target, so the target's own default remains.
-        If Not wsDocNoVal = "" And PrevOrderN = "" Then
+        If Not wsDocNoVal = "" And sourceDocNoChoice = "" Then
             creasql = creasql & ", N'" & Replace(wsDocNoVal, "'", "''") & "' AS SourceDocNo"
-        ElseIf PrevOrderN = "FROMSOURCEDOC" Then
+        ElseIf sourceDocNoChoice = "FROMSOURCEDOC" Then
             creasql = creasql & ", D.SourceDocNo"
         Else
             creasql = creasql & ", N'' AS SourceDocNo"
         End If
-        If OrderSupplier_ = "FROMSOURCEDOC" Then
+        If referenceNoChoice = "FROMSOURCEDOC" Then
             creasql = creasql & ", D.ReferenceNo AS ReferenceNo"
         Else
             creasql = creasql & ", '' AS ReferenceNo"
@@ -591,10 +591,10 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", " & GetEmployeeID(mSAFConnect) & " as IDWorker"
         End If
         ' The header price list comes from the supplier in PrevTargetID: its own purchase list, or
-        ' else its price category's list. OrderScontract keeps the user's default list for the
+        ' else its price category's list. defaultPriceListID keeps the user's default list for the
         ' fallback in the copy loop.
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
-            OrderScontract = mSAFConnect.GetUserOption(0, lTargetDoc, "GRPriceList", 0)
+            defaultPriceListID = mSAFConnect.GetUserOption(0, lTargetDoc, "GRPriceList", 0)
             creasql = creasql & vbCrLf & vbTab & ", (select isnull(X.IDGRPriceListP,Y.IDGRPriceList) from GRCompany X with (nolock) left join GRCompanyPriceCat Y with (nolock) on X.IDGRCompanyPriceCatP=Y.ID where X.ID=REL.PrevTargetID) as IDGRPriceList" _
                        & vbCrLf & vbTab & ", N'' AS PriceList" _
                        & vbCrLf & vbTab & ", (select X.PriceCutP from GRCompany X with (nolock) where X.ID=REL.PrevTargetID) as PriceCut"
@@ -604,8 +604,8 @@ Partial Public Class CreateDocFunc
             creasql = creasql & ", NULL as IDGRPriceList, N'' AS PriceList, 0 as PriceCut"
         End If
         ' A receiver-store code that is not found aborts the run with the generic error.
-        If lTargetDoc = "DDOrder" And Not OrderSupplierStr = "" Then
-            lObjRec = SAFUI.InitObject("select ID from DRStore with (nolock) where Code=N'" & Replace(OrderSupplierStr, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+        If lTargetDoc = "DDOrder" And Not receiverStoreCode = "" Then
+            lObjRec = SAFUI.InitObject("select ID from DRStore with (nolock) where Code=N'" & Replace(receiverStoreCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
             If lObjRec.EOF Then
                 GoTo goCreateDoc
             Else
@@ -615,16 +615,16 @@ Partial Public Class CreateDocFunc
         End If
         ' Entries 0 to 5 are fixed fields always read from the L_ table. Fields from
         ' HeaderU_Fields are appended after them.
-        SourceFields = "" : i2 = 5
+        memoFields = "" : i2 = 5
         ReDim Preserve rowfields(i2) : rowfields(0) = "IDDRIntrTermDelivery" : rowfields(1) = "IDDRIntrTransport" : rowfields(2) = "IDDRIntrCustomsProc"
         rowfields(3) = "DeliveryLocation" : rowfields(4) = "Country" : rowfields(5) = "InRegionFlow"
         ' Only names that exist on both source and target are used. Virtual fields are read from
         ' GDocument (D.) and all others from the L_ table (LD.).
-        Dim hsh_fldlist As String = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "HeaderU_Fields", "")
-        If hsh_fldlist <> "" Then
+        Dim userFields As String = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "HeaderU_Fields", "")
+        If userFields <> "" Then
             lsdSourceRow2 = SAFUI.InitObject(lSourceDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             lsdTargetRow2 = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
-            fldlist = Split(hsh_fldlist, ",")
+            fldlist = Split(userFields, ",")
             For i = 0 To UBound(fldlist)
                 If IsReference(lsdSourceRow2.Fields(Trim(fldlist(i)))) And IsReference(lsdTargetRow2.Fields(Trim(fldlist(i)))) Then
                     If lsdSourceRow2.Fields(Trim(fldlist(i))).Attributes(ISAFFieldAttributeEnum.safFieldAttributeIsVirtual) Then
@@ -634,7 +634,7 @@ Partial Public Class CreateDocFunc
                     End If
                     ' Memo fields listed here are selected through a cast to nvarchar(4000), so at
                     ' most 4000 characters are copied.
-                    If lsdSourceRow2.Fields(Trim(fldlist(i))).FType = SAFDataType.safMemo Then SourceFields = SourceFields & Trim(fldlist(i)) & ","
+                    If lsdSourceRow2.Fields(Trim(fldlist(i))).FType = SAFDataType.safMemo Then memoFields = memoFields & Trim(fldlist(i)) & ","
                 Else
                 End If
             Next
@@ -647,13 +647,13 @@ Partial Public Class CreateDocFunc
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             If IDGRCompany = 0 Then
                 dcq = dcq & vbCrLf & vbTab & "left join GRCompany C with (nolock) on C.ID=REL.PrevTargetID"
-                If ref_cur_sourcedoc = "" Then
+                If partnerCode = "" Then
                     ' With no partner chosen, any link without a supplier aborts the whole run
                     ' with Err_DocCompanyMissing.
                     lObjRec = SAFUI.InitObject("select count(*) as C from GDocRel with (nolock) where SessionID=" & WCurID & " and (PrevTargetID=0 or PrevTargetID IS NULL)", "", "", "", SAFRecordSetType.safRecordSetTypeFieldList)
                     If CInt(lObjRec.Field("C")) > 0 Then
                         lObjRec = Nothing
-                        compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocCompanyMissing")
+                        message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocCompanyMissing")
                         GoTo goCreateDoc
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
@@ -662,7 +662,7 @@ Partial Public Class CreateDocFunc
                 Else
                     ' The isnull fallbacks apply the chosen partner's name, address and tax only
                     ' to links whose supplier is missing.
-                    lObjRec = SAFUI.InitObject("select ID, Name, LocationAddr, IDGRTax from GRCompany with (nolock) WHERE Code=N'" & Replace(ref_cur_sourcedoc, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    lObjRec = SAFUI.InitObject("select ID, Name, LocationAddr, IDGRTax from GRCompany with (nolock) WHERE Code=N'" & Replace(partnerCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         IDGRCompany = lObjRec.Field("ID")
                         creasql = creasql & vbCrLf & vbTab & ", isnull(C.ID," & IDGRCompany & ") as IDPartner, isnull(C.ID," & IDGRCompany & ") as IDGRCompany, isnull(C.Name,N'" & Replace(CStr(lObjRec.Field("Name")), "'", "''") & "') as PartnerName, isnull(C.LocationAddr,N'" & Replace(CStr(lObjRec.Field("LocationAddr")), "'", "''") & "') as PartnerAddr, isnull(C.Name,N'" & Replace(CStr(lObjRec.Field("Name")), "'", "''") & "') as CompanyName, isnull(C.LocationAddr,N'" & Replace(CStr(lObjRec.Field("LocationAddr")), "'", "''") & "') as CompanyAddr" _
@@ -698,14 +698,14 @@ Partial Public Class CreateDocFunc
             creasql = creasql & vbCrLf & vbTab & ", isnull(D.IDDRStore," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ") as IDDRStore, LD.IDGRTermDelivery"
             ' The delivery date is copied only for a single source. Otherwise the zero date is
             ' used.
-            If NowCreated Then
+            If oneSource Then
                 creasql = creasql & ", LD.DeliveryDate"
             Else
                 creasql = creasql & ", " & SQLDate(#12/30/1899#, False, True) & " as DeliveryDate"
             End If
         Else
             creasql = creasql & vbCrLf & vbTab & ", isnull(D.IDDRStore," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ") as IDDRStore, D.IDGRCompany, LD.PartnerName, LD.PartnerAddr, LD.CompanyName, LD.CompanyAddr, LD.IDGRTermDelivery"
-            If NowCreated Then
+            If oneSource Then
                 creasql = creasql & ", LD.DeliveryDate"
             Else
                 creasql = creasql & ", " & SQLDate(#12/30/1899#, False, True) & " as DeliveryDate"
@@ -718,14 +718,14 @@ Partial Public Class CreateDocFunc
         End If
         ' Optional register and header user fields are copied from the source header.
         For i = extrastart To nodoc_maxlen
-            If InStr(1, SourceFields, docfields(i), vbTextCompare) Then
+            If InStr(1, memoFields, docfields(i), vbTextCompare) Then
                 creasql = creasql & ", cast(D." & docfields(i) & " as nvarchar(4000)) as " & docfields(i)
             Else
                 creasql = creasql & ", D." & docfields(i)
             End If
         Next i
         For i = 0 To i2
-            If InStr(1, SourceFields, rowfields(i), vbTextCompare) Then
+            If InStr(1, memoFields, rowfields(i), vbTextCompare) Then
                 creasql = creasql & ", cast(LD." & rowfields(i) & " as nvarchar(4000)) as " & rowfields(i)
             Else
                 creasql = creasql & ", LD." & rowfields(i)
@@ -765,9 +765,9 @@ Partial Public Class CreateDocFunc
             If DocSeries = 0 Then DocSeries = mSAFConnect.GetUserOption(UserID, lTargetDoc, "GRDocSeries", 0)
         End If
         If DocType = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocTypeMissing") : GoTo goCreateDoc
         ElseIf DocSeries = 0 Then
-            compwid = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
+            message = SAFUI.Translate(lTargetDoc) & " - " & SAFUI.Translate("Err_DocSeriesMissing") : GoTo goCreateDoc
         End If
         If lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             creasql = creasql & vbCrLf & ", (select top 1 X.ID from GRBankAccount X with (nolock) where C.ID=X.IDGRCompany order by X.IsDefault desc, X.ShowInReport desc) as IDPartnerBAcc, D.IDOwnerBAcc" _
@@ -778,7 +778,7 @@ Partial Public Class CreateDocFunc
             creasql = creasql & vbCrLf & ", D.IDPartnerBAcc, D.IDOwnerBAcc, LD.IDGRCompContPerson, NULL as IDGRTax, D.TaxAmount, D.Description, '' as FileSource, NULL as IDSAFFile, 0 as ApproxDifference, 0 as ApproxDifferenceBase, 0 as ApproxDifferenceRef"
         End If
         ' For a single source only that document's rows are read.
-        If NowCreated Then
+        If oneSource Then
             dateFP = "D.ID=" & CStr(ParamsValue(Params, "ID", 1)) & " and REL.SessionID=" & WCurID & dateFP
         Else
             dateFP = "REL.SessionID=" & WCurID & dateFP
@@ -794,35 +794,35 @@ Partial Public Class CreateDocFunc
         ' No header rows usually means every source is already linked, so the target-specific
         ' "exists" message is shown unless a message is already set.
         If lsdSourceRow.EOF Then
-            If compwid = "" Then compwid = SAFUI.Translate("Err_Exists" & lTargetDoc)
+            If message = "" Then message = SAFUI.Translate("Err_Exists" & lTargetDoc)
             GoTo goCreateDoc
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
         End If
-        timeperform = Nothing : oldfld = ""
+        targetObj = Nothing : oldfld = ""
         Do While Not lsdSourceRow.EOF
 
             ' A missing document date stops the whole run, including targets already written in
             ' this run.
             If CDate(lsdSourceRow.Field("DocDate")) < #1/1/1900# Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocDateMissing") : GoTo goCreateDoc
             End If
             ' PrevCreated 0 adds a new header, and DDOrder always adds one because PrevCreated
             ' holds a day number there. Value 1 re-fills the existing target in PrevTargetID. Any
             ' other value is an error for a single source and skips the row otherwise.
             If CInt(lsdSourceRow.Field("PrevCreated")) = 0 Or lTargetDoc = "DDOrder" Then
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
-                timeperform.AddNew()
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "0=1", "", SAFRecordSetType.safRecordSetTypeTable)
+                targetObj.AddNew()
             ElseIf CInt(lsdSourceRow.Field("PrevCreated")) = 1 Then
                 ' Without full access the existing target is left alone, and the message is added
                 ' only once.
                 If disable Then
-                    If InStr(1, compwid, SAFUI.Translate("Err_DisableChange"), vbTextCompare) = 0 Then
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & vbCrLf & SAFUI.Translate("Err_DisableChange")
+                    If InStr(1, message, SAFUI.Translate("Err_DisableChange"), vbTextCompare) = 0 Then
+                        message = SAFUI.Translate("Mes_ShipmentError") & vbCrLf & SAFUI.Translate("Err_DisableChange")
                     End If
                     GoTo theend2
                 End If
@@ -834,41 +834,41 @@ Partial Public Class CreateDocFunc
                 ' skipped and Locked makes the cleanup report it.
                 If Not CBool(mSAFConnect.Execute("Lock", adoperation)) Then Locked = True : GoTo theend2
                 adoperation = Nothing
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "ID = " & CStr(lsdSourceRow.Field("PrevTargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
                 ' A certified target cannot be rebuilt from a single source. The message is shown,
                 ' and the run stops below without adding the generic error.
-                If CBool(timeperform.Field("ISCertified")) And NowCreated Then
+                If CBool(targetObj.Field("ISCertified")) And oneSource Then
                     If Not icallback Is Nothing Then
                         icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_IsCertified"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                        compwid = "" : DocsCreated = True
+                        message = "" : handled = True
                     End If
                 End If
                 ' And binds tighter than Or: the check fires when the partner differs, or when the
                 ' company differs from both the target's company and its partner.
-                If CInt(lsdSourceRow.Field("IDPartner")) <> CInt(timeperform.Field("IDPartner")) Or CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(timeperform.Field("IDGRCompany")) And CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(timeperform.Field("IDPartner")) Then
-                    dtTilk = SAFUI.InitObject("select TOP 1 A.ID " & vbCrLf & "from VDVoucherRow A with (nolock) inner join GDocument B with (nolock) on A.IDVDVoucher=B.ID" & vbCrLf &
-                    "where B.DocName=N'VDBalanceDoc' and A.IDSourceDoc=" & CStr(timeperform.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
-                    If Not dtTilk.EOF Then
+                If CInt(lsdSourceRow.Field("IDPartner")) <> CInt(targetObj.Field("IDPartner")) Or CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(targetObj.Field("IDGRCompany")) And CInt(lsdSourceRow.Field("IDGRCompany")) <> CInt(targetObj.Field("IDPartner")) Then
+                    voucherRows = SAFUI.InitObject("select TOP 1 A.ID " & vbCrLf & "from VDVoucherRow A with (nolock) inner join GDocument B with (nolock) on A.IDVDVoucher=B.ID" & vbCrLf &
+                    "where B.DocName=N'VDBalanceDoc' and A.IDSourceDoc=" & CStr(targetObj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    If Not voucherRows.EOF Then
                         If Not icallback Is Nothing Then
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_NoRecreate_UsedOnVDBalanceDoc"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
-                            compwid = "" : DocsCreated = True
+                            message = "" : handled = True
                         End If
                     End If
-                    If Not dtTilk.EOF Or CBool(timeperform.Field("ISCertified")) Then
+                    If Not voucherRows.EOF Or CBool(targetObj.Field("ISCertified")) Then
                         If Not icallback Is Nothing Then
                             icallback.MsgBox(mSAFConnect.UserID, SAFUI.Translate("Mes_GRCompanyMismatch"), SAFMsgBoxStyle.safMsgExlc, "", "", 0)
                         End If
                     End If
                     ' A target used on a balance voucher is not rebuilt either; it stops as a
                     ' certified one does below.
-                    If Not dtTilk.EOF Then
-                        dtTilk.Attributes(-93) = True : dtTilk = Nothing
-                        If NowCreated Then GoTo goCreateDoc Else GoTo theend2
+                    If Not voucherRows.EOF Then
+                        voucherRows.Attributes(-93) = True : voucherRows = Nothing
+                        If oneSource Then GoTo goCreateDoc Else GoTo theend2
                     End If
-                    dtTilk.Attributes(-93) = True : dtTilk = Nothing
+                    voucherRows.Attributes(-93) = True : voucherRows = Nothing
                 End If
-                If timeperform.Field("ISCertified") Then
-                    If NowCreated Then
+                If targetObj.Field("ISCertified") Then
+                    If oneSource Then
                         GoTo goCreateDoc
                     Else
                         GoTo theend2
@@ -879,8 +879,8 @@ Partial Public Class CreateDocFunc
                 ' and the failure cleanup spares them from deletion.
                 TargetReverses = TargetReverses & "," & CStr(lsdSourceRow.Field("PrevTargetID"))
             Else
-                If NowCreated Then
-                    compwid = SAFUI.Translate("Err_CombinedTarget") : GoTo goCreateDoc
+                If oneSource Then
+                    message = SAFUI.Translate("Err_CombinedTarget") : GoTo goCreateDoc
                 Else
                     GoTo theend2
                 End If
@@ -888,7 +888,7 @@ Partial Public Class CreateDocFunc
             ' A header row without a partner is skipped. A header started with AddNew is then
             ' never saved.
             If CInt(lsdSourceRow.Field("IDPartner")) = 0 Then GoTo theend2
-            tmpSAFRowObj = timeperform
+            tmpSAFRowObj = targetObj
             ' Logging stays off and BookState stays DE until the target is finished in the last
             ' loop, which clears BookState and turns logging back on.
             tmpSAFRowObj.Execute("DisableLogging", Nothing)
@@ -935,23 +935,23 @@ Partial Public Class CreateDocFunc
                 ' The price list falls back in turn to the supplier's settlement company, then to
                 ' the user's default list. Its currency is used, or the base currency when the
                 ' list has none.
-                ReceiverStor = tmpSAFRowObj.Field("IDGRPriceList") : OrderScontract_det = tmpSAFRowObj.Field("PriceCut")
-                If ReceiverStor = 0 Then
+                priceListID = tmpSAFRowObj.Field("IDGRPriceList") : priceCut = tmpSAFRowObj.Field("PriceCut")
+                If priceListID = 0 Then
                     lObjRec = SAFUI.InitObject("select isnull(C2.IDGRPriceListP,CAT.IDGRPriceList) as PriceListID, C2.PriceCutP as PriceCut" _
                         & vbCrLf & "from GRCompany C with (nolock)" _
                         & vbCrLf & vbTab & "inner join GRCompany C2 with (nolock) on C2.ID=C.IDSettlCompany" _
                         & vbCrLf & vbTab & "left join GRCompanyPriceCat CAT with (nolock) on C2.IDGRCompanyPriceCatP=CAT.ID" _
                         & vbCrLf & "where C.ID=" & CStr(tmpSAFRowObj.Field("IDPartner")), "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        ReceiverStor = lObjRec.Field("PriceListID") : OrderScontract_det = lObjRec.Field("PriceCut")
+                        priceListID = lObjRec.Field("PriceListID") : priceCut = lObjRec.Field("PriceCut")
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
                 End If
-                If ReceiverStor = 0 Then
-                    ReceiverStor = OrderScontract    'PriceList
+                If priceListID = 0 Then
+                    priceListID = defaultPriceListID
                 End If
-                If Not ReceiverStor = 0 Then
-                    lObjRec = SAFUI.InitObject("SELECT Code, IDGRCurrency FROM GRPriceList with (nolock) WHERE ID=" & ReceiverStor, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                If Not priceListID = 0 Then
+                    lObjRec = SAFUI.InitObject("SELECT Code, IDGRCurrency FROM GRPriceList with (nolock) WHERE ID=" & priceListID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         tmpSAFRowObj.let_Field("PriceList", lObjRec.Field("Code"))
                         If CInt(lObjRec.Field("IDGRCurrency")) = 0 Then
@@ -961,8 +961,8 @@ Partial Public Class CreateDocFunc
                         End If
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
-                    tmpSAFRowObj.let_Field("IDGRPriceList", ReceiverStor)
-                    tmpSAFRowObj.let_Field("PriceCut", OrderScontract_det)
+                    tmpSAFRowObj.let_Field("IDGRPriceList", priceListID)
+                    tmpSAFRowObj.let_Field("PriceCut", priceCut)
                 End If
                 ' Supplier defaults: the purchasing agent, or DefWorker, becomes the worker unless
                 ' the worker comes from the source. The delivery term falls back to the user's
@@ -1020,7 +1020,7 @@ Partial Public Class CreateDocFunc
             ' A failed validation aborts the run with the object's message. The cleanup deletes
             ' every target created in this session.
             If Not tmpSAFRowObj.IsValid Then
-                compwid = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(tmpSAFRowObj.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
+                message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & CStr(tmpSAFRowObj.Attributes(ISAFObjectAttributeEnum.safObjectAttributeValidationMessage))
                 tmpSAFRowObj.Execute("EnableLogging", Nothing)
                 GoTo goCreateDoc
             End If
@@ -1041,32 +1041,32 @@ Partial Public Class CreateDocFunc
                 ' must equal PrevTargetID except for SDOrder targets, and with PartialShipment
                 ' every session link that matches is updated.
                 mSAFConnect.ExecuteSQL("update REL" & vbCrLf &
-                "set " & otherword & "=T.ID" & vbCrLf &
+                "set " & targetIDField & "=T.ID" & vbCrLf &
                 "from GDocRel REL" & vbCrLf &
-                vbTab & "inner join L_" & lSourceDoc & " LD with (nolock) on LD.IDRef=REL." & roword & vbCrLf &
+                vbTab & "inner join L_" & lSourceDoc & " LD with (nolock) on LD.IDRef=REL." & sourceIDField & vbCrLf &
                 vbTab & "inner join GDocument D with (nolock) on LD.IDRef=D.ID" & vbCrLf &
                 vbTab & "inner join L_" & lTargetDoc & " LT with (nolock) on LT.IDRef=" & TargetId & vbCrLf &
                 vbTab & "inner join GDocument T with (nolock) on LT.IDRef=T.ID" & vbCrLf &
                 "where REL.SessionID=" & WCurID & If(lTargetDoc = "SDOrder", "", " and T.IDPartner=REL.PrevTargetID") & vbCrLf &
-                If(ParamsValue(Params, "PartialShipment"), "", " and " & roword & "=" & CStr(lsdSourceRow.Field("ID"))), SQLExecuteEnum.sqlExecuteTypeCommand)
+                If(ParamsValue(Params, "PartialShipment"), "", " and " & sourceIDField & "=" & CStr(lsdSourceRow.Field("ID"))), SQLExecuteEnum.sqlExecuteTypeCommand)
                 ' Earlier file comments of the target are replaced by the file-type comments of
                 ' all linked sources. Grouping keeps a file that appears in several sources only
                 ' once, at its lowest SortNo.
                 creastr = "delete from GRComment where IDGDocument=" & TargetId & " and IDSAFFile is not null" & vbCrLf &
                 vbCrLf &
                 "insert into GRComment (SortNo, [Description], CommentDate, [Action], IDGRCommentType, IDGDocument, IDEREmployee, IDSAFFile)" & vbCrLf &
-                "select min(C.SortNo), cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & otherword & ", C.IDEREmployee, C.IDSAFFile" & vbCrLf &
+                "select min(C.SortNo), cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & targetIDField & ", C.IDEREmployee, C.IDSAFFile" & vbCrLf &
                 "from GDocRel REL with (nolock)" & vbCrLf &
-                vbTab & "inner join GRComment C with (nolock) on C.IDGDocument=REL." & roword & vbCrLf &
+                vbTab & "inner join GRComment C with (nolock) on C.IDGDocument=REL." & sourceIDField & vbCrLf &
                 vbTab & "inner join GRCommentType T with (nolock) on T.ID=C.IDGRCommentType" & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and REL." & otherword & "=" & TargetId & vbCrLf &
+                "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & TargetId & vbCrLf &
                 vbTab & "and T.IsFile=1 and C.IDSAFFile is not null" & vbCrLf &
-                "group by cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & otherword & ", C.IDEREmployee, C.IDSAFFile"
+                "group by cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & targetIDField & ", C.IDEREmployee, C.IDSAFFile"
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
             End If
 theend2:
-            If Not NowCreated And Not timeperform Is Nothing Then
-                timeperform.Attributes(-93) = True : timeperform = Nothing
+            If Not oneSource And Not targetObj Is Nothing Then
+                targetObj.Attributes(-93) = True : targetObj = Nothing
             End If
             lsdSourceRow.NextRec()
         Loop
@@ -1074,7 +1074,7 @@ theend2:
 
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
             icallback.Notify(1001, 3, "", Nothing)
@@ -1098,15 +1098,15 @@ theend2:
         ' Before re-filling, the committed links (SessionID 0) and all existing rows of those
         ' targets are removed.
         If Not TargetReverses = "" Then
-            mSAFConnect.ExecuteSQL("delete from GDocRel where " & otherword & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
+            mSAFConnect.ExecuteSQL("delete from GDocRel where " & targetIDField & " in(" & Mid(TargetReverses, 2) & ") and SessionID=0")
             mSAFConnect.ExecuteSQL("delete from " & sourcerow2 & " where " & sourceid2 & " in(" & Mid(TargetReverses, 2) & ")")
         End If
         ' Row user fields are used only when they exist in both the source and target row tables.
-        hsh_fldlist = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "RowU_Fields", "")
-        If hsh_fldlist <> "" Then
+        userFields = mSAFConnect.GetOption(0, lSourceDoc & "." & lTargetDoc, "RowU_Fields", "")
+        If userFields <> "" Then
             lsdSourceRow2 = SAFUI.InitObject(rowname, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
             lsdTargetRow2 = SAFUI.InitObject(sourcerow2, "", "0=1", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
-            fldlist = Split(hsh_fldlist, ",")
+            fldlist = Split(userFields, ",")
             For i = 0 To UBound(fldlist)
                 If IsReference(lsdSourceRow2.Fields(Trim(fldlist(i)))) And IsReference(lsdTargetRow2.Fields(Trim(fldlist(i)))) Then
                     fldslen = fldslen + 1 : ReDim Preserve rowsstr(fldslen) : rowsstr(fldslen) = Trim(fldlist(i))
@@ -1123,29 +1123,29 @@ theend2:
         ' otherwise) and IDDoc for every row. Sub-rows are attached to their copied parent through
         ' IDFirst.
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
-            targetidsel = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword
-            rowjoin = "GDocRel REL inner join " & rowname & " R with (nolock) on R.ID" & lSourceDoc & "=REL." & roword
+            targetidsel = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField
+            rowjoin = "GDocRel REL inner join " & rowname & " R with (nolock) on R.ID" & lSourceDoc & "=REL." & sourceIDField
             If lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField
             Else
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
                 rowjoin = rowjoin & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
             End If
-            dateFP = "REL.SessionID=" & WCurID & " and REL." & otherword & " is not null"
-            cntdk = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword & ", R.IDFirst"
+            dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+            cntdk = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField & ", R.IDFirst"
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' A single source read straight from its rows, without joining the links, using the
             ' one TargetId created above.
-            If NowCreated And Not TargetId = 0 Then
+            If oneSource And Not TargetId = 0 Then
                 targetidsel = "case when R.IDFirst is null then " & TargetId & " else NULL end, " & TargetId
                 dcq = rowname & " R with (nolock)"
                 dateFP = "R.IDDoc=" & CStr(ParamsValue(Params, "ID", 1))
                 cntdk = ""
             Else
-                targetidsel = "case when R.IDFirst is null then REL." & otherword & " else NULL end, REL." & otherword
-                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & roword
-                dateFP = "REL.SessionID=" & WCurID & " and REL." & otherword & " is not null"
-                cntdk = "REL." & otherword
+                targetidsel = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField
+                dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField
+                dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+                cntdk = "REL." & targetIDField
             End If
         End If
         If lSourceDoc = "SDOrder" And lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
@@ -1234,8 +1234,8 @@ theend2:
             ElseIf rowsstr(i) = "IDGRTax" And lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
                 insfields = insfields & ", " & rowsstr(i)
                 ' min() returns one value even when the subquery would find several rows.
-                selfields = selfields & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & otherword & ")"
-                rowsum = rowsum & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & otherword & ")"
+                selfields = selfields & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & targetIDField & ")"
+                rowsum = rowsum & ", (select min(X.IDGRTax) from GDocument X with (nolock) where X.ID=REL." & targetIDField & ")"
             ElseIf rowsstr(i) = "IDGRCompany" And lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
                 insfields = insfields & ", " & rowsstr(i)
                 selfields = selfields & ", C.ID"
@@ -1300,7 +1300,7 @@ theend2:
                     creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, IDFirst" & If(lTargetDoc = "SDOrder", "", ", IDDRStore") & ", " & sname2 & insfields & ", Explanation)" & vbCrLf &
                     "select " & targetidsel & If(cntdk = "", ", X.ID", ", min(X.ID)") & If(lTargetDoc = "SDOrder", "", ", " & IDReceiverStore) & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
                     "from " & dcq & vbCrLf &
-                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & otherword & "=RR." & sourceid2 & " where DREL.SessionID=" & WCurID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & otherword & vbCrLf &
+                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & targetIDField & "=RR." & sourceid2 & " where DREL.SessionID=" & WCurID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & targetIDField & vbCrLf &
                     "where " & dateFP & " and R.CompletionType=N'' and not(R.Amount=0 and R.BaseQuantity=0)" & If(lTargetDoc = "SDOrder", "", " and R.ArticleType<>N'S'") & vbCrLf &
                     cntdk & vbCrLf &
                     "order by " & If(cntdk = "", "R.ID", "max(R.ID)")
@@ -1310,19 +1310,19 @@ theend2:
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' Rows that are the IDFirst of another row in the same source are not copied.
             creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, " & sname2 & insfields & ", Explanation)" & vbCrLf &
-            "select REL." & otherword & ", REL." & otherword & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
+            "select REL." & targetIDField & ", REL." & targetIDField & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
             "from " & dcq & vbCrLf &
             "where " & dateFP & " and not(R.Amount=0 and R.BaseQuantity=0)" & vbCrLf &
-            vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=REL." & roword & " and R.ID=X.IDFirst)" & vbCrLf &
+            vbTab & "and not exists(select * from SDOrderRow X with (nolock) where X.IDDoc=REL." & sourceIDField & " and R.ID=X.IDFirst)" & vbCrLf &
             cntdk & vbCrLf &
             "order by " & If(cntdk = "", "R.ID", "max(R.ID)")
             mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
         End If
         ' Targets that received nothing useful are removed again.
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
-            If NowCreated Then
+            If oneSource Then
                 ' The targets made in this run.
-                Dim runtargets As String = "(select " & otherword & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
+                Dim runtargets As String = "(select " & targetIDField & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
                 If lTargetDoc = "DDOrder" Then
                     ' One source can give several DDOrders, one per store and day. When any of their
                     ' rows lacks a sending store, they are all deleted and this is reported.
@@ -1330,7 +1330,7 @@ theend2:
                     "where A.IDDoc in " & runtargets & " and A." & sname2 & " is null and A.CompletionType=N'' and A.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         mSAFConnect.ExecuteSQL("delete from GDocument where ID in " & runtargets)
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
+                        message = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                         GoTo rowsdeleted
                     End If
                 End If
@@ -1345,11 +1345,11 @@ rowsdeleted:
                 ' With several sources, a missing store is reported once. Targets with such rows
                 ' are deleted further below.
                 If lTargetDoc = "DDOrder" Then
-                    lObjRec = SAFUI.InitObject("select distinct REL." & otherword & vbCrLf &
-                    "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & otherword & "=Y.IDDoc" & vbCrLf &
+                    lObjRec = SAFUI.InitObject("select distinct REL." & targetIDField & vbCrLf &
+                    "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & targetIDField & "=Y.IDDoc" & vbCrLf &
                     "where REL.SessionID=" & WCurID & " and Y." & sname2 & " is null and Y.CompletionType=N'' and Y.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
-                        compwid = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
+                        message = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                     End If
                     lObjRec.Attributes(-93) = True : lObjRec = Nothing
                 End If
@@ -1357,27 +1357,27 @@ rowsdeleted:
                 ' SDSupply.
                 If lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete R from " & sourcerow2 & " R" & vbCrLf &
-                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & WCurID & " and REL." & otherword & "=R." & sourceid2 & ")" & vbCrLf &
+                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=R." & sourceid2 & ")" & vbCrLf &
                     vbTab & "and R.Quantity=0 and R.BaseQuantity=0 and R.Amount=0 and R.AmountBase=0 and R.AmountRef=0")
                 End If
                 If lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & otherword & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
                     vbTab & "and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
                 ElseIf lTargetDoc <> "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & otherword & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
                     vbTab & "and (not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc) or" & vbCrLf &
                     vbTab & vbTab & "exists (select * from  " & sourcerow2 & " Y with (nolock) where A.ID=Y.IDDoc and Y." & sname2 & " is null and Y.CompletionType=N''))", SQLExecuteEnum.sqlExecuteTypeCommand)
                 End If
             End If
             ' The links of targets removed here go too, so that no TargetID or committed link
             ' names them.
-            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & otherword & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & targetIDField & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True
+                handled = True
                 GoTo goCreateDoc
             End If
         End If
@@ -1385,12 +1385,12 @@ rowsdeleted:
         ExplanationStr = "" : tosqlstr = "" : sqllookup = ""
         ' Finishes every distinct target of this session in link order. TargetID entries in Params
         ' are numbered from 1 in this order.
-        targetrec = SAFUI.InitObject("select distinct " & otherword & " as TargetID from GDocRel with (nolock) where SessionID=" & WCurID,
+        targetrec = SAFUI.InitObject("select distinct " & targetIDField & " as TargetID from GDocRel with (nolock) where SessionID=" & WCurID,
       "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
         lObjRec = SAFUI.NewObject("GDocument")
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
         End If
 
@@ -1398,8 +1398,8 @@ rowsdeleted:
         Do While Not targetrec.EOF
             If CInt(targetrec.Field("TargetID")) <> 0 Then
                 Dim tmpdocobj As ISAFObject
-                timeperform = SAFUI.InitObject(lTargetDoc, "", "ID=" & CStr(targetrec.Field("TargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
-                tmpdocobj = timeperform
+                targetObj = SAFUI.InitObject(lTargetDoc, "", "ID=" & CStr(targetrec.Field("TargetID")), "", SAFRecordSetType.safRecordSetTypeTable)
+                tmpdocobj = targetObj
                 If Not tmpdocobj.EOF Then
                     tmpdocobj.Execute("DisableLogging", Nothing)
 
@@ -1425,7 +1425,7 @@ rowsdeleted:
                     mSAFConnect.ExecuteSQL("update R SET SortNo=T.SortNo from " & sourcerow2 & " R inner join tmpSortRows_" & UserID & " T on R.ID=T.ID")
                     mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpSortRows_" & UserID & "', N'U') IS NOT NULL drop table tmpSortRows_" & UserID, SQLExecuteEnum.sqlExecuteTypeCommand)
                     adoperation = SAFUI.newISAFParams()
-                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & roword & " as ID from GDocRel where " & otherword & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & WCurID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & sourceIDField & " as ID from GDocRel where " & targetIDField & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & WCurID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     ParamsValue(adoperation, "OptionName") = lSourceDoc & "." & lTargetDoc
                     ExplanationStr = lObjRec.Execute("GetExplanation", adoperation)
                     adoperation = Nothing
@@ -1465,8 +1465,8 @@ rowsdeleted:
                     End If
                     tmpdocobj.Execute("AfterUpdate", adoperation)
                     sqllookup = "" : lObjRec2 = SAFUI.InitObject("select distinct D.ID, D.SourceDocNo, D.DocDate" & vbCrLf &
-                    "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." & roword & vbCrLf &
-                    "where REL.SessionID=" & WCurID & " and REL." & otherword & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+                    "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." & sourceIDField & vbCrLf &
+                    "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
                     Do While Not lObjRec2.EOF
                         sqllookup = sqllookup & vbCrLf & "  ID: " & CStr(lObjRec2.Field("ID")) & "  SourceDocNo: " & CStr(lObjRec2.Field("SourceDocNo")) & "  DocDate: " & CStr(lObjRec2.Field("DocDate"))
                         lObjRec2.NextRec()
@@ -1481,7 +1481,7 @@ rowsdeleted:
                     adoperation = Nothing
                 End If
                 tmpdocobj = Nothing
-                timeperform.Attributes(-93) = True : timeperform = Nothing
+                targetObj.Attributes(-93) = True : targetObj = Nothing
                 i = i + 1
             End If
             targetrec.NextRec()
@@ -1490,7 +1490,7 @@ rowsdeleted:
         targetrec.Attributes(-93) = True : targetrec = Nothing
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
-                DocsCreated = True : GoTo goCreateDoc
+                handled = True : GoTo goCreateDoc
             End If
             icallback.Notify(1001, 3, "", Nothing)
         End If
@@ -1502,18 +1502,18 @@ rowsdeleted:
         mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0, SYS_FLAGS=0 where SessionID=" & WCurID)
         ' Targets built from a supply get the supply's ID in their L_ row.
         If lSourceDoc = "SDSupply" Then
-            If NowCreated Then
+            If oneSource Then
                 mSAFConnect.ExecuteSQL("update L_" & lTargetDoc & " set IDSDSupply=" & CStr(ParamsValue(Params, "ID", 1)) & " where IDRef=" & TargetId, SQLExecuteEnum.sqlExecuteTypeCommand)
             Else
                 mSAFConnect.ExecuteSQL("update L" & vbCrLf &
-                "set IDSDSupply=REL." & roword & vbCrLf &
-                "from L_" & lTargetDoc & " L inner join GDocRel REL with (nolock) on L.IDRef=REL." & otherword & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and not (REL." & roword & " is null or REL." & roword & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                "set IDSDSupply=REL." & sourceIDField & vbCrLf &
+                "from L_" & lTargetDoc & " L inner join GDocRel REL with (nolock) on L.IDRef=REL." & targetIDField & vbCrLf &
+                "where REL.SessionID=" & WCurID & " and not (REL." & sourceIDField & " is null or REL." & sourceIDField & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
             End If
         End If
         ' The success path also runs the cleanup. Nothing is deleted there because no links with
         ' this session number remain.
-        DocsCreated = True
+        handled = True
 goCreateDoc:
         GoTo goCreateOrder
         Resume
@@ -1524,7 +1524,7 @@ goCreateOrder:
         lsErrDescription = Err.Description
         ' For this error number the error description itself is the message shown.
         If Err.Number = -2147220883 Then
-            compwid = Err.Description
+            message = Err.Description
         End If
 
         ' Cleanup steps ignore their own errors so that unlocking and reporting always run.
@@ -1537,14 +1537,14 @@ goCreateOrder:
         ' With several sources the locked message follows an "end creating" note, because the
         ' other sources may still have been processed.
         If Locked Then
-            If Not NowCreated Then compwid = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
-            compwid = compwid & SAFUI.Translate("Err_DocumentLocked")
+            If Not oneSource Then message = SAFUI.Translate("Mes_EndCreatingDoc") & vbCrLf
+            message = message & SAFUI.Translate("Err_DocumentLocked")
         End If
         If PreviousCreated Then mSAFConnect.Rollback()
         ' The generic error appears only when nothing set a message and the run was neither
         ' completed nor cancelled.
-        If Not DocsCreated And compwid = "" Then
-            compwid = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
+        If Not handled And message = "" Then
+            message = SAFUI.Translate("Err_CreateDoc") & " (" & pos & ")" & vbCrLf & lsErrDescription
         End If
         If Not Trim(NamePrevRowCalc) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & NamePrevRowCalc & "', N'U') IS NOT NULL DROP TABLE " & NamePrevRowCalc, SQLExecuteEnum.sqlExecuteTypeNone)
         If Not Trim(prevcalctable) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & prevcalctable & "', N'U') IS NOT NULL DROP TABLE " & prevcalctable, SQLExecuteEnum.sqlExecuteTypeNone)
@@ -1553,19 +1553,19 @@ goCreateOrder:
         If WCurID <> 0 Then
             If Not TargetReverses = "" Then
                 mSAFConnect.ExecuteSQL("delete D from GDocument D" & vbCrLf &
-                "where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
+                "where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
                 vbTab & "and D.ID not in(" & Mid(TargetReverses, 2) & ")")
                 ' Bookings are deleted only here, where re-filled targets exist, and they cover
                 ' every session target, including the re-filled ones.
-                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & otherword & "=B.IDDoc and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=B.IDDoc and X.SessionID=" & WCurID & ")")
             Else
-                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & otherword & "=D.ID and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")")
             End If
-            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & otherword & ")) and SessionID=" & WCurID)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")) and SessionID=" & WCurID)
             mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         lsdSourceRow = Nothing
-        timeperform = Nothing
+        targetObj = Nothing
         SAFDocObj = Nothing
         lsdSourceRow2 = Nothing
         lsdTargetRow2 = Nothing
@@ -1574,9 +1574,9 @@ goCreateOrder:
 pmcreated:
         If Not icallback Is Nothing Then
             icallback.Notify(1001, 3, "", Nothing)
-            If Not compwid = "" Then
-                icallback.MsgBox(1001, compwid, 64, "", "", 0)
-                ParamsValue(Params, "FailedMessage", 1) = compwid
+            If Not message = "" Then
+                icallback.MsgBox(1001, message, 64, "", "", 0)
+                ParamsValue(Params, "FailedMessage", 1) = message
             End If
             icallback.Notify(1001, 0, "", Nothing)
         End If
