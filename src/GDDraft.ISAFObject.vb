@@ -9,23 +9,23 @@ Partial Public Class GDDraft
 	Implements ISAFCallback
 	
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFType() As String Implements ISAFObject.SAFType
+	Private ReadOnly Property ISAFObject_SAFType() As String Implements ISAFObject.SAFType
 		Get
 			' This type name matches the child entries that list GDDraft under SAFAllChildren.
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFType = "GDDraft"
+			ISAFObject_SAFType = "GDDraft"
 		End Get
 	End Property
 	
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_Init() As Boolean Implements ISAFObject.Init
+	Private Function ISAFObject_Init() As Boolean Implements ISAFObject.Init
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_Init = mData.Init()
+		ISAFObject_Init = mData.Init()
 		
 	End Function
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
+	Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_AddNew = mData.AddNew()
+		ISAFObject_AddNew = mData.AddNew()
 		
 		' OnAddNew runs whether or not mData.AddNew succeeded. The return value reflects only
 		' mData's result.
@@ -33,87 +33,87 @@ Partial Public Class GDDraft
 		
 	End Function
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
+	Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_CancelUpdate = mData.CancelUpdate()
-		
-	End Function
-	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move
-		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_Move = mData.Move(off, start)
+		ISAFObject_CancelUpdate = mData.CancelUpdate()
 		
 	End Function
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_FirstRec() As Boolean Implements ISAFObject.FirstRec
+	Private Function ISAFObject_Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_FirstRec = mData.FirstRec()
-		
-	End Function
-	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_LastRec() As Boolean Implements ISAFObject.LastRec
-		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_LastRec = mData.LastRec()
+		ISAFObject_Move = mData.Move(off, start)
 		
 	End Function
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_PrevRec() As Boolean Implements ISAFObject.PrevRec
+	Private Function ISAFObject_FirstRec() As Boolean Implements ISAFObject.FirstRec
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_PrevRec = mData.PrevRec()
-		
-	End Function
-	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_NextRec() As Boolean Implements ISAFObject.NextRec
-		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_NextRec = mData.NextRec()
+		ISAFObject_FirstRec = mData.FirstRec()
 		
 	End Function
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Count() As Integer Implements ISAFObject.Count
+	Private Function ISAFObject_LastRec() As Boolean Implements ISAFObject.LastRec
+		
+		ISAFObject_LastRec = mData.LastRec()
+		
+	End Function
+	
+	Private Function ISAFObject_PrevRec() As Boolean Implements ISAFObject.PrevRec
+		
+		ISAFObject_PrevRec = mData.PrevRec()
+		
+	End Function
+	
+	Private Function ISAFObject_NextRec() As Boolean Implements ISAFObject.NextRec
+		
+		ISAFObject_NextRec = mData.NextRec()
+		
+	End Function
+	
+	Private ReadOnly Property ISAFObject_Count() As Integer Implements ISAFObject.Count
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Count = mData.Count
+			ISAFObject_Count = mData.Count
 		End Get
 	End Property
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
+	Private Function ISAFObject_Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_Requery = mData.Requery(memberQuery, deep,  localQuery)
-		
-	End Function
-	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
-		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_Find = mData.find(vFind, direction)
+		ISAFObject_Requery = mData.Requery(memberQuery, deep, localQuery)
 		
 	End Function
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure
+	Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFFindForward) As Boolean Implements ISAFObject.Find
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_ChangeStructure = mData.ChangeStructure(newFields)
+		ISAFObject_Find = mData.Find(vFind, direction)
 		
 	End Function
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_LinkProperty() As ISAFProperty Implements ISAFObject.LinkProperty
+	Private Function ISAFObject_ChangeStructure(ByVal newFields As ISAFFields) As Boolean Implements ISAFObject.ChangeStructure
+		
+		ISAFObject_ChangeStructure = mData.ChangeStructure(newFields)
+		
+	End Function
+	
+	Private ReadOnly Property ISAFObject_LinkProperty() As ISAFProperty Implements ISAFObject.LinkProperty
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_LinkProperty = mData.LinkProperty
+			ISAFObject_LinkProperty = mData.LinkProperty
 		End Get
 	End Property
 	
-	Private Function Mellaria_SAF_SAFTypeLibNET_ISAFObject_GetRows(Optional ByVal rows As Integer = - 1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional  ByVal includeBookmarks As Boolean = True) As Object Implements ISAFObject.GetRows
+	Private Function ISAFObject_GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object Implements ISAFObject.GetRows
 		
-		Mellaria_SAF_SAFTypeLibNET_ISAFObject_GetRows = mData.GetRows(rows, start, fields, includeBookmarks)
+		ISAFObject_GetRows = mData.GetRows(rows, start, fields, includeBookmarks)
 		
 	End Function
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Fields() As ISAFFields Implements ISAFObject.Fields
+	Private ReadOnly Property ISAFObject_Fields() As ISAFFields Implements ISAFObject.Fields
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Fields = mData.Fields
+			ISAFObject_Fields = mData.Fields
 		End Get
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
+	Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Field = mData.[Field](pIndex)
+			ISAFObject_Field = mData.[Field](pIndex)
 		End Get
 		Set(ByVal Value As Object)
 			
@@ -141,9 +141,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Order() As String Implements ISAFObject.Order
+	Private Property ISAFObject_Order() As String Implements ISAFObject.Order
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Order = mData.Order
+			ISAFObject_Order = mData.Order
 		End Get
 		Set(ByVal Value As String)
 			
@@ -152,9 +152,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Filter() As String Implements ISAFObject.Filter
+	Private Property ISAFObject_Filter() As String Implements ISAFObject.Filter
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Filter = mData.Filter
+			ISAFObject_Filter = mData.Filter
 		End Get
 		Set(ByVal Value As String)
 			
@@ -163,9 +163,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Query() As String Implements ISAFObject.Query
+	Private Property ISAFObject_Query() As String Implements ISAFObject.Query
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Query = mData.Query
+			ISAFObject_Query = mData.Query
 		End Get
 		Set(ByVal Value As String)
 			
@@ -174,21 +174,21 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_BOF() As Boolean Implements ISAFObject.BOF
+	Private ReadOnly Property ISAFObject_BOF() As Boolean Implements ISAFObject.BOF
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_BOF = mData.BOF
+			ISAFObject_BOF = mData.BOF
 		End Get
 	End Property
 	
-	Private ReadOnly Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_EOF() As Boolean Implements ISAFObject.EOF
+	Private ReadOnly Property ISAFObject_EOF() As Boolean Implements ISAFObject.EOF
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_EOF = mData.EOF
+			ISAFObject_EOF = mData.EOF
 		End Get
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Bookmark() As Object Implements ISAFObject.Bookmark
+	Private Property ISAFObject_Bookmark() As Object Implements ISAFObject.Bookmark
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Bookmark = mData.Bookmark
+			ISAFObject_Bookmark = mData.Bookmark
 		End Get
 		Set(ByVal Value As Object)
 			
@@ -197,7 +197,7 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+	Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
 		Get
 			Select Case index
 				Case ISAFObjectAttributeEnum.SAFLinkDefinition
@@ -364,9 +364,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Tag() As Object Implements ISAFObject.Tag
+	Private Property ISAFObject_Tag() As Object Implements ISAFObject.Tag
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Tag = mData.Tag
+			ISAFObject_Tag = mData.Tag
 		End Get
 		Set(ByVal Value As Object)
 			
@@ -375,9 +375,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFConnect() As ISAFConnect Implements ISAFObject.SAFConnect
+	Private Property ISAFObject_SAFConnect() As ISAFConnect Implements ISAFObject.SAFConnect
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFConnect = mSAFConnect
+			ISAFObject_SAFConnect = mSAFConnect
 		End Get
 		Set(ByVal Value As ISAFConnect)
 			
@@ -398,9 +398,9 @@ Partial Public Class GDDraft
 		End Set
 	End Property
 	
-	Private Property Mellaria_SAF_SAFTypeLibNET_ISAFObject_Parent() As ISAFObject Implements ISAFObject.Parent
+	Private Property ISAFObject_Parent() As ISAFObject Implements ISAFObject.Parent
 		Get
-			Mellaria_SAF_SAFTypeLibNET_ISAFObject_Parent = mParent
+			ISAFObject_Parent = mParent
 		End Get
 		Set(ByVal Value As ISAFObject)
 			

@@ -83,7 +83,7 @@ Partial Public Class GDDraft
         ' On failure the edits are cancelled, EnforceUpdate is cleared and mData.Update is never
         ' reached.
         If Not CBool(obj.Execute("DocUpdate", Params, 0)) Then
-            Mellaria_SAF_SAFTypeLibNET_ISAFObject_CancelUpdate()
+            ISAFObject_CancelUpdate()
             mData.let_Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_EnforceUpdate, False)
             Return False
         End If
@@ -175,7 +175,7 @@ Partial Public Class GDDraft
 1:      obj = SAFServFunctions.ParamsValue(pParams, "DocObj")
         On Error GoTo 0
 2:      If obj Is Nothing Then
-3:          SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
+3:          SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
 4:      End If
 5:      obj = mSAFConnect.Parent.NewObject("GDocument")
 6:      obj.Execute("AfterUpdate", pParams, 0)
