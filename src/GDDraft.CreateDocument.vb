@@ -14,7 +14,7 @@ Partial Public Class GDDraft
 		' True after a full run or a cancelled dialog. When it is false and sError is empty, err_
 		' deletes TargetID's GDocument row and reports the generic Err_CreateDoc message with the
 		' failing label.
-		Dim oCBPresent As Boolean = False
+		Dim Done As Boolean = False
 		' Set when Lock returns false for a source ID, so err_ appends Err_DocumentLocked to the
 		' message.
 		Dim DocLocked As Boolean = False
@@ -30,24 +30,24 @@ Partial Public Class GDDraft
 		Dim rsDocument As ISAFObject
 		Dim rsDB As ISAFObject
 		' Dynamic recordset of the target object. Each source header gets one AddNew/Update on it.
-		Dim rsDetailF As ISAFObject
+		Dim rsTarget As ISAFObject
 		Dim p As ISAFParams
 		Dim pDBParams As ISAFParams
-		Dim DFName As String
+		Dim TargetDocName As String
 		' Per-user buffer table holding the selected source IDs, for example tmpDraftDoc_42 for
 		' user 42. The header query joins it. It stays empty on the PDReceiptD to GDDPurchase
 		' path, so cleanup skips the drop.
-		Dim DBName As String
-		Dim State As Date
+		Dim BufferTable As String
+		Dim ToDate As Date
 		Dim DocType As Integer
 		Dim DocSeries As Integer
 		Dim DocNo As String
 		Dim PrevDocName As String
 		Dim DealDate As Date
 		' Accounting-year start plus one day. Take years starting on B1 < B2 and a DocDate after
-		' B1 but not after B2. The loop leaves ADate = B1 + 1 day and State = B2, and the
+		' B1 but not after B2. The loop leaves FromDate = B1 + 1 day and ToDate = B2, and the
 		' duplicate check then limits DocDate to BETWEEN those two.
-		Dim ADate As Date
+		Dim FromDate As Date
 		' Date mode. "" uses the entered DealDate, and only when it is after 1900. "FROMSOURCEDOC"
 		' copies the source DocDate and DealDate. Any other value uses today's date.
 		Dim ADocDate As String
@@ -66,33 +66,33 @@ Partial Public Class GDDraft
 		' First holds the comma list of non-zero source IDs for the stored procedure, later the
 		' HeaderU_Fields option.
 		Dim AddFields As String
-		Dim AddFieldsList As String()
-		Dim AddValues As String
+		Dim HeaderFieldList As String()
 		' Row-level columns, each as ", R.Name". Stripping "R." gives the INSERT column list, so
 		' both lists keep the same order and count.
+		Dim AddValues As String
 		Dim AddColumns As String
 		Dim AddName As String
 		' "Key:Value; Key:Value" text passed as the first stored-procedure parameter. An unset
 		' DealDate is sent as 1899-12-30T00:00:00.
-		Dim AddObject As String
-		Dim AddFieldList As String()
+		Dim SPInput As String
+		Dim RowFieldList As String()
 		' Extra WHERE text for the duplicate SourceDocNo check. It is empty when no accounting
 		' year after 2000 is found, and then every date is searched.
-		Dim Lng As String
-		' Worker mode. It follows the same rule as C: uppercased, compared case-insensitively
+		Dim DateFilter As String
+		' Worker mode. It follows the same rule as Employee: uppercased, compared case-insensitively
 		' under Option Compare Text.
 		Dim Worker As String
 		' First holds header columns for the source query, later reused for the comment SQL batch
 		' of each created document.
 		Dim Fields As String
-		Dim C As String
+		Dim Employee As String
 		' Comma-separated IDs returned in stored-procedure parameter 4. Each non-empty entry
 		' becomes TargetID n, numbered from 1 by position.
 		Dim ListID As String
 		Dim IDs As String()
 		' Shared counter reused by several loops in this function.
 		Dim ID As Integer
-		Dim ov As Object
+		Dim SourceID As Object
 		' ID of the document created last. It is returned as ReturnID. If it is non-zero when an
 		' unexpected error reaches err_, that GDocument row is deleted.
 		Dim TargetID As Integer
@@ -108,28 +108,28 @@ Partial Public Class GDDraft
 7:			CallBack.Notify(1001, enuSAFNotifies.txnStart, , 8)
 8:		End If
 9:		PrevDocName = ParamsValue(pParams, "SourceDoc")
-10:		DFName = ParamsValue(pParams, "TargetDoc")
-		' Must start empty. Trim(DBName) <> "" at err_ decides whether a buffer table exists to
+10:		TargetDocName = ParamsValue(pParams, "TargetDoc")
+		' Must start empty. Trim(BufferTable) <> "" at err_ decides whether a buffer table exists to
 		' drop.
-		DBName = ""
+		BufferTable = ""
 
-11:		If Not (PrevDocName = "PDReceiptD" And DFName = "GDDPurchase") Then
-12:			DBName = "tmpDraftDoc_" & UserID
+11:		If Not (PrevDocName = "PDReceiptD" And TargetDocName = "GDDPurchase") Then
+12:			BufferTable = "tmpDraftDoc_" & UserID
 			'Update or create the buffer table
 			On Error Resume Next
-13:			mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & DBName & "', N'U') IS NOT NULL DROP TABLE " & DBName, SQLExecuteEnum.sqlExec)
+13:			mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & BufferTable & "', N'U') IS NOT NULL DROP TABLE " & BufferTable, SQLExecuteEnum.sqlExec)
 			' Errors from the drop are ignored, since the table may not exist. Errors from the
 			' CREATE and INSERTs that follow go to err_.
 			On Error GoTo err_
 
-14:			mSAFConnect.ExecuteSQL("CREATE TABLE " & DBName & " (ID int)")
+14:			mSAFConnect.ExecuteSQL("CREATE TABLE " & BufferTable & " (ID int)")
 
 15:			If ParamsCount(pParams, "ID") > 0 Then
 16:				For Each pDBParams In ParamsObject(pParams, "ID")
 
-17:					ov = CInt(ParamsValue(pDBParams, ""))
+17:					SourceID = CInt(ParamsValue(pDBParams, ""))
 
-18:					rs = mSAFConnect.Parent.InitObject("select ID from GDocRel with (nolock) where IDPrevDoc=" & CStr(ov) & " and PrevDocName=N'" & Replace(PrevDocName, "'", "''") & "' and NextDocName='" & Replace(DFName, "'", "''") & "'")
+18:					rs = mSAFConnect.Parent.InitObject("select ID from GDocRel with (nolock) where IDPrevDoc=" & CStr(SourceID) & " and PrevDocName=N'" & Replace(PrevDocName, "'", "''") & "' and NextDocName='" & Replace(TargetDocName, "'", "''") & "'")
 19:					If rs.EOF = False Then
 20:						sError = oPS.Translate("Err_ExistsSDInvoice")
 21:						GoTo err_
@@ -137,14 +137,14 @@ Partial Public Class GDDraft
 23:					rs = Nothing
 
 24:					p = oPS.newISAFParams
-25:					ParamsValue(p, "ID", "1") = ov
+25:					ParamsValue(p, "ID", "1") = SourceID
 26:					ParamsValue(p, "SAFType") = "GDocument"
 27:					If Not CBool(mSAFConnect.Execute("Lock", p)) Then
 28:						DocLocked = True
 29:						GoTo err_
 30:					Else
-						'Insert value in DBName
-31:						mSAFConnect.ExecuteSQL("INSERT INTO " & DBName & " (ID) VALUES (" & CStr(ov) & ")")
+						'Insert value in BufferTable
+31:						mSAFConnect.ExecuteSQL("INSERT INTO " & BufferTable & " (ID) VALUES (" & CStr(SourceID) & ")")
 32:					End If
 33:					p = Nothing
 34:				Next
@@ -156,8 +156,8 @@ Partial Public Class GDDraft
 39:				CallBack.Notify(UserID, enuSAFNotifies.txnProgress)
 40:			End If
 
-41:			If DFName <> "GDDPurchase" Then
-42:				rs = oPS.InitObject("select count(*) as C from GDocument D with (nolock) inner join " & DBName & " T on D.ID=T.ID where D.DocState<>'A'", , , , SAFRecordSetType.rstForward)
+41:			If TargetDocName <> "GDDPurchase" Then
+42:				rs = oPS.InitObject("select count(*) as C from GDocument D with (nolock) inner join " & BufferTable & " T on D.ID=T.ID where D.DocState<>'A'", , , , SAFRecordSetType.rstForward)
 43:				If CInt(rs.Field("C")) > 0 Then
 44:					If ParamsCount(pParams, "ID") = 1 Then
 45:						sError = oPS.Translate("Err_CreateNotAccept")
@@ -174,13 +174,13 @@ Partial Public Class GDDraft
 55:		End If
 
 		'Check if exists records in GDocType, GDocSeries
-56:		DocType = mSAFConnect.GetUserOption(UserID, DFName, "GRDocType", 0, False)
-57:		DocSeries = mSAFConnect.GetUserOption(UserID, DFName, "GRDocSeries", 0, False)
+56:		DocType = mSAFConnect.GetUserOption(UserID, TargetDocName, "GRDocType", 0, False)
+57:		DocSeries = mSAFConnect.GetUserOption(UserID, TargetDocName, "GRDocSeries", 0, False)
 58:		If DocType = 0 Then
-59:			sError = oPS.Translate(DFName) & " - " & oPS.Translate("Err_DocTypeMissing")
+59:			sError = oPS.Translate(TargetDocName) & " - " & oPS.Translate("Err_DocTypeMissing")
 60:			GoTo err_
 61:		ElseIf DocSeries = 0 Then
-62:			sError = oPS.Translate(DFName) & " - " & oPS.Translate("Err_DocSeriesMissing")
+62:			sError = oPS.Translate(TargetDocName) & " - " & oPS.Translate("Err_DocSeriesMissing")
 63:			GoTo err_
 64:		End If
 
@@ -195,22 +195,22 @@ Partial Public Class GDDraft
 72:		If Len(CStr(ParamsValue(pParams, "ODocDate"))) > 0 Then
 73:			ADocDate = ParamsValue(pParams, "ODocDate")
 74:		Else
-75:			ADocDate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "DocDate", "Current", False)))
+75:			ADocDate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "DocDate", "Current", False)))
 76:		End If
 77:		If Len(CStr(ParamsValue(pParams, "ODocNo"))) > 0 Then
 78:			CreateSourceDocNo = ParamsValue(pParams, "ODocNo")
 79:		Else
-80:			CreateSourceDocNo = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "SourceDocNo", "Current", False)))
+80:			CreateSourceDocNo = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "SourceDocNo", "Current", False)))
 81:		End If
 82:		If Len(CStr(ParamsValue(pParams, "OEmployee"))) > 0 Then
-83:			C = ParamsValue(pParams, "OEmployee")
+83:			Employee = ParamsValue(pParams, "OEmployee")
 84:		Else
-85:			C = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "EREmployee", "EREmployee", False)))
+85:			Employee = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "EREmployee", "EREmployee", False)))
 86:		End If
 87:		If Len(CStr(ParamsValue(pParams, "OWorker"))) > 0 Then
 88:			Worker = ParamsValue(pParams, "OWorker")
 89:		Else
-90:			Worker = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "Worker", "FromSourceDoc", False)))
+90:			Worker = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "Worker", "FromSourceDoc", False)))
 91:		End If
 
 92:		If ADocDate = "DocDateValue" Then
@@ -225,11 +225,11 @@ Partial Public Class GDDraft
 		ExchangeRate = ""
 		PromptDateList = {}
 		PromptDate = ""
-98:		If PrevDocName = "PDReceiptD" AndAlso DFName = "GDDPurchase" Then
+98:		If PrevDocName = "PDReceiptD" AndAlso TargetDocName = "GDDPurchase" Then
 99:			If Len(ParamsValue(pParams, "ORefNo")) > 0 Then
 100:				CreateReferenceNo = ParamsValue(pParams, "ORefNo")
 101:			Else
-102:				CreateReferenceNo = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "ReferenceNo", "FromSourceDoc", False)))
+102:				CreateReferenceNo = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "ReferenceNo", "FromSourceDoc", False)))
 103:			End If
 104:			ReDim PromptDateList(1)
 105:			PromptDateList(0) = oPS.Translate("Count")
@@ -247,13 +247,13 @@ Partial Public Class GDDraft
 117:			If Len(ParamsValue(pParams, "OCountPDate")) > 0 Then
 118:				PromptDate = ParamsValue(pParams, "OCountPDate")
 119:			Else
-120:				PromptDate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "PromptDate", "Count", False)))
+120:				PromptDate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "PromptDate", "Count", False)))
 121:			End If
 
 122:			If Len(ParamsValue(pParams, "ORate")) > 0 Then
 123:				ExchangeRate = ParamsValue(pParams, "ORate")
 124:			Else
-125:				ExchangeRate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & DFName, "ExchangeRate", "FromSourceDoc", False)))
+125:				ExchangeRate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "ExchangeRate", "FromSourceDoc", False)))
 126:			End If
 127:		End If
 		'-------------------------------------------------------------------------
@@ -283,7 +283,7 @@ Partial Public Class GDDraft
 148:				ParamsValue(p, "Sourcedocno") = New Object() {"Current", "FromSourceDoc"}
 149:			End If
 
-150:			If PrevDocName = "PDReceiptD" AndAlso DFName = "GDDPurchase" Then
+150:			If PrevDocName = "PDReceiptD" AndAlso TargetDocName = "GDDPurchase" Then
 151:				ParamsValue(p, "ReferenceNo") = New Object() {"Current", "FromSourceDoc"}
 152:				ParamsValue(p, "ReferenceNo", "DefaultValue") = CreateReferenceNo
 153:				ParamsValue(p, "ReferenceNo", "Translate") = True
@@ -298,7 +298,7 @@ Partial Public Class GDDraft
 162:			End If
 
 163:			ParamsValue(p, "EREmployee") = New Object() {"EREmployee", "FromSourceDoc"}
-164:			ParamsValue(p, "EREmployee", "DefaultValue") = C
+164:			ParamsValue(p, "EREmployee", "DefaultValue") = Employee
 165:			ParamsValue(p, "EREmployee", "Translate") = True
 166:			ParamsValue(p, "EREmployee", "SelectOnly") = True
 
@@ -319,7 +319,7 @@ Partial Public Class GDDraft
 
 179:				CreateSourceDocNo = UCase(CStr(ParamsValue(p, "Sourcedocno")))
 
-180:				If PrevDocName = "PDReceiptD" And DFName = "GDDPurchase" Then
+180:				If PrevDocName = "PDReceiptD" And TargetDocName = "GDDPurchase" Then
 181:					CreateReferenceNo = UCase(CStr(ParamsValue(p, "ReferenceNo")))
 182:					PromptDate = UCase(CStr(ParamsValue(p, "PromptDate")))
 183:					If PromptDate = UCase(oPS.Translate("Count")) Then
@@ -330,13 +330,13 @@ Partial Public Class GDDraft
 188:					ExchangeRate = UCase(CStr(ParamsValue(p, "ExchangeRate")))
 189:				End If
 
-190:				C = UCase(CStr(ParamsValue(p, "EREmployee")))
+190:				Employee = UCase(CStr(ParamsValue(p, "EREmployee")))
 191:				Worker = UCase(CStr(ParamsValue(p, "Worker")))
 192:				If ParamsCount(pParams, "ID") = 1 Then
 193:					DocNo = ParamsValue(p, "DocNoValue")
 194:				End If
 195:			Else
-196:				oCBPresent = True
+196:				Done = True
 197:				GoTo err_
 198:			End If
 199:		End If
@@ -350,14 +350,14 @@ Partial Public Class GDDraft
 		' the stored procedure.
 		AddFields = ""
 		ListID = ""
-		AddObject = ""
+		SPInput = ""
 
-203:		If PrevDocName = "PDReceiptD" And DFName = "GDDPurchase" Then
+203:		If PrevDocName = "PDReceiptD" And TargetDocName = "GDDPurchase" Then
 
 204:			For Each pDBParams In ParamsObject(pParams, "ID")
-205:				ov = CInt(ParamsValue(pDBParams, ""))
-206:				If CInt(ov) <> 0 Then
-207:					AddFields = AddFields & "," & CStr(ov)
+205:				SourceID = CInt(ParamsValue(pDBParams, ""))
+206:				If CInt(SourceID) <> 0 Then
+207:					AddFields = AddFields & "," & CStr(SourceID)
 208:				End If
 209:			Next
 210:			If AddFields <> "" Then
@@ -373,22 +373,22 @@ Partial Public Class GDDraft
 219:					rs.Attributes(ISAFObjectAttributeEnum.rstChangeBackward + ISAFObjectAttributeEnum.rstChangeForward + ISAFObjectAttributeEnum.rstScrollForward) = True
 220:					rs = Nothing
 221:				End If
-222:				AddObject = "IDs:" & AddFields
-223:				AddObject = AddObject & "; SourceDocNo:" & If(DocNo <> "" And CreateSourceDocNo = "", DocNo, CreateSourceDocNo)
-224:				AddObject = AddObject & "; ReferenceNo:" & CreateReferenceNo
-225:				AddObject = AddObject & "; ExchangeRate:" & ExchangeRate
-226:				AddObject = AddObject & "; ODocDate:" & ADocDate
-227:				AddObject = AddObject & "; DocDate:" & If(DealDate < #1/1/1900#, "1899-12-30T00:00:00", Replace(SQLDate(DealDate, False, False), "'", ""))
-228:				AddObject = AddObject & "; TermPayment:" & PromptDate
-229:				AddObject = AddObject & "; Employee:" & C
-230:				AddObject = AddObject & "; Worker:" & Worker
-231:				AddObject = AddObject & "; IDGRTax:" & CStr(ParamsValue(pParams, "IDGRTax"))
-232:				AddObject = AddObject & "; IDGRDocType:" & CStr(ParamsValue(pParams, "IDGRDocType"))
-233:				AddObject = AddObject & "; IDGRDocSeries:" & CStr(ParamsValue(pParams, "IDGRDocSeries"))
+222:				SPInput = "IDs:" & AddFields
+223:				SPInput = SPInput & "; SourceDocNo:" & If(DocNo <> "" And CreateSourceDocNo = "", DocNo, CreateSourceDocNo)
+224:				SPInput = SPInput & "; ReferenceNo:" & CreateReferenceNo
+225:				SPInput = SPInput & "; ExchangeRate:" & ExchangeRate
+226:				SPInput = SPInput & "; ODocDate:" & ADocDate
+227:				SPInput = SPInput & "; DocDate:" & If(DealDate < #1/1/1900#, "1899-12-30T00:00:00", Replace(SQLDate(DealDate, False, False), "'", ""))
+228:				SPInput = SPInput & "; TermPayment:" & PromptDate
+229:				SPInput = SPInput & "; Employee:" & Employee
+230:				SPInput = SPInput & "; Worker:" & Worker
+231:				SPInput = SPInput & "; IDGRTax:" & CStr(ParamsValue(pParams, "IDGRTax"))
+232:				SPInput = SPInput & "; IDGRDocType:" & CStr(ParamsValue(pParams, "IDGRDocType"))
+233:				SPInput = SPInput & "; IDGRDocSeries:" & CStr(ParamsValue(pParams, "IDGRDocSeries"))
 
 234:				pDBParams = mSAFConnect.Parent.newISAFParams
 235:				ParamsValue(pDBParams, "Name") = "PDReceiptD_CreateGDDPurchase"
-236:				AddSPParams(pDBParams, 1, 203, 1, AddObject, 0)
+236:				AddSPParams(pDBParams, 1, 203, 1, SPInput, 0)
 237:				AddSPParams(pDBParams, 2, 203, 2, Nothing, 0)
 238:				AddSPParams(pDBParams, 3, 203, 2, Nothing, 0)
 239:				AddSPParams(pDBParams, 4, 203, 2, Nothing, 0)
@@ -462,15 +462,15 @@ Partial Public Class GDDraft
 297:			End If
 298:		Next
 
-		AddFieldsList = {}
+		HeaderFieldList = {}
 		'Check user defined fields in Document
-299:		AddFields = mSAFConnect.GetOption(0, PrevDocName & "." & DFName, "HeaderU_Fields", "", False)
+299:		AddFields = mSAFConnect.GetOption(0, PrevDocName & "." & TargetDocName, "HeaderU_Fields", "", False)
 300:		If AddFields <> "" Then
 301:			rs = oPS.InitObject(PrevDocName, , "0=1")
-302:			rsDocument = oPS.InitObject(DFName, , "0=1")
-303:			AddFieldsList = Split(AddFields, ",")
-304:			For ID = 0 To UBound(AddFieldsList)
-305:				AddName = Trim(AddFieldsList(ID))
+302:			rsDocument = oPS.InitObject(TargetDocName, , "0=1")
+303:			HeaderFieldList = Split(AddFields, ",")
+304:			For ID = 0 To UBound(HeaderFieldList)
+305:				AddName = Trim(HeaderFieldList(ID))
 306:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 307:					Fields = Fields & ", D." & AddName
@@ -478,20 +478,20 @@ Partial Public Class GDDraft
 					'User defined row column - Not valid in this case - Posible values aretaken form parent object
 					' D. - parent object
 					' R. - detail object
-					AddFieldsList(ID) = ""
+					HeaderFieldList(ID) = ""
 309:				End If
 310:			Next
 311:			rs = Nothing
 312:			rsDocument = Nothing
 313:		End If
 
-314:		AddFields = mSAFConnect.GetOption(0, PrevDocName & "." & DFName, "RowU_Fields", "", False)
+314:		AddFields = mSAFConnect.GetOption(0, PrevDocName & "." & TargetDocName, "RowU_Fields", "", False)
 315:		If AddFields <> "" Then
 316:			rs = oPS.InitObject("GDDraftRow", , "0=1")
-317:			rsDocument = oPS.InitObject(DFName & "Row", , "0=1")
-318:			AddFieldList = Split(AddFields, ",")
-319:			For ID = 0 To UBound(AddFieldList)
-320:				AddName = Trim(AddFieldList(ID))
+317:			rsDocument = oPS.InitObject(TargetDocName & "Row", , "0=1")
+318:			RowFieldList = Split(AddFields, ",")
+319:			For ID = 0 To UBound(RowFieldList)
+320:				AddName = Trim(RowFieldList(ID))
 321:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 322:					AddValues = AddValues & ", R." & AddName
@@ -502,7 +502,7 @@ Partial Public Class GDDraft
 327:			rsDocument = Nothing
 328:		End If
 
-329:		If DFName = "GDDPurchase" Then
+329:		If TargetDocName = "GDDPurchase" Then
 330:			rs = oPS.InitObject("select D.ID, D.ReferenceNo, D.IDGDContract, D.FileSource, D.IDSAFFile" & vbCrLf & _
 	   "   , D.PartnerName, D.PartnerAddr, D.CompanyName, D.CompanyAddr, D.IDPartner, D.IDGRCompany, D.IDGRCompContPerson, D.IDPartnerBAcc, D.KMDINF" & vbCrLf & _
 	   "   , D.IsApproximated, D.ApproxDifference, D.ApproxDifferenceBase, D.ApproxDifferenceRef" & vbCrLf & _
@@ -510,7 +510,7 @@ Partial Public Class GDDraft
 	   "   , D.PromptDate, D.IDGRTermPayment, D.PenaltyPercent, D.DeliveryDate, D.IDGRTermDelivery, D.IDGRPriceList, D.PriceList, D.PriceCut" & vbCrLf & _
 	   "   , D.Description, D.Explanation, D.FileSource, D.IDDRStore, D.IDEREmployee, D.IDWorker, D.IDBRAccount" & vbCrLf & _
 	   AddColumns & Fields & vbCrLf & _
-	   "from " & QuoteSQLName(PrevDocName) & " D inner join " & DBName & " T on D.ID=T.ID" & vbCrLf & _
+	   "from " & QuoteSQLName(PrevDocName) & " D inner join " & BufferTable & " T on D.ID=T.ID" & vbCrLf & _
 	   "order by D.ID")
 331:		Else
 332:			rs = oPS.InitObject("select D.ID, D.ReferenceNo, D.IDGDContract, D.FileSource, D.IDSAFFile" & vbCrLf & _
@@ -520,7 +520,7 @@ Partial Public Class GDDraft
 	   "   , D.PromptDate, D.IDGRTermPayment, D.PenaltyPercent, D.DeliveryDate, D.IDGRTermDelivery, D.IDGRPriceList, D.PriceList, D.PriceCut" & vbCrLf & _
 	   "   , D.Description, D.Explanation, D.FileSource, D.IDDRStore, D.IDEREmployee, D.IDWorker, D.IDBRAccount" & vbCrLf & _
 	   AddColumns & Fields & vbCrLf & _
-	   "from GDDraft D inner join " & DBName & " T on D.ID=T.ID" & vbCrLf & _
+	   "from GDDraft D inner join " & BufferTable & " T on D.ID=T.ID" & vbCrLf & _
 	   "where D.DocState=N'A'" & vbCrLf & _
 	   "order by D.ID")
 333:		End If
@@ -532,41 +532,41 @@ Partial Public Class GDDraft
 338:			CallBack.Notify(1001, enuSAFNotifies.txnProgress)
 339:		End If
 
-		Lng = ""
-340:		rsDetailF = oPS.InitObject(DFName, , "0=1", , SAFRecordSetType.rstDynamic)
+		DateFilter = ""
+340:		rsTarget = oPS.InitObject(TargetDocName, , "0=1", , SAFRecordSetType.rstDynamic)
 341:		Do While Not rs.EOF
 
-342:			If CBool(mSAFConnect.GetUserOption(UserID, DFName, "AskDocDisabled", 0, False)) Or CBool(mSAFConnect.GetUserOption(UserID, DFName, "AskDoc", 0, False)) Then
+342:			If CBool(mSAFConnect.GetUserOption(UserID, TargetDocName, "AskDocDisabled", 0, False)) Or CBool(mSAFConnect.GetUserOption(UserID, TargetDocName, "AskDoc", 0, False)) Then
 				' Each source row finds its own accounting year and date range.
-				State = Nothing
-				Lng = ""
+				ToDate = Nothing
+				DateFilter = ""
 343:				rsDB = mSAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin")
 344:				Do While rsDB.EOF = False
-345:					ADate = DateAdd(DateInterval.Day, 1, rsDB.Field("AccYearBegin"))
+345:					FromDate = DateAdd(DateInterval.Day, 1, rsDB.Field("AccYearBegin"))
 346:					rsDB.NextRec()
 347:					If rsDB.EOF = False Then
 348:						If CDate(rsDB.Field("AccYearBegin")) >= CDate(rs.Field("DocDate")) Then
-349:							State = rsDB.Field("AccYearBegin")
+349:							ToDate = rsDB.Field("AccYearBegin")
 350:							Exit Do
 351:						End If
 352:					End If
 353:				Loop
 354:				rsDB = Nothing
 
-355:				If Year(ADate) > 2000 Then
-356:					If ADate > CDate(rs.Field("DocDate")) Then
-357:						Lng = " AND DocDate < " & SQLDate(ADate, False, True)
-358:					ElseIf Year(State) > 2000 Then
-359:						Lng = " AND DocDate BETWEEN " & SQLDate(ADate, False, True) & " AND " & SQLDate(State, False, True)
+355:				If Year(FromDate) > 2000 Then
+356:					If FromDate > CDate(rs.Field("DocDate")) Then
+357:						DateFilter = " AND DocDate < " & SQLDate(FromDate, False, True)
+358:					ElseIf Year(ToDate) > 2000 Then
+359:						DateFilter = " AND DocDate BETWEEN " & SQLDate(FromDate, False, True) & " AND " & SQLDate(ToDate, False, True)
 360:					Else
-361:						Lng = " AND DocDate >= " & SQLDate(ADate, False, True)
+361:						DateFilter = " AND DocDate >= " & SQLDate(FromDate, False, True)
 362:					End If
 363:				End If
 
-364:				rsDB = oPS.InitObject("SELECT ID FROM " & QuoteSQLName(DFName) & vbCrLf & _
+364:				rsDB = oPS.InitObject("SELECT ID FROM " & QuoteSQLName(TargetDocName) & vbCrLf & _
 				"WHERE IDGRCompany=" & CStr(rs.Field("IDGRCompany")) & vbCrLf & _
 				"   AND SourceDocNo=N'" & Replace(Trim(CStr(rs.Field("SourceDocNo"))), "'", "''") & "'" & vbCrLf & _
-				Lng)
+				DateFilter)
 365:				If rsDB.EOF = False Then
 366:					sError = oPS.Translate("AnalogousDocDisabled")
 367:					GoTo err_
@@ -574,7 +574,7 @@ Partial Public Class GDDraft
 369:				rsDB = Nothing
 370:			End If
 
-371:			With rsDetailF
+371:			With rsTarget
 372:				.AddNew()
 373:				.Execute("DisableLogging")
 
@@ -616,7 +616,7 @@ Partial Public Class GDDraft
 409:				.Field("FileSource") = rs.Field("FileSource")
 410:				.Field("KMDINF") = rs.Field("KMDINF")
 
-411:				If C = "FromSourceDoc" Then
+411:				If Employee = "FromSourceDoc" Then
 412:					.Field("IDEREmployee") = rs.Field("IDEREmployee")
 413:				Else
 414:					.Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
@@ -641,9 +641,9 @@ Partial Public Class GDDraft
 429:				.let_Field("FileSource", rs.Field("FileSource"))
 430:				.let_Field("IDSAFFile", rs.Field("IDSAFFile"))
 
-431:				If Len(Join(AddFieldsList, "")) > 0 Then
-432:					For ID = 0 To UBound(AddFieldsList)
-433:						If AddFieldsList(ID) <> "" Then .Field(Trim(AddFieldsList(ID))) = rs.Field(Trim(AddFieldsList(ID)))
+431:				If Len(Join(HeaderFieldList, "")) > 0 Then
+432:					For ID = 0 To UBound(HeaderFieldList)
+433:						If HeaderFieldList(ID) <> "" Then .Field(Trim(HeaderFieldList(ID))) = rs.Field(Trim(HeaderFieldList(ID)))
 434:					Next
 435:				End If
 
@@ -657,7 +657,7 @@ Partial Public Class GDDraft
 
 442:				TargetID = .Field("ID")
 443:				mSAFConnect.ExecuteSQL("insert into GDocRel (PrevDocName, NextDocName, IDPrevDoc, IDNextDoc)" & vbCrLf & _
-				"values ('" & Replace(PrevDocName, "'", "''") & "','" & Replace(DFName, "'", "''") & "', " & CStr(rs.Field("ID")) & ", " & TargetID & ")", SQLExecuteEnum.sqlExec)
+				"values ('" & Replace(PrevDocName, "'", "''") & "','" & Replace(TargetDocName, "'", "''") & "', " & CStr(rs.Field("ID")) & ", " & TargetID & ")", SQLExecuteEnum.sqlExec)
 
 				'Insert comments attached to DB
 
@@ -672,7 +672,7 @@ Partial Public Class GDDraft
 
 445:				mSAFConnect.ExecuteSQL(Fields, SQLExecuteEnum.sqlExec)
 
-446:				If DFName = "GDDPurchase" Then
+446:				If TargetDocName = "GDDPurchase" Then
 447:					mSAFConnect.ExecuteSQL("insert into GDDraftRow (IDGDDraft, IDDoc, SourceIDFirst, SortNo" & vbCrLf & _
 					"   , Name, Quantity, BaseQuantity, Amount, AmountBase, AmountRef, TaxAmount, TaxAmountBase, TaxAmountRef, UnitPrice, SourceDocNo, DocDate" & vbCrLf & _
 					"   , Explanation, ArticleType, CompletionType, DeliveryDate, NetMass, CNQuantity, StatAmount, Country, AltQuantity, AltUnit, TSDCode" & vbCrLf & _
@@ -684,7 +684,7 @@ Partial Public Class GDDraft
 					"   , R.IDGRArticle, R.IDGRUnit, R.IDBRAccount, R.IDDRStore, R.IDGRTax, R.IDGRArticleCat, R.IDWorker, R.IDGRBarCode, R.IDGRCompany" & vbCrLf & _
 					AddValues & vbCrLf & "from PDOrderRow R" & vbCrLf & "where R.IDDoc=" & CStr(rs.Field("ID")), SQLExecuteEnum.sqlExec)
 448:				Else
-449:					mSAFConnect.ExecuteSQL("insert into " & QuoteSQLName(DFName & "Row") & " (" & QuoteSQLName("ID" & DFName) & ", IDDoc, SourceIDFirst, SortNo" & vbCrLf & _
+449:					mSAFConnect.ExecuteSQL("insert into " & QuoteSQLName(TargetDocName & "Row") & " (" & QuoteSQLName("ID" & TargetDocName) & ", IDDoc, SourceIDFirst, SortNo" & vbCrLf & _
 					"   , Name, Quantity, BaseQuantity, Amount, AmountBase, AmountRef, TaxAmount, TaxAmountBase, TaxAmountRef, UnitPrice, SourceDocNo, DocDate" & vbCrLf & _
 					"   , Explanation, ArticleType, CompletionType, DeliveryDate, NetMass, CNQuantity, StatAmount, Country, AltQuantity, AltUnit, TSDCode" & vbCrLf & _
 					"   , IDGRArticle, IDGRUnit, IDBRAccount, IDDRStore, IDGRTax, IDGRArticleCat, IDWorker, IDGRBarCode, IDGRCompany" & vbCrLf & _
@@ -696,14 +696,14 @@ Partial Public Class GDDraft
 					AddValues & vbCrLf & "from GDDraftRow R" & vbCrLf & "where R.IDGDDraft=" & CStr(rs.Field("ID")), SQLExecuteEnum.sqlExec)
 450:				End If
 
-451:				If DFName = "GDDPurchase" Then
+451:				If TargetDocName = "GDDPurchase" Then
 452:					mSAFConnect.ExecuteSQL("update R" & vbCrLf & "set IDFirst=R2.ID" & vbCrLf & _
 					"from GDDraftRow R inner join GDDraftRow R2 on R.SourceIDFirst=R2.SourceIDFirst" & vbCrLf & _
 					"where R.IDDoc=" & TargetID & " and R.IDGDDraft is null and R2.IDGDDraft=" & TargetID, SQLExecuteEnum.sqlExec)
 453:				Else
 454:					mSAFConnect.ExecuteSQL("update R" & vbCrLf & "set IDFirst=R2.ID" & vbCrLf & _
-					"from " & QuoteSQLName(DFName & "Row") & " R inner join " & QuoteSQLName(DFName & "Row") & " R2 on R.SourceIDFirst=R2.SourceIDFirst" & vbCrLf & _
-					"where R.IDDoc=" & TargetID & " and R." & QuoteSQLName("ID" & DFName) & " is null and R2." & QuoteSQLName("ID" & DFName) & "=" & TargetID, SQLExecuteEnum.sqlExec)
+					"from " & QuoteSQLName(TargetDocName & "Row") & " R inner join " & QuoteSQLName(TargetDocName & "Row") & " R2 on R.SourceIDFirst=R2.SourceIDFirst" & vbCrLf & _
+					"where R.IDDoc=" & TargetID & " and R." & QuoteSQLName("ID" & TargetDocName) & " is null and R2." & QuoteSQLName("ID" & TargetDocName) & "=" & TargetID, SQLExecuteEnum.sqlExec)
 455:				End If
 
 456:				.Execute("EnableLogging")
@@ -714,15 +714,15 @@ Partial Public Class GDDraft
 460:				ParamsValue(p, "CreatedBy" & PrevDocName) = True
 461:				.Execute("AfterUpdate", p)
 
-462:				If mSAFConnect.GetAudit(0, "Document", DFName, 0, 8) = 8 Then
-463:					mSAFConnect.WriteLog(LogActionEnum.logAuditAction, DFName, TargetID, DFName & " Created/Updated (from: " & PrevDocName & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate))
+462:				If mSAFConnect.GetAudit(0, "Document", TargetDocName, 0, 8) = 8 Then
+463:					mSAFConnect.WriteLog(LogActionEnum.logAuditAction, TargetDocName, TargetID, TargetDocName & " Created/Updated (from: " & PrevDocName & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate))
 464:				End If
 
 465:				ParamsValue(pParams, "TargetID", CStr(ParamsCount(pParams, "TargetID") + 1)) = TargetID
 466:			End With
 
-467:			If DFName = "GDDPurchase" Then
-468:			ElseIf DFName = "PDOrder" Then
+467:			If TargetDocName = "GDDPurchase" Then
+468:			ElseIf TargetDocName = "PDOrder" Then
 469:				mSAFConnect.ExecuteSQL("update L_GDDraft set IDCreatedDoc1=" & TargetID & " where IDRef=" & CStr(rs.Field("ID")), SQLExecuteEnum.sqlUpdRef)
 470:			Else
 471:				mSAFConnect.ExecuteSQL("update L_GDDraft set IDCreatedDoc2=" & TargetID & " where IDRef=" & CStr(rs.Field("ID")), SQLExecuteEnum.sqlUpdRef)
@@ -738,9 +738,9 @@ Partial Public Class GDDraft
 479:		End If
 
 480:		ParamsValue(pParams, "ReturnID") = TargetID
-481:		oCBPresent = True
+481:		Done = True
 
-' Execution reaches this label both on success, by falling through, and on failure. oCBPresent and
+' Execution reaches this label both on success, by falling through, and on failure. Done and
 ' sError tell the two apart. The unlock and the buffer-table drop below run in either case.
 err_:
 482:		Statement = Erl()
@@ -759,19 +759,19 @@ err_:
 489:			sError = sError & oPS.Translate("Err_DocumentLocked")
 490:		End If
 
-491:		If Trim(DBName) <> "" Then
-492:			mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & DBName & "', N'U') IS NOT NULL DROP TABLE " & DBName, SQLExecuteEnum.sqlExec)
+491:		If Trim(BufferTable) <> "" Then
+492:			mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & BufferTable & "', N'U') IS NOT NULL DROP TABLE " & BufferTable, SQLExecuteEnum.sqlExec)
 493:		End If
 
-494:		If oCBPresent = False And sError = "" Then
+494:		If Done = False And sError = "" Then
 495:			If TargetID <> 0 Then
 496:				mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" & TargetID)
 497:			End If
 498:			sError = oPS.Translate("Err_CreateDoc") & " (" & Statement & ")" & vbCrLf & Description
 499:		End If
-500:		rsDetailF = Nothing
+500:		rsTarget = Nothing
 ' The receipt-to-purchase path jumps here directly after the stored procedure. It takes no locks
-' and leaves DBName empty, so skipping err_ leaves nothing to unlock or drop.
+' and leaves BufferTable empty, so skipping err_ leaves nothing to unlock or drop.
 Exit_:
 501:		If CallBack IsNot Nothing Then
 502:			CallBack.Notify(1001, enuSAFNotifies.txnProgress)
