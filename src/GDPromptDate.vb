@@ -33,7 +33,6 @@ Imports Mellaria.SAF.ServFunctions
             ' engine.
             If pID <> 0 Then SAFServFunctions.ParamsValue(params, "ID", "1") = pID
         End If
-        Dim function_name As String = name
         Return mData.Execute(name, params)
     End Function
     ''' <summary>
@@ -332,14 +331,10 @@ Imports Mellaria.SAF.ServFunctions
     ''' The record operations below return the engine's result unchanged.
     ''' </summary>
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim function_return_value As Boolean
-        function_return_value = mData.AddNew
-        Return function_return_value
+        Return mData.AddNew
     End Function
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim function_return_value As Boolean
-        function_return_value = mData.Update
-        Return function_return_value
+        Return mData.Update
     End Function
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
         Return mData.CancelUpdate
@@ -461,8 +456,8 @@ Imports Mellaria.SAF.ServFunctions
     ''' </summary>
     Private ReadOnly Property ISAFObject_IsValid() As Boolean Implements ISAFObject.IsValid
         Get
-            Dim function_return_value As Boolean = mData.IsValid
-            If Not function_return_value Then
+            Dim valid As Boolean = mData.IsValid
+            If Not valid Then
                 mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.SAFErrorException)
                 Return False
             End If
@@ -471,7 +466,7 @@ Imports Mellaria.SAF.ServFunctions
             If mData.EOF Then
                 Return True
             End If
-            Return function_return_value
+            Return valid
         End Get
     End Property
     Private Property ISAFObject_Bookmark() As Object Implements ISAFObject.Bookmark
@@ -490,7 +485,7 @@ Imports Mellaria.SAF.ServFunctions
         Get
             Dim xpar As ISAFParams
             Select Case index
-                Case ISAFObjectAttributeEnum.SAFMeta 'Devuelve los metadatos de la clase
+                Case ISAFObjectAttributeEnum.SAFMeta 'Returns the class metadata
                     ' A new params object is built on every read, so changes a caller makes to it
                     ' are not kept.
                     xpar = mSAFConnect.Parent.newISAFParams
