@@ -61,14 +61,14 @@ Partial Public Class GDDraft
 
         Dim obj As ISAFObject
         Dim Params As ISAFParams
-        Dim bNeed As Boolean
+        Dim IsDeleted As Boolean
 
         With mData
-            bNeed = .Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_Deleted)
+            IsDeleted = .Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_Deleted)
             ' Read before DocUpdate so IsValid can refuse changes to a document that was certified
             ' when Update started.
             WasCertified = .Field("IsCertified")
-            If bNeed = True Then
+            If IsDeleted = True Then
                 If CStr(.Field("PartnerName")) = "" Then
                     .let_Field("PartnerName", " ")
                 End If
@@ -92,7 +92,7 @@ Partial Public Class GDDraft
 
         ' A GUID is assigned only when empty, so an existing DocGUID is kept across updates.
         If CStr(mData.Field("DocGUID")) = "" Then
-            mData.let_Field("DocGUID", CStr(System.Guid.NewGuid.ToString))
+            mData.let_Field("DocGUID", System.Guid.NewGuid.ToString)
         End If
 
         ISAFObject_Update = mData.Update()
