@@ -46,13 +46,13 @@ Public Class GDDraftRow
     End Function
 
     Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim xI As Integer
+        Dim NextSortNo As Integer
 
         With mData
             .LastRec()
-            xI = CInt(.Field("SortNo")) + 1
+            NextSortNo = CInt(.Field("SortNo")) + 1
             AddNew = .AddNew
-            .Field("SortNo") = xI
+            .Field("SortNo") = NextSortNo
         End With
     End Function
 
@@ -672,7 +672,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GDDRAFT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "IDREF" & "=<?>"
+                .LinkQuery = "IDREF=<?>"
                 With .LinkProperty
                     .Name = "IDREF"
                     .Value = "IDGDDRAFT"
@@ -686,7 +686,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GDDRAFT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "IDREF" & "=<?>"
+                .LinkQuery = "IDREF=<?>"
                 With .LinkProperty
                     .Name = "IDREF"
                     .Value = "IDDOC"
@@ -700,7 +700,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GAREGISTER1"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGAREGISTER1"
@@ -714,7 +714,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GAREGISTER2"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGAREGISTER2"
@@ -728,7 +728,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GAREGISTER3"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGAREGISTER3"
@@ -742,7 +742,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GAREGISTER4"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGAREGISTER4"
@@ -756,7 +756,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GAREGISTER5"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGAREGISTER5"
@@ -770,7 +770,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GBREGISTER1"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGBREGISTER1"
@@ -784,7 +784,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GBREGISTER2"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGBREGISTER2"
@@ -798,7 +798,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GBREGISTER3"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGBREGISTER3"
@@ -812,7 +812,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GBREGISTER4"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGBREGISTER4"
@@ -826,7 +826,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GBREGISTER5"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGBREGISTER5"
@@ -840,7 +840,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRARTICLE"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRARTICLE"
@@ -854,7 +854,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRCOMPANY"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRCOMPANY"
@@ -868,7 +868,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "BRACCOUNT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDBRACCOUNT"
@@ -884,7 +884,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRCURRENCY"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDSTATCURRENCY"
@@ -899,7 +899,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "EREMPLOYEE"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDWORKER"
@@ -913,7 +913,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRTAX"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRTAX"
@@ -929,7 +929,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRTAX"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDRETAILTAX"
@@ -943,7 +943,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRARTICLECAT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRARTICLECAT"
@@ -957,7 +957,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRDEPARTMENT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRDEPARTMENT"
@@ -971,7 +971,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRPROJECT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRPROJECT"
@@ -985,7 +985,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "DRSTORE"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDDRSTORE"
@@ -999,7 +999,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRBARCODE"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRBARCODE"
@@ -1013,7 +1013,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GRUNIT"
                 .LinkAttributes = LNKATR_ONEIDREFSELF
-                .LinkQuery = "ID" & "=<?>"
+                .LinkQuery = "ID=<?>"
                 With .LinkProperty
                     .Name = "ID"
                     .Value = "IDGRUNIT"
@@ -1030,7 +1030,7 @@ Public Class GDDraftRow
                 .FType = SAF_TREFERENCE
                 .LinkObject = "GDDRAFTROW"
                 .LinkAttributes = LNKATR_MULTYREFFROMRIGHT Or LNKATR_ONEIDREF
-                .LinkQuery = "IDFIRST" & "=<?>"
+                .LinkQuery = "IDFIRST=<?>"
                 With .LinkProperty
                     .Name = "IDFIRST"
                     .Value = "ID"
