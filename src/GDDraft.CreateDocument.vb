@@ -50,7 +50,7 @@ Partial Public Class GDDraft
 		Dim FromDate As Date
 		' Date mode. "" uses the entered DealDate, and only when it is after 1900. "FROMSOURCEDOC"
 		' copies the source DocDate and DealDate. Any other value uses today's date.
-		Dim ADocDate As String
+		Dim DocDateMode As String
 		' "" puts the entered DocNo into SourceDocNo, and DocNo is only read for a single source.
 		' "FROMSOURCEDOC" copies the source value. Anything else writes an empty SourceDocNo.
 		Dim CreateSourceDocNo As String
@@ -91,7 +91,7 @@ Partial Public Class GDDraft
 		Dim ListID As String
 		Dim IDs As String()
 		' Shared counter reused by several loops in this function.
-		Dim ID As Integer
+		Dim i As Integer
 		Dim SourceID As Object
 		' ID of the document created last. It is returned as ReturnID. If it is non-zero when an
 		' unexpected error reaches err_, that GDocument row is deleted.
@@ -193,9 +193,9 @@ Partial Public Class GDDraft
 70:			DocNo = ParamsValue(pParams, "DocNoValue")
 71:		End If
 72:		If Len(CStr(ParamsValue(pParams, "ODocDate"))) > 0 Then
-73:			ADocDate = ParamsValue(pParams, "ODocDate")
+73:			DocDateMode = ParamsValue(pParams, "ODocDate")
 74:		Else
-75:			ADocDate = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "DocDate", "Current", False)))
+75:			DocDateMode = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "DocDate", "Current", False)))
 76:		End If
 77:		If Len(CStr(ParamsValue(pParams, "ODocNo"))) > 0 Then
 78:			CreateSourceDocNo = ParamsValue(pParams, "ODocNo")
@@ -213,8 +213,8 @@ Partial Public Class GDDraft
 90:			Worker = UCase(CStr(mSAFConnect.GetUserOption(UserID, PrevDocName & "." & TargetDocName, "Worker", "FromSourceDoc", False)))
 91:		End If
 
-92:		If ADocDate = "DocDateValue" Then
-93:			ADocDate = ""
+92:		If DocDateMode = "DocDateValue" Then
+93:			DocDateMode = ""
 94:		End If
 95:		If CreateSourceDocNo = "DocNoValue" Then
 96:			CreateSourceDocNo = ""
@@ -261,10 +261,10 @@ Partial Public Class GDDraft
 			'Prepare dialog fields
 129:			If Not CBool(ParamsValue(pParams, "ODocDate", "HideInDialog")) Then
 130:				ParamsValue(p, "DocDate") = New Object() {"", "Current", "DeliveryDate", "FromSourceDoc"}
-131:				ParamsValue(p, "DocDate", "DefaultValue") = ADocDate
+131:				ParamsValue(p, "DocDate", "DefaultValue") = DocDateMode
 132:				ParamsValue(p, "DocDate", "Translate") = True
 133:				ParamsValue(p, "DocDate", "SelectOnly") = True
-134:				If ADocDate = "" Then
+134:				If DocDateMode = "" Then
 135:					ParamsValue(p, "DocDateValue") = Today
 136:					ParamsValue(p, "DocDateValue", "DefaultValue") = Today
 137:				End If
@@ -314,7 +314,7 @@ Partial Public Class GDDraft
 174:					If IsDate(ParamsValue(p, "DocDateValue")) Then
 175:						DealDate = ParamsValue(p, "DocDateValue")
 176:					End If
-177:					ADocDate = UCase(CStr(ParamsValue(p, "DocDate")))
+177:					DocDateMode = UCase(CStr(ParamsValue(p, "DocDate")))
 178:				End If
 
 179:				CreateSourceDocNo = UCase(CStr(ParamsValue(p, "Sourcedocno")))
@@ -377,7 +377,7 @@ Partial Public Class GDDraft
 223:				SPInput = SPInput & "; SourceDocNo:" & If(DocNo <> "" And CreateSourceDocNo = "", DocNo, CreateSourceDocNo)
 224:				SPInput = SPInput & "; ReferenceNo:" & CreateReferenceNo
 225:				SPInput = SPInput & "; ExchangeRate:" & ExchangeRate
-226:				SPInput = SPInput & "; ODocDate:" & ADocDate
+226:				SPInput = SPInput & "; ODocDate:" & DocDateMode
 227:				SPInput = SPInput & "; DocDate:" & If(DealDate < #1/1/1900#, "1899-12-30T00:00:00", Replace(SQLDate(DealDate, False, False), "'", ""))
 228:				SPInput = SPInput & "; TermPayment:" & PromptDate
 229:				SPInput = SPInput & "; Employee:" & Employee
@@ -399,9 +399,9 @@ Partial Public Class GDDraft
 244:				End If
 245:				If ListID <> "" Then
 246:					IDs = ListID.Split(","c)
-247:					For ID = 0 To UBound(IDs)
-248:						If IDs(ID) <> "" Then
-249:							ParamsValue(pParams, "TargetID", CStr(ID + 1)) = IDs(ID)
+247:					For i = 0 To UBound(IDs)
+248:						If IDs(i) <> "" Then
+249:							ParamsValue(pParams, "TargetID", CStr(i + 1)) = IDs(i)
 250:						End If
 251:					Next
 252:				End If
@@ -418,9 +418,9 @@ Partial Public Class GDDraft
 		AddValues = ""
 		AddColumns = ""
 
-259:		If ADocDate = "" And DealDate > #1/1/1900# Then
+259:		If DocDateMode = "" And DealDate > #1/1/1900# Then
 260:			AddColumns = AddColumns & ", " & SQLDate(DealDate, False, True) & " AS DocDate, " & SQLDate(DealDate, False, True) & " AS DealDate"
-261:		ElseIf ADocDate = "FROMSOURCEDOC" Then
+261:		ElseIf DocDateMode = "FROMSOURCEDOC" Then
 262:			AddColumns = AddColumns & ", D.DocDate AS DocDate, D.DealDate AS DealDate"
 263:		Else
 264:			AddColumns = AddColumns & ", " & SQLDate(Today, False, True) & " AS DocDate, " & SQLDate(Today, False, True) & " AS DealDate"
@@ -447,18 +447,18 @@ Partial Public Class GDDraft
 283:			Fields = Fields & ", NULL AS IDGRDepartment"
 284:		End If
 
-285:		For ID = 1 To 5
-286:			If mSAFConnect.GetOption(UserID, "UseRegister", "GARegister" & ID, 0, False) Then
-287:				Fields = Fields & ", D.IDGARegister" & ID
-288:				AddValues = AddValues & ", R.IDGARegister" & ID
+285:		For i = 1 To 5
+286:			If mSAFConnect.GetOption(UserID, "UseRegister", "GARegister" & i, 0, False) Then
+287:				Fields = Fields & ", D.IDGARegister" & i
+288:				AddValues = AddValues & ", R.IDGARegister" & i
 289:			Else
-290:				Fields = Fields & ", NULL AS IDGARegister" & ID
+290:				Fields = Fields & ", NULL AS IDGARegister" & i
 291:			End If
-292:			If mSAFConnect.GetOption(UserID, "UseRegister", "GBRegister" & ID, 0, False) Then
-293:				Fields = Fields & ", D.IDGBRegister" & ID
-294:				AddValues = AddValues & ", R.IDGBRegister" & ID
+292:			If mSAFConnect.GetOption(UserID, "UseRegister", "GBRegister" & i, 0, False) Then
+293:				Fields = Fields & ", D.IDGBRegister" & i
+294:				AddValues = AddValues & ", R.IDGBRegister" & i
 295:			Else
-296:				Fields = Fields & ", NULL AS IDGBRegister" & ID
+296:				Fields = Fields & ", NULL AS IDGBRegister" & i
 297:			End If
 298:		Next
 
@@ -469,8 +469,8 @@ Partial Public Class GDDraft
 301:			rs = oPS.InitObject(PrevDocName, , "0=1")
 302:			rsDocument = oPS.InitObject(TargetDocName, , "0=1")
 303:			HeaderFieldList = Split(AddFields, ",")
-304:			For ID = 0 To UBound(HeaderFieldList)
-305:				AddName = Trim(HeaderFieldList(ID))
+304:			For i = 0 To UBound(HeaderFieldList)
+305:				AddName = Trim(HeaderFieldList(i))
 306:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 307:					Fields = Fields & ", D." & AddName
@@ -478,7 +478,7 @@ Partial Public Class GDDraft
 					'User defined row column - Not valid in this case - Posible values aretaken form parent object
 					' D. - parent object
 					' R. - detail object
-					HeaderFieldList(ID) = ""
+					HeaderFieldList(i) = ""
 309:				End If
 310:			Next
 311:			rs = Nothing
@@ -490,8 +490,8 @@ Partial Public Class GDDraft
 316:			rs = oPS.InitObject("GDDraftRow", , "0=1")
 317:			rsDocument = oPS.InitObject(TargetDocName & "Row", , "0=1")
 318:			RowFieldList = Split(AddFields, ",")
-319:			For ID = 0 To UBound(RowFieldList)
-320:				AddName = Trim(RowFieldList(ID))
+319:			For i = 0 To UBound(RowFieldList)
+320:				AddName = Trim(RowFieldList(i))
 321:				If rs.Fields.Exists(AddName) And rsDocument.Fields.Exists(AddName) Then
 					'User defined column
 322:					AddValues = AddValues & ", R." & AddName
@@ -633,17 +633,17 @@ Partial Public Class GDDraft
 423:				.Field("IDGRProject") = rs.Field("IDGRProject")
 424:				.Field("IDGRDepartment") = rs.Field("IDGRDepartment")
 
-425:				For ID = 1 To 5
-426:					.Field("IDGARegister" & ID) = rs.Field("IDGARegister" & ID)
-427:					.Field("IDGBRegister" & ID) = rs.Field("IDGBRegister" & ID)
+425:				For i = 1 To 5
+426:					.Field("IDGARegister" & i) = rs.Field("IDGARegister" & i)
+427:					.Field("IDGBRegister" & i) = rs.Field("IDGBRegister" & i)
 428:				Next
 
 429:				.let_Field("FileSource", rs.Field("FileSource"))
 430:				.let_Field("IDSAFFile", rs.Field("IDSAFFile"))
 
 431:				If Len(Join(HeaderFieldList, "")) > 0 Then
-432:					For ID = 0 To UBound(HeaderFieldList)
-433:						If HeaderFieldList(ID) <> "" Then .Field(Trim(HeaderFieldList(ID))) = rs.Field(Trim(HeaderFieldList(ID)))
+432:					For i = 0 To UBound(HeaderFieldList)
+433:						If HeaderFieldList(i) <> "" Then .Field(Trim(HeaderFieldList(i))) = rs.Field(Trim(HeaderFieldList(i)))
 434:					Next
 435:				End If
 
