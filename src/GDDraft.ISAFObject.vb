@@ -217,7 +217,7 @@ Partial Public Class GDDraft
 					' The bounds must match the rows filled below: 38 rows (0 to 37) of 3 columns.
 					' These are child type, linking field and a Boolean flag. When adding a child,
 					' raise the first bound and fill all three columns.
-					ReDim children(38 - 1, 3 - 1)
+					ReDim children(37, 2)
 					children(0, 0) = "GDDraftRow"
 					children(0, 1) = "IDGDDRAFT"
 					children(0, 2) = False
