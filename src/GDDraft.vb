@@ -48,13 +48,13 @@ Partial Public Class GDDraft
 
     Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
         Dim vID As Integer
-1:      vID = mData.Field("ID")
-2:      OnDelete()
-3:      ISAFObject_Delete = mData.Delete
+        vID = mData.Field("ID")
+        OnDelete()
+        ISAFObject_Delete = mData.Delete
         ' Errors from the note cleanup are ignored, so the delete result stands; only note rows
         ' with no IDSAFNote are removed.
         On Error Resume Next
-4:      mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(vID) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
+        mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(vID) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
     End Function
 
     Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
@@ -172,14 +172,14 @@ Partial Public Class GDDraft
         ' A missing DocObj leaves obj as Nothing instead of raising, which triggers the reload
         ' below.
         On Error Resume Next
-1:      obj = SAFServFunctions.ParamsValue(pParams, "DocObj")
+        obj = SAFServFunctions.ParamsValue(pParams, "DocObj")
         On Error GoTo 0
-2:      If obj Is Nothing Then
-3:          SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
-4:      End If
-5:      obj = mSAFConnect.Parent.NewObject("GDocument")
-6:      obj.Execute("AfterUpdate", pParams, 0)
-7:      obj = Nothing
+        If obj Is Nothing Then
+            SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
+        End If
+        obj = mSAFConnect.Parent.NewObject("GDocument")
+        obj.Execute("AfterUpdate", pParams, 0)
+        obj = Nothing
     End Function
 
 End Class
