@@ -64,7 +64,7 @@ Partial Public Class GDDraft
 		' term-payment codes follow in Code order.
 		Dim PromptDateList As String()
 		' First holds the comma list of non-zero source IDs for the stored procedure, later the
-		' HeaderU_Fields option.
+		' HeaderU_Fields option and then the RowU_Fields option.
 		Dim AddFields As String
 		Dim HeaderFieldList As String()
 		' Row-level columns, each as ", R.Name". Stripping "R." gives the INSERT column list, so
