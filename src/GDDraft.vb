@@ -48,27 +48,27 @@ Partial Public Class GDDraft
 
     Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
         Dim vID As Integer
-1:      vID = mData.Field("ID")
-2:      OnDelete()
-3:      ISAFObject_Delete = mData.Delete
+        vID = mData.Field("ID")
+        OnDelete()
+        ISAFObject_Delete = mData.Delete
         ' Errors from the note cleanup are ignored, so the delete result stands; only note rows
         ' with no IDSAFNote are removed.
         On Error Resume Next
-4:      mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(vID) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
+        mSAFConnect.ExecuteSQL("DELETE FROM SAFNoteRow WHERE IDGDocument=" & CStr(vID) & " AND IDSAFNote IS NULL", SQLExecuteEnum.sqlexeSILENT)
     End Function
 
     Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 
         Dim obj As ISAFObject
         Dim Params As ISAFParams
-        Dim bNeed As Boolean
+        Dim IsDeleted As Boolean
 
         With mData
-            bNeed = .Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_Deleted)
+            IsDeleted = .Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_Deleted)
             ' Read before DocUpdate so IsValid can refuse changes to a document that was certified
             ' when Update started.
             WasCertified = .Field("IsCertified")
-            If bNeed = True Then
+            If IsDeleted = True Then
                 If CStr(.Field("PartnerName")) = "" Then
                     .let_Field("PartnerName", " ")
                 End If
@@ -83,7 +83,7 @@ Partial Public Class GDDraft
         ' On failure the edits are cancelled, EnforceUpdate is cleared and mData.Update is never
         ' reached.
         If Not CBool(obj.Execute("DocUpdate", Params, 0)) Then
-            Mellaria_SAF_SAFTypeLibNET_ISAFObject_CancelUpdate()
+            ISAFObject_CancelUpdate()
             mData.let_Attributes(ISAFObjectAttributeEnum.ISAFObjectAttribute_EnforceUpdate, False)
             Return False
         End If
@@ -92,7 +92,7 @@ Partial Public Class GDDraft
 
         ' A GUID is assigned only when empty, so an existing DocGUID is kept across updates.
         If CStr(mData.Field("DocGUID")) = "" Then
-            mData.let_Field("DocGUID", CStr(System.Guid.NewGuid.ToString))
+            mData.let_Field("DocGUID", System.Guid.NewGuid.ToString)
         End If
 
         ISAFObject_Update = mData.Update()
@@ -172,14 +172,14 @@ Partial Public Class GDDraft
         ' A missing DocObj leaves obj as Nothing instead of raising, which triggers the reload
         ' below.
         On Error Resume Next
-1:      obj = SAFServFunctions.ParamsValue(pParams, "DocObj")
+        obj = SAFServFunctions.ParamsValue(pParams, "DocObj")
         On Error GoTo 0
-2:      If obj Is Nothing Then
-3:          SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.Mellaria_SAF_SAFTypeLibNET_ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
-4:      End If
-5:      obj = mSAFConnect.Parent.NewObject("GDocument")
-6:      obj.Execute("AfterUpdate", pParams, 0)
-7:      obj = Nothing
+        If obj Is Nothing Then
+            SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.ISAFObject_SAFType, "", "ID=" & CStr(SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.SAFRecordSetType_Dynamic)
+        End If
+        obj = mSAFConnect.Parent.NewObject("GDocument")
+        obj.Execute("AfterUpdate", pParams, 0)
+        obj = Nothing
     End Function
 
 End Class
