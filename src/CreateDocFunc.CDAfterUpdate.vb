@@ -97,69 +97,39 @@ Partial Public Class CreateDocFunc
         ' document's DealDate is earlier than TaxChangeDate. UnLock runs before EnableLogging and
         ' AfterUpdate.
         DocList = ""
-        '1
         Dim StockReservePreReservation As Boolean = CBool(mSAFConnect.GetUserOption(0, "DRStore", "StockReservePreReservation", 1, False))
-        '2
         UseBookedOrder = CBool(mSAFConnect.GetUserOption(0, "SDOrder", "UseBookedOrder", 0, False)) And Not (TargetDoc = "SDConsignmD" And CBool(mSAFConnect.GetUserOption(mSAFConnect.UserID, "SDConsignmD", "AllowBookedQuantitySale", 0, False)))
-        '3
         Dim UserID As Integer = mSAFConnect.UserID
-        '4
         CheckStockReserve = CBool(mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckStockReserve", 0, False))
-        '5
         CheckProductionBalance = CBool(mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckProductionBalance", 0, False))
-        '6
         If CheckStockReserve And CheckProductionBalance Then
-            '7
             ArticleFilter = " AND R.ArticleType<>N'S'"
-            '8
         ElseIf CheckStockReserve Then
-            '9
             ArticleFilter = " AND R.ArticleType=N'G'"
-            '10
         ElseIf CheckProductionBalance Then
-            '11
             ArticleFilter = " AND R.ArticleType=N'P'"
-            '12
         End If
-        '13
         DocObj = CDServer.InitObject("SELECT DISTINCT " + TargetIDField + " AS TargetID FROM GDocRel WHERE SessionID=" + CStr(SessionID), "", "", "", SAFRecordSetType.snapshot)
-        '14
         D2 = CDServer.NewObject("GDocument")
-        '15
         AddOn = 1
-        '16
         While Not DocObj.EOF
-            '17
             If CInt(DocObj.Field("TargetID")) Then
-                '18
                 LogDocObj = CDServer.InitObject(TargetDoc, "", "ID=" + CStr(DocObj.Field("TargetID")), "", SAFRecordSetType.dynamic)
-                '19
                 With LogDocObj
-                    '20
                     If Not .EOF Then
-                        '21
                         .Execute("DisableLogging", Nothing, 0)
                         ' 594460 28.10.2016
-                        '22
                         If SourceDoc = "SDConsignmD" And TargetDoc = "PDReceiptD" Then
-                            '23
                             S = CDServer.newISAFParams()
-                            '24
                             ParamsValue(S, "ID", "1") = .Field("ID")
-                            '25
                             ParamsValue(S, "DocName") = "PDReceiptD"
-                            '26
                             ParamsValue(S, "DocRowName") = "DDStoreDRow"
-                            '27
                             D2.Execute("CalculatePrices", S, 0)
-                            '28
                             S = Nothing
-                            '29
                         End If
 
                         ' 384110 28.03.2014
                         On Error Resume Next
-                        '30
                         mSAFConnect.ExecuteSQL("IF OBJECT_ID('tmpSortRows_" + CStr(UserID) + "') IS NOT NULL DROP TABLE tmpSortRows_" + CStr(UserID), SQLExecuteEnum.sqlExecuteNoLog)
                         ' From here on any runtime error is raised to the caller, whose cleanup
                         ' unlocks, deletes this run's unfinished targets and reports it. The drop
@@ -168,39 +138,27 @@ Partial Public Class CreateDocFunc
                         ' this line no handler is set either, so errors raised while opening the
                         ' GDocRel list propagate too.
                         On Error GoTo 0
-                        '31
                         mSAFConnect.ExecuteSQL("create table tmpSortRows_" + CStr(UserID) + "(SortNo int identity, ID int)", SQLExecuteEnum.sqlExecuteNoLog)
-                        '32
                         mSAFConnect.ExecuteSQL("INSERT INTO tmpSortRows_" + CStr(UserID) + "(ID) SELECT ID FROM DDStoreDRow with (nolock)" + vbCrLf _
                             + "WHERE IDDoc=" + CStr(DocObj.Field("TargetID")) + " ORDER BY ID", SQLExecuteEnum.sqlExecute) 'fix 119163
-                        '33
                         mSAFConnect.ExecuteSQL("update R" + vbCrLf _
                             + "set SortNo=T.SortNo, DocDate=" + SQLDate(LogDocObj.Field("DocDate"), False, False) + vbCrLf _
                             + "from DDStoreDRow R inner join tmpSortRows_" + CStr(UserID) + " T on R.ID=T.ID", SQLExecuteEnum.sqlExecute) 'fix 118219
-                        '34
                         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpSortRows_" + CStr(UserID) + "', N'U') IS NOT NULL DROP TABLE tmpSortRows_" + CStr(UserID), SQLExecuteEnum.sqlExecuteNoLog)
-                        '35
                         If ((SourceDoc = "SDOrder" And TargetDoc = "SDConsignmD") _
                             Or (SourceDoc = "SDInvoice" And TargetDoc = "SDConsignmD") _
                             Or (SourceDoc = "DDOrder" And TargetDoc = "DDMovement") _
                             Or (SourceDoc = "SDOrder" And TargetDoc = "DDProduction")) _
                             And CBool(mSAFConnect.GetUserOption(UserID, SourceDoc + "." + TargetDoc, "FillLotRows", 0, False)) Then
-                            '36
                             DO1 = CDServer.InitObject("select R.ID, R.IDGRArticle, R.BaseQuantity, R.OrderedQuantity, R.DocDate, R.IDSenderStore, R.Amount, R.NetMass" _
                                 + ", R.CNQuantity, R.StatAmount, A.Code as ArticleCode" + vbCrLf _
                                 + "from DDStoreDRow R with (nolock) inner join GRArticle A with (nolock) on A.ID=R.IDGRArticle" + vbCrLf _
                                 + "where R.IDDoc=" + CStr(.Field("ID")) + " and A.QuantityType=N'P'", "", "", "", SAFRecordSetType.forwardOnly)
-                            '37
                             With DO1
-                                '38
                                 While Not .EOF
-                                    '39
                                     Q = 0.0#
-                                    '40
                                     BQ = CDbl(.Field("BaseQuantity"))
-                                    '41
                                     If BQ Then
-                                        '42
                                         DO2 = CDServer.InitObject("select C.IDDRStockReserve AS StockReserveID" + vbCrLf _
                                             + "   , C.Quantity+C.RQuantity" + If(StockReservePreReservation, "+C.PQuantity", "") + " as SeriesReserve" + vbCrLf _
                                             + "from DCurDRStockReserve C with (nolock)" + vbCrLf _
@@ -218,55 +176,32 @@ Partial Public Class CreateDocFunc
                                             + vbTab + vbTab + vbTab + "group by R.IDDRStockReserve) D ON C.ID=D.IDDRStockReserve" + vbCrLf _
                                             + "where C.Quantity>0 and C.IDGRArticle=" + CStr(.Field("IDGRArticle")) + " and C.IDDRStore=" + CStr(.Field("IDSenderStore")) + vbCrLf _
                                             + "order by C.IDDRStockReserve", "", "", "", SAFRecordSetType.keyset)
-                                        '43
                                         While Not DO2.EOF
-                                            '44
                                             ReservedQ = CDbl(DO2.Field("SeriesReserve"))
-                                            '45
                                             If ReservedQ > BQ Then
-                                                '46
                                                 ReservedQ = BQ
-                                                '47
                                                 BQ = 0.0#
-                                                '48
                                             ElseIf ReservedQ > 0.0# Then
-                                                '49
                                                 BQ -= ReservedQ
-                                                '50
                                             End If
-                                            '51
                                             If ReservedQ > 0.0# Then
-                                                '52
                                                 mSAFConnect.ExecuteSQL("INSERT INTO DRStockReserveRel (IDDDStoreDRow, IDDRStockReserve, Quantity)" + vbCrLf _
                                                     + "VALUES (" + CStr(.Field("ID")) + "," + CStr(DO2.Field("StockReserveID")) + "," + SQLDouble(ReservedQ) + ")", SQLExecuteEnum.sqlExecuteNoLog)
-                                                '53
                                                 Q += ReservedQ
-                                                '54
                                             End If
-                                            '55
                                             If BQ = 0.0# Then
-                                                '56
                                                 Exit While
-                                                '57
                                             End If
-                                            '58
                                             DO2.NextRec()
-                                            '59
                                         End While
-                                        '60
                                         DO2.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                        '61
                                         DO2 = Nothing
-                                        '62
                                         If BQ > 0.0# And ParamsCount(CDParams, "ID") < 2 Then
-                                            '63
                                             Msg += vbCrLf _
                                                 + CDServer.Translate("GRArticle", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(.Field("ArticleCode")) + "; " _
                                                 + CDServer.Translate("DCurDRStockReserve", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) _
                                                 + " " + LCase(CDServer.Translate("Missing", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem)) + ": " + CStr(BQ)
-                                            '64
                                         End If
-                                        '65
                                         mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow" + vbCrLf _
                                             + "SET DealState=N''" + vbCrLf _
                                             + vbTab + ", Quantity=" + SQLDouble(Q) + vbCrLf _
@@ -276,59 +211,35 @@ Partial Public Class CreateDocFunc
                                             + vbTab + ", CNQuantity=" + SQLDouble(CDec(Round(CDec(.Field("CNQuantity")) * Q / CDec(.Field("BaseQuantity")), 10))) + vbCrLf _
                                             + vbTab + ", StatAmount=" + SQLDouble(CDec(Round(CDec(.Field("StatAmount")) * Q / CDec(.Field("BaseQuantity")), 2))), "") + vbCrLf _
                                             + "WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
-                                        '66
                                     End If
-                                    '67
                                     .NextRec()
-                                    '68
                                 End While
-                                '69
                             End With
-                            '70
                             DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                            '71
                             DO1 = Nothing
-                            '72
                             If Msg <> "" Then
-                                '73
                                 CDAfterUpdate += vbCrLf + Msg
-                                '74
                             End If
-                            '75
                             Msg = ""
-                            '76
                         End If
-                        '77
                         If Not OneDoc Then
-                            '78
                             mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow SET DealState=N'' WHERE IDDoc=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecute)
-                            '79
                         End If
-                        '80
                         If TargetDoc = "SDConsignmD" Or TargetDoc = "DDMovement" Or TargetDoc = "DDProduction" Then
-                            '81
                             If Not CStr(.Field("DealState")) = "P" And Not ArticleFilter = "" _
                                     And CInt(mSAFConnect.GetUserOption(UserID, TargetDoc, "CreatePreReservation", 0, False)) = 0 Then
-                                '82
                                 DO1 = CDServer.InitObject("select R.IDGRArticle, R.IDSenderStore as StoreID, sum(R.BaseQuantity) as Q" + vbCrLf _
                                     + "   , " + If(UseBookedOrder, "isnull((select sum(X.BQuantity) from DCurBalanceStore X with (nolock) where R.IDGRArticle=X.IDGRArticle and R.IDSenderStore=X.IDDRStore),0)", "0") + " as BQ" + vbCrLf _
                                     + "from DDStoreDRow R with (nolock)" + vbCrLf _
                                     + "where R.IDDoc=" + CStr(.Field("ID")) + " and R.IDSenderStore is not null" + ArticleFilter + vbCrLf _
                                     + "group by R.IDGRArticle, R.IDSenderStore" + vbCrLf _
                                     + "having sum(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                '83
                                 While Not DO1.EOF
-                                    '84
                                     If CDbl(Round(CountStockBalance(mSAFConnect, CInt(DO1.Field("IDGRArticle")), CInt(DO1.Field("StoreID")), 0, False, False, False) - CDec(DO1.Field("BQ")), 10)) < 0 Then
-                                        '85
                                         DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                        '86
                                         DO1 = Nothing
-                                        '87
                                         CDAfterUpdate = CDServer.Translate("Mes_PassiveInStockBalance", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem)
-                                        '88
                                         If ParamsCount(CDParams, "ID") < 2 Then
-                                            '89
                                             DO1 = CDServer.InitObject("select R.IDGRArticle, A.Code as ArticleCode, R.IDSenderStore as StoreID, S.Code as StoreCode, sum(R.BaseQuantity) as Q" + vbCrLf _
                                                 + "   , " + If(UseBookedOrder, "isnull((select sum(X.BQuantity) from DCurBalanceStore X with (nolock) where R.IDGRArticle=X.IDGRArticle and R.IDSenderStore=X.IDDRStore),0)", "0") + " as BQ" + vbCrLf _
                                                 + "from DDStoreDRow R with (nolock)" + vbCrLf _
@@ -338,113 +249,66 @@ Partial Public Class CreateDocFunc
                                                 + ArticleFilter + vbCrLf _
                                                 + "group by R.IDGRArticle, R.IDSenderStore, A.Code, S.Code" + vbCrLf _
                                                 + "having sum(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                            '90
                                             With DO1
-                                                '91
                                                 While Not .EOF
-                                                    '92
                                                     Q = CDbl(Round(CountStockBalance(mSAFConnect, CInt(.Field("IDGRArticle")), CInt(.Field("StoreID")), 0, False, False, False), 10))
-                                                    '93
                                                     If Q - CDbl(DO1.Field("BQ")) < 0 Then
-                                                        '94
                                                         Msg += vbCrLf _
                                                             + CDServer.Translate("GRArticle", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(.Field("ArticleCode")) + "; " _
                                                             + CDServer.Translate("DRStore", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " _
                                                             + CStr(.Field("StoreCode")) + "; " + CDServer.Translate("Reserve", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(Q + CDbl(DO1.Field("q")) - CDbl(DO1.Field("BQ"))) _
                                                             + " " + CDServer.Translate("Needed", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(DO1.Field("q")) + " " _
                                                             + CDServer.Translate("Missing", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr((-1.0#) * (Q - CDbl(DO1.Field("BQ"))))
-                                                        '95
                                                         ArticleIDs += "," + CStr(.Field("IDGRArticle")) + "_" + CStr(.Field("StoreID"))
-                                                        '96
                                                     End If
-                                                    '97
                                                     .NextRec()
-                                                    '98
                                                 End While
-                                                '99
                                             End With
-                                            '100
                                             If CDAfterUpdate <> "" Then
-                                                '101
                                                 CDAfterUpdate += vbCrLf + Msg
-                                                '102
                                             End If
-                                            '103
                                         End If
-                                        '104
                                         If Mid(SourceDoc, 3) = "Order" Then
-                                            '105
                                             mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
-                                            '106
                                             GoTo NextDoc
-                                            '107
                                         Else
-                                            '108
                                             D1 = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocRel with (nolock)" + vbCrLf _
                                                 + "WHERE IDPrevDoc=" + CStr(.Field("ID")) + " AND PrevCreated<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                            '109
                                             If CInt(D1.Field("C")) = 0 Then
-                                                '110
                                                 mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
                                                 D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                                 If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                                '111
                                                 GoTo NextDoc
-                                                '112
                                             Else
-                                                '113
                                                 mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow SET DealState=N'P' WHERE IDDoc=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecute)
-                                                '114
                                                 mSAFConnect.ExecuteSQL("UPDATE GDocument SET DealState=N'P' WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
-                                                '115
                                                 CDAfterUpdate += vbCrLf + CDServer.Translate("Mes_MarkAsReserved", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem)
-                                                '116
                                             End If
-                                            '117
                                             D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                            '118
                                             D1 = Nothing
-                                            '119
                                         End If
-                                        '120
                                         Exit While
-                                        '121
                                     End If
-                                    '122
                                     DO1.NextRec()
-                                    '123
                                 End While
-                                '124
                                 If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                '125
                                 DO1 = Nothing
-                                '126
                             End If
-                            '127
                         ElseIf TargetDoc = "PDReceiptD" Or TargetDoc = "DDMovement" Then
-                            '128
                             If Not CStr(.Field("DealState")) = "P" And Not CInt(mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckStockReserve", 0, False)) = 0 _
                                     And CInt(mSAFConnect.GetUserOption(UserID, TargetDoc, "CreatePreReservation", 0, False)) = 0 Then
-                                '129
                                 DO1 = CDServer.InitObject("select R.IDGRArticle, R.IDReceiverStore as StoreID, sum(R.BaseQuantity) as Q" + vbCrLf _
                                     + "   , " + If(UseBookedOrder, "isnull((select sum(X.BQuantity) from DCurBalanceStore X with (nolock) where R.IDGRArticle=X.IDGRArticle and R.IDReceiverStore=X.IDDRStore),0)", "0") + " as BQ" + vbCrLf _
                                     + "from DDStoreDRow R with (nolock)" + vbCrLf _
                                     + "where R.IDDoc=" + CStr(.Field("ID")) + " and R.IDReceiverStore is not null and R.ArticleType=N'G'" + vbCrLf _
                                     + "group by R.IDGRArticle, R.IDReceiverStore" + vbCrLf _
                                     + "having sum(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                '130
                                 While Not DO1.EOF
-                                    '131
                                     If CDbl(Round(CountStockBalance(mSAFConnect, CInt(DO1.Field("IDGRArticle")), CInt(DO1.Field("StoreID")), 0, False, False, False) - CDbl(DO1.Field("BQ")), 10)) < 0 Then
-                                        '132
                                         DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                        '133
                                         DO1 = Nothing
-                                        '134
                                         CDAfterUpdate = CDServer.Translate("Mes_PassiveInStockBalance", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem)
-                                        '135
                                         If ParamsCount(CDParams, "ID") = 1 Then
-                                            '136
                                             DO1 = CDServer.InitObject("select R.IDGRArticle, A.Code as ArticleCode, R.IDReceiverStore as StoreID, S.Code as StoreCode, sum(R.BaseQuantity) as Q" + vbCrLf _
                                                 + "   , " + If(UseBookedOrder, "isnull((select sum(X.BQuantity) from DCurBalanceStore X with (nolock) where R.IDGRArticle=X.IDGRArticle and R.IDReceiverStore=X.IDDRStore),0)", "0") + " as BQ" + vbCrLf _
                                                 + "from DDStoreDRow R with (nolock)" + vbCrLf _
@@ -454,238 +318,134 @@ Partial Public Class CreateDocFunc
                                                 + " and R.ArticleType=N'G' and R.IDReceiverStore is not null" + vbCrLf _
                                                 + "group by R.IDGRArticle, R.IDReceiverStore, A.Code, S.Code" + vbCrLf _
                                                 + "having sum(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                            '137
                                             With DO1
-                                                '138
                                                 While Not .EOF
-                                                    '139
                                                     Q = CDbl(Round(CountStockBalance(mSAFConnect, CInt(.Field("IDGRArticle")), CInt(.Field("StoreID")), 0, False, False, False), 10))
-                                                    '140
                                                     If Q - CDbl(DO1.Field("BQ")) < 0 Then
-                                                        '141
                                                         Msg += vbCrLf _
                                                             + CDServer.Translate("GRArticle", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(.Field("ArticleCode")) + "; " _
                                                             + CDServer.Translate("DRStore", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " _
                                                             + CStr(.Field("StoreCode")) + "; " + CDServer.Translate("Reserve", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(Q + CDbl(DO1.Field("q")) - CDbl(DO1.Field("BQ"))) _
                                                             + " " + CDServer.Translate("Needed", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr(DO1.Field("q")) + " " _
                                                             + CDServer.Translate("Missing", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem) + ": " + CStr((-1.0#) * Q)
-                                                        '142
                                                         ArticleIDs += "," + CStr(.Field("IDGRArticle")) + "_" + CStr(.Field("StoreID"))
-                                                        '143
                                                     End If
-                                                    '144
                                                     .NextRec()
-                                                    '145
                                                 End While
-                                                '146
                                             End With
-                                            '147
                                             If CDAfterUpdate <> "" Then
-                                                '148
                                                 CDAfterUpdate += vbCrLf + Msg
-                                                '149
                                             End If
-                                            '150
                                         End If
-                                        '151
                                         If Mid(SourceDoc, 3) = "Order" Then
-                                            '152
                                             mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
-                                            '153
                                             GoTo NextDoc
-                                            '154
                                         Else
-                                            '155
                                             D1 = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GDocRel with (nolock)" + vbCrLf _
                                                 + "WHERE IDPrevDoc=" + CStr(.Field("ID")) + " AND PrevCreated<>0", "", "", "", SAFRecordSetType.forwardOnly)
-                                            '156
                                             If CInt(D1.Field("C")) = 0 Then
-                                                '157
                                                 mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
                                                 D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
                                                 If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                                '158
                                                 GoTo NextDoc
-                                                '159
                                             Else
-                                                '160
                                                 mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow SET DealState=N'P' WHERE IDDoc=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecute)
-                                                '161
                                                 mSAFConnect.ExecuteSQL("UPDATE GDocument SET DealState=N'P' WHERE ID=" + CStr(.Field("ID")), SQLExecuteEnum.sqlExecuteNoLog)
-                                                '162
                                                 CDAfterUpdate += vbCrLf + CDServer.Translate("Mes_MarkAsReserved", SAFLanguageEnum.lngUser, SAFLanguageEnum.lngSystem)
-                                                '163
                                             End If
-                                            '164
                                             D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                            '165
                                             D1 = Nothing
-                                            '166
                                         End If
-                                        '167
                                         Exit While
-                                        '168
                                     End If
-                                    '169
                                     DO1.NextRec()
-                                    '170
                                 End While
-                                '171
                                 If Not DO1 Is Nothing Then DO1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                                '172
                                 DO1 = Nothing
-                                '173
                             End If
-                            '174
                         End If
-                        '175
                         S = CDServer.newISAFParams()
-                        '176
                         ParamsValue(S, "DocObj") = CDServer.InitObject("SELECT DISTINCT " + SourceIDField + " AS ID FROM GDocRel" + vbCrLf _
                             + " WHERE " + TargetIDField + "=" + CStr(.Field("ID")) + " AND SessionID=" + CStr(SessionID), "", "", "", SAFRecordSetType.forwardOnly)
-                        '177
                         ParamsValue(S, "OptionName") = SourceDoc + "." + TargetDoc
-                        '178
                         Mes = CStr(D2.Execute("GetExplanation", S, 0))
-                        '179
                         S = Nothing
-                        '180
                         .Field("Explanation") = Mes
-                        '181
                         If CStr(ParamsValue(CDParams, "CreateDocParams", "ORate")) <> "FROMSOURCEDOC" Then
-                            '182
                             .Field("ExchangeRate") = 0
-                            '183
                             .Field("ExchangeRateRef") = 0
-                            '184
                         End If
-                        '185
                         If CBool(ParamsValue(CDParams, "CreateDocParams", "OptFillBRAccount")) Then
-                            '186
                             D3 = mSAFConnect.Parent.InitObject("SELECT IDDebtAccount, IDPurchaseAccount FROM GRCompany with (nolock) WHERE ID=" + CStr(.Field("IDPartner")), "", "", "", SAFRecordSetType.forwardOnly)
-                            '187
                             If Not D3.EOF Then
-                                '188
                                 If TargetDoc = "SDConsignmD" Then
-                                    '189
                                     If CInt(.Field("IDDebtAccount")) = 0 Then
-                                        '190
                                         .Field("IDDebtAccount") = D3.Field("IDDebtAccount")
-                                        '191
                                     End If
-                                    '192
                                 ElseIf TargetDoc = "PDReceiptD" Then
-                                    '193
                                     If CInt(.Field("IDPurchaseAccount")) = 0 Then
-                                        '194
                                         .Field("IDPurchaseAccount") = D3.Field("IDPurchaseAccount")
-                                        '195
                                     End If
-                                    '196
                                 End If
-                                '197
                             End If
-                            '198
                             D3.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                            '199
                             D3 = Nothing
-                            '200
                         End If
-                        '201
                         .Field("BookState") = ""
-                        '202
                         If CBool(ParamsValue(CDParams, "CreateDocParams", "ChangeTax")) _
                                 And Not CStr(ParamsValue(CDParams, "CreateDocParams", "ODocDate")) = "FROMSOURCEDOC" _
                                 And TargetDoc = "SDConsignmD" Then
-                            '203
                             If CDate(.Field("DealDate")) >= CDate(ParamsValue(CDParams, "CreateDocParams", "TaxChangeDate")) Then
-                                '204
                                 mSAFConnect.ExecuteSQL("update R set IDGRTax=" + CStr(CInt(ParamsValue(CDParams, "CreateDocParams", "TaxChangeNew"))) + vbCrLf _
                                     + "from DDStoreDRow R inner join GDocRel REL with (nolock) on REL.IDNextDoc=R.IDDoc" + vbCrLf _
                                     + vbTab + "inner join GDocument D with (nolock) on D.ID=REL.IDPrevDoc" + vbCrLf _
                                     + "where R.IDDoc=" + CStr(.Field("ID")) + " and REL.SessionID=" + CStr(SessionID) + vbCrLf _
                                     + vbTab + "and D.DealDate<" + SQLDate(CDate(ParamsValue(CDParams, "CreateDocParams", "TaxChangeDate")), False, True) + vbCrLf _
                                     + vbTab + "and R.IDGRTax=" + CStr(CInt(ParamsValue(CDParams, "CreateDocParams", "TaxChangeOld"))), SQLExecuteEnum.sqlExecute)
-                                '205
                             End If
-                            '206
                         End If
-                        '207
                         .Update()
-                        '208
                         S = CDServer.newISAFParams()
-                        '209
                         ParamsValue(S, "IDSAFUser") = UserID
-                        '210
                         ParamsValue(S, "LockType") = LockType
-                        '211
                         ParamsValue(S, "ID", "1") = .Field("ID")
-                        '212
                         mSAFConnect.Execute("UnLock", S)
-                        '213
                         S = Nothing
-                        '214
                         .Execute("EnableLogging", Nothing, 0)
-                        '215
                         S = CDServer.newISAFParams()
-                        '216
                         ParamsValue(S, "ID", "1") = .Field("ID")
-                        '217
                         ParamsValue(S, "IsCreated") = True
-                        '218
                         ParamsValue(S, "CreatedBy" + SourceDoc) = True
-                        '219
                         ParamsValue(S, "CreateSDInvoice") = ParamsValue(CDParams, "CreateSDInvoice")
-                        '220
                         ParamsValue(S, "CreatePDInvoice") = ParamsValue(CDParams, "CreatePDInvoice")
-                        '221
                         If CInt(mSAFConnect.GetUserOption(0, "EURReady", "ShowEEKFrom", 0, False)) <> 0 Then
-                            '222
                             If CDate(.Field("DocDate")) >= Date.FromOADate(CDbl(mSAFConnect.GetUserOption(0, "EURReady", "ShowEEKFrom", 40909, False))) _
                                     And CInt(mSAFConnect.GetOption(0, "GRCurrency", "CurrencyChanged", 0, False)) <> 0 _
                                     And CInt(.Field("IDGRCurrency")) = CInt(mSAFConnect.GetOption(0, "GRCurrency", "RefCurrency", 0, False)) Then
-                                '223
                                 .Execute("ChangeCurrency", S, 0)
-                                '224
                             ElseIf CDate(.Field("DocDate")) >= Date.FromOADate(CDbl(mSAFConnect.GetUserOption(0, "EURReady", "ShowEEKFrom", 40909, False))) _
                                     And Not CInt(mSAFConnect.GetOption(0, "GRCurrency", "CurrencyChanged", 0, False)) <> 0 _
                                     And CInt(.Field("IDGRCurrency")) = CInt(mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0, False)) Then
-                                '225
                                 ParamsValue(S, "BaseToRef") = True
-                                '226
                                 .Execute("ChangeCurrency", S, 0)
-                                '227
                             End If
-                            '228
                         End If
-                        '229
                         .Execute("AfterUpdate", S, 0)
-                        '230
                         D1 = mSAFConnect.Parent.InitObject("select distinct D.ID, D.SourceDocNo, D.DocDate" + vbCrLf _
                             + "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." + SourceIDField + vbCrLf _
                             + "where REL.SessionID=" + CStr(SessionID) + " and REL." + TargetIDField + "=" + CStr(.Field("ID")) _
                         , "", "", "", SAFRecordSetType.keyset)
                         DocList = ""
-                        '231
                         While Not D1.EOF
-                            '232
                             DocList += vbCrLf + "  ID: " + CStr(D1.Field("ID")) + "  SourceDocNo: " + CStr(D1.Field("SourceDocNo")) + "  DocDate: " + CStr(D1.Field("DocDate"))
-                            '233
                             D1.NextRec()
-                            '234
                         End While
-                        '235
                         D1.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                        '236
                         D1 = Nothing
-                        '237
                         If mSAFConnect.GetAudit(0, "Document", TargetDoc, 0, 8) = 8 Then
-                            '238
                             mSAFConnect.WriteLog(LogActionEnum.lActUpdate, TargetDoc, CInt(.Field("ID")), TargetDoc + " Created/Updated from " + SourceDoc + DocList _
                                 , CStr(.Field("SourceDocNo")), CInt(CDate(.Field("DocDate")).ToOADate()))
-                            '239
                         End If
-                        '240
                         ParamsValue(CDParams, "TargetID", CStr(AddOn)) = .Field("ID")
 ' A document deleted for a stock shortfall jumps here. It skips the explanation, rates, accounts,
 ' tax change, Update, UnLock, EnableLogging, AfterUpdate, audit log and its TargetID entry. AddOn
@@ -693,33 +453,21 @@ Partial Public Class CreateDocFunc
 ' rewritten after every document from the ArticleIDs gathered so far, with the leading comma cut
 ' off: ",12_3,15_3" becomes "12_3,15_3".
 NextDoc:
-                        '241
                         ParamsValue(CDParams, "BalanceErrors") = If(ArticleIDs = "", "", Mid(ArticleIDs, 2))
-                        '242
                         S = Nothing
-                        '243
                     End If
-                    '244
                 End With
-                '245
                 LogDocObj.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
-                '246
                 LogDocObj = Nothing
-                '247
                 AddOn += 1
-                '248
             End If
-            '249
             DocObj.NextRec()
-            '250
         End While
-        '251
         DocObj.Attributes(ISAFObjectAttributeEnum.oaCloseObject) = True
         DocObj = Nothing
 ' Normal flow falls through to this label after the loop, and the function returns the current
 ' value of CDAfterUpdate.
 CS_ERR:
-        '252
     End Function
 
 End Class
