@@ -26,7 +26,7 @@ Partial Public Class CreateDocFunc
         Dim lObjRec, lObjRec2, lsdSourceRow, lsdSourceRow2, lsdTargetRow2, targetObj, tmpSAFRowObj, voucherRows, targetrec As ISAFObject
         Dim SAFDocObj, adoperation, idParam As ISAFParams
         Dim tvalues, costtype As String
-        Dim WCurID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
+        Dim sessionID, TargetId, DocType, DocSeries, defaultPriceListID, priceListID As Integer
         Dim priceCut As Double
         Dim creasql, creastr, dcq, dateFP, cntdk, hdn_ToDate, dateLookup, memoFields As String
         Dim FillBRAccount, SummarizeRows, Completion, CostByStore As Boolean
@@ -412,11 +412,11 @@ Partial Public Class CreateDocFunc
         If Not icallback Is Nothing Then
             icallback.Notify(1001, 2, "", 15)
         End If
-        ' WCurID is a random number from 1 to 1000000000 that tags every GDocRel row of this run.
+        ' sessionID is a random number from 1 to 1000000000 that tags every GDocRel row of this run.
         ' Rows with SessionID 0 are committed links; rows with this number are removed or
         ' committed at the end.
         Randomize()
-        WCurID = Format(Int(1000000000 * Rnd() + 1), "000000000")
+        sessionID = Format(Int(1000000000 * Rnd() + 1), "000000000")
         ' Every lock taken in this run uses the same GUID, so the single UnLock in the cleanup
         ' releases all of them.
         Dim lockGuid As Guid = Guid.NewGuid()
@@ -443,7 +443,7 @@ Partial Public Class CreateDocFunc
                             ' the IDFirst of another row are left out, and each supplier later
                             ' becomes its own target.
                             mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, IDPrevDoc, SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
-                            "select distinct " & WCurID & ", D.ID, " & i & ", " & oppDirection & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
+                            "select distinct " & sessionID & ", D.ID, " & i & ", " & oppDirection & ", A.IDGRCompany, N'" & lSourceDoc & "', N'" & lTargetDoc & "'" & vbCrLf &
                             "from " & lSourceDoc & " D inner join " & rowname & " R with (nolock) on D.ID=R.IDDoc" & vbCrLf &
                             vbTab & "inner join GRArticle A with (nolock) on A.ID=R.IDGRArticle" & vbCrLf &
                             "where D.ID=" & x & vbCrLf &
@@ -451,7 +451,7 @@ Partial Public Class CreateDocFunc
                             "order by A.IDGRCompany")
                         Else
                             mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, PrevTargetID, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
-                            "values (" & WCurID & ", " & x & ", " & i & ", " & oppDirection & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
+                            "values (" & sessionID & ", " & x & ", " & i & ", " & oppDirection & ", " & IDGRCompany & ", N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                         End If
                     ElseIf lTargetDoc = "DDOrder" Then
                         ' One link per distinct sending store and delivery day of the rows whose
@@ -459,14 +459,14 @@ Partial Public Class CreateDocFunc
                         ' holds the delivery date as an SQL day number. Rows without a store get
                         ' no link.
                         creastr = "insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ", PrevTargetID, PrevCreated)" & vbCrLf &
-                        "select " & WCurID & ", D.ID, " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "', R.IDDRStore, cast(R.DeliveryDate as int)" & vbCrLf &
+                        "select " & sessionID & ", D.ID, " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "', R.IDDRStore, cast(R.DeliveryDate as int)" & vbCrLf &
                         "from SDOrder D" & vbCrLf &
                         vbTab & "inner join (select distinct IDDoc, IDDRStore, DeliveryDate from SDOrderRow with (nolock) where ArticleType<>N'S') R on D.ID=R.IDDoc" & vbCrLf &
                         "where R.IDDRStore is not null and D.ID=" & x
                         mSAFConnect.ExecuteSQL(creastr)
                     ElseIf lTargetDoc = "SDOrder" Then
                         mSAFConnect.ExecuteSQL("insert into GDocRel (SessionID, " & sourceIDField & ", SortNo, OppDirection, " & sourceNameField & ", " & targetNameField & ")" & vbCrLf &
-                        "values (" & WCurID & ", " & x & ", " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
+                        "values (" & sessionID & ", " & x & ", " & i & ", 0, N'" & lSourceDoc & "', N'" & lTargetDoc & "')")
                     End If
                 End If
                 i += 1
@@ -650,7 +650,7 @@ Partial Public Class CreateDocFunc
                 If partnerCode = "" Then
                     ' With no partner chosen, any link without a supplier aborts the whole run
                     ' with Err_DocCompanyMissing.
-                    lObjRec = SAFUI.InitObject("select count(*) as C from GDocRel with (nolock) where SessionID=" & WCurID & " and (PrevTargetID=0 or PrevTargetID IS NULL)", "", "", "", SAFRecordSetType.safRecordSetTypeFieldList)
+                    lObjRec = SAFUI.InitObject("select count(*) as C from GDocRel with (nolock) where SessionID=" & sessionID & " and (PrevTargetID=0 or PrevTargetID IS NULL)", "", "", "", SAFRecordSetType.safRecordSetTypeFieldList)
                     If CInt(lObjRec.Field("C")) > 0 Then
                         lObjRec = Nothing
                         message = SAFUI.Translate("Err_CreateDoc") & vbCrLf & SAFUI.Translate("Err_DocCompanyMissing")
@@ -671,13 +671,13 @@ Partial Public Class CreateDocFunc
                         ' supplierless link. The next update turns that supplierless link into the
                         ' chosen company's link, so both kinds of article end up in one target.
                         mSAFConnect.ExecuteSQL("delete from GDocRel" & vbCrLf &
-                            "where SessionID=" & WCurID & " and PrevTargetID=" & IDGRCompany & vbCrLf &
-                            vbTab & "and exists(select * from GDocRel X where X.SessionID=" & WCurID & " and GDocRel.IDPrevDoc=X.IDPrevDoc and (X.PrevTargetID=0 or X.PrevTargetID is null))")
+                            "where SessionID=" & sessionID & " and PrevTargetID=" & IDGRCompany & vbCrLf &
+                            vbTab & "and exists(select * from GDocRel X where X.SessionID=" & sessionID & " and GDocRel.IDPrevDoc=X.IDPrevDoc and (X.PrevTargetID=0 or X.PrevTargetID is null))")
                         ' SYS_FLAGS=2 marks these links so the row filter also admits articles
                         ' without a supplier for them.
                         mSAFConnect.ExecuteSQL("update GDocRel" & vbCrLf &
                             "set PrevTargetID=" & IDGRCompany & ", SYS_FLAGS=2" & vbCrLf &
-                            "where SessionID=" & WCurID & " and (PrevTargetID=0 or PrevTargetID is null)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                            "where SessionID=" & sessionID & " and (PrevTargetID=0 or PrevTargetID is null)", SQLExecuteEnum.sqlExecuteTypeCommand)
                         ' Reset to 0 so the row filter matches each article's own supplier instead
                         ' of one fixed company.
                         IDGRCompany = 0
@@ -779,9 +779,9 @@ Partial Public Class CreateDocFunc
         End If
         ' For a single source only that document's rows are read.
         If oneSource Then
-            dateFP = "D.ID=" & CStr(ParamsValue(Params, "ID", 1)) & " and REL.SessionID=" & WCurID & dateFP
+            dateFP = "D.ID=" & CStr(ParamsValue(Params, "ID", 1)) & " and REL.SessionID=" & sessionID & dateFP
         Else
-            dateFP = "REL.SessionID=" & WCurID & dateFP
+            dateFP = "REL.SessionID=" & sessionID & dateFP
         End If
         ' With PartialShipment only the first header row is used. Ordering by PrevTargetID keeps
         ' the links of one supplier or store together.
@@ -920,7 +920,7 @@ Partial Public Class CreateDocFunc
                 tmpSAFRowObj.let_Field("DeliveryDate", DateAdd(DateInterval.Day, CInt(lsdSourceRow.Field("RowDeliveryDate")) + 2, #12/30/1899#))
                 ' This session_sourceID tag lets the GDocRel update match the new DDOrder to its
                 ' link. It is replaced by the generated explanation when the target is finished.
-                tmpSAFRowObj.let_Field("Explanation", WCurID & "_" & CStr(lsdSourceRow.Field("ID")))
+                tmpSAFRowObj.let_Field("Explanation", sessionID & "_" & CStr(lsdSourceRow.Field("ID")))
             End If
             If lTargetDoc = "SDOrder" Then
                 tmpSAFRowObj.let_Field("E_mail", lsdSourceRow.Field("E_mail"))
@@ -1033,9 +1033,9 @@ Partial Public Class CreateDocFunc
                 mSAFConnect.ExecuteSQL("update REL" & vbCrLf &
                 "set IDNextDoc=T.ID" & vbCrLf &
                 "from GDocRel REL, DDOrder T" & vbCrLf &
-                "where T.ID=" & TargetId & " and REL.SessionID=" & WCurID &
+                "where T.ID=" & TargetId & " and REL.SessionID=" & sessionID &
                 vbCrLf & vbTab & "and REL.PrevTargetID=T.IDSenderStore and REL.PrevCreated=cast(T.DeliveryDate as int)" &
-                vbCrLf & vbTab & "and cast(T.Explanation as nvarchar(4000))=N'" & WCurID & "_' + cast(REL.IDPrevDoc as nvarchar)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                vbCrLf & vbTab & "and cast(T.Explanation as nvarchar(4000))=N'" & sessionID & "_' + cast(REL.IDPrevDoc as nvarchar)", SQLExecuteEnum.sqlExecuteTypeCommand)
             Else
                 ' Writes the new target's ID into each session link of this source. The partner
                 ' must equal PrevTargetID except for SDOrder targets, and with PartialShipment
@@ -1047,7 +1047,7 @@ Partial Public Class CreateDocFunc
                 vbTab & "inner join GDocument D with (nolock) on LD.IDRef=D.ID" & vbCrLf &
                 vbTab & "inner join L_" & lTargetDoc & " LT with (nolock) on LT.IDRef=" & TargetId & vbCrLf &
                 vbTab & "inner join GDocument T with (nolock) on LT.IDRef=T.ID" & vbCrLf &
-                "where REL.SessionID=" & WCurID & If(lTargetDoc = "SDOrder", "", " and T.IDPartner=REL.PrevTargetID") & vbCrLf &
+                "where REL.SessionID=" & sessionID & If(lTargetDoc = "SDOrder", "", " and T.IDPartner=REL.PrevTargetID") & vbCrLf &
                 If(ParamsValue(Params, "PartialShipment"), "", " and " & sourceIDField & "=" & CStr(lsdSourceRow.Field("ID"))), SQLExecuteEnum.sqlExecuteTypeCommand)
                 ' Earlier file comments of the target are replaced by the file-type comments of
                 ' all linked sources. Grouping keeps a file that appears in several sources only
@@ -1059,7 +1059,7 @@ Partial Public Class CreateDocFunc
                 "from GDocRel REL with (nolock)" & vbCrLf &
                 vbTab & "inner join GRComment C with (nolock) on C.IDGDocument=REL." & sourceIDField & vbCrLf &
                 vbTab & "inner join GRCommentType T with (nolock) on T.ID=C.IDGRCommentType" & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & TargetId & vbCrLf &
+                "where REL.SessionID=" & sessionID & " and REL." & targetIDField & "=" & TargetId & vbCrLf &
                 vbTab & "and T.IsFile=1 and C.IDSAFFile is not null" & vbCrLf &
                 "group by cast(C.[Description] as nvarchar(max)), C.CommentDate, C.[Action], C.IDGRCommentType, REL." & targetIDField & ", C.IDEREmployee, C.IDSAFFile"
                 mSAFConnect.ExecuteSQL(creastr, SQLExecuteEnum.sqlExecuteTypeRecords)
@@ -1131,7 +1131,7 @@ theend2:
                 dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
                 rowjoin = rowjoin & " and REL.PrevTargetID=R.IDDRStore and REL.PrevCreated=cast(cast(R.DeliveryDate as float) as int)"
             End If
-            dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+            dateFP = "REL.SessionID=" & sessionID & " and REL." & targetIDField & " is not null"
             cntdk = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField & ", R.IDFirst"
         ElseIf lSourceDoc = "SDOrder" And lTargetDoc = "PDOrder" Then
             ' A single source read straight from its rows, without joining the links, using the
@@ -1144,7 +1144,7 @@ theend2:
             Else
                 targetidsel = "case when R.IDFirst is null then REL." & targetIDField & " else NULL end, REL." & targetIDField
                 dcq = "GDocRel REL inner join " & rowname & " R with (nolock) on R.IDDoc=REL." & sourceIDField
-                dateFP = "REL.SessionID=" & WCurID & " and REL." & targetIDField & " is not null"
+                dateFP = "REL.SessionID=" & sessionID & " and REL." & targetIDField & " is not null"
                 cntdk = "REL." & targetIDField
             End If
         End If
@@ -1300,7 +1300,7 @@ theend2:
                     creastr = "insert into " & sourcerow2 & " (" & sourceid2 & ", IDDoc, IDFirst" & If(lTargetDoc = "SDOrder", "", ", IDDRStore") & ", " & sname2 & insfields & ", Explanation)" & vbCrLf &
                     "select " & targetidsel & If(cntdk = "", ", X.ID", ", min(X.ID)") & If(lTargetDoc = "SDOrder", "", ", " & IDReceiverStore) & ", isnull(R." & sname & "," & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ")" & rowsum & ", cast(R.Explanation as nvarchar(4000))" & vbCrLf &
                     "from " & dcq & vbCrLf &
-                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & targetIDField & "=RR." & sourceid2 & " where DREL.SessionID=" & WCurID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & targetIDField & vbCrLf &
+                    vbTab & "left join (select distinct RR.ID, RR.SourceIDFirst, RR.IDDoc from " & sourcerow2 & " RR with (nolock) inner join GDocRel DREL with (nolock) on DREL." & targetIDField & "=RR." & sourceid2 & " where DREL.SessionID=" & sessionID & ") X on X.SourceIDFirst=R.IDFirst and X.IDDoc=REL." & targetIDField & vbCrLf &
                     "where " & dateFP & " and R.CompletionType=N'' and not(R.Amount=0 and R.BaseQuantity=0)" & If(lTargetDoc = "SDOrder", "", " and R.ArticleType<>N'S'") & vbCrLf &
                     cntdk & vbCrLf &
                     "order by " & If(cntdk = "", "R.ID", "max(R.ID)")
@@ -1322,7 +1322,7 @@ theend2:
         If lTargetDoc = "DDOrder" Or lTargetDoc = "SDOrder" Then
             If oneSource Then
                 ' The targets made in this run.
-                Dim runtargets As String = "(select " & targetIDField & " from GDocRel with (nolock) where SessionID=" & WCurID & ")"
+                Dim runtargets As String = "(select " & targetIDField & " from GDocRel with (nolock) where SessionID=" & sessionID & ")"
                 If lTargetDoc = "DDOrder" Then
                     ' One source can give several DDOrders, one per store and day. When any of their
                     ' rows lacks a sending store, they are all deleted and this is reported.
@@ -1347,7 +1347,7 @@ rowsdeleted:
                 If lTargetDoc = "DDOrder" Then
                     lObjRec = SAFUI.InitObject("select distinct REL." & targetIDField & vbCrLf &
                     "from GDocRel REL with (nolock) inner join " & sourcerow2 & " Y with (nolock) on REL." & targetIDField & "=Y.IDDoc" & vbCrLf &
-                    "where REL.SessionID=" & WCurID & " and Y." & sname2 & " is null and Y.CompletionType=N'' and Y.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    "where REL.SessionID=" & sessionID & " and Y." & sname2 & " is null and Y.CompletionType=N'' and Y.ArticleType<>N'S'", "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     If Not lObjRec.EOF Then
                         message = SAFUI.Translate("Mes_ShipmentError") & " - " & SAFUI.Translate("Err_StoreIDMissing")
                     End If
@@ -1357,23 +1357,23 @@ rowsdeleted:
                 ' SDSupply.
                 If lTargetDoc = "DDOrder" Or lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete R from " & sourcerow2 & " R" & vbCrLf &
-                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=R." & sourceid2 & ")" & vbCrLf &
+                    "where exists (select * from GDocRel REL with (nolock) where REL.SessionID=" & sessionID & " and REL." & targetIDField & "=R." & sourceid2 & ")" & vbCrLf &
                     vbTab & "and R.Quantity=0 and R.BaseQuantity=0 and R.Amount=0 and R.AmountBase=0 and R.AmountRef=0")
                 End If
                 If lSourceDoc = "SDSupply" And lTargetDoc = "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & sessionID & ")" & vbCrLf &
                     vbTab & "and not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc)", SQLExecuteEnum.sqlExecuteTypeCommand)
                 ElseIf lTargetDoc <> "SDOrder" Then
                     mSAFConnect.ExecuteSQL("delete A from GDocument A" & vbCrLf &
-                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & WCurID & ")" & vbCrLf &
+                    "where exists(select * from GDocRel REL with (nolock) where A.ID=REL." & targetIDField & " and REL.SessionID=" & sessionID & ")" & vbCrLf &
                     vbTab & "and (not exists (select * from " & sourcerow2 & " R with (nolock) where A.ID=R.IDDoc) or" & vbCrLf &
                     vbTab & vbTab & "exists (select * from  " & sourcerow2 & " Y with (nolock) where A.ID=Y.IDDoc and Y." & sname2 & " is null and Y.CompletionType=N''))", SQLExecuteEnum.sqlExecuteTypeCommand)
                 End If
             End If
             ' The links of targets removed here go too, so that no TargetID or committed link
             ' names them.
-            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & WCurID & " and " & targetIDField & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where SessionID=" & sessionID & " and " & targetIDField & " is not null and not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")", SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         If Not icallback Is Nothing Then
             If Not icallback.Notify(1001, 3, "", Nothing) Then
@@ -1385,7 +1385,7 @@ rowsdeleted:
         ExplanationStr = "" : tosqlstr = "" : sqllookup = ""
         ' Finishes every distinct target of this session in link order. TargetID entries in Params
         ' are numbered from 1 in this order.
-        targetrec = SAFUI.InitObject("select distinct " & targetIDField & " as TargetID from GDocRel with (nolock) where SessionID=" & WCurID,
+        targetrec = SAFUI.InitObject("select distinct " & targetIDField & " as TargetID from GDocRel with (nolock) where SessionID=" & sessionID,
       "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
         lObjRec = SAFUI.NewObject("GDocument")
         If Not icallback Is Nothing Then
@@ -1425,7 +1425,7 @@ rowsdeleted:
                     mSAFConnect.ExecuteSQL("update R SET SortNo=T.SortNo from " & sourcerow2 & " R inner join tmpSortRows_" & UserID & " T on R.ID=T.ID")
                     mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpSortRows_" & UserID & "', N'U') IS NOT NULL drop table tmpSortRows_" & UserID, SQLExecuteEnum.sqlExecuteTypeCommand)
                     adoperation = SAFUI.newISAFParams()
-                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & sourceIDField & " as ID from GDocRel where " & targetIDField & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & WCurID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
+                    ParamsValue(adoperation, "DocObj") = SAFUI.InitObject("select distinct " & sourceIDField & " as ID from GDocRel where " & targetIDField & "=" & CStr(tmpdocobj.Field("ID")) & " and SessionID=" & sessionID, "", "", "", SAFRecordSetType.safRecordSetTypeDynaset)
                     ParamsValue(adoperation, "OptionName") = lSourceDoc & "." & lTargetDoc
                     ExplanationStr = lObjRec.Execute("GetExplanation", adoperation)
                     adoperation = Nothing
@@ -1466,7 +1466,7 @@ rowsdeleted:
                     tmpdocobj.Execute("AfterUpdate", adoperation)
                     sqllookup = "" : lObjRec2 = SAFUI.InitObject("select distinct D.ID, D.SourceDocNo, D.DocDate" & vbCrLf &
                     "from GDocRel REL with (nolock) inner join GDocument D with (nolock) on D.ID=REL." & sourceIDField & vbCrLf &
-                    "where REL.SessionID=" & WCurID & " and REL." & targetIDField & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
+                    "where REL.SessionID=" & sessionID & " and REL." & targetIDField & "=" & CStr(tmpdocobj.Field("ID")), "", "", "", SAFRecordSetType.safRecordSetTypeForwardOnly)
                     Do While Not lObjRec2.EOF
                         sqllookup = sqllookup & vbCrLf & "  ID: " & CStr(lObjRec2.Field("ID")) & "  SourceDocNo: " & CStr(lObjRec2.Field("SourceDocNo")) & "  DocDate: " & CStr(lObjRec2.Field("DocDate"))
                         lObjRec2.NextRec()
@@ -1498,8 +1498,8 @@ rowsdeleted:
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", 1)
         ' Links missing either side are dropped. The rest get SessionID 0, which makes them
         ' permanent and hides them from the cleanup deletes.
-        mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null) and SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
-        mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0, SYS_FLAGS=0 where SessionID=" & WCurID)
+        mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null) and SessionID=" & sessionID, SQLExecuteEnum.sqlExecuteTypeCommand)
+        mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0, SYS_FLAGS=0 where SessionID=" & sessionID)
         ' Targets built from a supply get the supply's ID in their L_ row.
         If lSourceDoc = "SDSupply" Then
             If oneSource Then
@@ -1508,7 +1508,7 @@ rowsdeleted:
                 mSAFConnect.ExecuteSQL("update L" & vbCrLf &
                 "set IDSDSupply=REL." & sourceIDField & vbCrLf &
                 "from L_" & lTargetDoc & " L inner join GDocRel REL with (nolock) on L.IDRef=REL." & targetIDField & vbCrLf &
-                "where REL.SessionID=" & WCurID & " and not (REL." & sourceIDField & " is null or REL." & sourceIDField & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
+                "where REL.SessionID=" & sessionID & " and not (REL." & sourceIDField & " is null or REL." & sourceIDField & "=0)", SQLExecuteEnum.sqlExecuteTypeCommand)
             End If
         End If
         ' The success path also runs the cleanup. Nothing is deleted there because no links with
@@ -1548,21 +1548,21 @@ goCreateOrder:
         End If
         If Not Trim(NamePrevRowCalc) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & NamePrevRowCalc & "', N'U') IS NOT NULL DROP TABLE " & NamePrevRowCalc, SQLExecuteEnum.sqlExecuteTypeNone)
         If Not Trim(prevcalctable) = "" Then mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & prevcalctable & "', N'U') IS NOT NULL DROP TABLE " & prevcalctable, SQLExecuteEnum.sqlExecuteTypeNone)
-        ' WCurID is 0 when the run stopped before any link was written, so there is nothing to
+        ' sessionID is 0 when the run stopped before any link was written, so there is nothing to
         ' delete.
-        If WCurID <> 0 Then
+        If sessionID <> 0 Then
             If Not TargetReverses = "" Then
                 mSAFConnect.ExecuteSQL("delete D from GDocument D" & vbCrLf &
-                "where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")" & vbCrLf &
+                "where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & sessionID & ")" & vbCrLf &
                 vbTab & "and D.ID not in(" & Mid(TargetReverses, 2) & ")")
                 ' Bookings are deleted only here, where re-filled targets exist, and they cover
                 ' every session target, including the re-filled ones.
-                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=B.IDDoc and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete B from BBooking B where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=B.IDDoc and X.SessionID=" & sessionID & ")")
             Else
-                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & WCurID & ")")
+                mSAFConnect.ExecuteSQL("delete D from GDocument D where exists(select * from GDocRel X with (nolock) where X." & targetIDField & "=D.ID and X.SessionID=" & sessionID & ")")
             End If
-            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")) and SessionID=" & WCurID)
-            mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & WCurID, SQLExecuteEnum.sqlExecuteTypeCommand)
+            mSAFConnect.ExecuteSQL("delete from GDocRel where (IDPrevDoc is null or IDNextDoc is null or not exists (select * from GDocument D with (nolock) where D.ID=GDocRel." & targetIDField & ")) and SessionID=" & sessionID)
+            mSAFConnect.ExecuteSQL("update GDocRel set SessionID=0 where SessionID=" & sessionID, SQLExecuteEnum.sqlExecuteTypeCommand)
         End If
         lsdSourceRow = Nothing
         targetObj = Nothing
